@@ -1,0 +1,38 @@
+Imports System.Web.UI
+
+''' <summary>
+''' Page with no server-side logic of its own.
+''' </summary>
+Public Class LicenseRestriction
+    Inherits System.Web.UI.Page
+
+#Region " Web Form Designer Generated Code "
+
+    'This call is required by the Web Form Designer.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+    Protected WithEvents Form1 As System.Web.UI.HtmlControls.HtmlForm
+
+    'NOTE: The following placeholder declaration is required by the Web Form Designer.
+    'Do not delete or move it.
+    Private designerPlaceholderDeclaration As System.Object
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    ''' <summary>
+    ''' Does nothing on either the first load or a postback.
+    ''' </summary>
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        'Put user code to initialize the page here
+        If Not Page.IsPostBack Then
+        End If
+    End Sub
+
+End Class
