@@ -1,0 +1,36 @@
+Imports AlreRen.versaMenuDN4
+
+Public Class VersaMenuTests
+
+    Private Const MenuXml As String =
+        "<MenuData MenuType=""Sidebar"" BaseID=""M_"">" &
+        "<MenuGroup>" &
+        "<MenuItem Text=""File""><MenuGroup><MenuItem Text=""Open"" OnClick=""doOpen()"" /></MenuGroup></MenuItem>" &
+        "<MenuItem Text=""Help"" />" &
+        "</MenuGroup></MenuData>"
+
+    <Fact>
+    Public Sub BuildMenu_NumbersGroupsAndItems_AndMarksDemoWithoutKey()
+        Dim menu As New versamenu With {.MenuXML = MenuXml, .LicenseKey = "NOT-A-REAL-KEY"}
+        Dim html As String = menu.BuildMenu()
+
+        Assert.True(menu.DemoMode)
+        ' The top group is visible; the submenu group is numbered 2 and hidden.
+        Assert.Contains("id=""M_Group1""", html)
+        Assert.Contains("id=""M_Group2""", html)
+        Assert.Contains("visibility:hidden", html)
+        ' Items are numbered in document order: File 1, Open 2, Help 3.
+        Assert.Contains("id=""M_Item1""", html)
+        Assert.Contains("id=""M_Item2""", html)
+        Assert.Contains("id=""M_Item3""", html)
+        ' File opens its submenu Group2.
+        Assert.Contains("'M_Group2'", html)
+        ' Only the level-two item carries the demo marking.
+        Assert.Contains("Open ( Demo )", html)
+        Assert.DoesNotContain("File ( Demo )", html)
+        Assert.Contains("onclick=""doOpen()""", html)
+        ' The nested group is written ahead of its parent.
+        Assert.True(html.IndexOf("M_Group2") < html.IndexOf("id=""M_Group1"""))
+    End Sub
+
+End Class
