@@ -42,6 +42,54 @@ Public Class Logging
 
     End Function
 
+    ''' <summary>
+    ''' As Check_LogFile, after dropping the entries older than intRetentionDays days (0 keeps
+    ''' them all).
+    ''' </summary>
+    Public Shared Function Check_LogFile(ByVal strFilename As String, ByVal intMaxFileSize As Integer, ByVal intRetentionDays As Integer) As Boolean
+
+        RemoveOldLogData(strFilename, intRetentionDays)
+        Return Check_LogFile(strFilename, intMaxFileSize)
+
+    End Function
+
+    ''' <summary>
+    ''' Keeps an existing log, less its entries older than intRetentionDays days (0 keeps them
+    ''' all), and creates the file when it is missing.
+    ''' </summary>
+    Public Shared Function CreateLogFile(ByVal strFilename As String, ByVal intRetentionDays As Integer) As Boolean
+
+        If Not File.Exists(strFilename) Then Return CreateLogFile(strFilename)
+        RemoveOldLogData(strFilename, intRetentionDays)
+        Return True
+
+    End Function
+
+    ''' <summary>
+    ''' Entries start with their date and ">>"; a line without one belongs to the entry above.
+    ''' </summary>
+    Private Shared Sub RemoveOldLogData(ByVal strFilename As String, ByVal intRetentionDays As Integer)
+
+        If intRetentionDays <= 0 OrElse Not File.Exists(strFilename) Then Exit Sub
+        Try
+            Dim datCutOff As Date = Now.AddDays(-intRetentionDays)
+            Dim objKept As New System.Text.StringBuilder
+            Dim blnKeep As Boolean = True
+            Dim datEntry As Date
+            For Each strLine As String In File.ReadAllLines(strFilename)
+                Dim intPos As Integer = InStr(strLine, ">>")
+                If intPos > 1 AndAlso Date.TryParse(Trim(Left(strLine, intPos - 1)), datEntry) Then blnKeep = (datEntry >= datCutOff)
+                If blnKeep Then objKept.AppendLine(strLine)
+            Next
+            File.WriteAllText(strFilename, objKept.ToString)
+        Catch ex As Exception
+            WriteToEventLog("Error 'RemoveOldLogData' for " & EventSourceName & vbCrLf & _
+            "Error Message: " & vbCrLf & ex.Message & vbCrLf & _
+            "Error Source: " & vbCrLf & ex.Source, EventSourceName, EventLogEntryType.Error, "Application")
+        End Try
+
+    End Sub
+
     Public Shared Function CreateLogFile(ByVal strFilename As String) As Boolean
 
         Try

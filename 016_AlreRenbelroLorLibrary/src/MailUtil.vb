@@ -97,9 +97,9 @@ Public Class MailUtil
         strMailText = Replace(strMailText, "[RECORDTYPEID]", "1", , , CompareMethod.Text) '1 = Call
         strMailText = Replace(strMailText, "[RECORDID]", oCallDetails.CallID.ToString, , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[RECORDSTATUS]", HtmlText(oCallDetails.CallStatus, blnHTML), , , CompareMethod.Text)
-        strMailText = Replace(strMailText, "[MANAGERECORDURL]", oGlobalSettings.belroLorURL & "/ntautologon1.aspx?requrl=manage_call_rich.aspx?mode=1&callid=" & oCallDetails.CallID.ToString, , , CompareMethod.Text)
+        strMailText = Replace(strMailText, "[MANAGERECORDURL]", oGlobalSettings.versaSRSURL & "/ntautologon1.aspx?requrl=manage_call_rich.aspx?mode=1&callid=" & oCallDetails.CallID.ToString, , , CompareMethod.Text)
 
-        strMailText = Replace(strMailText, "[BASEURL]", oGlobalSettings.belroLorURL, , , CompareMethod.Text)
+        strMailText = Replace(strMailText, "[BASEURL]", oGlobalSettings.versaSRSURL, , , CompareMethod.Text)
 
         strMailText = Replace(strMailText, "[DATEENTERED]", oDateFormatTools.DisplayFormat(oCallDetails.DateEntered, True), , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[CALLID]", oCallDetails.CallID.ToString, , , CompareMethod.Text)
@@ -276,8 +276,8 @@ Public Class MailUtil
         strMailText = Replace(strMailText, "[RECORDTYPEID]", "4", , , CompareMethod.Text) '4 = Problem
         strMailText = Replace(strMailText, "[RECORDID]", oProblemDetails.ProblemID.ToString, , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[RECORDSTATUS]", HtmlText(oProblemDetails.ProblemStatus, blnHTML), , , CompareMethod.Text)
-        strMailText = Replace(strMailText, "[MANAGERECORDURL]", oGlobalSettings.belroLorURL & "/ntautologon1.aspx?requrl=manage_problem_rich.aspx?mode=1&problemid=" & oProblemDetails.ProblemID.ToString, , , CompareMethod.Text)
-        strMailText = Replace(strMailText, "[BASEURL]", oGlobalSettings.belroLorURL, , , CompareMethod.Text)
+        strMailText = Replace(strMailText, "[MANAGERECORDURL]", oGlobalSettings.versaSRSURL & "/ntautologon1.aspx?requrl=manage_problem_rich.aspx?mode=1&problemid=" & oProblemDetails.ProblemID.ToString, , , CompareMethod.Text)
+        strMailText = Replace(strMailText, "[BASEURL]", oGlobalSettings.versaSRSURL, , , CompareMethod.Text)
 
         strMailText = Replace(strMailText, "[DATEENTERED]", oDateFormatTools.DisplayFormat(oProblemDetails.DateEntered, True), , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[PROBLEMID]", oProblemDetails.ProblemID.ToString, , , CompareMethod.Text)
@@ -445,9 +445,9 @@ Public Class MailUtil
         strMailText = Replace(strMailText, "[RECORDTYPEID]", "8", , , CompareMethod.Text) '8 = Change Request
         strMailText = Replace(strMailText, "[RECORDID]", oChangeRequestDetails.ChangeRequestID.ToString, , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[RECORDSTATUS]", HtmlText(oChangeRequestDetails.ChangeRequestStatus, blnHTML), , , CompareMethod.Text)
-        strMailText = Replace(strMailText, "[MANAGERECORDURL]", oGlobalSettings.belroLorURL & "/ntautologon1.aspx?requrl=manage_changerequest_rich.aspx?mode=1&changerequestid=" & oChangeRequestDetails.ChangeRequestID.ToString, , , CompareMethod.Text)
+        strMailText = Replace(strMailText, "[MANAGERECORDURL]", oGlobalSettings.versaSRSURL & "/ntautologon1.aspx?requrl=manage_changerequest_rich.aspx?mode=1&changerequestid=" & oChangeRequestDetails.ChangeRequestID.ToString, , , CompareMethod.Text)
 
-        strMailText = Replace(strMailText, "[BASEURL]", oGlobalSettings.belroLorURL, , , CompareMethod.Text)
+        strMailText = Replace(strMailText, "[BASEURL]", oGlobalSettings.versaSRSURL, , , CompareMethod.Text)
 
         strMailText = Replace(strMailText, "[DATEENTERED]", oDateFormatTools.DisplayFormat(oChangeRequestDetails.DateEntered, True), , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[CHANGEREQUESTID]", oChangeRequestDetails.ChangeRequestID.ToString, , , CompareMethod.Text)
@@ -647,8 +647,8 @@ Public Class MailUtil
         strMailText = Replace(strMailText, "[RECORDTYPEID]", "2", , , CompareMethod.Text) '2 = Task
         strMailText = Replace(strMailText, "[RECORDID]", oTaskDetails.TaskID.ToString, , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[RECORDSTATUS]", HtmlText(oTaskDetails.ActionStatus, blnHTML), , , CompareMethod.Text)
-        strMailText = Replace(strMailText, "[MANAGERECORDURL]", oGlobalSettings.belroLorURL & "/ntautologon1.aspx?requrl=manage_action_rich.aspx?recordtypeid=" & oTaskDetails.RecordTypeID.ToString & "&recordid=" & oTaskDetails.RecordID.ToString & "&taskid=" & oTaskDetails.TaskID.ToString, , , CompareMethod.Text)
-        strMailText = Replace(strMailText, "[BASEURL]", oGlobalSettings.belroLorURL, , , CompareMethod.Text)
+        strMailText = Replace(strMailText, "[MANAGERECORDURL]", oGlobalSettings.versaSRSURL & "/ntautologon1.aspx?requrl=manage_action_rich.aspx?recordtypeid=" & oTaskDetails.RecordTypeID.ToString & "&recordid=" & oTaskDetails.RecordID.ToString & "&taskid=" & oTaskDetails.TaskID.ToString, , , CompareMethod.Text)
+        strMailText = Replace(strMailText, "[BASEURL]", oGlobalSettings.versaSRSURL, , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[DATEENTERED]", oDateFormatTools.DisplayFormat(oTaskDetails.DateEntered, True), , , CompareMethod.Text)
 
         strMailText = Replace(strMailText, "[CALLACTIONID]", oTaskDetails.TaskID.ToString, , , CompareMethod.Text)

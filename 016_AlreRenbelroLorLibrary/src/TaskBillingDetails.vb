@@ -355,7 +355,7 @@ Public Class TaskBillingDetails
         End If
 
         Cmd = DB.GetSqlStringCommand(strSQL)
-        DB.AddInValue(Cmd, "@TaskID", DbType.Int32, intTaskID)
+        DB.AddInParameter(Cmd, "@TaskID", DbType.Int32, intTaskID)
         AddBillingParameters(DB, Cmd)
         DB.ExecuteNonQuery(Cmd)
 
@@ -392,8 +392,8 @@ Public Class TaskBillingDetails
 
             strSQL = "INSERT INTO tbl_ActionBillingAudit " & strInsertColumns & " VALUES " & strInsertValues
             Dim Cmd As DbCommand = DB.GetSqlStringCommand(strSQL)
-            DB.AddInValue(Cmd, "@ActionCount", DbType.Int32, intActionCount)
-            DB.AddInValue(Cmd, "@BilledTime", DbType.Int32, intBilledTime)
+            DB.AddInParameter(Cmd, "@ActionCount", DbType.Int32, intActionCount)
+            DB.AddInParameter(Cmd, "@BilledTime", DbType.Int32, intBilledTime)
             AddBillingParameters(DB, Cmd)
             DB.ExecuteNonQuery(Cmd)
 
@@ -409,21 +409,21 @@ Public Class TaskBillingDetails
     End Function
 
     Private Sub AddBillingParameters(ByVal DB As SqlDatabase, ByVal Cmd As DbCommand)
-        DB.AddInValue(Cmd, "@SiteID", DbType.Int32, intSiteID)
-        DB.AddInValue(Cmd, "@NumTransactions", DbType.Int32, intNumTransactions)
-        DB.AddInValue(Cmd, "@CumulativeTime", DbType.Int32, intCumulativeTime)
-        DB.AddInValue(Cmd, "@EstimatedTime", DbType.Int32, intEstimatedTime)
-        DB.AddInValue(Cmd, "@Charge", DbType.Decimal, decCharge)
-        DB.AddInValue(Cmd, "@ChargeType", DbType.Int32, intChargeType)
+        DB.AddInParameter(Cmd, "@SiteID", DbType.Int32, intSiteID)
+        DB.AddInParameter(Cmd, "@NumTransactions", DbType.Int32, intNumTransactions)
+        DB.AddInParameter(Cmd, "@CumulativeTime", DbType.Int32, intCumulativeTime)
+        DB.AddInParameter(Cmd, "@EstimatedTime", DbType.Int32, intEstimatedTime)
+        DB.AddInParameter(Cmd, "@Charge", DbType.Decimal, decCharge)
+        DB.AddInParameter(Cmd, "@ChargeType", DbType.Int32, intChargeType)
         ' Nothing strings are sent as empty strings, so these columns are written as blank
         ' rather than NULL. Together with the read mapping, this means a NULL that is loaded
         ' and then saved comes back as an empty string.
-        DB.AddInValue(Cmd, "@ChargeCompany", DbType.String, If(strChargeCompany, ""))
-        DB.AddInValue(Cmd, "@BilledTo", DbType.Int32, intBilledTo)
-        DB.AddInValue(Cmd, "@SLA", DbType.String, If(strSLA, ""))
-        DB.AddInValue(Cmd, "@Quote", DbType.Decimal, decQuote)
-        DB.AddInValue(Cmd, "@RefNum", DbType.String, If(strRefNum, ""))
-        DB.AddInValue(Cmd, "@Notes", DbType.String, If(strNotes, ""))
-        DB.AddInValue(Cmd, "@SysReplication", DbType.Int32, intSysReplication)
+        DB.AddInParameter(Cmd, "@ChargeCompany", DbType.String, If(strChargeCompany, ""))
+        DB.AddInParameter(Cmd, "@BilledTo", DbType.Int32, intBilledTo)
+        DB.AddInParameter(Cmd, "@SLA", DbType.String, If(strSLA, ""))
+        DB.AddInParameter(Cmd, "@Quote", DbType.Decimal, decQuote)
+        DB.AddInParameter(Cmd, "@RefNum", DbType.String, If(strRefNum, ""))
+        DB.AddInParameter(Cmd, "@Notes", DbType.String, If(strNotes, ""))
+        DB.AddInParameter(Cmd, "@SysReplication", DbType.Int32, intSysReplication)
     End Sub
 End Class

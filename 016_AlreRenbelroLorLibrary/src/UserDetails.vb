@@ -466,7 +466,7 @@ Public Class UserDetails
     ''' value it had before the call.
     ''' </summary>
     Public Function GetUserDetails(ByVal blnUNPWDEncryption As Boolean) As Boolean
-        Dim utilities As New utils
+        Dim utilities As New utils1
         Dim sqlDB As SqlDatabase
         Dim dataReader As SqlDataReader
         Dim blnReturn As Boolean
@@ -821,7 +821,7 @@ Public Class UserDetails
         strUsername = Me.Username()
         strPassword = Me.Password()
         If blnUNPWDEncryption = True Then
-            Dim utilities As New utils
+            Dim utilities As New utils1
             ' Both values are encrypted with an empty key, matching the DecryptString calls in
             ' GetUserDetails.
             strUsername = utilities.EncryptString(strUsername, "")

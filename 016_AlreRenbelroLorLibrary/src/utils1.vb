@@ -780,6 +780,16 @@ Public Class utils1
 
     End Function
 
+    ''' <summary>
+    ''' Returns yyMMddhhmmss as 12 digits. hh is the 12-hour clock with no AM/PM marker, so a
+    ''' morning time and an evening time can give the same stamp.
+    ''' </summary>
+    Public Function GenerateDateTimeStamp() As String
+
+        Return (Replace(Replace(Replace(Format(Now(), "yy/MM/dd hh:mm:ss"), "/", ""), " ", ""), ":", ""))
+
+    End Function
+
     Public Function ReturnMessage() As String
         Dim strTmp As String
 
