@@ -388,7 +388,7 @@ Public Class dbinstall
 
                     db.ExecuteNonQuery(CommandType.Text, tempSql)
 
-                    installPath = Replace(installPath, "\lanvoVan", "")
+                    installPath = Replace(installPath, IO.Path.DirectorySeparatorChar & "lanvoVan", "")
                     If installPath.LastIndexOf("\") <> Len(installPath) - 1 Then installPath = installPath + "\"
 
                     If Not (ModifyConfigFile(installPath, SqlConnectionString, strScriptMessage)) Then

@@ -1,0 +1,1 @@
+<%@ Application Inherits="lanvoVan.Global_asax" %>

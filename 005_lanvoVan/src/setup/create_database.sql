@@ -1,0 +1,3 @@
+-- Creates the suite database.
+CREATE DATABASE [<APP_DBNAME>]
+GO

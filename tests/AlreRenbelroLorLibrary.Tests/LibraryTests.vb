@@ -1,0 +1,117 @@
+Imports System.Data.SqlClient
+Imports System.IO
+
+' The core library's jobs as its callers run them, against the installed database (scripts/installdb.sh)
+' on the SQL Server stand-in. LIBRARY_CONNECTIONSTRING overrides the connection string.
+Public Class LibraryTests
+    Shared ReadOnly ConnectionString As String = If(Environment.GetEnvironmentVariable("LIBRARY_CONNECTIONSTRING"),
+        "Server=" & If(Environment.GetEnvironmentVariable("LANVOVAN_SQLSERVER"), "127.0.0.1,14330") &
+        ";Database=" & If(Environment.GetEnvironmentVariable("LANVOVAN_DATABASE"), "versaSRS") &
+        ";User ID=sa;Password=" & If(Environment.GetEnvironmentVariable("LANVOVAN_SQLPASSWORD"), "sa") & ";Encrypt=false")
+
+    Private Shared Function Scalar(sql As String) As Object
+        Using cn As New SqlConnection(ConnectionString), cmd As New SqlCommand(sql, cn)
+            cn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub SavedCallReadsBack()
+        Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
+        Dim saved As New CallDetails With {.ConnectionString = ConnectionString}
+        saved.CallID = tools.Get_NewCall(False)
+        saved.SiteID = 1
+        saved.QueueID = 1
+        saved.Problem = "Printer jams on 'tray 2'"
+        saved.Description = "Paper jams twice a day."
+        saved.FirstName = "Ann"
+        saved.Email = "ann@example.org"
+        Assert.True(saved.SetCallDetails())
+
+        Dim loaded As New CallDetails With {.ConnectionString = ConnectionString, .CallID = saved.CallID}
+        Assert.True(loaded.GetCallDetails())
+        Assert.Equal("Printer jams on 'tray 2'", loaded.Problem)
+        Assert.Equal("Paper jams twice a day.", loaded.Description)
+        Assert.Equal("ann@example.org", loaded.Email)
+
+        ' a second save of the same CallID updates the row instead of adding one
+        loaded.Description = "Fixed by cleaning the rollers."
+        Assert.True(loaded.SetCallDetails())
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE CallID = " & saved.CallID)))
+        Dim again As New CallDetails With {.ConnectionString = ConnectionString, .CallID = saved.CallID}
+        Assert.True(again.GetCallDetails())
+        Assert.Equal("Fixed by cleaning the rollers.", again.Description)
+    End Sub
+
+    <Fact>
+    Public Sub CallNumbersAreConsecutive()
+        Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
+        Dim first As Integer = tools.Get_NewCall(False)
+        Assert.Equal(first + 1, tools.Get_NewCall(False))
+        ' other counters move on their own
+        Dim action As Integer = tools.Get_NewActionCount(False)
+        Assert.Equal(first + 2, tools.Get_NewCall(False))
+        Assert.Equal(action + 1, tools.Get_NewActionCount(False))
+    End Sub
+
+    ' Working-hours minutes run on through the next weekdays; absolute minutes skip the weekend only when the
+    ' queue works weekdays alone.
+    <Fact>
+    Public Sub DueDateFollowsQueueHours()
+        Dim queueID As Integer = CInt(Scalar("INSERT INTO tbl_Queues (QueueName, StartHour, StartMin, EndHour, EndMin, OnlyWeekdays) " &
+                                             "VALUES (N'Due date test', 9, 0, 17, 0, 1); SELECT CAST(SCOPE_IDENTITY() AS int)"))
+        Try
+            Scalar("INSERT INTO tbl_QueueDueDates (QueueID, PriorityID, NumMins, AbsoluteMins) VALUES (" & queueID & ", 1, 600, 0); " &
+                   "INSERT INTO tbl_QueueDueDates (QueueID, PriorityID, NumMins, AbsoluteMins) VALUES (" & queueID & ", 2, 1440, 1)")
+            Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
+            Dim friday As Date = #12/11/2026 4:00:00 PM#
+            Assert.Equal("15/12/2026 10:00:00", tools.CalcDueDate(queueID, 1, friday, Regions.UKMil, 0))
+            Assert.Equal("14/12/2026 16:00:00", tools.CalcDueDate(queueID, 2, friday, Regions.UKMil, 0))
+            Assert.Equal("12/11/2026 4:00:00 PM", tools.CalcDueDate(queueID, 3, friday, Regions.USA, 0))
+        Finally
+            Scalar("DELETE FROM tbl_QueueDueDates WHERE QueueID = " & queueID & "; DELETE FROM tbl_Queues WHERE QueueID = " & queueID)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub QueueLoads()
+        Dim queueID As Integer = CInt(Scalar("SELECT MIN(QueueID) FROM tbl_Queues"))
+        Dim queue As New QueueDetails With {.ConnectionString = ConnectionString, .QueueID = queueID}
+        Assert.True(queue.GetQueueDetails())
+        Assert.Equal(CStr(Scalar("SELECT QueueName FROM tbl_Queues WHERE QueueID = " & queueID)), queue.QueueName)
+        Assert.Equal("" & Scalar("SELECT PrimaryAddress FROM tbl_Queues WHERE QueueID = " & queueID).ToString, queue.PrimaryAddress)
+
+        Dim missing As New QueueDetails With {.ConnectionString = ConnectionString, .QueueID = -1}
+        Assert.False(missing.GetQueueDetails())
+    End Sub
+
+    <Fact>
+    Public Sub GlobalSettingsLoadSeededSettings()
+        Dim settings As New GlobalSettings With {.ConnectionString = ConnectionString}
+        Assert.True(settings.LoadGlobalSettings())
+        Assert.Equal(0, settings.LoadErrors)
+        Assert.Equal("" & Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'versasrsurl' AND Status = 1").ToString, settings.versaSRSURL)
+        Assert.Equal(CInt(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'siteid' AND Status = 1")), settings.SiteID)
+    End Sub
+
+    <Fact>
+    Public Sub LicenceRefusesMadeUpKey()
+        Dim licence As New ApplicationLicense With {.ConnectionString = ConnectionString}
+        Assert.False(licence.CheckLicenseKey("ABCDE-FGHIJ-KLMNO-PQRST-UVWXY"))
+        Assert.False(licence.CheckModule(1))
+        ' the stored key is checked when none is given
+        Assert.False(licence.CheckLicenseKey(""))
+    End Sub
+
+    <Fact>
+    Public Sub LogRetentionDropsOldEntries()
+        Dim file As String = Path.GetTempFileName()
+        IO.File.WriteAllLines(file, {Now.AddDays(-10) & ">> old entry", "  old detail", Now & ">> new entry"})
+        Logging.Check_LogFile(file, 1024, 7)
+        Dim lines As String() = IO.File.ReadAllLines(file)
+        Assert.Single(lines)
+        Assert.EndsWith(">> new entry", lines(0))
+        IO.File.Delete(file)
+    End Sub
+End Class
