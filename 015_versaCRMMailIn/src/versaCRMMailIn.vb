@@ -1414,7 +1414,7 @@ Public Class versaCRMMailIn
                         WriteToDebugLog(Now() & " >> Process attachment number " & _
                                             intFileCounter.ToString & " of " & _
                                             objMail.Attachments.Count.ToString)
-                        intAttachmentCounter = intFileCounter
+                        intAttachmentCounter = attStartNum + intFileCounter
                         aAttachment = objMail.Attachments(intFileCounter - 1)
 
                         'Figure out the attachment filename and save it
@@ -1489,7 +1489,7 @@ Public Class versaCRMMailIn
 
                         WriteToDebugLog(Now() & " >> Process attachment number " & intFileCounter.ToString)
 
-                        intAttachmentCounter = intFileCounter
+                        intAttachmentCounter = attStartNum + intFileCounter
 
 
                         EWSAttachment = EWSEmailMessage.Attachments(intFileCounter - 1)
@@ -1877,6 +1877,7 @@ Public Class versaCRMMailIn
                         End If
                     End If
                 Next
+                intNumAtt = intImgNo
 
 
             End If

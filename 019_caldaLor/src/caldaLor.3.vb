@@ -581,10 +581,7 @@ Partial Public Class caldaLor
                                     oCallAuditAttachDB.AddInParameter(oCallAuditAttachCommand, "FileObject", SqlDbType.VarBinary, objStream.ToArray)
                                     oCallAuditAttachDB.AddInParameter(oCallAuditAttachCommand, "UpdateGUID", SqlDbType.NVarChar, System.Guid.NewGuid.ToString)
                                     oCallAuditAttachDB.AddInParameter(oCallAuditAttachCommand, "SiteID", SqlDbType.Int, intSiteID)
-                                    ' In Visual Basic, ^ is exponentiation and gives a Double. For
-                                    ' example, SiteID 3 gives 9, which is then passed as an Int
-                                    ' parameter.
-                                    oCallAuditAttachDB.AddInParameter(oCallAuditAttachCommand, "SysReplication", SqlDbType.Int, (intSiteID ^ 2))
+                                    oCallAuditAttachDB.AddInParameter(oCallAuditAttachCommand, "SysReplication", SqlDbType.Int, (2 ^ intSiteID))
                                     oCallAuditAttachDB.ExecuteNonQuery(oCallAuditAttachCommand)
                                 End If
                             End If

@@ -302,6 +302,10 @@ Public Class MonitorServices
             intMaxErrorThreshold = AppReader.GetValue("ErrorThreshold", GetType(System.String))   ' Send Email When Threshold Is Exceeded
         End If
 
+        If IsNumeric(CStr(AppReader.GetValue("ErrorThresholdReset", GetType(System.String)))) Then
+            intErrorThresholdReset = AppReader.GetValue("ErrorThresholdReset", GetType(System.String))
+        End If
+
         ' Seconds a stamp may age before the service counts as stalled; defaults to 300.
         intServiceThreshold = 300
         If IsNumeric(CStr(AppReader.GetValue("ServiceThreshold", GetType(System.String)))) Then
@@ -335,9 +339,9 @@ Public Class MonitorServices
             intFinalRestart = -1
         End If
 
-        ' Slot 0 of the array is left empty; only slots 1 and 2 are filled.
-        strSMTPServers(1) = oGlobalSettings.SMTPServer
-        strSMTPServers(2) = oGlobalSettings.SMTPServer2
+        ' SendEmailObject sends through slot 0.
+        strSMTPServers(0) = oGlobalSettings.SMTPServer
+        strSMTPServers(1) = oGlobalSettings.SMTPServer2
 
         intSMTPPort = oGlobalSettings.SMTPPort
         intSMTPTimeout = oGlobalSettings.MailServerTimeout
@@ -653,10 +657,8 @@ Public Class MonitorServices
 
                             ' Restart The Error Threshold Here
                             intServiceErrorsThresholdReset(1) = intServiceErrorsThresholdReset(1) + 1
-                            ' Initialise leaves intErrorThresholdReset at 0 and nothing in this
-                            ' class changes it. The counter therefore exceeds it on the first
-                            ' in-threshold check, and that single healthy pass clears the error
-                            ' count and the final-restart mark.
+                            ' After more than ErrorThresholdReset healthy passes the error count and
+                            ' the final-restart mark are cleared.
                             If intServiceErrorsThresholdReset(1) > intErrorThresholdReset Then
                                 intServiceErrorsThresholdReset(1) = 0
                                 intServiceErrors(1) = 0
@@ -1313,7 +1315,7 @@ Public Class MonitorServices
                     End If
 
                     Logging.WriteToLogFile(strDebugLogFileName, "" & Now() & ">> Ready to send email alert for: " & strServiceName & " (Number of errors: " & intServiceErrors(intServiceID).ToString & ")")
-                    blnReturn = oMailOut.SendEmailObject(objMessage, strSMTPServers, intSMTPPort, intSMTPTimeout, intSMTPAuthenticationMode, strSMTPAccount, strSMTPPassword, intSMTPSSLTLS, blnSMTPStartTLS, False, "", strSMTPDateHeaderFormat, strSMTPDateHeaderTimeZone, intNumSMTPRetries, True)
+                    blnReturn = oMailOut.SendEmailObject(objMessage, strSMTPServers, intSMTPTimeout, intSMTPPort, intSMTPAuthenticationMode, strSMTPAccount, strSMTPPassword, intSMTPSSLTLS, blnSMTPStartTLS, False, "", strSMTPDateHeaderFormat, strSMTPDateHeaderTimeZone, intNumSMTPRetries, True)
 
                     If blnReturn = False Then
                         Logging.WriteToLogFile(strDebugLogFileName, "" & Now() & ">> Failed to send email alert: " & oMailOut.SendMailErrorMessage)
@@ -2044,7 +2046,7 @@ Public Class MonitorServices
             objMessage.BodyParts.Add(strMessage, BodyPartFormat.HTML)
 
             Logging.WriteToLogFile(strDebugLogFileName, "" & Now() & ">> About to send email statistics")
-            blnReturn = oMailOut.SendEmailObject(objMessage, strSMTPServers, intSMTPPort, intSMTPTimeout, intSMTPAuthenticationMode, strSMTPAccount, strSMTPPassword, intSMTPSSLTLS, blnSMTPStartTLS, False, "", strSMTPDateHeaderFormat, strSMTPDateHeaderTimeZone, intNumSMTPRetries, True)
+            blnReturn = oMailOut.SendEmailObject(objMessage, strSMTPServers, intSMTPTimeout, intSMTPPort, intSMTPAuthenticationMode, strSMTPAccount, strSMTPPassword, intSMTPSSLTLS, blnSMTPStartTLS, False, "", strSMTPDateHeaderFormat, strSMTPDateHeaderTimeZone, intNumSMTPRetries, True)
 
             If blnReturn = False Then
                 Logging.WriteToLogFile(strDebugLogFileName, "" & Now() & ">> Failed to send email statistics: " & oMailOut.SendMailErrorMessage)

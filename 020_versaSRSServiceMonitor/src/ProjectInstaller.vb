@@ -86,8 +86,8 @@ Imports System.Xml
     End Sub
 
     ''' <summary>
-    ''' Rewrites the DSN connection string and four appSettings values in place, then saves the
-    ''' file.
+    ''' Rewrites the SqlServerConnectionString connection string and four appSettings values in
+    ''' place, then saves the file.
     ''' </summary>
     Private Sub SaveConfigData(ByVal configFile As String)
         ' Create a new XmlDocument component,
@@ -123,9 +123,9 @@ Imports System.Xml
                             ThisNCkey = thisattribute
                         End If
                     Next
-                    ' Only the entry named "DSN" is rewritten, and other connection strings are
-                    ' left as they were.
-                    If thiskey = "DSN" Then
+                    ' Only the entry the monitor reads is rewritten, and other connection strings
+                    ' are left as they were.
+                    If thiskey = "SqlServerConnectionString" Then
                         ' An empty or missing SQL user selects Windows integrated security.
                         If Context.Parameters("SQLUser") = String.Empty Then
                             ThisNCkey.Value = "Server=" & Context.Parameters("SQLServer") & "; Database=" & Context.Parameters("SQLDB") & "; Integrated Security=SSPI;"
