@@ -33,7 +33,7 @@ Partial Public Class dalvaRia
         ' With no resolver, LoadXml does not fetch DTDs or external entities named in the mail
         ' text.
         OXML.XmlResolver = Nothing
-        Dim DFT As New DateFormatTools(strConnect, DateFormatTools.Calendars.USA)
+        Dim DFT As New DateFormatTools(strConnect, Regions.USA)
         DFT.Region = intRegionID
 
         ' -99 marks "not supplied", so absent tags leave the task's current value. A tag that

@@ -13,7 +13,6 @@ Imports Parse
 Imports Microsoft.Win32
 
 Partial Public Class dalvaRia
-    Inherits System.ServiceProcess.ServiceBase
 
 #Region "Global Variables"
 #End Region

@@ -1,5 +1,5 @@
 Imports System.Configuration
-Imports AlreRen.ixvadorSRS.Library
+Imports AlreRen.belroLor.Library
 Imports System.Net.Mail
 Imports Microsoft.Exchange.WebServices.Data
 Imports Quiksoft.EasyMail.Parse
@@ -950,8 +950,8 @@ Partial Public Class dalvaRia
                         End If
 
                         ' add survey section
-                        If oGlobalSettings.IxvadorSurveys = True Then
-                            strNewCallBody = oMailUtil.ApplySurveyCheckSum(strNewCallBody, oGlobalSettings.IxvadorSurveyURL, lngNewCallID)
+                        If oGlobalSettings.VersaSurveys = True Then
+                            strNewCallBody = oMailUtil.ApplySurveyCheckSum(strNewCallBody, oGlobalSettings.VersaSurveyURL, lngNewCallID)
                         End If
 
                         lngActionID = 22

@@ -6,7 +6,7 @@ Imports MailBee.Mime
 Imports MailBee.ImapMail
 Imports POP3.Net
 Imports SSL.Net
-Imports AlreRen.versaSRSLibrary
+Imports AlreRen.belroLor.Library
 Imports Microsoft.Practices.EnterpriseLibrary.Data
 Imports Microsoft.Practices.EnterpriseLibrary.Data.Sql
 Imports System.Data.SqlClient
@@ -491,7 +491,7 @@ Partial Public Class dalvaRia
 
         Select Case intMailProtocol
 
-            Case MailProtocol.POP3, MailProtocol.IMAP4
+            Case MAILINPROTOCOL.POP3, MAILINPROTOCOL.IMAP4
 
                 If objMail.Attachments.Count > 0 Then
 
@@ -579,7 +579,7 @@ Partial Public Class dalvaRia
 
                 End If
 
-            Case MailProtocol.EWS
+            Case MAILINPROTOCOL.EWS
 
                 If EWSEmailMessage.HasAttachments Then
 

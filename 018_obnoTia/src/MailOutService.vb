@@ -113,7 +113,7 @@ Public Class MailOutService
         ' Add any initialization after the InitializeComponent() call.
         ' Checking CustomServiceName
         Try
-            ' A missing setting returns Nothing, so Trim throws and the designer name "Service1"
+            ' A missing setting returns Nothing, so Trim throws and the designer name "obnoTia"
             ' stays. This value must equal the installed display name, or Shutdown cannot find the
             ' service.
             strCustomServiceName = System.Configuration.ConfigurationManager.AppSettings.Item("CustomServiceName")
@@ -228,7 +228,7 @@ Public Class MailOutService
         '
         'MailOutService
         '
-        Me.ServiceName = "Service1"
+        Me.ServiceName = "obnoTia"
         CType(Me.Timer1, System.ComponentModel.ISupportInitialize).EndInit()
 
     End Sub

@@ -1,4 +1,4 @@
-Imports AlreRen.ixvadorSRS.Library
+Imports AlreRen.belroLor.Library
 Imports System.Data.SqlClient
 Imports System.IO
 Imports Microsoft.Practices.EnterpriseLibrary.Data
@@ -480,7 +480,7 @@ Partial Public Class obnoTia
                                     ' A survey link failure is only logged, and the message is
                                     ' sent on without the link. intRecordID is the parent record
                                     ' ID from the query row.
-                                    If oGlobalSettings.IxvadorSurveys Then strEMessageOutput = oMailUtil.ApplySurveyCheckSum(strEMessageOutput, oGlobalSettings.IxvadorSurveyURL, intRecordID)
+                                    If oGlobalSettings.VersaSurveys Then strEMessageOutput = oMailUtil.ApplySurveyCheckSum(strEMessageOutput, oGlobalSettings.VersaSurveyURL, intRecordID)
                                 Catch ex As Exception
                                     WriteToDebugLog(Now & ">> Error Parsing Survey URL: " & ex.Source & " - " & ex.Message)
                                 End Try

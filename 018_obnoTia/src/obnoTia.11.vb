@@ -13,7 +13,6 @@ Imports Quiksoft.EasyMail.SMTP
 Imports AlreRen.belroLor.Library.AppLogging
 
 Partial Public Class obnoTia
-    Inherits System.ServiceProcess.ServiceBase
 
 #Region "--- Replace Embedded Images ---"
 

@@ -349,7 +349,7 @@ Partial Public Class obnoTia
 
                 ' When there is no To address the mail goes to the error address, and the subject
                 ' prefix shows why.
-                If IsDBNull(oDataSet.Tables(0).Rows(intNotifyLoop).Item("MailTo")) Or oDataSet.Tables(0).Rows(intNotifyLoop).Item("MailTo") = "" Then
+                If IsDBNull(oDataSet.Tables(0).Rows(intNotifyLoop).Item("MailTo")) OrElse oDataSet.Tables(0).Rows(intNotifyLoop).Item("MailTo") = "" Then
                     strMailTo = Me.strErrorEmail
                     strSubject = "No To: Address Specified - " & strSubject
                 Else

@@ -20,9 +20,6 @@ Imports System.Net.Mail
 
 
 Partial Public Class obnoTia
-    Private blnCriticalError As Boolean
-    Private blnShutDown As Boolean
-    Private strDebugLogFilename As String
 
 #Region "Send Mail"
     ''' <summary>

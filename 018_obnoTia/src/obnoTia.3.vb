@@ -361,7 +361,7 @@ Partial Public Class obnoTia
                     End If
                     ' A missing MailTo does not stop the send. The message goes to strErrorEmail
                     ' with its subject marked, so the entry is still dealt with.
-                    If (IsDBNull(objDataSet.Tables("AuditLog").Rows(i)("MailTo")) Or objDataSet.Tables("AuditLog").Rows(i)("MailTo") = "") Then
+                    If (IsDBNull(objDataSet.Tables("AuditLog").Rows(i)("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(i)("MailTo") = "") Then
                         strTo = strErrorEmail
                         strSubject = "No To: Address Specified - " & strSubject
                     Else
@@ -520,7 +520,7 @@ Partial Public Class obnoTia
 
                     ' As with chat mail, a missing MailTo sends the fax to strErrorEmail with a
                     ' marked subject.
-                    If (IsDBNull(objDataSet.Tables("AuditLog").Rows(i)("MailTo")) Or objDataSet.Tables("AuditLog").Rows(i)("MailTo") = "") Then
+                    If (IsDBNull(objDataSet.Tables("AuditLog").Rows(i)("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(i)("MailTo") = "") Then
                         strTo = strErrorEmail
                         strSubject = "No To: Address Specified - " & strSubject
                     Else
@@ -677,7 +677,7 @@ Partial Public Class obnoTia
                 Else
                     strBody = ""
                 End If
-                If (IsDBNull(objDataSet.Tables("AuditLog").Rows(i)("MailTo")) Or objDataSet.Tables("AuditLog").Rows(i)("MailTo") = "") Then
+                If (IsDBNull(objDataSet.Tables("AuditLog").Rows(i)("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(i)("MailTo") = "") Then
                     strTo = strErrorEmail
                     strSubject = "No To: Address Specified - " & strSubject
                 Else

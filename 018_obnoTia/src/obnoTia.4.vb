@@ -278,7 +278,7 @@ Partial Public Class obnoTia
                     End If
                     ' A row without a To address goes to strErrorEmail with a marked subject
                     ' rather than being dropped.
-                    If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) Or objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
+                    If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
                         '-- No TO: address specified
                         strEmailTo = strErrorEmail
                         strSubject = "No To: Address Specified - " & strSubject
@@ -376,7 +376,7 @@ Partial Public Class obnoTia
                     End If
 
                     '-- email body
-                    If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) Or objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
+                    If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
                         strEmailTo = strErrorEmail
                         strSubject = "No To: Address Specified - " & strSubject
                     Else
@@ -540,7 +540,7 @@ Partial Public Class obnoTia
                     strSubject = ""
                 End If
 
-                If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) Or objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
+                If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
                     '-- No TO: address specified
                     strEmailTo = strErrorEmail
                     strSubject = "No To: Address Specified - " & strSubject

@@ -432,7 +432,7 @@ Partial Public Class obnoTia
 
                     ' With no MailTo the watcher email goes to strErrorEmail with "No To: Address
                     ' Specified - " before the subject, instead of being dropped.
-                    If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) Or objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
+                    If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
                         'No To: Address Specified
                         strTo = strErrorEmail
                         strSubject = "No To: Address Specified - " & strSubject
@@ -629,7 +629,7 @@ Partial Public Class obnoTia
                     ' Otherwise spaces are stripped from the number and it is wrapped with the fax
                     ' prefix and suffix. For example, "555 1234" with prefix "fax=" and suffix
                     ' "@gw" becomes "fax=5551234@gw".
-                    If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) Or objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
+                    If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
                         'No To: Address Specified - Fax To ???
                         strTo = strErrorEmail
                         strSubject = "No To: Address Specified - " & strSubject
@@ -790,7 +790,7 @@ Partial Public Class obnoTia
                     strOriginalEmailAddress = ""
                 End If
 
-                If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) Or objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
+                If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
                     'No To: Address Specified
                     strTo = strErrorEmail
                     strSubject = "No To: Address Specified - " & strSubject

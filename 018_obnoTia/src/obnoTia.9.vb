@@ -67,6 +67,7 @@ Partial Public Class obnoTia
                     Dim objCallDetails As New CallDetails
                     objCallDetails.ConnectionString = strConnect
                     objCallDetails.CallID = intRecordID
+                    objCallDetails.GetCallDetails()
                     Dim objActionDetails As New ActionDetails
                     objActionDetails.ConnectionString = strConnect
                     ' The first entry keeps recipients, subject and the prefixed body so the
@@ -103,6 +104,7 @@ Partial Public Class obnoTia
                     Dim objProblemDetails As New ProblemDetails
                     objProblemDetails.ConnectionString = strConnect
                     objProblemDetails.ProblemID = intRecordID
+                    objProblemDetails.GetProblemDetails()
                     Dim objProblemActionDetails As New ProblemActionDetails
                     objProblemActionDetails.ConnectionString = strConnect
                     intAudID = objProblemActionDetails.Update_AuditLog(intRecordID, intLinkID, intSiteID, 132, 1, strTitle, "", strEmailTo, strEmailCC, strEmailBCC, strSubject, strBodyText, "", 0, 0, 0, 1, "")
@@ -128,6 +130,7 @@ Partial Public Class obnoTia
                     Dim objChangeRequestDetails As New ChangeRequestDetails
                     objChangeRequestDetails.ConnectionString = strConnect
                     objChangeRequestDetails.ChangeRequestID = intRecordID
+                    objChangeRequestDetails.GetChangeRequestDetails()
                     Dim objChangeRequestActionDetails As New ChangeRequestActionDetails
                     objChangeRequestActionDetails.ConnectionString = strConnect
                     intAudID = objChangeRequestActionDetails.Update_AuditLog(intRecordID, intLinkID, intSiteID, 241, 1, strTitle, "", strEmailTo, strEmailCC, strEmailBCC, strSubject, strBodyText, "", 0, 0, 0, 1, "")

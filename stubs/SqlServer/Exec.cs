@@ -8,6 +8,10 @@ namespace SqlServerStandIn;
 partial class Interp
 {
     static int tableSeq;
+    class Cursor { public SelectStatement Select; public List<object[]> Rows; public int Pos; }
+    readonly Dictionary<string, Cursor> cursors = new(StringComparer.OrdinalIgnoreCase);
+    public int FetchStatus = -1;
+    Cursor FindCursor(CursorId id) => cursors.TryGetValue(id.Name.Value, out var c) ? c : throw new TsqlError(16916, $"A cursor with the name '{id.Name.Value}' does not exist.");
     static string Obj(SchemaObjectName n) => n.BaseIdentifier.Value;
     static string PgObj(SchemaObjectName n)
     {
@@ -33,7 +37,7 @@ partial class Interp
             case DeclareTableVariableStatement dtv:
                 {
                     var b = dtv.Body; string pg = Translator.Quote($"tv{++tableSeq}_{b.VariableName.Value.TrimStart('@').ToLowerInvariant()}");
-                    var parts = b.Definition.ColumnDefinitions.Select(c => ColumnDef(c, false, f, new List<string>())).ToList();
+                    var parts = b.Definition.ColumnDefinitions.Select(c => ColumnDef(c, f, new List<string>())).ToList();
                     parts.AddRange(b.Definition.TableConstraints.OfType<UniqueConstraintDefinition>().Select(KeyDef));
                     Pg($"CREATE TEMP TABLE {pg} ({string.Join(", ", parts)})");
                     f.Tables[b.VariableName.Value] = pg; break;
@@ -45,13 +49,32 @@ partial class Interp
                 if (Test(i.Predicate, f)) Exec(i.ThenStatement, f); else if (i.ElseStatement != null) Exec(i.ElseStatement, f);
                 break;
             case WhileStatement w:
-                for (int guard = 0; Test(w.Predicate, f); guard++)
+                while (Test(w.Predicate, f))
                 {
                     try { Exec(w.Statement, f); }
                     catch (BreakSignal) { break; }
                     catch (ContinueSignal) { }
                 }
                 break;
+            case DeclareCursorStatement dc: cursors[dc.Name.Value] = new Cursor { Select = dc.CursorDefinition.Select }; break;
+            case OpenCursorStatement oc:
+                {
+                    var c = FindCursor(oc.Cursor); var tr = Tr(c.Select, f);
+                    c.Rows = Query(tr.Range(c.Select), tr.Params, out _, out _); c.Pos = 0; break;
+                }
+            case FetchCursorStatement fc:
+                {
+                    var c = FindCursor(fc.Cursor);
+                    if (c.Rows == null) throw new TsqlError(16917, "Cursor is not open.");
+                    var kind = fc.FetchType?.Orientation ?? FetchOrientation.Next;
+                    int at = kind switch { FetchOrientation.First => 0, FetchOrientation.Last => c.Rows.Count - 1, FetchOrientation.Prior => c.Pos - 2, _ => c.Pos };
+                    if (at < 0 || at >= c.Rows.Count) { FetchStatus = -1; if (kind == FetchOrientation.Next) c.Pos = c.Rows.Count + 1; break; }
+                    FetchStatus = 0; c.Pos = at + 1;
+                    for (int i = 0; i < fc.IntoVariables.Count; i++) Assign(f, fc.IntoVariables[i].Name, c.Rows[at][i]);
+                    break;
+                }
+            case CloseCursorStatement cc: FindCursor(cc.Cursor).Rows = null; break;
+            case DeallocateCursorStatement dac: cursors.Remove(dac.Cursor.Name.Value); break;
             case BreakStatement: throw new BreakSignal();
             case ContinueStatement: throw new ContinueSignal();
             case BeginEndBlockStatement be: RunList(be.StatementList.Statements, f); break;
@@ -192,7 +215,7 @@ partial class Interp
 
     // ---------------------------------------------------------------- tables and views
 
-    string ColumnDef(ColumnDefinition c, bool alter, Frame f, List<string> names)
+    string ColumnDef(ColumnDefinition c, Frame f, List<string> names)
     {
         names.Add(c.ColumnIdentifier.Value);
         var sb = new StringBuilder(Translator.Quote(c.ColumnIdentifier.Value.ToLowerInvariant()));
@@ -220,7 +243,7 @@ partial class Interp
     void CreateTable(CreateTableStatement ct)
     {
         var f = new Frame(); var names = new List<string>();
-        var parts = ct.Definition.ColumnDefinitions.Select(c => ColumnDef(c, false, f, names)).ToList();
+        var parts = ct.Definition.ColumnDefinitions.Select(c => ColumnDef(c, f, names)).ToList();
         parts.AddRange(ct.Definition.TableConstraints.OfType<UniqueConstraintDefinition>().Select(KeyDef));
         string name = PgObj(ct.SchemaObjectName);
         bool temp = ct.SchemaObjectName.BaseIdentifier.Value.StartsWith("#");
@@ -235,7 +258,7 @@ partial class Interp
     void AlterAdd(AlterTableAddTableElementStatement at, Frame f)
     {
         string name = PgObj(at.SchemaObjectName); var names = new List<string>();
-        foreach (var c in at.Definition.ColumnDefinitions) Pg($"ALTER TABLE {name} ADD COLUMN {ColumnDef(c, true, f, names)}");
+        foreach (var c in at.Definition.ColumnDefinitions) Pg($"ALTER TABLE {name} ADD COLUMN {ColumnDef(c, f, names)}");
         foreach (var k in at.Definition.TableConstraints)
         {
             if (k is UniqueConstraintDefinition u) Pg($"ALTER TABLE {name} ADD {KeyDef(u)}");
@@ -329,8 +352,7 @@ partial class Interp
     public int CallProc(string name, List<(string name, object value, string type, bool output)> args, Dictionary<string, object> outputs)
     {
         name = ProcName(name);
-        if (!SystemProcs.Contains(name)) { }
-        else switch (name.ToLowerInvariant())
+        if (SystemProcs.Contains(name)) switch (name.ToLowerInvariant())
         {
             case "sp_addrolemember": case "sp_droprolemember": case "sp_grantdbaccess": case "sp_defaultdb": case "sp_addsrvrolemember":
             case "sp_changedbowner": case "sp_dboption": case "sp_configure": case "sp_grantlogin": case "sp_password": case "sp_reset_connection":

@@ -18,6 +18,7 @@ record TableRef(string Name);
 
 class ReturnSignal : Exception { public int? Status; public ReturnSignal(int? s) { Status = s; } }
 class BreakSignal : Exception { }
+class BatchAbortSignal : Exception { } // errors that end the whole batch in SQL Server (missing object, conversion)
 class ContinueSignal : Exception { }
 
 partial class Interp
@@ -50,16 +51,16 @@ partial class Interp
         try { script = Parse(sql); }
         catch (TsqlError e) { Error(e); return; }
         foreach (var b in script.Batches)
-            try { RunList(b.Statements, f, true); }
+            try { RunList(b.Statements, f); }
             catch (ReturnSignal) { }
     }
 
-    void RunList(IList<TSqlStatement> list, Frame f, bool top = false)
+    void RunList(IList<TSqlStatement> list, Frame f)
     {
         foreach (var st in list)
         {
             try { Exec(st, f); }
-            catch (TsqlError e) when (InTryDepth == 0) { Error(e); }
+            catch (TsqlError e) when (InTryDepth == 0) { Error(e); if (e.Number is 208 or 207 or 245 or 102 or 137 or 2812) throw new BatchAbortSignal(); }
         }
     }
 
@@ -89,7 +90,7 @@ partial class Interp
             case "@@rowcount": return (int)S.RowCount;
             case "@@trancount": return S.TranCount;
             case "@@error": return f.LastError?.Number ?? 0;
-            case "@@fetch_status": return -1;
+            case "@@fetch_status": return FetchStatus;
             case "@@error_message": return f.LastError?.Message;
             case "@@error_number": return f.LastError?.Number;
             case "@@error_severity": return f.LastError?.Class;

@@ -190,6 +190,51 @@ DO $$ BEGIN
     CREATE AGGREGATE tsql_avg(double precision) (sfunc = float8_accum, stype = double precision[], finalfunc = float8_avg, initcond = '{0,0,0}');
   END IF;
 END $$;
+CREATE OR REPLACE VIEW sys.objects AS
+ SELECT coalesce(k.orig, c.relname::text)::citext AS name, c.oid::int AS object_id, (CASE c.relkind WHEN 'v' THEN 'V' ELSE 'U' END)::citext AS type,
+        (CASE c.relkind WHEN 'v' THEN 'VIEW' ELSE 'USER_TABLE' END)::citext AS type_desc, 1 AS schema_id, NULL::int AS parent_object_id
+ FROM pg_class c LEFT JOIN _cols k ON k.name = c.relname::text
+ WHERE c.relnamespace = 'public'::regnamespace AND c.relkind IN ('r', 'v') AND c.relname NOT IN ('_procs', '_cols', '_users')
+ UNION ALL SELECT p.name, ('x' || substr(md5(lower(p.name::text)), 1, 7))::bit(28)::int, p.kind::citext,
+        (CASE p.kind WHEN 'P' THEN 'SQL_STORED_PROCEDURE' WHEN 'TR' THEN 'SQL_TRIGGER' ELSE 'SQL_SCALAR_FUNCTION' END)::citext, 1, NULL FROM _procs p;
+CREATE OR REPLACE FUNCTION db_name() RETURNS text LANGUAGE sql STABLE AS $q$select coalesce(nullif(current_setting('sqlstandin.db', true), ''), current_database()::text)$q$;
+-- as SQL Server writes them: GUIDs in capitals, bits as 1/0
+CREATE OR REPLACE FUNCTION tsql_uuid_text(uuid) RETURNS citext LANGUAGE sql IMMUTABLE AS 'select upper($1::text)::citext';
+CREATE OR REPLACE FUNCTION tsql_bool_text(boolean) RETURNS citext LANGUAGE sql IMMUTABLE AS 'select (case when $1 then ''1'' else ''0'' end)::citext';
+DO $$ BEGIN
+  IF NOT EXISTS (SELECT 1 FROM pg_cast WHERE castsource = 'uuid'::regtype AND casttarget = 'citext'::regtype) THEN CREATE CAST (uuid AS citext) WITH FUNCTION tsql_uuid_text(uuid); END IF;
+  UPDATE pg_cast SET castfunc = 'tsql_bool_text'::regproc, castmethod = 'f' WHERE castsource = 'boolean'::regtype AND casttarget = 'citext'::regtype;
+  -- text met with citext compares without regard to case, as SQL Server's default collation does
+  IF NOT EXISTS (SELECT 1 FROM pg_proc WHERE proname = 'tsql_ci_eq') THEN
+    CREATE FUNCTION tsql_ci_eq(citext, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'select $1 = $2::citext';
+    CREATE FUNCTION tsql_ci_eq(text, citext) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'select $1::citext = $2';
+    CREATE FUNCTION tsql_ci_ne(citext, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'select $1 <> $2::citext';
+    CREATE FUNCTION tsql_ci_ne(text, citext) RETURNS boolean LANGUAGE sql IMMUTABLE AS 'select $1::citext <> $2';
+    CREATE OPERATOR = (LEFTARG = citext, RIGHTARG = text, FUNCTION = tsql_ci_eq, NEGATOR = <>);
+    CREATE OPERATOR = (LEFTARG = text, RIGHTARG = citext, FUNCTION = tsql_ci_eq, NEGATOR = <>);
+    CREATE OPERATOR <> (LEFTARG = citext, RIGHTARG = text, FUNCTION = tsql_ci_ne);
+    CREATE OPERATOR <> (LEFTARG = text, RIGHTARG = citext, FUNCTION = tsql_ci_ne);
+  END IF;
+END $$;
+CREATE OR REPLACE FUNCTION tsql_isnull_int(v anyelement, d integer) RETURNS anyelement LANGUAGE plpgsql IMMUTABLE AS
+ 'begin if v is not null then return v; end if; if d is null then return null; end if; return d::text; end';
+-- LIKE on a number, GUID or date compares its text, as SQL Server converts it
+DO $$ DECLARE t text; BEGIN
+  IF NOT EXISTS (SELECT 1 FROM pg_proc WHERE proname = 'tsql_like') THEN
+    FOREACH t IN ARRAY ARRAY['integer', 'bigint', 'smallint', 'numeric', 'double precision', 'uuid', 'timestamp'] LOOP
+      EXECUTE format('CREATE FUNCTION tsql_like(%s, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS %L', t, 'select $1::text ilike $2');
+      EXECUTE format('CREATE FUNCTION tsql_notlike(%s, text) RETURNS boolean LANGUAGE sql IMMUTABLE AS %L', t, 'select $1::text not ilike $2');
+      EXECUTE format('CREATE OPERATOR ~~ (LEFTARG = %s, RIGHTARG = text, FUNCTION = tsql_like, NEGATOR = !~~)', t);
+      EXECUTE format('CREATE OPERATOR !~~ (LEFTARG = %s, RIGHTARG = text, FUNCTION = tsql_notlike, NEGATOR = ~~)', t);
+    END LOOP;
+  END IF;
+END $$;
+CREATE OR REPLACE FUNCTION object_id(n text, t text DEFAULT NULL) RETURNS integer LANGUAGE sql STABLE AS $$
+ select coalesce(
+  (select object_id from sys.objects o where lower(o.name::text) = lower(regexp_replace(regexp_replace(n, '[\[\]"]', '', 'g'), '^.*\.', ''))
+    and (t is null or o.type = upper(trim(t))) limit 1),
+  (select c.oid::int from pg_class c where c.relnamespace = pg_my_temp_schema()
+    and c.relname = lower(regexp_replace(regexp_replace(n, '[\[\]"]', '', 'g'), '^.*\.', '')))) $$;
 CREATE OR REPLACE FUNCTION left(bytea, integer) RETURNS bytea LANGUAGE sql IMMUTABLE AS 'select substring($1 from 1 for $2)';
 CREATE OR REPLACE FUNCTION right(bytea, integer) RETURNS bytea LANGUAGE sql IMMUTABLE AS 'select substring($1 from greatest(length($1) - $2 + 1, 1))';
 """;

@@ -48,7 +48,9 @@ static class Server
     }
 
     public static string PgName(string db) => db.Trim().ToLowerInvariant();
-    public static string ConnStr(string db) => PgBase + ";Database=" + PgName(db);
+    // a database made again gets new type OIDs (citext): a new generation is a new Npgsql data source with fresh type info
+    static readonly ConcurrentDictionary<string, int> Gen = new();
+    public static string ConnStr(string db) => PgBase + ";Database=" + PgName(db) + ";Application Name=sqlstandin" + Gen.GetValueOrDefault(PgName(db));
 
     static NpgsqlConnection Admin() { var c = new NpgsqlConnection(PgBase + ";Database=postgres;Pooling=false"); c.Open(); return c; }
 
@@ -72,6 +74,7 @@ static class Server
         {
             if (DatabaseExists(db)) return;
             using var a = Admin(); Exec(a, $"CREATE DATABASE \"{PgName(db).Replace("\"", "\"\"")}\" TEMPLATE {Template}");
+            Gen.AddOrUpdate(PgName(db), 1, (_, g) => g + 1);
         }
     }
 
@@ -80,6 +83,7 @@ static class Server
         lock (DbLock)
         {
             NpgsqlConnection.ClearAllPools(); ColCase.TryRemove(PgName(db), out _); Patched.TryRemove(PgName(db), out _); Interp.ClearProcs();
+            Gen.AddOrUpdate(PgName(db), 1, (_, g) => g + 1);
             using var a = Admin(); Exec(a, $"DROP DATABASE IF EXISTS \"{PgName(db).Replace("\"", "\"\"")}\" WITH (FORCE)");
         }
     }

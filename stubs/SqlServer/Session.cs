@@ -24,6 +24,7 @@ class Session
                 var (type, status, data) = io.Read();
                 var w = new TdsWriter(); interp.W = w;
                 if ((status & 0x08) != 0 && Pg != null) Reset(w);
+                else if (Pg != null && Pg.State != System.Data.ConnectionState.Open) try { Open(Db); } catch (NpgsqlException e) { Server.Log("reopen: " + e.Message); }
                 try
                 {
                     switch (type)
@@ -39,6 +40,7 @@ class Session
                 }
                 catch (TsqlError e) { interp.Error(e); w.Done(0xFD, 0, 0, 0); }
                 catch (NpgsqlException e) { interp.Error(new TsqlError(50000, e.Message, 20)); w.Done(0xFD, 0, 0, 0); }
+                catch (Exception e) when (e is not IOException) { Server.Log(e.ToString()); interp.Error(new TsqlError(50000, "SQL Server stand-in: " + e.Message)); w.Done(0xFD, 0, 0, 0); }
                 io.Send(4, w.M.ToArray());
             }
         }
@@ -69,7 +71,6 @@ class Session
 
     bool Login(byte[] d, TdsWriter w)
     {
-        var r = new TdsReader(d);
         int packetSize = BitConverter.ToInt32(d, 8);
         string Field(int at) { int ib = BitConverter.ToUInt16(d, at), cch = BitConverter.ToUInt16(d, at + 2); return Encoding.Unicode.GetString(d, ib, cch * 2); }
         string db = Field(68); if (string.IsNullOrWhiteSpace(db)) db = "master";
@@ -96,6 +97,8 @@ class Session
         Pg?.Dispose();
         Pg = new NpgsqlConnection(Server.ConnStr(db)); Pg.Open(); Db = db; TranCount = 0;
         Server.Patch(Pg);
+        using var cmd = new NpgsqlCommand("SELECT set_config('sqlstandin.db', $1, false)", Pg); // DB_NAME() as the client wrote it
+        cmd.Parameters.Add(new NpgsqlParameter { Value = db }); cmd.ExecuteNonQuery();
     }
 
     public void UseDatabase(string db, TdsWriter w)
@@ -113,7 +116,7 @@ class Session
         string sql = Encoding.Unicode.GetString(d, r.P, d.Length - r.P);
         Server.Log("batch: " + sql);
         var f = new Frame();
-        try { interp.RunBatch(sql, f); } finally { interp.DropTables(f); }
+        try { interp.RunBatch(sql, f); } catch (BatchAbortSignal) { } finally { interp.DropTables(f); }
         w.Done(0xFD, 0, 0, 0);
     }
 
@@ -134,6 +137,7 @@ class Session
             int status = 0; bool failed = false;
             try { status = interp.CallProc(name, args, outs); }
             catch (TsqlError e) { interp.Error(e); failed = true; }
+            catch (BatchAbortSignal) { failed = true; }
             w.U8(0x79); w.I32(status);
             for (int i = 0; i < ps.Count; i++)
             {
@@ -152,18 +156,19 @@ class Session
     {
         var r = new TdsReader(d); r.SkipAllHeaders();
         int type = r.U16();
+        string Name() => Encoding.Unicode.GetString(r.Take(r.U8())); // length in bytes here
         switch (type)
         {
             case 5: Begin(w); break;
-            case 7: Commit(w, true); if (!r.Eof) { r.BVarChar(); if (!r.Eof && (r.U8() & 1) != 0) Begin(w); } break;
+            case 7: Commit(w, true); if (!r.Eof) { Name(); if (!r.Eof && (r.U8() & 1) != 0) Begin(w); } break;
             case 8:
                 {
-                    string name = r.Eof ? "" : r.BVarChar();
+                    string name = r.Eof ? "" : Name();
                     if (name != "" && Savepoints.Contains(name.ToLowerInvariant())) interp.Raw("ROLLBACK TO SAVEPOINT " + Translator.Quote(name.ToLowerInvariant()));
                     else { Rollback(w); if (!r.Eof && (r.U8() & 1) != 0) Begin(w); }
                     break;
                 }
-            case 9: { string name = r.BVarChar().ToLowerInvariant(); Savepoints.Add(name); interp.Raw("SAVEPOINT " + Translator.Quote(name)); break; }
+            case 9: { string name = Name().ToLowerInvariant(); Savepoints.Add(name); interp.Raw("SAVEPOINT " + Translator.Quote(name)); break; }
             default: throw new TsqlError(50000, "Distributed transactions are not supported by the stand-in.");
         }
         w.Done(0xFD, 0, 0, 0);

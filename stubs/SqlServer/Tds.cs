@@ -275,7 +275,7 @@ class TdsReader
                     int l = I32(); if (l == -1) break; var b = Take(l);
                     p.Value = t == 0x22 ? b : t == 0x63 ? Encoding.Unicode.GetString(b) : Encoding.Latin1.GetString(b); break;
                 }
-            case 0xF1: { U8(); p.SqlType = "xml"; p.Col = new Col(p.Name, K.NVar) { Max = true }; var b = ReadPlp(); p.Value = b == null ? null : Encoding.Unicode.GetString(b); break; }
+            case 0xF1: { U8(); p.SqlType = "xml"; p.Col = new Col(p.Name, K.NVar) { Max = true }; var b = ReadPlp(); p.Value = b == null ? null : Encoding.Unicode.GetString(b).TrimStart((char)0xFEFF); break; }
             case 0x38: p.SqlType = "int"; p.Col = new Col(p.Name, K.Int4); p.Value = I32(); break;
             case 0x34: p.SqlType = "smallint"; p.Col = new Col(p.Name, K.Int2); p.Value = (short)U16(); break;
             case 0x30: p.SqlType = "tinyint"; p.Col = new Col(p.Name, K.Int1); p.Value = U8(); break;

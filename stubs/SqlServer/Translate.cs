@@ -9,7 +9,7 @@ namespace SqlServerStandIn;
 
 class Var
 {
-    public string Type; public object Value; public int Scale;
+    public string Type; public object Value;
     public Var(string type, object value) { Type = type; Value = Types.Coerce(type, value); }
 }
 
@@ -28,7 +28,7 @@ static class Types
         string n = Name(d); var ps = (d as ParameterizedDataTypeReference)?.Parameters;
         switch (n)
         {
-            case "int": return identity ? "integer" : "integer";
+            case "int": return "integer";
             case "bigint": return "bigint";
             case "smallint": case "tinyint": return "smallint";
             case "bit": return "boolean";
@@ -167,7 +167,9 @@ class Translator
             else if ((n == "sum" || n == "avg") && c.OverClause == null && c.FunctionName.FirstTokenIndex >= 0)
                 x.repl[c.FunctionName.FirstTokenIndex] = (c.FunctionName.LastTokenIndex, () => "tsql_" + n); // result keeps the argument's type
             else if (n == "isnull" && c.Parameters.Count == 2)
-                R(c, () => $"coalesce({x.Range(c.Parameters[0])}, {x.Range(c.Parameters[1])})");
+                R(c, () => c.Parameters[1] is IntegerLiteral && c.Parameters[0] is not (NullLiteral or Literal)
+                    ? $"tsql_isnull_int({x.Range(c.Parameters[0])}, {x.Range(c.Parameters[1])})" // ISNULL(bitcol, 0) too
+                    : $"coalesce({x.Range(c.Parameters[0])}, {x.Range(c.Parameters[1])})");
         }
         public override void Visit(ExistsPredicate e)
         {
@@ -213,6 +215,14 @@ class Translator
             if (w != null) R(w, () => { var st = Strip(tref); return st?.cond == null ? x.RangeSkipSelf(w) : "(" + st.Value.cond + ") AND (" + x.RangeSkipSelf(w) + ")"; });
         }
 
+        public override void Visit(WithCtesAndXmlNamespaces w)
+        {
+            // a CTE that names itself is recursive: PostgreSQL wants the word
+            bool rec = w.CommonTableExpressions.Any(c => Enumerable.Range(c.QueryExpression.FirstTokenIndex, c.QueryExpression.LastTokenIndex - c.QueryExpression.FirstTokenIndex + 1)
+                .Any(i => IsName(x.t[i].TokenType) && Unquote(x.t[i]).Equals(c.ExpressionName.Value, StringComparison.OrdinalIgnoreCase)));
+            int k = w.FirstTokenIndex;
+            if (rec && k >= 0 && x.t[k].TokenType == TSqlTokenType.With) x.repl[k] = (k, () => "WITH RECURSIVE");
+        }
         public override void Visit(SelectSetVariable s) => R(s, () => x.Range(s.Expression));
         public override void Visit(SelectScalarExpression s)
         {
@@ -238,8 +248,8 @@ class Translator
         if (pg != "citext") return $"CAST({v} AS {pg})";
         var ps = (d as ParameterizedDataTypeReference)?.Parameters;
         string len = ps != null && ps.Count > 0 && ps[0] is IntegerLiteral il ? il.Value : null;
-        string s = style != null ? $"tsql_datefmt(CAST({v} AS timestamp), {Range(style)})" : $"CAST({v} AS text)";
-        return len != null ? $"CAST(left({s}, {len}) AS citext)" : $"CAST({s} AS citext)";
+        string s = style != null ? $"tsql_datefmt(CAST({v} AS timestamp), {Range(style)})" : $"CAST({v} AS citext)";
+        return len != null ? $"CAST(left({s}, {len}) AS citext)" : style != null ? $"CAST({s} AS citext)" : s;
     }
 
     /// <summary>A parameter placeholder for a variable (or @@ value) of the current scope.</summary>
@@ -288,7 +298,7 @@ class Translator
         bool plain = l.Length > 0 && (char.IsLetter(l[0]) || l[0] == '_') && l.All(c => char.IsLetterOrDigit(c) || c == '_') && !PgReserved.Contains(l);
         return plain ? l : Quote(l);
     }
-    static readonly HashSet<string> PgReserved = new() { "user", "order", "group", "end", "limit", "desc", "asc", "default", "check", "column", "table", "analyse", "analyze", "do", "window", "both", "leading", "trailing", "placing", "returning", "symmetric", "variadic", "array", "initially", "deferrable", "current_role", "session_user" };
+    static readonly HashSet<string> PgReserved = new() { "user", "order", "group", "end", "limit", "desc", "asc", "default", "check", "column", "table", "analyse", "analyze", "do", "window", "both", "leading", "trailing", "placing", "returning", "symmetric", "variadic", "array", "initially", "deferrable", "current_role", "session_user", "collation", "verbose", "freeze", "similar" };
 
     public string Range(int a, int b)
     {

@@ -1,0 +1,205 @@
+Imports AlreRen.belroLor.Library
+Imports MimeKit
+
+' dalvaRia's jobs as MailInService's timer runs them: a real mail is put on the local SMTP server for
+' the helpdesk mailbox (POP3, as the setup scripts configure it), then one Process turns it into a
+' call or an update. Queue 1 "Service Desk" (helpdesk@example.local) comes from the setup scripts.
+Public Class DalvaRiaTests
+
+    Private Shared Sub MailToHelpdesk(subject As String, body As String, Optional attachment As String = Nothing, Optional htmlBody As String = Nothing)
+        Dim message As New MimeMessage()
+        message.From.Add(New MailboxAddress("User One", "user1@example.local"))
+        message.To.Add(New MailboxAddress("Service Desk", "helpdesk@example.local"))
+        message.Subject = subject
+        Dim builder As New BodyBuilder With {.TextBody = body}
+        If attachment IsNot Nothing Then builder.Attachments.Add(attachment, System.Text.Encoding.ASCII.GetBytes("log line 1"))
+        If htmlBody IsNot Nothing Then
+            ' a small PNG shown inline through its Content-ID
+            Dim image = builder.LinkedResources.Add("dot.png", Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg=="))
+            image.ContentId = "dot"
+            builder.HtmlBody = htmlBody
+        End If
+        message.Body = builder.ToMessageBody()
+        SendMail(message)
+        Assert.NotNull(FindMail("helpdesk", subject))
+    End Sub
+
+    ' One worker for all ticks, as the service holds it: on Mono, System.Web's HttpUtility (which the
+    ' worker uses) swaps the configuration system, so a second worker would find no connection string.
+    Private Shared ReadOnly Service As New Lazy(Of Global.dalvaRia.dalvaRia)(
+        Function()
+            ' XML call logging, tag routing and custom routing are off in the seeded settings
+            SetSetting("CheckEmailXML", "1")
+            SetSetting("EnableTagRoutingRules", "1")
+            SetSetting("ApplyCustomRoutingRules", "1")
+            Dim worker As New Global.dalvaRia.dalvaRia()
+            worker.OnStart()
+            Return worker
+        End Function)
+
+    Private Shared Sub RunOneTick()
+        Dim worker As Global.dalvaRia.dalvaRia = Service.Value
+        worker.Process()
+        Assert.False(worker.IsCriticalError)
+        Assert.False(worker.IsProcessing)
+    End Sub
+
+    <Fact>
+    Public Sub NewMailBecomesACallWithAttachmentAndOpenConfirmation()
+        Dim subject As String = "Printer jammed " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk(subject, "The printer on floor 2 is jammed.", "printer.log")
+        Execute("UPDATE tbl_ServiceState SET DalvaRia = NULL WHERE RecID = 1")
+
+        RunOneTick()
+
+        Dim callID As Object = Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject)
+        Assert.NotNull(callID)
+        Assert.Equal(1, CInt(Scalar("SELECT QueueID FROM tbl_Calls WHERE CallID = @p0", callID)))
+        Assert.Equal("user1@example.local", CStr(Scalar("SELECT Email FROM tbl_Calls WHERE CallID = @p0", callID)))
+        Assert.Equal("printer.log", CStr(Scalar("SELECT Filename FROM tbl_CallAuditAttach WHERE CallID = @p0", callID)))
+        ' the open confirmation is queued for obnoTia
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAudit WHERE CallID = @p0 AND ActionID = 21 AND SendMail = 1", callID)))
+        Assert.Null(FindMail("helpdesk", subject, 0))
+        Assert.True(CDate(Scalar("SELECT DalvaRia FROM tbl_ServiceState WHERE RecID = 1")) > Now.AddMinutes(-5))
+    End Sub
+
+    <Fact>
+    Public Sub ReplyWithCallTagUpdatesAndReopensTheClosedCall()
+        Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
+        Dim c As New CallDetails With {.ConnectionString = ConnectionString}
+        c.CallID = tools.Get_NewCall(False)
+        c.SiteID = 1
+        c.QueueID = 1
+        c.CallStatusID = 3
+        c.PriorityID = 3
+        c.Problem = "Closed call"
+        c.Email = "user1@example.local"
+        c.DateEntered = Now
+        c.DueDate = Now.AddDays(1)
+        Assert.True(c.SetCallDetails())
+
+        Dim subject As String = "RE: [CALL:" & c.CallID & "] Closed call " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk(subject, "It is broken again.")
+
+        RunOneTick()
+
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAudit WHERE CallID = @p0 AND ActionID = 19", c.CallID)))
+        Assert.Equal(7, CInt(Scalar("SELECT CallStatusID FROM tbl_Calls WHERE CallID = @p0", c.CallID)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE Subject = @p0", subject)))
+    End Sub
+
+    <Fact>
+    Public Sub ReplyWithProblemTagUpdatesTheProblem()
+        Dim p As New ProblemDetails With {.ConnectionString = ConnectionString}
+        p.ProblemID = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewCall(False)
+        p.SiteID = 1
+        p.QueueID = 1
+        p.ProblemStatusID = 2
+        p.PriorityID = 3
+        p.Problem = "Recurring jams"
+        p.Email = "user1@example.local"
+        p.DateEntered = Now
+        p.DueDate = Now.AddDays(1)
+        Assert.True(p.SetProblemDetails())
+
+        MailToHelpdesk("RE: [PRB:" & p.ProblemID & "] Recurring jams " & Guid.NewGuid().ToString("N"), "Seen again today.")
+
+        RunOneTick()
+
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_ProblemAudit WHERE ProblemID = @p0 AND ActionID = 132", p.ProblemID)))
+    End Sub
+
+    <Fact>
+    Public Sub CallXmlInTheBodyLogsTheCallItDescribes()
+        Dim subject As String = "Form request " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk("Web form", "{LogCall}{CallData}{Subject}" & subject & "{/Subject}{Description}New starter needs a laptop{/Description}{QueueID}1{/QueueID}{PriorityID}2{/PriorityID}{/CallData}{/LogCall}")
+
+        RunOneTick()
+
+        Dim callID As Object = Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject)
+        Assert.NotNull(callID)
+        ' queue 1 starts calls at priority 3; the XML sets 2
+        Assert.Equal(2, CInt(Scalar("SELECT PriorityID FROM tbl_Calls WHERE CallID = @p0", callID)))
+        Assert.Equal("New starter needs a laptop", CStr(Scalar("SELECT Description FROM tbl_Calls WHERE CallID = @p0", callID)))
+    End Sub
+
+    <Fact>
+    Public Sub TagRoutingRuleLogsTheCallFromItsTemplateWithATask()
+        If CInt(Scalar("SELECT COUNT(*) FROM tbl_ActionTemplates WHERE TemplateID = 90")) = 0 Then
+            Execute("INSERT INTO tbl_ActionTemplates (TemplateID, TemplateName, ActionTitle, ActionDescription, ActionTypeID, ActionStatusID, PercentComplete) VALUES (90, 'Laptop', 'Prepare laptop', 'Prepare [TASK_TAG_DETAILS]', 1, 2, 0)")
+            Execute("INSERT INTO tbl_TagRoutingRules (TagRoutingName, TagRoutingStatus, TagRoutingOrder, OpenConfirmation, TagRoutingData) VALUES ('New starter', 1, 1, 0, @p0)",
+                    "<TagRoute><CallTag><Tag>#NEWSTARTER#</Tag><CallTemplate>4</CallTemplate></CallTag><TaskTags><Task id=""1""><TagStart>{laptop}</TagStart><TagEnd>{/laptop}</TagEnd><TaskTemplate>90</TaskTemplate><TaskDueDate relativeto=""3"" relativetime=""3600"" /></Task></TaskTags></TagRoute>")
+        End If
+        Dim laptop As String = "laptop " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk("New starter", "#NEWSTARTER# {laptop}" & laptop & "{/laptop}")
+
+        RunOneTick()
+
+        Dim callID As Object = Scalar("SELECT RecordID FROM tbl_Actions WHERE ActionDescription = @p0", "Prepare " & laptop)
+        Assert.NotNull(callID)
+        ' the call takes template 4's priority (1; queue 1 would give 3) and keeps the mail's subject
+        Assert.Equal(1, CInt(Scalar("SELECT PriorityID FROM tbl_Calls WHERE CallID = @p0", callID)))
+        Assert.Equal("New starter", CStr(Scalar("SELECT Subject FROM tbl_Calls WHERE CallID = @p0", callID)))
+    End Sub
+
+    <Fact>
+    Public Sub CustomRoutingRuleOnTheSubjectSetsTheCallsRoute()
+        For ruleType As Integer = 1 To 3
+            If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)) = 0 Then Execute("INSERT INTO tbl_RoutingRuleTypes (RuleTypeID, Status) VALUES (@p0, 1)", ruleType)
+        Next
+        If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRules WHERE RuleID = 90")) = 0 Then
+            Execute("INSERT INTO tbl_RoutingRules (RuleID, RuleName, TemplateID, QueueID, PriorityID, CallTypeID, OpenConfirmation, Status, RuleOrder) VALUES (90, 'Printers', 0, 1, 1, 2, 0, 1, 1)")
+            Execute("INSERT INTO tbl_RoutingRuleTypeData (RuleID, RuleTypeID, RuleData) VALUES (90, 3, '*PRINTROUTE*')")
+        End If
+        Dim subject As String = "PRINTROUTE jam " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk(subject, "Jammed again.")
+
+        RunOneTick()
+
+        ' the rule's priority (1) instead of queue 1's starting priority (3)
+        Assert.Equal(1, CInt(Scalar("SELECT PriorityID FROM tbl_Calls WHERE Subject = @p0", subject)))
+        Assert.Equal(2, CInt(Scalar("SELECT CallType FROM tbl_Calls WHERE Subject = @p0", subject)))
+    End Sub
+
+    <Fact>
+    Public Sub EmbeddedImageBecomesACallAttachment()
+        Dim subject As String = "Screenshot " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk(subject, "See the screenshot", htmlBody:="<p>Error shown:</p><img src=""cid:dot"">")
+
+        RunOneTick()
+
+        Dim callID As Object = Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject)
+        Assert.NotNull(callID)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE CallID = @p0 AND FileSize = 70", callID)))
+        Assert.Contains("getstream.aspx?", CStr(Scalar("SELECT Description FROM tbl_Calls WHERE CallID = @p0", callID)))
+    End Sub
+
+    <Fact>
+    Public Sub RepliesWithTaskOrChangeRequestTagUpdateThoseRecords()
+        Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
+        Dim taskID As Integer = tools.Get_NewTask(False)
+        Execute("INSERT INTO tbl_Actions (TaskID, SiteID, RecordID, RecordTypeID, ActionStatusID, ActionTitle, DateEntered) VALUES (@p0, 1, 0, 1, 2, 'Replace toner', @p1)", taskID, Now)
+        Dim rfcID As Integer = tools.Get_NewCall(False)
+        Execute("INSERT INTO tbl_ChangeRequests (ChangeRequestID, SiteID, QueueID, Subject, ChangeRequestStatusID, ApprovalStatusID) VALUES (@p0, 1, 1, 'New printer', 2, 1)", rfcID)
+
+        MailToHelpdesk("RE: [TASK:" & taskID & "] Replace toner " & Guid.NewGuid().ToString("N"), "Toner is on its way.")
+        MailToHelpdesk("RE: [RFC:" & rfcID & "] New printer " & Guid.NewGuid().ToString("N"), "Approved by finance.")
+
+        RunOneTick()
+
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_ActionAudit WHERE TaskID = @p0 AND ActionID = 76", taskID)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_ChangeRequestAudit WHERE ChangeRequestID = @p0 AND ActionID = 241", rfcID)))
+    End Sub
+
+    <Fact>
+    Public Sub UndeliverableReportWithoutCallTagIsDeletedUnlogged()
+        Dim subject As String = "Undeliverable: Newsletter " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk(subject, "Delivery has failed to these recipients.")
+
+        RunOneTick()
+
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE Subject = @p0", subject)))
+        Assert.Null(FindMail("helpdesk", subject, 0))
+    End Sub
+
+End Class

@@ -1,0 +1,263 @@
+Imports AlreRen.belroLor.Library
+
+' obnoTia's jobs as MailOutService's timer runs them: each test queues work in the database the way
+' the suite's own library does, runs one Process and reads the mail back from the local mail server.
+' Queue 1 "Service Desk" (helpdesk@example.local) and its templates come from the setup scripts.
+Public Class ObnoTiaTests
+
+    ' A copy of queue 1 with its templates, under its own ID and with the given columns changed.
+    Private Shared Sub CopyQueue(queueID As Integer, ParamArray columnValues() As String)
+        If CInt(Scalar("SELECT COUNT(*) FROM tbl_Queues WHERE QueueID = @p0", queueID)) > 0 Then Return
+        Dim columns As New List(Of String)
+        Using cn As New Data.SqlClient.SqlConnection(ConnectionString), cmd As New Data.SqlClient.SqlCommand("SELECT * FROM tbl_Queues WHERE QueueID = 1", cn)
+            cn.Open()
+            Using reader = cmd.ExecuteReader()
+                For i As Integer = 0 To reader.FieldCount - 1
+                    columns.Add(reader.GetName(i))
+                Next
+            End Using
+        End Using
+        Dim values = columns.Select(Function(c) If(c.ToLower = "queueid", queueID.ToString, c)).ToList()
+        For i As Integer = 0 To columnValues.Length - 1 Step 2
+            values(columns.FindIndex(Function(c) c.ToLower = columnValues(i).ToLower)) = columnValues(i + 1)
+        Next
+        Execute("INSERT INTO tbl_Queues (" & String.Join(", ", columns) & ") SELECT " & String.Join(", ", values) & " FROM tbl_Queues WHERE QueueID = 1")
+    End Sub
+
+    Private Shared Function NewCall(email As String, Optional dueInMinutes As Integer = 600, Optional priorityID As Integer = 3, Optional problem As String = "Mail-out test call", Optional queueID As Integer = 1) As Integer
+        Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
+        Dim c As New CallDetails With {.ConnectionString = ConnectionString}
+        c.CallID = tools.Get_NewCall(False)
+        c.SiteID = 1
+        c.QueueID = queueID
+        c.CallStatusID = 1
+        c.PriorityID = priorityID
+        c.Problem = problem
+        c.Description = "Printer on floor 2 is jammed."
+        c.FirstName = "User"
+        c.Email = email
+        c.DateEntered = Now
+        c.DueDate = Now.AddMinutes(dueInMinutes)
+        Assert.True(c.SetCallDetails())
+        Return c.CallID
+    End Function
+
+    Private Shared Function QueueAudit(callID As Integer, actionID As Integer, mailTo As String, subject As String, body As String) As Integer
+        Dim audit As New ActionDetails With {.ConnectionString = ConnectionString}
+        Return audit.Update_AuditLog(callID, 0, 1, actionID, 1, "mail-out test", "", mailTo, "", "", subject, body, "", 0, 0, 1, 0)
+    End Function
+
+    Private Shared Function RunOneTick() As Global.obnoTia.obnoTia
+        Dim worker As New Global.obnoTia.obnoTia()
+        worker.OnStart()
+        worker.Process()
+        Assert.False(worker.IsCriticalError)
+        Assert.False(worker.IsProcessing)
+        Return worker
+    End Function
+
+    <Fact>
+    Public Sub QueuedCallUpdateIsMailedToTheRequestor()
+        Dim callID As Integer = NewCall("user1@example.local")
+        Dim subject As String = "Call update " & Guid.NewGuid().ToString("N")
+        Dim actionCount As Integer = QueueAudit(callID, 21, "", subject, "<p>Your call has been logged.</p>")
+        Execute("INSERT INTO tbl_CallAuditAttach (CallID, SiteID, ActionCount, SeqNum, FileName, FileSize, FileObject) VALUES (@p0, 1, @p1, 1, 'report.txt', 6, @p2)", callID, actionCount, System.Text.Encoding.ASCII.GetBytes("report"))
+        Execute("UPDATE tbl_ServiceState SET ObnoTia = NULL WHERE RecID = 1")
+
+        RunOneTick()
+
+        Dim mail = FindMail("user1", subject)
+        Assert.NotNull(mail)
+        Assert.Contains("Your call has been logged.", mail.HtmlBody)
+        Assert.Equal("helpdesk@example.local", mail.From.Mailboxes.First().Address)
+        Dim attachment = mail.Attachments.OfType(Of MimeKit.MimePart)().Single()
+        Assert.Equal("report.txt", attachment.FileName)
+        Using content As New IO.MemoryStream()
+            attachment.Content.DecodeTo(content)
+            Assert.Equal("report", System.Text.Encoding.ASCII.GetString(content.ToArray()))
+        End Using
+        Assert.Equal(0, CInt(Scalar("SELECT SendMail FROM tbl_CallAudit WHERE ActionCount = @p0", actionCount)))
+        Assert.True(CDate(Scalar("SELECT ObnoTia FROM tbl_ServiceState WHERE RecID = 1")) > Now.AddMinutes(-5))
+    End Sub
+
+    <Fact>
+    Public Sub RecipientListMailWithNoAddressGoesToTheErrorAddress()
+        Dim callID As Integer = NewCall("user1@example.local")
+        Dim subject As String = "Chat transcript " & Guid.NewGuid().ToString("N")
+        Dim actionCount As Integer = QueueAudit(callID, 26, "", subject, "<p>Transcript</p>")
+        Execute("UPDATE tbl_CallAudit SET MailTo = NULL WHERE ActionCount = @p0", actionCount)
+        SetSetting("ErrorEmail", "user1@example.local")
+        Try
+            RunOneTick()
+        Finally
+            SetSetting("ErrorEmail", "helpdesk@example.local")
+        End Try
+
+        Dim mail = FindMail("user1", subject)
+        Assert.NotNull(mail)
+        Assert.StartsWith("No To: Address Specified - ", mail.Subject)
+        Assert.Equal(0, CInt(Scalar("SELECT SendMail FROM tbl_CallAudit WHERE ActionCount = @p0", actionCount)))
+    End Sub
+
+    <Fact>
+    Public Sub CallNearItsDueDateIsEscalatedOnceAndItsPriorityRaised()
+        Dim problem As String = "Escalation " & Guid.NewGuid().ToString("N")
+        Dim callID As Integer = NewCall("user1@example.local", 30, 3, problem)
+        Execute("INSERT INTO tbl_QueueEscalations (QueueID, EscalationLevel, AlertTime, Recipients) VALUES (1, 1, 60, 'user1@example.local')")
+        Try
+            RunOneTick()
+            RunOneTick()
+        Finally
+            Execute("DELETE FROM tbl_QueueEscalations WHERE QueueID = 1 AND Recipients = 'user1@example.local'")
+        End Try
+
+        Dim mail = FindMail("user1", "Call escalated: " & problem)
+        Assert.NotNull(mail)
+        Assert.Contains("[CALL:" & callID & "]", mail.Subject)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAudit WHERE CallID = @p0 AND ActionID = 29", callID)))
+        Assert.Equal(1, CInt(Scalar("SELECT Trigger1 FROM tbl_CallEscalations WHERE CallID = @p0", callID)))
+        Assert.Equal(2, CInt(Scalar("SELECT PriorityID FROM tbl_Calls WHERE CallID = @p0", callID)))
+    End Sub
+
+    <Fact>
+    Public Sub TaskPastItsTriggerIsEscalated()
+        Dim callID As Integer = NewCall("user1@example.local")
+        Dim taskID As Integer = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewTask(False)
+        Execute("INSERT INTO tbl_Actions (TaskID, SiteID, RecordID, RecordTypeID, ActionStatusID, ActionTitle, DateEntered) VALUES (@p0, 1, @p1, 1, 2, 'Replace toner', @p2)", taskID, callID, Now)
+        Execute("INSERT INTO tbl_ActionEscalations (TaskID, SiteID, Trigger1, Recipients1, TriggerStatus1) VALUES (@p0, 1, @p1, 'user1@example.local', 0)", taskID, Now.AddMinutes(-5))
+
+        RunOneTick()
+
+        Assert.Equal(1, CInt(Scalar("SELECT TriggerStatus1 FROM tbl_ActionEscalations WHERE TaskID = @p0", taskID)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_ActionAudit WHERE TaskID = @p0 AND ActionID = 75 AND SendMail = 0", taskID)))
+        Assert.NotNull(FindMail("user1", "[CALL:" & callID & "] Action escalation"))
+    End Sub
+
+    <Fact>
+    Public Sub QueuedTaskMailGoesToItsRecipients()
+        Dim callID As Integer = NewCall("user1@example.local")
+        Dim taskID As Integer = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewTask(False)
+        Dim subject As String = "Task assigned " & Guid.NewGuid().ToString("N")
+        Dim audit As New TaskActionDetails With {.ConnectionString = ConnectionString}
+        Dim actionCount As Integer = audit.Update_AuditLog(taskID, callID, 1, 1, 74, 1, "task notification", "", "user1@example.local", "", "", subject, "<p>Please replace the toner.</p>", "", 0, 0, 1, 0)
+
+        RunOneTick()
+
+        Dim mail = FindMail("user1", subject)
+        Assert.NotNull(mail)
+        Assert.Contains("replace the toner", mail.HtmlBody)
+        Assert.Equal(0, CInt(Scalar("SELECT SendMail FROM tbl_ActionAudit WHERE ActionCount = @p0", actionCount)))
+    End Sub
+
+    <Fact>
+    Public Sub QueuedProblemUpdateIsMailedToTheRequestor()
+        Dim p As New ProblemDetails With {.ConnectionString = ConnectionString}
+        p.ProblemID = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewCall(False)
+        p.SiteID = 1
+        p.QueueID = 1
+        p.ProblemStatusID = 1
+        p.PriorityID = 3
+        p.Problem = "Recurring printer jams"
+        p.Email = "user1@example.local"
+        p.DateEntered = Now
+        p.DueDate = Now.AddDays(1)
+        Assert.True(p.SetProblemDetails())
+        Dim subject As String = "Problem update " & Guid.NewGuid().ToString("N")
+        Dim audit As New ProblemActionDetails With {.ConnectionString = ConnectionString}
+        Dim actionCount As Integer = audit.Update_AuditLog(p.ProblemID, 0, 1, 128, 1, "problem update", "", "", "", "", subject, "<p>Root cause found.</p>", "", 0, 0, 1, 0)
+
+        RunOneTick()
+
+        Dim mail = FindMail("user1", subject)
+        Assert.NotNull(mail)
+        Assert.Equal(0, CInt(Scalar("SELECT SendMail FROM tbl_ProblemAudit WHERE ActionCount = @p0", actionCount)))
+    End Sub
+
+    ' A change request waiting for approval (ApprovalStatusID 2) with one approver in the given state.
+    Private Shared Function ChangeRequestWithApprover(approverStatus As Integer, subject As String) As Integer
+        Dim rfcID As Integer = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewCall(False)
+        Execute("INSERT INTO tbl_ChangeRequests (ChangeRequestID, SiteID, QueueID, Subject, ChangeRequestStatusID, ApprovalStatusID, PolicyID, PolicyType, MinNumApprovers) VALUES (@p0, 1, 1, @p1, 1, 2, 1, 2, 1)", rfcID, subject)
+        Execute("INSERT INTO tbl_ChangeRequestApprovalLog (ChangeRequestID, SeqNum, FirstName, LastName, Email, IsMandatory, ApprovalStatusID) VALUES (@p0, 1, 'User', 'One', 'user1@example.local', 1, @p1)", rfcID, approverStatus)
+        Return rfcID
+    End Function
+
+    <Fact>
+    Public Sub ChangeRequestApprovalsAreDecidedOrTheApproverIsAsked()
+        Dim approved As Integer = ChangeRequestWithApprover(1, "Approved RFC")
+        Dim rejected As Integer = ChangeRequestWithApprover(3, "Rejected RFC")
+        Dim subject As String = "Pending RFC " & Guid.NewGuid().ToString("N")
+        Dim pending As Integer = ChangeRequestWithApprover(4, subject)
+
+        RunOneTick()
+        RunOneTick()
+
+        Assert.Equal(1, CInt(Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequests WHERE ChangeRequestID = @p0", approved)))
+        Assert.Equal(3, CInt(Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequests WHERE ChangeRequestID = @p0", rejected)))
+        Assert.Equal(2, CInt(Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequests WHERE ChangeRequestID = @p0", pending)))
+        Dim mail = FindMail("user1", "[RFC:" & pending & "] Your approval is requested")
+        Assert.NotNull(mail)
+    End Sub
+
+    <Fact>
+    Public Sub NewCallIsMailedToTheQueueWatchers()
+        CopyQueue(90, "QueueName", "'Alert tests'", "SecondaryAddress", "'user1@example.local'", "DDAlert", "1")
+        If CInt(Scalar("SELECT COUNT(*) FROM tbl_NewCallQueueWatchers WHERE QueueID = 90")) = 0 Then
+            Execute("INSERT INTO tbl_NewCallQueueWatchers (QueueID, Email) VALUES (90, 'user1@example.local')")
+        End If
+        Dim problem As String = "Watched " & Guid.NewGuid().ToString("N")
+        Dim callID As Integer = NewCall("", 600, 3, problem, 90)
+        QueueAudit(callID, 20, "", "", "")
+
+        RunOneTick()
+
+        Dim mail = FindMail("user1", "New call in your queue: " & problem)
+        Assert.NotNull(mail)
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tbl_WatcherNotificationsLog WHERE RecordID = @p0 AND SendMail = 1", callID)))
+    End Sub
+
+    <Fact>
+    Public Sub CallPastItsDueDateAlertsTheQueue()
+        CopyQueue(90, "QueueName", "'Alert tests'", "SecondaryAddress", "'user1@example.local'", "DDAlert", "1")
+        Dim problem As String = "Overdue " & Guid.NewGuid().ToString("N")
+        Dim callID As Integer = NewCall("", -10, 3, problem, 90)
+
+        RunOneTick()
+
+        Dim mail = FindMail("user1", "Call due date reached: " & problem)
+        Assert.NotNull(mail)
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAudit WHERE CallID = @p0 AND ActionID = 23 AND SendMail = 0", callID)))
+        Assert.True(CBool(Scalar("SELECT DueDateNotification FROM tbl_Calls WHERE CallID = @p0", callID)))
+    End Sub
+
+    <Fact>
+    Public Sub FaxGoesToTheGatewayAddressForTheNumber()
+        Dim callID As Integer = NewCall("user1@example.local")
+        Dim subject As String = "Fax " & Guid.NewGuid().ToString("N")
+        ' the fax gateway's address is FaxAddressPrefix & number & FaxAddressSuffix (@example.local)
+        QueueAudit(callID, 80, "user1", subject, "Fax body")
+
+        RunOneTick()
+
+        Dim mail = FindMail("user1", subject)
+        Assert.NotNull(mail)
+        Assert.Equal("user1@example.local", mail.To.Mailboxes.First().Address)
+    End Sub
+
+    <Fact>
+    Public Sub UndeliverableMailIsLoggedAsDeliveryFailureAndReopensTheCall()
+        ' a queue whose own SMTP settings point at a closed port
+        CopyQueue(91, "QueueName", "'Broken SMTP'", "SMTPStatus", "1", "SMTPProtocol", "1", "SMTPServers", "'127.0.0.1'", "SMTPAccount", "'nobody'", "SMTPPort", "1")
+        Dim callID As Integer = NewCall("user1@example.local", queueID:=91)
+        Execute("UPDATE tbl_Calls SET CallStatusID = 4 WHERE CallID = @p0", callID)
+        Dim subject As String = "Never sent " & Guid.NewGuid().ToString("N")
+        Dim actionCount As Integer = QueueAudit(callID, 26, "user1@example.local", subject, "<p>Update</p>")
+
+        RunOneTick()
+
+        Assert.Equal(0, CInt(Scalar("SELECT SendMail FROM tbl_CallAudit WHERE ActionCount = @p0", actionCount)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAudit WHERE CallID = @p0 AND ActionID = 19 AND Description = 'Mail Delivery Error'", callID)))
+        Assert.Equal(7, CInt(Scalar("SELECT CallStatusID FROM tbl_Calls WHERE CallID = @p0", callID)))
+        Assert.Null(FindMail("user1", subject, 0))
+    End Sub
+
+End Class
