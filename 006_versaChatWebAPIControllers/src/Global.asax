@@ -1,0 +1,1 @@
+<%@ Application Inherits="versaChatWebAPI.Controllers.Global_asax" %>
