@@ -934,6 +934,7 @@ Public Class VersaAssets
     ''' <param name="FilePath">Since the multiple software versions may be discovered for the same software on the same vdComputer at different locations, we save the software's full file path also so not stop as soon as we find a file but keep on going. </param>
     ''' <param name="FileModifiedDate">The vdComputer's FileModifiedDate as defined in teh XML file</param>
     ''' <returns></returns>
+    <WebMethod(Description:="Saves one of the discovered software files of a vdComputer's software scan and links it to the vdComputer. Returns True if successful, or an Exception on error")>
     Public Function SaveSoftwareInventory(ByVal ClientID As Integer, ByVal AssetID As Integer, ByVal FileID As Integer, ByVal FilePath As String, ByVal FileModifiedDate As String) As Boolean
         Try
             Dim DBconn As New SqlConnection(connectionString)

@@ -166,7 +166,8 @@ Partial Class CustomControl
                 ' Contact
                 If Not _guidContactID.Equals(Guid.Empty) Then LoadControlData()
         End Select
-        Me.DataBind()
+        ' No binding expression stands in this control, and Mono's HtmlSelect.DataBind empties the
+        ' drop-downs built above even without a data source: they are not data-bound.
     End Sub
 
     ''' <summary>

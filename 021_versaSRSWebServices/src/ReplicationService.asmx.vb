@@ -463,7 +463,16 @@ Public Class ReplicationService
                     objDestTable.Rows.Add(objNewDestRow)
                 Next
 
-                Dim cmdUpdate As DbCommand = Nothing
+                Dim cmdUpdate As DbCommand = soDBStatDB.GetSqlStringCommand("")
+                soDBStatDB.AddInParameter(cmdUpdate, "CallID", DbType.Int32, "CallID", DataRowVersion.Current)
+                soDBStatDB.AddInParameter(cmdUpdate, "ActionCount", DbType.Int32, "ActionCount", DataRowVersion.Current)
+                soDBStatDB.AddInParameter(cmdUpdate, "SeqNum", DbType.Int32, "SeqNum", DataRowVersion.Current)
+                soDBStatDB.AddInParameter(cmdUpdate, "Filename", DbType.String, "Filename", DataRowVersion.Current)
+                soDBStatDB.AddInParameter(cmdUpdate, "FileSize", DbType.Int32, "FileSize", DataRowVersion.Current)
+                soDBStatDB.AddInParameter(cmdUpdate, "FileObject", DbType.Binary, "FileObject", DataRowVersion.Current)
+                soDBStatDB.AddInParameter(cmdUpdate, "UpdateGUID", DbType.Guid, "UpdateGUID", DataRowVersion.Current)
+                soDBStatDB.AddInParameter(cmdUpdate, "SiteID", DbType.Int32, "SiteID", DataRowVersion.Current)
+                soDBStatDB.AddInParameter(cmdUpdate, "SysReplication", DbType.Int32, "SysReplication", DataRowVersion.Current)
 
                 Dim strInsFields, strInsVals As String
 
@@ -472,7 +481,7 @@ Public Class ReplicationService
 
                 cmdUpdate.CommandText = "Insert Into tbl_CallAuditAttach " & strInsFields & " Values " & strInsVals
 
-                I = soDBStatDB.UpdateDataSet(objDestDataSet, "tbl_CallAuditAttach", cmdUpdate, Nothing, Nothing, UpdateBehavior.Standard)
+                I = soDBStatDB.UpdateDataSet(objDestDataSet, objDestTable.TableName, cmdUpdate, Nothing, Nothing, UpdateBehavior.Standard)
 
                 soDBStatDB = Nothing
                 If I > 0 Then
@@ -523,6 +532,13 @@ Public Class ReplicationService
                     Next
                     objDestTable.Rows.Add(objNewDestRow)
                 Next
+
+                'Write the copied rows to the destination table.
+                Dim cmdInsert As DbCommand = soDBStatDB.GetSqlStringCommand("INSERT INTO [" & Replace(strTableName, "]", "]]") & "] VALUES (@p" & String.Join(", @p", objDestTable.Columns.Cast(Of DataColumn).Select(Function(c) c.Ordinal.ToString())) & ")")
+                For Each objColumn As DataColumn In objDestTable.Columns
+                    cmdInsert.Parameters.Add(New SqlParameter With {.ParameterName = "@p" & objColumn.Ordinal.ToString(), .SourceColumn = objColumn.ColumnName})
+                Next
+                soDBStatDB.UpdateDataSet(objDestDataSet, objDestTable.TableName, cmdInsert, Nothing, Nothing, UpdateBehavior.Standard)
 
             Catch ex As Exception
                 'Just return success or failure

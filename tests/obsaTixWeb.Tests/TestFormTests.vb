@@ -1,0 +1,46 @@
+Imports System.Text.RegularExpressions
+
+' TestForm.aspx and ModalForm.aspx as a browser uses them: the page is opened, then its form is
+' posted back with every rendered field and the view state.
+Public Class TestFormTests
+    Private ReadOnly url As String = Soap.WebHost & "obsaTix/TestForm.aspx?ParentTypeID=2"
+
+    <Fact>
+    Public Sub ContactTabSavesItsFieldsAndShowsThemAgain()
+        Dim browser As New Browser()
+        Dim contact = Guid.NewGuid().ToString()
+        Dim reference = "REF-" & contact.Substring(0, 8)
+        browser.Open(url)
+        ' the seeded tab of contacts, and no fields until a contact is chosen
+        Assert.Contains(">Additional details</td>", browser.Page)
+        Assert.Contains("CmdOnTabChange(1)", browser.Page)
+        Assert.DoesNotContain("txtReference", browser.Page)
+
+        browser.Post(url, New Dictionary(Of String, String) From {{"hdnContactID", contact}})
+        Dim reference_ = Regex.Match(browser.Page, "name=""([^""]*txtReference)""").Groups(1).Value
+        Assert.NotEqual("", reference_)
+        Dim prefix = reference_.Replace("txtReference", "")
+        ' the drop-down is filled from its lookup table, after the placeholder
+        Assert.Matches("<option value=""0"">\{ Select Below \}</option>\s*<option value=""1"">Critical</option>", browser.Page)
+
+        browser.Post(url, New Dictionary(Of String, String) From {{prefix & "txtReference", reference}, {prefix & "txtBudget", "1250"}, {prefix & "lstPriority", "3"}})
+        Assert.Equal(reference, browser.Field(prefix.Replace("$", "_") & "txtReference"))
+        Assert.Equal("1250", browser.Field(prefix.Replace("$", "_") & "txtBudget"))
+        Assert.Matches("<option selected=""selected"" value=""3"">Medium</option>", browser.Page)
+        Assert.Equal(3, CInt(Soap.Query("SELECT COUNT(*) FROM tbl_CustomControlData WHERE ParentID = @p0 AND CustomTabID = 1", New Guid(contact))))
+
+        ' posting the page back as it stands keeps the values
+        browser.Post(url, New Dictionary(Of String, String) From {{prefix & "lstPriority", "3"}})
+        Assert.Equal(reference, browser.Field(prefix.Replace("$", "_") & "txtReference"))
+    End Sub
+
+    <Fact>
+    Public Sub ModalFormFramesOnlyWebAddresses()
+        Dim browser As New Browser()
+        browser.Open(Soap.WebHost & "obsaTix/ModalForm.aspx?FormURL=list.aspx%3Ft%3D1%3A2&PageTitle=A%26B&Width=300")
+        Assert.Contains("<title>A&amp;B</title>", browser.Page)
+        Assert.Contains("src=""list.aspx?t=1:2"" width=""300"" height=""100%""", browser.Page)
+        browser.Open(Soap.WebHost & "obsaTix/ModalForm.aspx?FormURL=javascript%3Aalert(1)")
+        Assert.Contains("src=""""", browser.Page)
+    End Sub
+End Class
