@@ -870,7 +870,7 @@ Public Class KnowledgeBaseSearchControl
            'Get Knowledge Base Settings from XML File
            Dim objXML As New XmlDocument
            Dim strFilePath As String = Me.Request.PhysicalApplicationPath
-           strFilePath = Left(strFilePath, InStrRev(strFilePath, "\")) + "\kbsettings.xml"
+           strFilePath = Left(strFilePath, InStrRev(strFilePath, IO.Path.DirectorySeparatorChar)) + "\kbsettings.xml"
            objXML.Load(strFilePath)
 
            'Get list of nodes

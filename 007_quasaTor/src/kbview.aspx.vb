@@ -244,7 +244,7 @@ Partial Public Class kbview
 
 
         strPath = Request.PhysicalApplicationPath
-        strSettingsFileName = Left(strPath, InStrRev(strPath, "\", -1, CompareMethod.Binary)) & "\kbsettings.xml"
+        strSettingsFileName = Left(strPath, InStrRev(strPath, IO.Path.DirectorySeparatorChar, -1, CompareMethod.Binary)) & "\kbsettings.xml"
 
         xmlDoc.Load(strSettingsFileName)
 

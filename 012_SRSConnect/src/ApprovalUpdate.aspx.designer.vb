@@ -110,5 +110,5 @@ Partial Public Class ApprovalUpdate
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents VersaEditFrame As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents VersaEditFrame As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 End Class

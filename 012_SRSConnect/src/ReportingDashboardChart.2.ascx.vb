@@ -1,4 +1,5 @@
 Imports System.Xml
+Imports Xml = System.Xml
 Imports System.Data.SqlClient
 Imports System.Threading
 Imports System.Text.RegularExpressions
@@ -6,7 +7,7 @@ Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
 Imports System.Web.UI.WebControls
 Imports System.Web.UI.DataVisualization.Charting
-Imports AlreRen.ixvadorSRS.Library
+Imports AlreRen.belroLor.Library
 Imports SRSConnect.ixvadorSRSDataMapping
 Imports SRSConnect.ClientUtils
 
@@ -117,7 +118,7 @@ Partial Class ReportingDashboardChart
             strReportXML = Replace(strReportXML, "[CRMCONTACT_JOBTITLE]", "", , , CompareMethod.Text)
             strReportXML = Replace(strReportXML, "[CRMCONTACT_COMPANYNAME]", "", , , CompareMethod.Text)
         End If
-        strReportXML = Replace(strReportXML, "[BASEURL]", oGlobalSettings.ixvadorSRSURL, , , CompareMethod.Text)
+        strReportXML = Replace(strReportXML, "[BASEURL]", oGlobalSettings.versaSRSURL, , , CompareMethod.Text)
 
         '----------------------------------------------------------
         ' System Label Replace

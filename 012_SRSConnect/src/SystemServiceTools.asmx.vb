@@ -503,10 +503,10 @@ Public Class SystemServiceTools
         'Get timezone information from the session object
         If Not IsNothing(Session("SYSTEM_USER")) Then
             'Instantiate date/time functions (needed to get current date/time and calculate next due date based on company time zone)
-            Dim oDateTimeFunctions As New AlreRen.belroLor.Library.DateFormatTools(Me.strConnect, CType(Session("SYSTEM_USER"), AlreRen.belroLor.Library.ClientDetails).ClientID)
+            Dim oDateTimeFunctions As New AlreRen.belroLor.Library.DateFormatTools(Me.strConnect, CType(Session("SYSTEM_USER"), ClientDetails).ClientID)
 
             'Get system user information from the session object
-            intSystemUserID = CType(Session("SYSTEM_USER"), AlreRen.belroLor.Library.ClientDetails).SystemUserID
+            intSystemUserID = CType(Session("SYSTEM_USER"), ClientDetails).SystemUserID
         End If
 
         If intReqPriority = 0 Then

@@ -119,7 +119,7 @@ Public Class TaskUpdate
         ApplyWorkflowChecks(oTaskDetails.WorkflowPredecessorID, oTaskDetails.WorkflowSuccessorID, oTaskDetails.ActionStatusID)
 
         'Display the form
-        Dim oSystemWebTools As New AlreRen.belroLor.Library.SystemWebTools
+        Dim oSystemWebTools As New SystemWebTools
         oSystemWebTools.ConnectionString = strConnect
 
         ' Status 8 is left out of the list, so a customer cannot close a task from this page.
@@ -163,9 +163,9 @@ Public Class TaskUpdate
                     End If
                 End If
 
-                strNotes = AlreRen.belroLor.Library.SystemWebTools.CheckForScript(txtNotes.Value)
-                strResolution = AlreRen.belroLor.Library.SystemWebTools.CheckForScript(txtResolution.Value)
-                strReasonForRejection = AlreRen.belroLor.Library.SystemWebTools.CheckForScript(txtReasonForRejection.Value)
+                strNotes = SystemWebTools.CheckForScript(txtNotes.Value)
+                strResolution = SystemWebTools.CheckForScript(txtResolution.Value)
+                strReasonForRejection = SystemWebTools.CheckForScript(txtReasonForRejection.Value)
 
                 If strNotes <> "" Then
                     If oPortalGlobalSettings.AppendTaskNotes = 1 Then

@@ -226,7 +226,7 @@ Partial Public Class call_manage
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents VersaEditFrame As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents VersaEditFrame As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''lstQueue control.

@@ -137,7 +137,7 @@ Partial Public Class CallAuditDetails
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifmMessage As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifmMessage As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''lblSysMsg control.

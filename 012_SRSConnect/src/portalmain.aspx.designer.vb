@@ -74,7 +74,7 @@ Partial Public Class PortalMain
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents versaPortalNavbarMenu1 As Global.SRSConnect.versaPortalNavbarMenu
+    Protected WithEvents versaPortalNavbarMenu1 As Global.SRSConnect.ixvadorPortalNavbarMenu
     
     '''<summary>
     '''versaPortalMenu1 control.
@@ -245,7 +245,7 @@ Partial Public Class PortalMain
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents MyDashboard1 As Global.versaBoardControl
+    Protected WithEvents MyDashboard1 As Global.SRSConnect.versaBoardControl
     
     '''<summary>
     '''MyCalls1 control.

@@ -76,7 +76,7 @@ Public Class sendemail
     Protected WithEvents txtTo As System.Web.UI.WebControls.TextBox
     Protected WithEvents txtSubject As System.Web.UI.WebControls.TextBox
     Protected WithEvents txtHTMLDocument As System.Web.UI.HtmlControls.HtmlInputHidden
-    Protected WithEvents VersaEditFrame As System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents VersaEditFrame As System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents imgAttachment As System.Web.UI.HtmlControls.HtmlImage
     Protected WithEvents imgAttachmentSpacer As System.Web.UI.HtmlControls.HtmlImage
     Protected WithEvents btnSubmit As System.Web.UI.HtmlControls.HtmlInputButton
@@ -1682,7 +1682,7 @@ Public Class sendemail
                     intNumQueueMins = intEnd - intStart
 
                     '/// Get the day of the week.
-                    intDayOfWeek = Weekday(datCallDate, FirstDayOfWeek.Sunday)
+                    intDayOfWeek = Weekday(datCallDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
 
                     If (intEstMins > 0) Then
                         '/// Calculate minutes during work-day.
@@ -1754,7 +1754,7 @@ Public Class sendemail
                         '///  Only check weekdays.
                         blnDateFound = False
                         Do
-                            intDayOfWeek = Weekday(datDueDate, FirstDayOfWeek.Sunday)
+                            intDayOfWeek = Weekday(datDueDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             If ((intDayOfWeek >= 2) And (intDayOfWeek <= 6)) Then
                                 '///  Found weekday.
                                 blnDateFound = True

@@ -289,61 +289,61 @@ Public Class versaBoardControl
                             Dim sChartWidth As String = "300"
                             Dim sChartHeight As String = "200"
 
-                            If Not IsNothing(ndReport.Attributes.Item("reportid")) Then
+                            If Not IsNothing(ndReport.Attributes("reportid")) Then
                                 ' The attribute text is converted implicitly to Integer, and text
                                 ' that is not numeric throws.
-                                iReportID = ndReport.Attributes.Item("reportid").InnerText
+                                iReportID = ndReport.Attributes("reportid").InnerText
                             End If
 
                             ' A missing or zero reportid skips the report without any message.
                             If iReportID <> 0 Then
 
-                                If Not IsNothing(ndReport.Attributes.Item("borderstyle")) Then
-                                    sBorderStyle = ndReport.Attributes.Item("borderstyle").InnerText
+                                If Not IsNothing(ndReport.Attributes("borderstyle")) Then
+                                    sBorderStyle = ndReport.Attributes("borderstyle").InnerText
                                 Else
                                     sBorderStyle = ""
                                 End If
 
                                 ' On this path the initial sizes are always replaced, so a missing
                                 ' width or height gives a 300 by 300 chart.
-                                If Not IsNothing(ndReport.Attributes.Item("chartwidth")) Then
-                                    sChartWidth = ndReport.Attributes.Item("chartwidth").InnerText
+                                If Not IsNothing(ndReport.Attributes("chartwidth")) Then
+                                    sChartWidth = ndReport.Attributes("chartwidth").InnerText
                                 Else
                                     sChartWidth = "300"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("chartheight")) Then
-                                    sChartHeight = ndReport.Attributes.Item("chartheight").InnerText
+                                If Not IsNothing(ndReport.Attributes("chartheight")) Then
+                                    sChartHeight = ndReport.Attributes("chartheight").InnerText
                                 Else
                                     sChartHeight = "300"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("charttype")) Then
-                                    sChartType = ndReport.Attributes.Item("charttype").InnerText
+                                If Not IsNothing(ndReport.Attributes("charttype")) Then
+                                    sChartType = ndReport.Attributes("charttype").InnerText
                                 Else
                                     sChartType = ""
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("chartseriescolours")) Then
-                                    sChartSeriesColours = ndReport.Attributes.Item("chartseriescolours").InnerText
+                                If Not IsNothing(ndReport.Attributes("chartseriescolours")) Then
+                                    sChartSeriesColours = ndReport.Attributes("chartseriescolours").InnerText
                                 Else
                                     sChartSeriesColours = ""
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("chartsettings")) Then
-                                    sChartSettings = ndReport.Attributes.Item("chartsettings").InnerText
+                                If Not IsNothing(ndReport.Attributes("chartsettings")) Then
+                                    sChartSettings = ndReport.Attributes("chartsettings").InnerText
                                 Else
                                     sChartSettings = ""
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("enable3d")) Then
-                                    bEnable3D = ndReport.Attributes.Item("enable3d").InnerText
+                                If Not IsNothing(ndReport.Attributes("enable3d")) Then
+                                    bEnable3D = ndReport.Attributes("enable3d").InnerText
                                 Else
                                     bEnable3D = "false"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("startdate")) Then
-                                    sStartDate = ndReport.Attributes.Item("startdate").InnerText
+                                If Not IsNothing(ndReport.Attributes("startdate")) Then
+                                    sStartDate = ndReport.Attributes("startdate").InnerText
                                 Else
                                     ' The default range tokens are passed to the chart control as
                                     ' text and are not parsed here. The showheading flag defaults
@@ -351,50 +351,50 @@ Public Class versaBoardControl
                                     sStartDate = "THISMONTH-3"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("enddate")) Then
-                                    sEndDate = ndReport.Attributes.Item("enddate").InnerText
+                                If Not IsNothing(ndReport.Attributes("enddate")) Then
+                                    sEndDate = ndReport.Attributes("enddate").InnerText
                                 Else
                                     sEndDate = "TODAY"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("showtable")) Then
-                                    sShowTable = ndReport.Attributes.Item("showtable").InnerText
+                                If Not IsNothing(ndReport.Attributes("showtable")) Then
+                                    sShowTable = ndReport.Attributes("showtable").InnerText
                                 Else
                                     sShowTable = "none"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("showheader")) Then
-                                    bShowHeader = ndReport.Attributes.Item("showheader").InnerText
+                                If Not IsNothing(ndReport.Attributes("showheader")) Then
+                                    bShowHeader = ndReport.Attributes("showheader").InnerText
                                 Else
                                     bShowHeader = "false"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("showfooter")) Then
-                                    bShowFooter = ndReport.Attributes.Item("showfooter").InnerText
+                                If Not IsNothing(ndReport.Attributes("showfooter")) Then
+                                    bShowFooter = ndReport.Attributes("showfooter").InnerText
                                 Else
                                     bShowFooter = "false"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("showtitle")) Then
-                                    bShowTitle = ndReport.Attributes.Item("showtitle").InnerText
+                                If Not IsNothing(ndReport.Attributes("showtitle")) Then
+                                    bShowTitle = ndReport.Attributes("showtitle").InnerText
                                 Else
                                     bShowTitle = "false"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("showheading")) Then
-                                    bShowHeading = ndReport.Attributes.Item("showheading").InnerText
+                                If Not IsNothing(ndReport.Attributes("showheading")) Then
+                                    bShowHeading = ndReport.Attributes("showheading").InnerText
                                 Else
                                     bShowHeading = "true"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("showdescription")) Then
-                                    bShowDescription = ndReport.Attributes.Item("showdescription").InnerText
+                                If Not IsNothing(ndReport.Attributes("showdescription")) Then
+                                    bShowDescription = ndReport.Attributes("showdescription").InnerText
                                 Else
                                     bShowDescription = "false"
                                 End If
 
-                                If Not IsNothing(ndReport.Attributes.Item("params")) Then
-                                    sParams = ndReport.Attributes.Item("params").InnerText
+                                If Not IsNothing(ndReport.Attributes("params")) Then
+                                    sParams = ndReport.Attributes("params").InnerText
                                 Else
                                     sParams = "1"
                                 End If

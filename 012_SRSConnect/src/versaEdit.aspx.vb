@@ -67,7 +67,7 @@ Public Class versaEdit
         ' The menu file sits in the folder of the requested page.
         ' "C:\site\Controls\versaEdit\versaEdit.aspx" gives
         ' "C:\site\Controls\versaEdit\versaEdit_MainMenu.xml". Load throws if the file is absent.
-        doc.Load(Microsoft.VisualBasic.Left(strPath, InStrRev(strPath, "\")) & "versaEdit_MainMenu.xml")
+        doc.Load(Microsoft.VisualBasic.Left(strPath, InStrRev(strPath, IO.Path.DirectorySeparatorChar)) & "versaEdit_MainMenu.xml")
 
         Dim blnCustom1Found As Boolean = False
 

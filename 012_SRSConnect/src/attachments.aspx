@@ -1,0 +1,13 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="SRSConnect.attachments" %>
+<!DOCTYPE html>
+<html>
+<head runat="server"><title></title></head>
+<body id="pgBody" runat="server">
+<form id="Form1" runat="server">
+    <input type="hidden" id="hdnPageMode" runat="server" />
+    <input type="hidden" id="hdnDelFilename" runat="server" />
+    <asp:DataGrid ID="dgAttachments" runat="server" DataSource='<%# dgAttachments.DataSource ?? new object[0] %>' />
+    <asp:Literal ID="ltAttachmentList" runat="server" />
+</form>
+</body>
+</html>

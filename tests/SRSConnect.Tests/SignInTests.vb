@@ -1,0 +1,132 @@
+Imports System.Net
+
+' Issue 6: the portal frame, sign-in and profile jobs, through the hosted /SRSConnect application.
+Public Class SignInTests
+
+    <Fact>
+    Public Sub GuestSeesHomeWithMenuAndLoginLinks()
+        Dim browser As New Portal()
+        browser.Open("portalmain.aspx")
+        Assert.Equal(HttpStatusCode.OK, browser.Status)
+        Assert.Contains("Welcome to", browser.Page)
+        Assert.Contains("portalmain.aspx?pagemode=-100", browser.Page)
+        Assert.Contains("class=""tabdisabled""", browser.Page)
+        Assert.DoesNotContain("My Requests Summary", browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub GuestIsSentToLoginForPrivatePages()
+        Dim browser As New Portal()
+        browser.Open("portalmain.aspx?pagemode=3")
+        Assert.Contains("pagemode=-100&errorcode=-1015", browser.Url.ToString())
+        Assert.Contains("Please log in to view this page.", browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub Logon1SignsInAndRefusesAWrongPassword()
+        Dim browser As New Portal()
+        browser.Open("Logon1.aspx")
+        browser.Post(New Dictionary(Of String, String) From {{"txtUsername", Portal.User}, {"txtPassword", "wrong"}}, "btnLogon")
+        Assert.Contains("Invalid credentials.", browser.Page)
+
+        browser.SignIn()
+        Assert.Contains("portalmain.aspx", browser.Url.ToString().ToLower())
+        Assert.Contains("User One", browser.Page)
+        Assert.Contains("My Requests Summary", browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub LoginControlSignsInAndRefusesAWrongPassword()
+        Dim browser As New Portal()
+        browser.Open("portalmain.aspx?pagemode=-100")
+        browser.Post(New Dictionary(Of String, String) From {{"Login1$txtUsername", Portal.User}, {"Login1$txtPassword", "wrong"}}, "Login1$btnLogin")
+        Assert.Contains("Invalid username or password.", browser.Page)
+
+        browser.Post(New Dictionary(Of String, String) From {{"Login1$txtUsername", Portal.User}, {"Login1$txtPassword", Portal.Password}}, "Login1$btnLogin")
+        Assert.Contains("User One", browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub RememberMeCookieSignsInANewSession()
+        Dim first As New Portal()
+        first.SignIn(remember:=True)
+        Dim cookie = first.Cookies.GetCookies(New Uri(Portal.BaseUrl))("versaPortal")
+        Assert.NotNull(cookie)
+
+        Dim second As New Portal()
+        second.Cookies.Add(New Uri(Portal.BaseUrl), New Cookie("versaPortal", cookie.Value, "/"))
+        second.Open("portalmain.aspx")
+        Assert.Contains("User One", second.Page)
+    End Sub
+
+    <Fact>
+    Public Sub PasswordReminderIsMailed()
+        Dim browser As New Portal()
+        browser.Open("portalmain.aspx?pagemode=-100")
+        browser.Post(New Dictionary(Of String, String) From {{"Login1$txtReminderEmail", Portal.User}}, "Login1$btnReminder")
+        Assert.Contains("A password reminder has been sent to your e-mail address.", browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub SignUpCreatesAContactAndItsAccount()
+        Dim email = "crm+" & Guid.NewGuid().ToString("N").Substring(0, 8) & "@example.local"
+        Dim browser As New Portal()
+        browser.Open("portalmain.aspx?pagemode=-101")
+        browser.Post(New Dictionary(Of String, String) From {{"SignUp1$txtFirstName", "New"}, {"SignUp1$txtLastName", "Contact"}, {"SignUp1$txtEmail", email}}, "SignUp1$btnSignUp")
+        Assert.Contains("Please check your e-mail to complete your sign-up.", browser.Page)
+        Dim contactID = Portal.Scalar("SELECT ContactID FROM tbl_VCRMContact WHERE Username = @p0", email)
+        Assert.NotNull(contactID)
+
+        browser.Open("PortalMain.aspx?pagemode=-101&verify=" & contactID.ToString())
+        browser.Post(New Dictionary(Of String, String) From {{"SignUp1$txtAccountPassword", "secret1"}, {"SignUp1$txtConfirmPassword", "other1"}}, "SignUp1$btnCreateAccount")
+        Assert.Contains("The passwords do not match.", browser.Page)
+        browser.Post(New Dictionary(Of String, String) From {{"SignUp1$txtAccountPassword", "secret1"}, {"SignUp1$txtConfirmPassword", "secret1"}}, "SignUp1$btnCreateAccount")
+        Assert.Contains("New Contact", browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub ProfileIsSaved()
+        Dim browser As New Portal()
+        browser.SignIn()
+        browser.Open("MyProfile.aspx")
+        Dim jobTitle = "Tester " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        browser.Post(New Dictionary(Of String, String) From {{"txtJobTitle", jobTitle}})
+        Assert.Contains("close.aspx", browser.Url.ToString())
+        browser.Open("MyProfile.aspx")
+        Assert.Contains(jobTitle, browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub TimezoneIsSaved()
+        Dim browser As New Portal()
+        browser.SignIn()
+        browser.Open("Timezonesetting.aspx")
+        browser.Post(New Dictionary(Of String, String) From {{"lstTimezone", "America/New_York"}, {"lstRegion", "en-US"}})
+        Assert.Equal("America/New_York", Portal.Scalar("SELECT Timezone FROM tbl_VCRMContact WHERE Username = @p0", Portal.User))
+        browser.Post(New Dictionary(Of String, String) From {{"lstTimezone", "UTC"}, {"lstRegion", "en-GB"}})
+        Assert.Equal("UTC", Portal.Scalar("SELECT Timezone FROM tbl_VCRMContact WHERE Username = @p0", Portal.User))
+    End Sub
+
+    <Fact>
+    Public Sub LanguageChangeSwitchesTheResourceCulture()
+        Dim browser As New Portal()
+        browser.Open("portalmain.aspx")
+        browser.Post(New Dictionary(Of String, String) From {{"hdnLanguageChange", "2"}})
+        Assert.Contains("Accueil", browser.Page)
+    End Sub
+
+    <Fact>
+    Public Sub AboutErrorAndLicencePagesRender()
+        Dim browser As New Portal()
+        browser.Open("about.aspx")
+        Assert.Contains("Self-service portal for ixvadorSRS", browser.Page)
+        Assert.Contains("1.0.0.0", browser.Page)
+
+        browser.Open("kbview.aspx?kbaid=99999999999")
+        Assert.Equal(HttpStatusCode.InternalServerError, browser.Status)
+        Assert.Contains("A system error has occurred", browser.Page)
+
+        browser.Open("LicenseRestriction.aspx")
+        Assert.Contains("Licence restriction", browser.Page)
+    End Sub
+End Class

@@ -1,0 +1,40 @@
+Imports System.Text.RegularExpressions
+
+' Issue 8: a contact's tasks and approvals, from the portal's lists (seeded task and approval for user1).
+Public Class TaskApprovalTests
+
+    <Fact>
+    Public Sub TaskIsUpdatedFromMyTasks()
+        Dim browser As New Portal()
+        browser.SignIn()
+        browser.Open("portalmain.aspx?pagemode=4")
+        Dim taskID = Regex.Match(browser.Page, "Taskupdate.aspx\?taskid=(\d+)").Groups(1).Value
+        Assert.NotEqual("", taskID)
+        browser.Open("Taskupdate.aspx?taskid=" & taskID)
+        browser.Post(New Dictionary(Of String, String) From {{"lstStatus", "3"}, {"lstPercentComplete", "50"}, {"txtNotes", "Checked"}}, "btnOK")
+        Assert.Equal(50, CInt(Portal.Scalar("SELECT PercentComplete FROM tbl_Actions WHERE TaskID = @p0", CInt(taskID))))
+        Assert.Equal(3, CInt(Portal.Scalar("SELECT ActionStatusID FROM tbl_Actions WHERE TaskID = @p0", CInt(taskID))))
+    End Sub
+
+    <Fact>
+    Public Sub ApprovalIsReadAndDecided()
+        Dim browser As New Portal()
+        browser.SignIn()
+        browser.Open("portalmain.aspx?pagemode=5")
+        Dim link = Regex.Match(browser.Page, "ApprovalReadingPane.aspx\?changerequestid=(\d+)&amp;approvallogid=(\d+)")
+        Assert.True(link.Success)
+        Dim query = "?changerequestid=" & link.Groups(1).Value & "&approvallogid=" & link.Groups(2).Value
+        browser.Open("ApprovalReadingPane.aspx" & query)
+        Assert.Contains("One approver from the change board", browser.Page)
+
+        browser.Open("ApprovalUpdate.aspx" & query)
+        browser.Post(New Dictionary(Of String, String) From {{"lstApprovalStatus", "3"}})
+        Assert.Equal(3, CInt(Portal.Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequestApprovalLog WHERE ApprovalLogID = @p0", CInt(link.Groups(2).Value))))
+        browser.Open("ApprovalUpdate.aspx" & query)
+        browser.Post(New Dictionary(Of String, String) From {{"lstApprovalStatus", "1"}})
+        Assert.Equal(1, CInt(Portal.Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequestApprovalLog WHERE ApprovalLogID = @p0", CInt(link.Groups(2).Value))))
+        ' back to awaiting approval, as seeded
+        browser.Open("ApprovalUpdate.aspx" & query)
+        browser.Post(New Dictionary(Of String, String) From {{"lstApprovalStatus", "2"}})
+    End Sub
+End Class
