@@ -144,7 +144,6 @@ Public Class versaCRMMailOut
 
         strSMTPAddress = oGlobalSettings.CRMSMTPAddress
         strSMTPServers(0) = oGlobalSettings.CRMSMTPServer
-        If strSMTPServers(0) = "" Then strSMTPServers(0) = "localhost"
         If oGlobalSettings.CRMSMTPPort > 0 Then intSMTPPort = oGlobalSettings.CRMSMTPPort
         If oGlobalSettings.CRMSMTPTimeout > 0 Then intSMTPTimeout = oGlobalSettings.CRMSMTPTimeout
         If oGlobalSettings.CRMSMTPRetries > 0 Then intSMTPRetries = oGlobalSettings.CRMSMTPRetries
@@ -235,8 +234,8 @@ Public Class versaCRMMailOut
     End Sub
 
     ''' <summary>
-    ''' Sends every correspondence row flagged SendMail = 1. A sent row, or one with no address to
-    ''' send to, has its flag cleared; a failed send stays flagged for the next tick.
+    ''' Sends every correspondence row flagged SendMail = 1. A sent row has its flag cleared; a
+    ''' failed send stays flagged for the next tick.
     ''' </summary>
     Public Sub Process_Correspondence()
         Dim objDatabase As New SqlDatabase(strConnect)
@@ -252,30 +251,25 @@ Public Class versaCRMMailOut
             Dim blnSent As Boolean = False
 
             If strFrom = "" Then strFrom = strSMTPAddress
-            If strTo.Trim = "" And strCc.Trim = "" Then
-                WriteToDebugLog(Now() & " >> Correspondence " & guidCorrespondenceID.ToString & " has no address to send to - not sent")
-                blnSent = True
-            Else
-                objMsg.Reset()
-                objMsg.Recipients.Clear()
-                objMsg.BodyParts.Clear()
-                objMsg.Attachments.Clear()
-                objMsg.From.Email = oMailOutUtils.DecodeEmailAddress(strFrom, False)
-                objMsg.From.Name = oMailOutUtils.DecodeEmailAddress(strFrom, True)
-                oMailOutUtils.AddRecipients(objMsg, Nothing, strTo, strCc, "", blnTestMode, strTestEmail)
-                objMsg.Subject = If(IsDBNull(objRow("Subject")), "", CStr(objRow("Subject")))
-                objMsg.BodyParts.Add(If(IsDBNull(objRow("Message")), "", CStr(objRow("Message"))), Quiksoft.EasyMail.SMTP.BodyPartFormat.HTML)
+            objMsg.Reset()
+            objMsg.Recipients.Clear()
+            objMsg.BodyParts.Clear()
+            objMsg.Attachments.Clear()
+            objMsg.From.Email = oMailOutUtils.DecodeEmailAddress(strFrom, False)
+            objMsg.From.Name = oMailOutUtils.DecodeEmailAddress(strFrom, True)
+            oMailOutUtils.AddRecipients(objMsg, Nothing, strTo, strCc, "", blnTestMode, strTestEmail)
+            objMsg.Subject = If(IsDBNull(objRow("Subject")), "", CStr(objRow("Subject")))
+            objMsg.BodyParts.Add(If(IsDBNull(objRow("Message")), "", CStr(objRow("Message"))), Quiksoft.EasyMail.SMTP.BodyPartFormat.HTML)
 
-                Dim objCommand As System.Data.Common.DbCommand = objDatabase.GetSqlStringCommand("SELECT Filename, FileObject FROM tbl_VCRMCorrespondenceAttachments WHERE CorrespondenceID = @CorrespondenceID ORDER BY SeqNum")
-                objDatabase.AddInParameter(objCommand, "CorrespondenceID", SqlDbType.UniqueIdentifier, guidCorrespondenceID)
-                For Each objAttRow As DataRow In objDatabase.ExecuteDataSet(objCommand).Tables(0).Rows
-                    objMsg.Attachments.Add(New MemoryStream(CType(objAttRow("FileObject"), Byte())), CStr(objAttRow("Filename")))
-                Next
+            Dim objCommand As System.Data.Common.DbCommand = objDatabase.GetSqlStringCommand("SELECT Filename, FileObject FROM tbl_VCRMCorrespondenceAttachments WHERE CorrespondenceID = @CorrespondenceID ORDER BY SeqNum")
+            objDatabase.AddInParameter(objCommand, "CorrespondenceID", SqlDbType.UniqueIdentifier, guidCorrespondenceID)
+            For Each objAttRow As DataRow In objDatabase.ExecuteDataSet(objCommand).Tables(0).Rows
+                objMsg.Attachments.Add(New MemoryStream(CType(objAttRow("FileObject"), Byte())), CStr(objAttRow("Filename")))
+            Next
 
-                blnSent = oMailOutUtils.SendEmailObject(objMsg, strSMTPServers, intSMTPTimeout, intSMTPPort, intSMTPAuthenticationMode, strSMTPAccount, strSMTPPassword, intSMTPSSLTLS, blnSMTPStartTLS, False, "", "", "", intSMTPRetries, True)
-                If blnSent = False Then
-                    WriteToDebugLog(Now() & " >> Correspondence " & guidCorrespondenceID.ToString & " not sent: " & oMailOutUtils.SendMailErrorMessage)
-                End If
+            blnSent = oMailOutUtils.SendEmailObject(objMsg, strSMTPServers, intSMTPTimeout, intSMTPPort, intSMTPAuthenticationMode, strSMTPAccount, strSMTPPassword, intSMTPSSLTLS, blnSMTPStartTLS, False, "", "", "", intSMTPRetries, True)
+            If blnSent = False Then
+                WriteToDebugLog(Now() & " >> Correspondence " & guidCorrespondenceID.ToString & " not sent: " & oMailOutUtils.SendMailErrorMessage)
             End If
 
             If blnSent Then

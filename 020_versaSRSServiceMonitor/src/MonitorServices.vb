@@ -214,7 +214,7 @@ Public Class MonitorServices
     ''' Loads configuration and global settings, resets every per-service counter and returns the
     ''' refresh interval in milliseconds. AppSettingsReader.GetValue throws when a key is absent, so
     ''' this method throws unless all of these exist in appSettings: Refresh, RestartFailedService,
-    ''' ErrorThreshold, ServiceThreshold, FinalRestart, MailFrom, MailTemplate, EmailStatistics,
+    ''' ErrorThreshold, ErrorThresholdReset, ServiceThreshold, FinalRestart, MailFrom, MailTemplate, EmailStatistics,
     ''' LogApplicationPoolUsage, LogDiskUsage, LogMemoryUsage and NumLinesMessage. The connection
     ''' string SqlServerConnectionString must also exist.
     ''' </summary>

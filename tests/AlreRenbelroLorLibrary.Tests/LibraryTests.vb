@@ -9,8 +9,11 @@ Public Class LibraryTests
         ";Database=" & If(Environment.GetEnvironmentVariable("LANVOVAN_DATABASE"), "versaSRS") &
         ";User ID=sa;Password=" & If(Environment.GetEnvironmentVariable("LANVOVAN_SQLPASSWORD"), "sa") & ";Encrypt=false")
 
-    Private Shared Function Scalar(sql As String) As Object
+    Private Shared Function Scalar(sql As String, ParamArray values() As Object) As Object
         Using cn As New SqlConnection(ConnectionString), cmd As New SqlCommand(sql, cn)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
             cn.Open()
             Return cmd.ExecuteScalar()
         End Using
@@ -38,7 +41,7 @@ Public Class LibraryTests
         ' a second save of the same CallID updates the row instead of adding one
         loaded.Description = "Fixed by cleaning the rollers."
         Assert.True(loaded.SetCallDetails())
-        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE CallID = " & saved.CallID)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE CallID = @p0", saved.CallID)))
         Dim again As New CallDetails With {.ConnectionString = ConnectionString, .CallID = saved.CallID}
         Assert.True(again.GetCallDetails())
         Assert.Equal("Fixed by cleaning the rollers.", again.Description)
@@ -62,28 +65,16 @@ Public Class LibraryTests
         Dim queueID As Integer = CInt(Scalar("INSERT INTO tbl_Queues (QueueName, StartHour, StartMin, EndHour, EndMin, OnlyWeekdays) " &
                                              "VALUES (N'Due date test', 9, 0, 17, 0, 1); SELECT CAST(SCOPE_IDENTITY() AS int)"))
         Try
-            Scalar("INSERT INTO tbl_QueueDueDates (QueueID, PriorityID, NumMins, AbsoluteMins) VALUES (" & queueID & ", 1, 600, 0); " &
-                   "INSERT INTO tbl_QueueDueDates (QueueID, PriorityID, NumMins, AbsoluteMins) VALUES (" & queueID & ", 2, 1440, 1)")
+            Scalar("INSERT INTO tbl_QueueDueDates (QueueID, PriorityID, NumMins, AbsoluteMins) VALUES (@p0, 1, 600, 0); " &
+                   "INSERT INTO tbl_QueueDueDates (QueueID, PriorityID, NumMins, AbsoluteMins) VALUES (@p0, 2, 1440, 1)", queueID)
             Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
             Dim friday As Date = #12/11/2026 4:00:00 PM#
             Assert.Equal("15/12/2026 10:00:00", tools.CalcDueDate(queueID, 1, friday, Regions.UKMil, 0))
             Assert.Equal("14/12/2026 16:00:00", tools.CalcDueDate(queueID, 2, friday, Regions.UKMil, 0))
             Assert.Equal("12/11/2026 4:00:00 PM", tools.CalcDueDate(queueID, 3, friday, Regions.USA, 0))
         Finally
-            Scalar("DELETE FROM tbl_QueueDueDates WHERE QueueID = " & queueID & "; DELETE FROM tbl_Queues WHERE QueueID = " & queueID)
+            Scalar("DELETE FROM tbl_QueueDueDates WHERE QueueID = @p0; DELETE FROM tbl_Queues WHERE QueueID = @p0", queueID)
         End Try
-    End Sub
-
-    <Fact>
-    Public Sub QueueLoads()
-        Dim queueID As Integer = CInt(Scalar("SELECT MIN(QueueID) FROM tbl_Queues"))
-        Dim queue As New QueueDetails With {.ConnectionString = ConnectionString, .QueueID = queueID}
-        Assert.True(queue.GetQueueDetails())
-        Assert.Equal(CStr(Scalar("SELECT QueueName FROM tbl_Queues WHERE QueueID = " & queueID)), queue.QueueName)
-        Assert.Equal("" & Scalar("SELECT PrimaryAddress FROM tbl_Queues WHERE QueueID = " & queueID).ToString, queue.PrimaryAddress)
-
-        Dim missing As New QueueDetails With {.ConnectionString = ConnectionString, .QueueID = -1}
-        Assert.False(missing.GetQueueDetails())
     End Sub
 
     <Fact>

@@ -6,7 +6,7 @@ Imports AlreRen.belroLor.Library
 Public Class ObnoTiaTests
 
     ' A copy of queue 1 with its templates, under its own ID and with the given columns changed.
-    Private Shared Sub CopyQueue(queueID As Integer, ParamArray columnValues() As String)
+    Private Shared Sub CopyQueue(queueID As Integer, ParamArray columnValues() As Object)
         If CInt(Scalar("SELECT COUNT(*) FROM tbl_Queues WHERE QueueID = @p0", queueID)) > 0 Then Return
         Dim columns As New List(Of String)
         Using cn As New Data.SqlClient.SqlConnection(ConnectionString), cmd As New Data.SqlClient.SqlCommand("SELECT * FROM tbl_Queues WHERE QueueID = 1", cn)
@@ -17,11 +17,13 @@ Public Class ObnoTiaTests
                 Next
             End Using
         End Using
-        Dim values = columns.Select(Function(c) If(c.ToLower = "queueid", queueID.ToString, c)).ToList()
+        Dim values = columns.Select(Function(c) If(c.ToLower = "queueid", "@p0", c)).ToList()
+        Dim parameters As New List(Of Object) From {queueID}
         For i As Integer = 0 To columnValues.Length - 1 Step 2
-            values(columns.FindIndex(Function(c) c.ToLower = columnValues(i).ToLower)) = columnValues(i + 1)
+            values(columns.FindIndex(Function(c) c.ToLower = CStr(columnValues(i)).ToLower)) = "@p" & parameters.Count
+            parameters.Add(columnValues(i + 1))
         Next
-        Execute("INSERT INTO tbl_Queues (" & String.Join(", ", columns) & ") SELECT " & String.Join(", ", values) & " FROM tbl_Queues WHERE QueueID = 1")
+        Execute("INSERT INTO tbl_Queues (" & String.Join(", ", columns) & ") SELECT " & String.Join(", ", values) & " FROM tbl_Queues WHERE QueueID = 1", parameters.ToArray())
     End Sub
 
     Private Shared Function NewCall(email As String, Optional dueInMinutes As Integer = 600, Optional priorityID As Integer = 3, Optional problem As String = "Mail-out test call", Optional queueID As Integer = 1) As Integer
@@ -200,7 +202,7 @@ Public Class ObnoTiaTests
 
     <Fact>
     Public Sub NewCallIsMailedToTheQueueWatchers()
-        CopyQueue(90, "QueueName", "'Alert tests'", "SecondaryAddress", "'user1@example.local'", "DDAlert", "1")
+        CopyQueue(90, "QueueName", "Alert tests", "SecondaryAddress", "user1@example.local", "DDAlert", 1)
         If CInt(Scalar("SELECT COUNT(*) FROM tbl_NewCallQueueWatchers WHERE QueueID = 90")) = 0 Then
             Execute("INSERT INTO tbl_NewCallQueueWatchers (QueueID, Email) VALUES (90, 'user1@example.local')")
         End If
@@ -217,7 +219,7 @@ Public Class ObnoTiaTests
 
     <Fact>
     Public Sub CallPastItsDueDateAlertsTheQueue()
-        CopyQueue(90, "QueueName", "'Alert tests'", "SecondaryAddress", "'user1@example.local'", "DDAlert", "1")
+        CopyQueue(90, "QueueName", "Alert tests", "SecondaryAddress", "user1@example.local", "DDAlert", 1)
         Dim problem As String = "Overdue " & Guid.NewGuid().ToString("N")
         Dim callID As Integer = NewCall("", -10, 3, problem, 90)
 
@@ -246,7 +248,7 @@ Public Class ObnoTiaTests
     <Fact>
     Public Sub UndeliverableMailIsLoggedAsDeliveryFailureAndReopensTheCall()
         ' a queue whose own SMTP settings point at a closed port
-        CopyQueue(91, "QueueName", "'Broken SMTP'", "SMTPStatus", "1", "SMTPProtocol", "1", "SMTPServers", "'127.0.0.1'", "SMTPAccount", "'nobody'", "SMTPPort", "1")
+        CopyQueue(91, "QueueName", "Broken SMTP", "SMTPStatus", True, "SMTPProtocol", 1, "SMTPServers", "127.0.0.1", "SMTPAccount", "nobody", "SMTPPort", 1)
         Dim callID As Integer = NewCall("user1@example.local", queueID:=91)
         Execute("UPDATE tbl_Calls SET CallStatusID = 4 WHERE CallID = @p0", callID)
         Dim subject As String = "Never sent " & Guid.NewGuid().ToString("N")

@@ -39,10 +39,17 @@ Public Class CRMMailOutTests
     End Sub
 
     <Fact>
-    Public Sub CorrespondenceWithNoAddressIsDroppedAndTheServiceRunsOn()
-        Dim id As Guid = QueueCorrespondence("", "CRM no address " & Guid.NewGuid().ToString("N"))
+    Public Sub CorrespondenceWithNoAddressStaysQueuedAndTheRestIsSent()
+        Dim noAddress As Guid = QueueCorrespondence("", "CRM no address " & Guid.NewGuid().ToString("N"))
+        Dim subject As String = "CRM after no address " & Guid.NewGuid().ToString("N")
+        Dim sent As Guid = QueueCorrespondence("user1@example.local", subject)
+
         RunOneTick()
-        Assert.False(CBool(Scalar("SELECT SendMail FROM tbl_VCRMCorrespondence WHERE CorrespondenceID = @p0", id)))
+
+        Assert.True(CBool(Scalar("SELECT SendMail FROM tbl_VCRMCorrespondence WHERE CorrespondenceID = @p0", noAddress)))
+        Assert.NotNull(FindMail("user1", subject))
+        Assert.False(CBool(Scalar("SELECT SendMail FROM tbl_VCRMCorrespondence WHERE CorrespondenceID = @p0", sent)))
+        Execute("UPDATE tbl_VCRMCorrespondence SET SendMail = 0 WHERE CorrespondenceID = @p0", noAddress)
     End Sub
 
 End Class

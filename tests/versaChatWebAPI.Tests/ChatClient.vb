@@ -41,7 +41,7 @@ Public Module ChatClient
     End Function
 
     Public Function JoinAsAgent(sessionID As String) As String
-        Dim code = CStr(Scalar("SELECT SessionCode FROM tbl_VersaChatSession WHERE SessionID = '" & sessionID & "'"))
+        Dim code = CStr(Scalar("SELECT SessionCode FROM tbl_VersaChatSession WHERE SessionID = @p0", New Guid(sessionID)))
         Return PostAction("JoinChatRoom", "FirstName", "Service", "LastName", "Agent", "EmailAddress", "agent@example.local", "SessionCode", code, "SysUser", "true", "Invisible", "false")
     End Function
 
@@ -49,8 +49,11 @@ Public Module ChatClient
         Return "cust" & Guid.NewGuid().ToString("N").Substring(0, 8) & "@example.local"
     End Function
 
-    Public Function Scalar(sql As String) As Object
+    Public Function Scalar(sql As String, ParamArray values() As Object) As Object
         Using cn As New SqlConnection(ConnStr), cmd As New SqlCommand(sql, cn)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
             cn.Open()
             Return cmd.ExecuteScalar()
         End Using

@@ -49,7 +49,7 @@ Public Class ChatTests
     Public Sub InitiateChatRoom_OpensARoomWithTheWelcomeAndCode()
         Dim email = NewEmail()
         Dim sessionID = StartChat(email)
-        Dim code = CStr(Scalar("SELECT SessionCode FROM tbl_VersaChatSession WHERE SessionID = '" & sessionID & "' AND CreatedBy = '" & email & "'"))
+        Dim code = CStr(Scalar("SELECT SessionCode FROM tbl_VersaChatSession WHERE SessionID = @p0 AND CreatedBy = @p1", New Guid(sessionID), email))
         Dim answer = JObject.Parse(PostAction("RefreshConversation", "SessionID", sessionID, "EmailAddress", email, "LastActionCount", "0"))
         Assert.Contains("Your chat code is " & code, CStr(answer("UpdateConversation")))
         Assert.Equal(1, CInt(answer("ActionCount")))
@@ -63,8 +63,8 @@ Public Class ChatTests
             Dim email = NewEmail()
             Dim fields = {"FirstName", "Una", "LastName", "Customer", "EmailAddress", email, "SysUserID", "2"}
             Dim sessionID = PostAction("InitiateSystemChat", fields)
-            Assert.True(CBool(Scalar("SELECT IsPrivate FROM tbl_VersaChatSession WHERE SessionID = '" & sessionID & "'")))
-            Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tbl_VersaChatParticipants WHERE SessionID = '" & sessionID & "' AND EmailAddress IN ('agent@example.local', '" & email & "')")))
+            Assert.True(CBool(Scalar("SELECT IsPrivate FROM tbl_VersaChatSession WHERE SessionID = @p0", New Guid(sessionID))))
+            Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tbl_VersaChatParticipants WHERE SessionID = @p0 AND EmailAddress IN ('agent@example.local', @p1)", New Guid(sessionID), email)))
             ' the operator's open system chat is handed back, not a second one
             Assert.Equal(sessionID, PostAction("InitiateSystemChat", fields))
         Finally
@@ -78,7 +78,7 @@ Public Class ChatTests
         Dim sessionID = StartChat(NewEmail())
         Dim before = AgentChatCount()
         Assert.Equal(sessionID, JoinAsAgent(sessionID))
-        Assert.Equal(0, CInt(Scalar("SELECT RequiresAttention FROM tbl_VersaChatSession WHERE SessionID = '" & sessionID & "'")))
+        Assert.Equal(0, CInt(Scalar("SELECT RequiresAttention FROM tbl_VersaChatSession WHERE SessionID = @p0", New Guid(sessionID))))
         Assert.Equal(before + 1, AgentChatCount())
     End Sub
 
@@ -104,9 +104,9 @@ Public Class ChatTests
         Dim before = AgentChatCount()
         Assert.Equal("OK", PostAction("LeaveChatRoom", "SessionID", sessionID, "EmailAddress", "agent@example.local"))
         Assert.Equal(before - 1, AgentChatCount())
-        Assert.True(IsDBNull(Scalar("SELECT DateTerminated FROM tbl_VersaChatSession WHERE SessionID = '" & sessionID & "'")))
+        Assert.True(IsDBNull(Scalar("SELECT DateTerminated FROM tbl_VersaChatSession WHERE SessionID = @p0", New Guid(sessionID))))
         Assert.Equal("OK", PostAction("LeaveChatRoom", "SessionID", sessionID, "EmailAddress", email))
-        Assert.False(IsDBNull(Scalar("SELECT DateTerminated FROM tbl_VersaChatSession WHERE SessionID = '" & sessionID & "'")))
+        Assert.False(IsDBNull(Scalar("SELECT DateTerminated FROM tbl_VersaChatSession WHERE SessionID = @p0", New Guid(sessionID))))
     End Sub
 
     <Fact>
@@ -151,8 +151,8 @@ Public Class ChatTests
                     Threading.Thread.Sleep(1000) : Continue Do ' the application restarts
                 End Try
                 If method = 1 AndAlso callID > 0 Then
-                    Assert.Equal(callID, CInt(Scalar("SELECT RecordID FROM tbl_RecordVersaChats WHERE SessionID = '" & sessionID & "' AND RecordID = " & callID)))
-                    Assert.Contains(token, CStr(Scalar("SELECT Description FROM tbl_Calls WHERE CallID = " & callID)))
+                    Assert.Equal(callID, CInt(Scalar("SELECT RecordID FROM tbl_RecordVersaChats WHERE SessionID = @p0 AND RecordID = @p1", New Guid(sessionID), callID)))
+                    Assert.Contains(token, CStr(Scalar("SELECT Description FROM tbl_Calls WHERE CallID = @p0", callID)))
                     Exit Do
                 ElseIf method > 1 AndAlso callID = 0 Then
                     ' 2 pipes the call as {LogCall} text, 3 mails the transcript alone
@@ -168,7 +168,18 @@ Public Class ChatTests
                 Threading.Thread.Sleep(1000)
             Loop
         Finally
-            If wanted <> original Then File.WriteAllText(config, original)
+            If wanted <> original Then
+                File.WriteAllText(config, original)
+                ' the host notices the change within a few seconds and restarts the application
+                Threading.Thread.Sleep(5000)
+                For i = 1 To 60
+                    Try
+                        GetAction("GetCurrentActiveUsers") : Exit For
+                    Catch
+                        Threading.Thread.Sleep(1000)
+                    End Try
+                Next
+            End If
         End Try
     End Sub
 End Class
