@@ -88,7 +88,9 @@ Public Class InstallerTests
         ' The application's login became a user of the new database, and its settings name the database and login.
         Using cn As New Data.SqlClient.SqlConnection("Server=" & SqlServer & ";Database=" & database & ";uid=" & AppLogin & ";pwd=" & AppPassword)
             cn.Open()
-            Assert.Equal(AppLogin, New Data.SqlClient.SqlCommand("SELECT name FROM dbo.sysusers WHERE name = N'" & AppLogin & "'", cn).ExecuteScalar())
+            Dim users As New Data.SqlClient.SqlCommand("SELECT name FROM dbo.sysusers WHERE name = @name", cn)
+            users.Parameters.AddWithValue("@name", AppLogin)
+            Assert.Equal(AppLogin, users.ExecuteScalar())
             Assert.Equal(database & "|" & AppLogin, New Data.SqlClient.SqlCommand("SELECT MIN(Value2 + '|' + Value3) FROM tbl_ApplicationSettings WHERE TypeID = 6", cn).ExecuteScalar())
         End Using
         ' Each config file that dbinstall.xml lists and the web host serves now holds the new connection string.
