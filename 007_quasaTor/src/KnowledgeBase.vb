@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.Data.Common
 Imports Microsoft.Practices.EnterpriseLibrary.Data
 Imports Microsoft.Practices.EnterpriseLibrary.Data.Sql

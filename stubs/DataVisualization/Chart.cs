@@ -15,19 +15,19 @@ using System.Web.UI.WebControls;
 
 namespace System.Web.UI.DataVisualization.Charting
 {
-    public enum ImageStorageMode { UseHttpHandler, UseImageLocation }
-    public enum ChartImageType { Bmp, Jpeg, Png, Emf, Gif, Tiff }
-    public enum TextAntiAliasingQuality { Normal, High, SystemDefault }
+    public enum ImageStorageMode { UseImageLocation }
+    public enum ChartImageType { Bmp, Jpeg, Png, Emf }
+    public enum TextAntiAliasingQuality { High }
     public enum ChartColorPalette { None, Bright, Grayscale, Excel, Light, Pastel, EarthTones, SemiTransparent, Berry, Chocolate, Fire, SeaGreen, BrightPastel }
     public enum BorderSkinStyle { None, Emboss, Raised, Sunken, FrameThin1, FrameThin2, FrameThin3, FrameThin4, FrameThin5, FrameThin6, FrameTitle1, FrameTitle2, FrameTitle3, FrameTitle4, FrameTitle5, FrameTitle6, FrameTitle7, FrameTitle8 }
     public enum ChartDashStyle { NotSet, Dash, DashDot, DashDotDot, Dot, Solid }
     public enum GradientStyle { None, LeftRight, TopBottom, Center, DiagonalLeft, DiagonalRight, HorizontalCenter, VerticalCenter }
     public enum Docking { Top, Right, Bottom, Left }
-    public enum AreaAlignmentOrientations { None = 0, Vertical = 1, Horizontal = 2, All = 3 }
-    public enum ChartImageWrapMode { Tile = 0, TileFlipX = 1, TileFlipY = 2, TileFlipXY = 3, Unscaled = 100, Scaled = 4 }
-    public enum AntiAliasingStyles { None = 0, Text = 1, Graphics = 2, All = 3 }
-    public enum AxisType { Primary, Secondary }
-    public enum SeriesChartType { Point, FastPoint, Bubble, Line, Spline, StepLine, FastLine, Bar, StackedBar, StackedBar100, Column, StackedColumn, StackedColumn100, Area, SplineArea, StackedArea, StackedArea100, Pie, Doughnut, Stock, Candlestick, Range, SplineRange, RangeBar, RangeColumn, Radar, Polar, ErrorBar, BoxPlot, Renko, ThreeLineBreak, Kagi, PointAndFigure, Funnel, Pyramid }
+    public enum AreaAlignmentOrientations { All }
+    public enum ChartImageWrapMode { Scaled }
+    public enum AntiAliasingStyles { All }
+    public enum AxisType { Primary }
+    public enum SeriesChartType { Bar, Column, Pie, Line, Funnel }
 
     public class BorderSkin { public BorderSkinStyle SkinStyle { get; set; } }
 

@@ -28,48 +28,47 @@ Public Class ReplicationServiceTests
         Return CBool(svc.Call(method, Args(method, given)))
     End Function
 
-    Private Shared Function Value(sql As String) As Object
-        Return Soap.Query(sql)
+    Private Shared Function Value(sql As String, ParamArray values() As Object) As Object
+        Return Soap.Query(sql, values)
     End Function
 
     <Fact>
     Public Sub EachSetInsertsThenUpdatesOneRow()
-        Dim k = key.ToString()
         Assert.True(Upsert("Set_Call", "intCallID", key, "intSiteID", 1, "strDateEntered", "2024-01-02 10:00:00", "strSubject", "first", "intResUserID", "1"))
         Assert.True(Upsert("Set_Call", "intCallID", key, "intSiteID", 1, "strSubject", "it's second", "intResUserID", "x"))
-        Assert.Equal("it's second", Value("SELECT Subject FROM tbl_Calls WHERE CallID = " & k))
-        Assert.Equal(DBNull.Value, Value("SELECT ResUserID FROM tbl_Calls WHERE CallID = " & k))
+        Assert.Equal("it's second", Value("SELECT Subject FROM tbl_Calls WHERE CallID = @p0", key))
+        Assert.Equal(DBNull.Value, Value("SELECT ResUserID FROM tbl_Calls WHERE CallID = @p0", key))
 
         Assert.True(Upsert("Set_AuditLog", "intActionCount", key, "intCallID", key, "strActionDate", "2024-01-02 10:00:00", "strDescription", "first", "intTimeWorked", 5))
         Assert.True(Upsert("Set_AuditLog", "intActionCount", key, "intCallID", key, "strActionDate", "not a date", "strDescription", "second", "intTimeWorked", 7))
-        Assert.Equal(7, Value("SELECT TimeWorked FROM tbl_CallAudit WHERE ActionCount = " & k & " AND Description = N'second' AND ActionDate IS NULL"))
+        Assert.Equal(7, Value("SELECT TimeWorked FROM tbl_CallAudit WHERE ActionCount = @p0 AND Description = N'second' AND ActionDate IS NULL", key))
 
         Assert.True(Upsert("Set_AuditLogAttachment", "intCallID", key, "intActionCount", key, "intSeqNum", 1, "strFileName", "a.txt", "intFileSize", 10))
         Assert.True(Upsert("Set_AuditLogAttachment", "intCallID", key, "intActionCount", key, "intSeqNum", 1, "strFileName", "b.txt", "intFileSize", 20))
-        Assert.Equal("b.txt", Value("SELECT FileName FROM tbl_CallAuditAttach WHERE ActionCount = " & k & " AND SeqNum = 1"))
+        Assert.Equal("b.txt", Value("SELECT FileName FROM tbl_CallAuditAttach WHERE ActionCount = @p0 AND SeqNum = 1", key))
 
         Assert.True(Upsert("Set_CallEscalation", "intCallID", key, "intSiteID", 1, "intTrigger1", 1))
         Assert.True(Upsert("Set_CallEscalation", "intCallID", key, "intSiteID", 1, "intTrigger1", 2, "intTrigger10", 10))
-        Assert.Equal(10, Value("SELECT Trigger10 FROM tbl_CallEscalations WHERE Trigger1 = 2 AND CallID = " & k))
+        Assert.Equal(10, Value("SELECT Trigger10 FROM tbl_CallEscalations WHERE Trigger1 = 2 AND CallID = @p0", key))
 
         Assert.True(Upsert("Set_Billing", "intCallID", key, "intSiteID", 1, "strCharge", "12.5", "strQuote", "3", "strNotes", "first"))
         Assert.True(Upsert("Set_Billing", "intCallID", key, "intSiteID", 1, "strCharge", "20", "strQuote", "3", "strNotes", "second"))
-        Assert.Equal(20D, CDec(Value("SELECT Charge FROM tbl_Billing WHERE Notes = N'second' AND CallID = " & k)))
+        Assert.Equal(20D, CDec(Value("SELECT Charge FROM tbl_Billing WHERE Notes = N'second' AND CallID = @p0", key)))
 
         Assert.True(Upsert("Set_CallAsset", "intCallID", key, "intSiteID", 1, "intAssetID", 5))
         Assert.True(Upsert("Set_CallAsset", "intCallID", key, "intSiteID", 1, "intAssetID", 5, "intRemoved", 1))
-        Assert.Equal(1, Value("SELECT Removed FROM tbl_CallAssets WHERE AssetID = 5 AND CallID = " & k))
+        Assert.Equal(1, Value("SELECT Removed FROM tbl_CallAssets WHERE AssetID = 5 AND CallID = @p0", key))
 
         Assert.True(Upsert("Set_Action", "intTaskID", key, "intCallID", key, "intSiteID", 1, "strDueDate", "2024-03-04", "strActionTitle", "first"))
         Assert.True(Upsert("Set_Action", "intTaskID", key, "intCallID", key, "intSiteID", 1, "strDateCompleted", "2024-03-05", "strActionTitle", "second", "intPercentComplete", 100))
-        Assert.Equal(100, Value("SELECT PercentComplete FROM tbl_Actions WHERE ActionTitle = N'second' AND DueDate IS NULL AND DateCompleted IS NOT NULL AND TaskID = " & k))
+        Assert.Equal(100, Value("SELECT PercentComplete FROM tbl_Actions WHERE ActionTitle = N'second' AND DueDate IS NULL AND DateCompleted IS NOT NULL AND TaskID = @p0", key))
 
         Assert.True(Upsert("Set_ActionEscalations", "intTaskID", key, "intSiteID", 1, "strTrigger1", "2024-01-01", "strRecipients1", "a@example.local"))
         Assert.True(Upsert("Set_ActionEscalations", "intTaskID", key, "intSiteID", 1, "strTrigger1", "", "strRecipients1", "b@example.local", "intTriggerStatus1", 1))
-        Assert.Equal(1, Value("SELECT TriggerStatus1 FROM tbl_ActionEscalations WHERE Recipients1 = N'b@example.local' AND Trigger1 IS NULL AND TaskID = " & k))
+        Assert.Equal(1, Value("SELECT TriggerStatus1 FROM tbl_ActionEscalations WHERE Recipients1 = N'b@example.local' AND Trigger1 IS NULL AND TaskID = @p0", key))
 
         For Each table In {"tbl_Calls WHERE CallID", "tbl_CallAudit WHERE ActionCount", "tbl_CallAuditAttach WHERE ActionCount", "tbl_CallEscalations WHERE CallID", "tbl_Billing WHERE CallID", "tbl_CallAssets WHERE CallID", "tbl_Actions WHERE TaskID", "tbl_ActionEscalations WHERE TaskID"}
-            Assert.Equal(1, Value("SELECT COUNT(*) FROM " & table & " = " & k))
+            Assert.Equal(1, Value("SELECT COUNT(*) FROM " & table & " = @p0", key))
         Next
     End Sub
 
@@ -96,7 +95,7 @@ Public Class ReplicationServiceTests
         Assert.Equal(-1, CInt(svc.Call("Set_AuditLogAttachmentAndBLOB", "objSourceDBTableDataSet", AttachmentDataSet(first))))
         Dim second = New Byte() {1, 2, 3}
         Assert.Equal(-1, CInt(svc.Call("Set_AuditLogAttachmentAndBLOB", "objSourceDBTableDataSet", AttachmentDataSet(second))))
-        Assert.Equal(1, Value("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE SeqNum = 2 AND ActionCount = " & key))
+        Assert.Equal(1, Value("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE SeqNum = 2 AND ActionCount = @p0", key))
 
         Dim result = svc.Call("Get_Attachment", "intActionCount", key, "intSeqNum", 2)
         Assert.Equal("blob.bin", result.Descendants("FileName").Single().Value)
