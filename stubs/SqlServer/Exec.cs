@@ -171,10 +171,10 @@ partial class Interp
                 break;
             case DropIndexStatement: break;
             case ProcedureStatementBody pb: StoreProc(pb, st is AlterProcedureStatement || st is CreateOrAlterProcedureStatement, "P"); break;
-            case FunctionStatementBody fb: StoreObject(fb.Name, fb, "FN", st is not CreateFunctionStatement); break;
+            case FunctionStatementBody fb: StoreObject(fb.Name, fb, "FN", st is not CreateFunctionStatement); CreateFunction(fb, f); break;
             case TriggerStatementBody tb: StoreObject(tb.Name, tb, "TR", st is not CreateTriggerStatement); break;
             case DropProcedureStatement dp: foreach (var o in dp.Objects) DropObject(o, "P", dp.IsIfExists); break;
-            case DropFunctionStatement df: foreach (var o in df.Objects) DropObject(o, "FN", df.IsIfExists); break;
+            case DropFunctionStatement df: foreach (var o in df.Objects) { DropObject(o, "FN", df.IsIfExists); Pg("DROP FUNCTION IF EXISTS " + PgObj(o)); } break;
             case DropTriggerStatement dtr: foreach (var o in dtr.Objects) DropObject(o, "TR", dtr.IsIfExists); break;
             case TruncateTableStatement tt: Pg("TRUNCATE TABLE " + PgObj(tt.TableName) + " RESTART IDENTITY"); break;
             default: RunSql(st, f); break;
@@ -294,6 +294,20 @@ partial class Interp
         string collist = cols != null && cols.Count > 0 ? " (" + string.Join(", ", cols.Select(c => Translator.Quote(c.Value.ToLowerInvariant()))) + ")" : "";
         Pg($"CREATE VIEW {name}{collist} AS {body}");
         Server.RememberColumns(S.Pg, tr.Aliases.Values.Concat(cols?.Select(c => c.Value) ?? Enumerable.Empty<string>()).Append(n.BaseIdentifier.Value));
+    }
+
+    /// <summary>A scalar function whose body is one RETURN becomes a PostgreSQL SQL function; others are kept as text only.</summary>
+    void CreateFunction(FunctionStatementBody fb, Frame f)
+    {
+        if (fb.ReturnType is not ScalarFunctionReturnType sr) return;
+        var list = fb.StatementList?.Statements;
+        while (list?.Count == 1 && list[0] is BeginEndBlockStatement be) list = be.StatementList.Statements;
+        if (list?.Count != 1 || list[0] is not ReturnStatement { Expression: not null } ret) return;
+        var args = fb.Parameters.Select((p, i) => (p.VariableName.Value, "$" + (i + 1))).ToDictionary(a => a.Item1, a => a.Item2, StringComparer.OrdinalIgnoreCase);
+        var tr = new Translator(ret.Expression, n => args.TryGetValue(n, out var a) ? new TableRef(a) : new TsqlError(137, $"Must declare the scalar variable \"{n}\".", 15));
+        string rt = Types.Pg(sr.DataType), name = PgObj(fb.Name);
+        Pg($"DROP FUNCTION IF EXISTS {name}");
+        Pg($"CREATE FUNCTION {name}({string.Join(", ", fb.Parameters.Select(p => Types.Pg(p.DataType)))}) RETURNS {rt} LANGUAGE sql STABLE AS $fn$ SELECT CAST(({tr.Range(ret.Expression)}) AS {rt}) $fn$");
     }
 
     // ---------------------------------------------------------------- procedures

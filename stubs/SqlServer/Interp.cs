@@ -38,13 +38,14 @@ partial class Interp
         return (TSqlScript)f;
     }
 
-    /// <summary>Runs a batch; errors end the statement, as SQL Server's statement-level errors do.</summary>
+    /// <summary>Drops the temp tables that stand for a finished scope's table variables.</summary>
     public void DropTables(Frame f)
     {
         foreach (var t in f.Tables.Values) try { Raw("DROP TABLE IF EXISTS " + t); } catch (NpgsqlException) { }
         f.Tables.Clear();
     }
 
+    /// <summary>Runs a batch; most errors end the statement, some the batch, as in SQL Server.</summary>
     public void RunBatch(string sql, Frame f)
     {
         TSqlScript script;
@@ -68,7 +69,7 @@ partial class Interp
 
     public void Error(TsqlError e)
     {
-        Server.Log("error: " + e.Message);
+        Console.Error.WriteLine(DateTime.Now.ToString("HH:mm:ss ") + "error: " + e.Message); // always: the log shows what failed
         W.Message(true, e.Number, e.Class, e.Message, "", 1);
         W.Done(DoneTok, 0x02 | 0x01, 0, 0);
     }
@@ -173,8 +174,10 @@ partial class Interp
     {
         var cat = Server.Columns(S.Pg);
         var cols = info.Columns(rows, n => tr.Aliases.TryGetValue(n, out var o) || cat.TryGetValue(n, out o) || tr.Names.TryGetValue(n, out o) ? o : n);
-        W.ColMetadata(cols);
-        foreach (var r in rows) W.Row(cols, r);
+        var t = new TdsWriter(); // a value that cannot be written must not leave half a row in the stream
+        try { t.ColMetadata(cols); foreach (var r in rows) t.Row(cols, r); }
+        catch (Exception e) when (e is InvalidCastException or FormatException or OverflowException) { throw new TsqlError(245, "Conversion failed: " + e.Message); }
+        t.M.WriteTo(W.M);
         Done(rows.Count, 0xC1);
     }
 

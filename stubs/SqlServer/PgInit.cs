@@ -13,7 +13,7 @@ CREATE CAST (citext AS integer) WITH INOUT AS IMPLICIT;
 CREATE CAST (citext AS numeric) WITH INOUT AS IMPLICIT;
 CREATE CAST (citext AS double precision) WITH INOUT AS IMPLICIT;
 CREATE CAST (citext AS timestamp) WITH INOUT AS IMPLICIT;
-CREATE CAST (citext AS date) WITH INOUT AS IMPLICIT;
+CREATE CAST (citext AS date) WITH INOUT AS ASSIGNMENT;
 CREATE CAST (citext AS boolean) WITH INOUT AS IMPLICIT;
 CREATE CAST (citext AS uuid) WITH INOUT AS IMPLICIT;
 CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = textcat);
@@ -194,7 +194,8 @@ CREATE OR REPLACE VIEW sys.objects AS
  SELECT coalesce(k.orig, c.relname::text)::citext AS name, c.oid::int AS object_id, (CASE c.relkind WHEN 'v' THEN 'V' ELSE 'U' END)::citext AS type,
         (CASE c.relkind WHEN 'v' THEN 'VIEW' ELSE 'USER_TABLE' END)::citext AS type_desc, 1 AS schema_id, NULL::int AS parent_object_id
  FROM pg_class c LEFT JOIN _cols k ON k.name = c.relname::text
- WHERE c.relnamespace = 'public'::regnamespace AND c.relkind IN ('r', 'v') AND c.relname NOT IN ('_procs', '_cols', '_users')
+ WHERE c.relnamespace = 'public'::regnamespace AND c.relkind IN ('r', 'v')
+   AND c.relname NOT IN ('_procs', '_cols', '_users', 'sysusers', 'syslogins', 'sysdatabases', 'sysobjects', 'syscolumns')
  UNION ALL SELECT p.name, ('x' || substr(md5(lower(p.name::text)), 1, 7))::bit(28)::int, p.kind::citext,
         (CASE p.kind WHEN 'P' THEN 'SQL_STORED_PROCEDURE' WHEN 'TR' THEN 'SQL_TRIGGER' ELSE 'SQL_SCALAR_FUNCTION' END)::citext, 1, NULL FROM _procs p;
 CREATE OR REPLACE FUNCTION db_name() RETURNS text LANGUAGE sql STABLE AS $q$select coalesce(nullif(current_setting('sqlstandin.db', true), ''), current_database()::text)$q$;
@@ -203,6 +204,7 @@ CREATE OR REPLACE FUNCTION tsql_uuid_text(uuid) RETURNS citext LANGUAGE sql IMMU
 CREATE OR REPLACE FUNCTION tsql_bool_text(boolean) RETURNS citext LANGUAGE sql IMMUTABLE AS 'select (case when $1 then ''1'' else ''0'' end)::citext';
 DO $$ BEGIN
   IF NOT EXISTS (SELECT 1 FROM pg_cast WHERE castsource = 'uuid'::regtype AND casttarget = 'citext'::regtype) THEN CREATE CAST (uuid AS citext) WITH FUNCTION tsql_uuid_text(uuid); END IF;
+  UPDATE pg_cast SET castcontext = 'a' WHERE castsource = 'citext'::regtype AND casttarget = 'date'::regtype; -- else integer + text is ambiguous (integer + date)
   UPDATE pg_cast SET castfunc = 'tsql_bool_text'::regproc, castmethod = 'f' WHERE castsource = 'boolean'::regtype AND casttarget = 'citext'::regtype;
   -- text met with citext compares without regard to case, as SQL Server's default collation does
   IF NOT EXISTS (SELECT 1 FROM pg_proc WHERE proname = 'tsql_ci_eq') THEN
@@ -235,6 +237,30 @@ CREATE OR REPLACE FUNCTION object_id(n text, t text DEFAULT NULL) RETURNS intege
     and (t is null or o.type = upper(trim(t))) limit 1),
   (select c.oid::int from pg_class c where c.relnamespace = pg_my_temp_schema()
     and c.relname = lower(regexp_replace(regexp_replace(n, '[\[\]"]', '', 'g'), '^.*\.', '')))) $$;
+-- a blank string converts to 0 (and a blank date to 1900-01-01), as SQL Server converts it; a blank GUID is taken as NULL
+CREATE OR REPLACE FUNCTION tsql_to_int(citext) RETURNS integer LANGUAGE sql IMMUTABLE STRICT AS $q$select case when btrim($1::text) = '' then 0 else btrim($1::text)::integer end$q$;
+CREATE OR REPLACE FUNCTION tsql_to_bigint(citext) RETURNS bigint LANGUAGE sql IMMUTABLE STRICT AS $q$select case when btrim($1::text) = '' then 0 else btrim($1::text)::bigint end$q$;
+CREATE OR REPLACE FUNCTION tsql_to_smallint(citext) RETURNS smallint LANGUAGE sql IMMUTABLE STRICT AS $q$select case when btrim($1::text) = '' then 0 else btrim($1::text)::smallint end$q$;
+CREATE OR REPLACE FUNCTION tsql_to_float(citext) RETURNS double precision LANGUAGE sql IMMUTABLE STRICT AS $q$select case when btrim($1::text) = '' then 0 else btrim($1::text)::double precision end$q$;
+CREATE OR REPLACE FUNCTION tsql_to_bool(citext) RETURNS boolean LANGUAGE sql IMMUTABLE STRICT AS $q$select case when btrim($1::text) = '' then false else btrim($1::text)::boolean end$q$;
+CREATE OR REPLACE FUNCTION tsql_to_uuid(citext) RETURNS uuid LANGUAGE sql IMMUTABLE STRICT AS $q$select case when btrim($1::text) = '' then null else btrim($1::text)::uuid end$q$;
+CREATE OR REPLACE FUNCTION tsql_to_ts(citext) RETURNS timestamp LANGUAGE sql IMMUTABLE STRICT AS $q$select case when btrim($1::text) = '' then '1900-01-01'::timestamp else btrim($1::text)::timestamp end$q$;
+DO $$ DECLARE r record; BEGIN
+  FOR r IN SELECT * FROM (VALUES ('integer', 'tsql_to_int', 'IMPLICIT'), ('bigint', 'tsql_to_bigint', 'ASSIGNMENT'), ('smallint', 'tsql_to_smallint', 'ASSIGNMENT'),
+      ('double precision', 'tsql_to_float', 'IMPLICIT'), ('boolean', 'tsql_to_bool', 'IMPLICIT'), ('timestamp', 'tsql_to_ts', 'IMPLICIT'),
+      ('uuid', 'tsql_to_uuid', 'IMPLICIT')) v(ty, fn, ctx) LOOP
+    IF NOT EXISTS (SELECT 1 FROM pg_cast WHERE castsource = 'citext'::regtype AND casttarget = r.ty::regtype AND castfunc = r.fn::regproc) THEN
+      EXECUTE format('DROP CAST IF EXISTS (citext AS %s)', r.ty);
+      EXECUTE format('CREATE CAST (citext AS %s) WITH FUNCTION %s(citext) AS %s', r.ty, r.fn, r.ctx);
+    END IF;
+  END LOOP;
+END $$;
+CREATE OR REPLACE VIEW info_schema.tables AS SELECT current_database()::citext AS table_catalog, 'dbo'::citext AS table_schema, name AS table_name,
+ (CASE type WHEN 'V' THEN 'VIEW' ELSE 'BASE TABLE' END)::citext AS table_type FROM sys.objects WHERE type IN ('U', 'V');
+CREATE OR REPLACE VIEW info_schema.columns AS SELECT current_database()::citext AS table_catalog, 'dbo'::citext AS table_schema, t.name AS table_name, c.name AS column_name,
+ c.column_id AS ordinal_position, (CASE WHEN c.is_nullable THEN 'YES' ELSE 'NO' END)::citext AS is_nullable, format_type(a.atttypid, a.atttypmod)::citext AS data_type,
+ NULL::int AS character_maximum_length, NULL::text AS column_default
+ FROM sys.columns c JOIN sys.objects t ON t.object_id = c.object_id JOIN pg_attribute a ON a.attrelid = c.object_id AND a.attnum = c.column_id;
 CREATE OR REPLACE FUNCTION left(bytea, integer) RETURNS bytea LANGUAGE sql IMMUTABLE AS 'select substring($1 from 1 for $2)';
 CREATE OR REPLACE FUNCTION right(bytea, integer) RETURNS bytea LANGUAGE sql IMMUTABLE AS 'select substring($1 from greatest(length($1) - $2 + 1, 1))';
 """;

@@ -11,7 +11,7 @@ namespace SqlServerStandIn;
 static class Server
 {
     public static string PgBase; // connection string without database
-    const string Template = "sqlstandin_template", TemplateVersion = "8";
+    const string Template = "sqlstandin_template", TemplateVersion = "9";
     static readonly object DbLock = new();
     public static readonly ConcurrentDictionary<string, ConcurrentDictionary<string, string>> ColCase = new();
 
@@ -24,7 +24,7 @@ static class Server
         }
         int port = int.Parse(Arg("port", "SQLSTANDIN_PORT", "14330"));
         PgBase = Arg("pg", "SQLSTANDIN_PG", "Host=127.0.0.1;Port=5432;Username=sqlstandin;Password=sqlstandin");
-        PgBase += ";Pooling=true;Include Error Detail=true;Timeout=30;Command Timeout=300";
+        PgBase += ";Pooling=true;Maximum Pool Size=380;Include Error Detail=true;Timeout=30;Command Timeout=300";
         EnsureTemplate();
         EnsureDatabase("master");
         var l = new TcpListener(IPAddress.Loopback, port); l.Start();
@@ -44,7 +44,7 @@ static class Server
     public static void Patch(NpgsqlConnection c)
     {
         if (!Patched.TryAdd(c.Database, true)) return;
-        try { Exec(c, PgInit.Patches); } catch (PostgresException e) { Patched.TryRemove(c.Database, out _); Log("patch: " + e.Message); }
+        try { Exec(c, PgInit.Patches); } catch (PostgresException e) { Console.Error.WriteLine("patch of " + c.Database + ": " + e.Message); }
     }
 
     public static string PgName(string db) => db.Trim().ToLowerInvariant();
@@ -91,7 +91,7 @@ static class Server
     static void EnsureTemplate()
     {
         using var a = Admin();
-        using (var cmd = new NpgsqlCommand("SELECT shobj_description(oid, 'pg_database') FROM pg_database WHERE datname = $1", a))
+        using (var cmd = new NpgsqlCommand("SELECT coalesce(shobj_description(oid, 'pg_database'), '') FROM pg_database WHERE datname = $1", a))
         {
             cmd.Parameters.Add(new NpgsqlParameter { Value = Template });
             var v = cmd.ExecuteScalar();

@@ -145,7 +145,8 @@ class Session
                 var c = ps[i].Col; object v = outs.TryGetValue(ps[i].Name, out var o) ? o : ps[i].Value;
                 if (c.Kind == K.NVar && v != null && Conv.ToStr(v).Length > 4000) c.Max = true;
                 w.U8(0xAC); w.U16(i); w.BVarChar(ps[i].Name); w.U8(1); w.U32(0); w.U16(0x0009); w.TypeInfo(c);
-                try { w.Value(c, v == null ? null : Types.Coerce(ps[i].SqlType, v)); } catch (TsqlError) { w.Value(c, null); }
+                object ov; try { ov = v == null ? null : Types.Coerce(ps[i].SqlType, v); } catch (TsqlError) { ov = null; }
+                w.Value(c, ov);
             }
             bool more = !r.Eof; if (more) r.U8();
             w.Done(0xFE, (failed ? 2 : 0) | (more ? 1 : 0), 0xE0, 0);

@@ -144,7 +144,7 @@ class TdsWriter
             case K.Bit: if (nul) U8(0); else { U8(1); U8(Conv.ToBool(v) ? 1 : 0); } break;
             case K.Flt8: if (nul) U8(0); else { U8(8); M.Write(BitConverter.GetBytes(Convert.ToDouble(v))); } break;
             case K.Flt4: if (nul) U8(0); else { U8(4); M.Write(BitConverter.GetBytes(Convert.ToSingle(v))); } break;
-            case K.Guid: if (nul) U8(0); else { U8(16); M.Write((v is Guid g ? g : Guid.Parse(v.ToString())).ToByteArray()); } break;
+            case K.Guid: if (nul) U8(0); else { var gb = (v is Guid g ? g : Guid.Parse(v.ToString())).ToByteArray(); U8(16); M.Write(gb); } break;
             case K.DateTime:
                 {
                     if (nul) { U8(0); break; }

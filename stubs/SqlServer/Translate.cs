@@ -101,7 +101,15 @@ class TsqlError : Exception
 class Translator
 {
     readonly IList<TSqlParserToken> t;
-    readonly Dictionary<int, (int end, Func<string> f)> repl = new();
+    // edits by first token; nested edits may start at the same token: the widest that fits runs, and while it runs the next one
+    sealed class Edit { public int End; public Func<string> F; public bool Active; }
+    readonly Dictionary<int, List<Edit>> repl = new();
+    void AddEdit(int start, int end, Func<string> f)
+    {
+        if (start < 0) return;
+        if (!repl.TryGetValue(start, out var l)) repl[start] = l = new List<Edit>();
+        l.Add(new Edit { End = end, F = f });
+    }
     readonly Dictionary<int, string> after = new(), before = new();
     readonly Func<string, object> lookup; // name -> Var or raw value
     public readonly List<NpgsqlParameter> Params = new();
@@ -123,7 +131,7 @@ class Translator
     {
         readonly Translator x;
         public Edits(Translator x) { this.x = x; }
-        void R(TSqlFragment f, Func<string> g) { if (f.FirstTokenIndex >= 0) x.repl[f.FirstTokenIndex] = (f.LastTokenIndex, g); }
+        void R(TSqlFragment f, Func<string> g) => x.AddEdit(f.FirstTokenIndex, f.LastTokenIndex, g);
 
         readonly HashSet<QuerySpecification> wrap = new();
         public override void Visit(BinaryQueryExpression b)
@@ -148,7 +156,7 @@ class Translator
             if (w) x.before[q.FirstTokenIndex] = "(";
             if (!top.Percent || w) x.after[q.LastTokenIndex] = (x.after.GetValueOrDefault(q.LastTokenIndex) ?? "") + (top.Percent ? "" : " LIMIT (" + x.Range(top.Expression) + ")") + (w ? ")" : "");
         }
-        public override void Visit(TopRowFilter f) { if (f.FirstTokenIndex >= 0 && !x.repl.ContainsKey(f.FirstTokenIndex)) R(f, () => ""); }
+        public override void Visit(TopRowFilter f) { if (f.FirstTokenIndex >= 0 && !x.repl.ContainsKey(f.FirstTokenIndex)) R(f, () => ""); } // TOP of UPDATE/DELETE
         public override void Visit(ConvertCall c) => R(c, () => x.Convert(c.DataType, c.Parameter, c.Style));
         public override void Visit(TryConvertCall c) => R(c, () => x.Convert(c.DataType, c.Parameter, c.Style));
         public override void Visit(CastCall c) => R(c, () => x.Convert(c.DataType, c.Parameter, null));
@@ -165,7 +173,7 @@ class Translator
             else if (n == "count")
                 R(c, () => "CAST(" + x.RangeSkipSelf(c) + " AS integer)"); // SQL Server's COUNT is int
             else if ((n == "sum" || n == "avg") && c.OverClause == null && c.FunctionName.FirstTokenIndex >= 0)
-                x.repl[c.FunctionName.FirstTokenIndex] = (c.FunctionName.LastTokenIndex, () => "tsql_" + n); // result keeps the argument's type
+                x.AddEdit(c.FunctionName.FirstTokenIndex, c.FunctionName.LastTokenIndex, () => "tsql_" + n); // result keeps the argument's type
             else if (n == "isnull" && c.Parameters.Count == 2)
                 R(c, () => c.Parameters[1] is IntegerLiteral && c.Parameters[0] is not (NullLiteral or Literal)
                     ? $"tsql_isnull_int({x.Range(c.Parameters[0])}, {x.Range(c.Parameters[1])})" // ISNULL(bitcol, 0) too
@@ -177,7 +185,7 @@ class Translator
             int j = e.FirstTokenIndex;
             if (x.t[j].TokenType == TSqlTokenType.Exists) return;
             int k = j - 1; while (k >= 0 && IsSpace(x.t[k].TokenType)) k--;
-            if (k >= 0 && x.t[k].TokenType == TSqlTokenType.Exists) x.repl[k] = (k, () => "");
+            if (k >= 0 && x.t[k].TokenType == TSqlTokenType.Exists) x.AddEdit(k, k, () => "");
             R(e, () => "EXISTS " + x.RangeSkipSelf(e).Trim());
         }
         public override void Visit(UpdateSpecification u)
@@ -185,8 +193,28 @@ class Translator
             // SET t.col = ... : PostgreSQL takes the bare column
             foreach (var a in u.SetClauses.OfType<AssignmentSetClause>())
                 if (a.Column?.MultiPartIdentifier?.Count > 1) { var c = a.Column; R(c, () => x.Name(c.MultiPartIdentifier.Identifiers.Last().Value)); }
-            // UPDATE alias SET ... FROM table alias [JOIN ...]: the target moves out of FROM, its join condition into WHERE
-            if (u.FromClause == null || u.Target is not NamedTableReference tgt || u.FromClause.TableReferences.Count != 1) return;
+            Retarget(u.Target, u.FromClause, u.WhereClause, "FROM ", "");
+        }
+
+        public override void Visit(DataModificationSpecification d)
+        {
+            // OUTPUT INSERTED.x / DELETED.x -> RETURNING x
+            var o = d.OutputClause; if (o == null) return;
+            R(o, () => "");
+            x.after[d.LastTokenIndex] = (x.after.GetValueOrDefault(d.LastTokenIndex) ?? "") + " RETURNING " + string.Join(", ", o.SelectColumns.Select(c =>
+                System.Text.RegularExpressions.Regex.Replace(x.Range(c), @"\b(inserted|deleted)\.", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)));
+        }
+
+        public override void Visit(DeleteSpecification d)
+        {
+            int k = d.Target.FirstTokenIndex - 1; while (k >= 0 && IsSpace(x.t[k].TokenType)) k--;
+            Retarget(d.Target, d.FromClause, d.WhereClause, "USING ", k >= 0 && x.t[k].TokenType == TSqlTokenType.From ? "" : "FROM ");
+        }
+
+        // UPDATE/DELETE alias ... FROM table alias [JOIN ...]: the target moves out of FROM, its join condition into WHERE
+        void Retarget(TableReference target, FromClause fc, WhereClause wc, string fromWord, string beforeTarget)
+        {
+            if (fc == null || target is not NamedTableReference tgt || fc.TableReferences.Count != 1) return;
             string tn = tgt.SchemaObject.BaseIdentifier.Value;
             bool Match(TableReference r) => r is NamedTableReference n && (n.Alias?.Value ?? n.SchemaObject.BaseIdentifier.Value).Equals(tn, StringComparison.OrdinalIgnoreCase);
             NamedTableReference found = null;
@@ -199,18 +227,18 @@ class Translator
                 string jt = q.QualifiedJoinType switch { QualifiedJoinType.LeftOuter => "LEFT OUTER JOIN", QualifiedJoinType.RightOuter => "RIGHT OUTER JOIN", QualifiedJoinType.FullOuter => "FULL OUTER JOIN", _ => "INNER JOIN" };
                 return (inner.Value.from + " " + jt + " " + x.Range(q.SecondTableReference) + " ON " + x.Range(q.SearchCondition), inner.Value.cond);
             }
-            var fc = u.FromClause; var tref = fc.TableReferences[0];
+            var tref = fc.TableReferences[0];
             if (!Match(tref) && !(tref is QualifiedJoin)) return;
-            var w = u.WhereClause?.SearchCondition;
+            var w = wc?.SearchCondition;
             R(fc, () =>
             {
                 var st = Strip(tref); if (st == null) return x.RangeSkipSelf(fc);
-                return (st.Value.from == "" ? "" : "FROM " + st.Value.from) + (w == null && st.Value.cond != null ? " WHERE " + st.Value.cond : "");
+                return (st.Value.from == "" ? "" : fromWord + st.Value.from) + (w == null && st.Value.cond != null ? " WHERE " + st.Value.cond : "");
             });
             R(tgt, () =>
             {
                 Strip(tref);
-                return found == null ? x.RangeSkipSelf(tgt) : x.Range(found.SchemaObject) + " AS " + x.Name(found.Alias?.Value ?? tn);
+                return found == null ? x.RangeSkipSelf(tgt) : beforeTarget + x.Range(found.SchemaObject) + " AS " + x.Name(found.Alias?.Value ?? tn);
             });
             if (w != null) R(w, () => { var st = Strip(tref); return st?.cond == null ? x.RangeSkipSelf(w) : "(" + st.Value.cond + ") AND (" + x.RangeSkipSelf(w) + ")"; });
         }
@@ -221,12 +249,19 @@ class Translator
             bool rec = w.CommonTableExpressions.Any(c => Enumerable.Range(c.QueryExpression.FirstTokenIndex, c.QueryExpression.LastTokenIndex - c.QueryExpression.FirstTokenIndex + 1)
                 .Any(i => IsName(x.t[i].TokenType) && Unquote(x.t[i]).Equals(c.ExpressionName.Value, StringComparison.OrdinalIgnoreCase)));
             int k = w.FirstTokenIndex;
-            if (rec && k >= 0 && x.t[k].TokenType == TSqlTokenType.With) x.repl[k] = (k, () => "WITH RECURSIVE");
+            if (rec && k >= 0 && x.t[k].TokenType == TSqlTokenType.With) x.AddEdit(k, k, () => "WITH RECURSIVE");
         }
         public override void Visit(SelectSetVariable s) => R(s, () => x.Range(s.Expression));
         public override void Visit(SelectScalarExpression s)
         {
-            var cn = s.ColumnName; if (cn == null) return;
+            var cn = s.ColumnName;
+            if (cn == null)
+            {
+                // SQL Server gives an expression without alias no column name
+                if (s.Expression is not (ColumnReferenceExpression or ParenthesisExpression { Expression: ColumnReferenceExpression } or VariableReference or GlobalVariableExpression))
+                    R(s, () => x.RangeSkipSelf(s) + " AS \"?column?\"");
+                return;
+            }
             string alias = cn.Value ?? (cn.ValueExpression as StringLiteral)?.Value; if (alias == null) return;
             x.Aliases[alias.ToLowerInvariant()] = alias;
             R(s, () => x.Range(s.Expression) + " AS " + Quote(alias.ToLowerInvariant()));
@@ -277,11 +312,11 @@ class Translator
     /// <summary>The fragment's own text, translated, leaving out the edit that stands for the whole fragment.</summary>
     public string RangeSkipSelf(TSqlFragment f)
     {
-        int j = f.FirstTokenIndex; bool had = repl.Remove(j, out var saved);
-        try { return Range(j, f.LastTokenIndex); } finally { if (had) repl[j] = saved; }
+        return Range(f.FirstTokenIndex, f.LastTokenIndex); // the running edit is skipped while it runs
     }
 
     int Next(int i, int end) { i++; while (i <= end && IsSpace(t[i].TokenType)) i++; return i; }
+    static bool IsWord(char c) => char.IsLetterOrDigit(c) || c == '_';
     static bool IsSpace(TSqlTokenType k) => k is TSqlTokenType.WhiteSpace or TSqlTokenType.SingleLineComment or TSqlTokenType.MultilineComment;
     static bool IsName(TSqlTokenType k) => k is TSqlTokenType.Identifier or TSqlTokenType.QuotedIdentifier;
     static string Unquote(TSqlParserToken k)
@@ -306,9 +341,14 @@ class Translator
         for (int i = a; i <= b; i++)
         {
             if (before.TryGetValue(i, out var pre)) sb.Append(pre);
-            if (repl.TryGetValue(i, out var r) && r.end <= b)
+            // T-SQL reads "20AND" as two tokens; PostgreSQL wants a space between them
+            if (sb.Length > 0 && IsWord(sb[^1]) && t[i].Text.Length > 0 && IsWord(t[i].Text[0])) sb.Append(' ');
+            var r = repl.TryGetValue(i, out var edits) ? edits.Where(e => !e.Active && e.End <= b).OrderByDescending(e => e.End).FirstOrDefault() : null;
+            if (r != null)
             {
-                sb.Append(' ').Append(r.f()).Append(' '); i = r.end;
+                r.Active = true;
+                try { sb.Append(' ').Append(r.F()).Append(' '); } finally { r.Active = false; }
+                i = r.End;
                 if (after.TryGetValue(i, out var ins1)) sb.Append(ins1);
                 continue;
             }
@@ -319,10 +359,11 @@ class Translator
                     sb.Append(' '); break;
                 case TSqlTokenType.Variable:
                     sb.Append(Global(k.Text) ?? Param(k.Text)); break;
-                case TSqlTokenType.UnicodeStringLiteral:
-                    sb.Append(k.Text.Substring(1)); break;
-                case TSqlTokenType.AsciiStringLiteral:
-                    sb.Append(k.Text); break;
+                case TSqlTokenType.UnicodeStringLiteral: case TSqlTokenType.AsciiStringLiteral:
+                    {
+                        var lit = k.TokenType == TSqlTokenType.UnicodeStringLiteral ? k.Text.Substring(1) : k.Text;
+                        sb.Append(lit == "''" ? "''::citext" : lit); break; // '' becomes 0 in a number, as in SQL Server
+                    }
                 case TSqlTokenType.HexLiteral:
                     sb.Append("'\\x").Append(k.Text.Substring(2)).Append("'::bytea"); break;
                 case TSqlTokenType.Money:

@@ -12,6 +12,11 @@ VER=$(ls /usr/lib/postgresql | sort -n | tail -1)
 pg_lsclusters -h | grep -q "^$VER main" || pg_createcluster "$VER" main >/dev/null
 pg_ctlcluster "$VER" main start 2>/dev/null || true
 for i in $(seq 1 30); do pg_isready -q -h 127.0.0.1 && break; sleep 1; done
+# every SqlClient session of the suite holds one PostgreSQL session: room for the pools of all programs
+if [ "$(su postgres -c "psql -qAtc 'SHOW max_connections'")" -lt 400 ]; then
+  su postgres -c "psql -qc 'ALTER SYSTEM SET max_connections = 400'" && pg_ctlcluster "$VER" main restart
+  for i in $(seq 1 30); do pg_isready -q -h 127.0.0.1 && break; sleep 1; done
+fi
 su postgres -c "psql -qAtc \"SELECT 1 FROM pg_roles WHERE rolname = 'sqlstandin'\"" | grep -q 1 ||
   su postgres -c "psql -qc \"CREATE ROLE sqlstandin LOGIN SUPERUSER PASSWORD 'sqlstandin'\""
 su postgres -c "psql -qAtc \"SELECT 1 FROM pg_roles WHERE rolname = 'sa'\"" | grep -q 1 ||
