@@ -47,8 +47,8 @@ Public Class SystemConfig
         txtDalvaRia.Text = ConfigurationManager.AppSettings("dalvaRiaServiceName")
         txtObnoTia.Text = ConfigurationManager.AppSettings("obnoTiaServiceName")
         txtCaldaLor.Text = ConfigurationManager.AppSettings("caldaLorServiceName")
-        txtIxvadorCRMMailIn.Text = ConfigurationManager.AppSettings("ixvadorCRMMailInServiceName")
-        txtIxvadorCRMMailOut.Text = ConfigurationManager.AppSettings("ixvadorCRMMailOutServiceName")
+        txtIxvadorCRMMailIn.Text = ConfigurationManager.AppSettings("versaCRMMailInServiceName")
+        txtIxvadorCRMMailOut.Text = ConfigurationManager.AppSettings("versaCRMMailOutServiceName")
     End Sub
 
 
@@ -149,9 +149,9 @@ Public Class SystemConfig
                                 objValueAttribute.Value = txtObnoTia.Text
                             Case "caldaLorServiceName"
                                 objValueAttribute.Value = txtCaldaLor.Text
-                            Case "ixvadorCRMMailInServiceName"
+                            Case "versaCRMMailInServiceName"
                                 objValueAttribute.Value = txtIxvadorCRMMailIn.Text
-                            Case "ixvadorCRMMailOutServiceName"
+                            Case "versaCRMMailOutServiceName"
                                 objValueAttribute.Value = txtIxvadorCRMMailOut.Text
                         End Select
                     End If
@@ -181,11 +181,11 @@ Public Class SystemConfig
         'Save priroRel.exe.config
         Me.SaveConfiguration(Windows.Forms.Application.ExecutablePath & ".config")
 
-        'Save ixvadorSRSServiceMonitor.exe.config
+        'Save versaSRSServiceMonitor.exe.config
         Try
             ' The second file is looked up in the current working directory, which need not be the
             ' executable's folder. Any exception from it is swallowed so the dialog still closes.
-            Me.SaveConfiguration(System.Environment.CurrentDirectory & "\ixvadorSRSServiceMonitor.exe.config")
+            Me.SaveConfiguration(System.Environment.CurrentDirectory & "\versaSRSServiceMonitor.exe.config")
         Catch
 
         End Try

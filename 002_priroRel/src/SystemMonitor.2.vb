@@ -1,4 +1,4 @@
-Imports ixvadorSRS.Library
+Imports AlreRen.belroLor.Library
 Imports System.ComponentModel
 Imports System.ServiceProcess
 Imports System.Data
@@ -269,11 +269,11 @@ Partial Public Class SystemMonitor
             End If
           End If
         Case 5
-          tmpService = FindWinServiceByName(strIxvadorCRMMailInServiceName)
+          tmpService = FindWinServiceByName(strVersaCRMMailInServiceName)
           If Not IsNothing(tmpService) Then
             If tmpService.StartupType <> "Disabled" AndAlso dsCRMTimestamp.Tables(0).Rows.Count > 0 Then
-              If Not IsDBNull(dsCRMTimestamp.Tables(0).Rows(0).Item("IxvadorCRMMailIn")) Then
-                dtTimeStamp = CDate(dsCRMTimestamp.Tables(0).Rows(0).Item("IxvadorCRMMailIn"))
+              If Not IsDBNull(dsCRMTimestamp.Tables(0).Rows(0).Item("versaCRMMailIn")) Then
+                dtTimeStamp = CDate(dsCRMTimestamp.Tables(0).Rows(0).Item("versaCRMMailIn"))
                 If DateDiff(DateInterval.Second, dtTimeStamp, Now()) > intServiceThreshold Then
                   blnSystemError = True
                   pboxStatus5.Image = My.Resources._error
@@ -297,11 +297,11 @@ Partial Public Class SystemMonitor
             End If
           End If
         Case 6
-          tmpService = FindWinServiceByName(strIxvadorCRMMailOutServiceName)
+          tmpService = FindWinServiceByName(strVersaCRMMailOutServiceName)
           If Not IsNothing(tmpService) Then
             If tmpService.StartupType <> "Disabled" AndAlso dsCRMTimestamp.Tables(0).Rows.Count > 0 Then
-              If Not IsDBNull(dsCRMTimestamp.Tables(0).Rows(0).Item("IxvadorCRMMailOut")) Then
-                dtTimeStamp = CDate(dsCRMTimestamp.Tables(0).Rows(0).Item("IxvadorCRMMailOut"))
+              If Not IsDBNull(dsCRMTimestamp.Tables(0).Rows(0).Item("versaCRMMailOut")) Then
+                dtTimeStamp = CDate(dsCRMTimestamp.Tables(0).Rows(0).Item("versaCRMMailOut"))
                 If DateDiff(DateInterval.Second, dtTimeStamp, Now()) > intServiceThreshold Then
                   blnSystemError = True
                   pboxStatus6.Image = My.Resources._error
@@ -455,7 +455,7 @@ Partial Public Class SystemMonitor
           End If
 
         Case 5
-          tmpService = FindWinServiceByName(strIxvadorCRMMailInServiceName)
+          tmpService = FindWinServiceByName(strVersaCRMMailInServiceName)
           If Not IsNothing(tmpService) Then
             If tmpService.StartupType = "Disabled" Then
               pboxStatus5.Image = My.Resources.Exclaim
@@ -490,7 +490,7 @@ Partial Public Class SystemMonitor
           End If
 
         Case 6
-          tmpService = FindWinServiceByName(strIxvadorCRMMailOutServiceName)
+          tmpService = FindWinServiceByName(strVersaCRMMailOutServiceName)
           If Not IsNothing(tmpService) Then
             If tmpService.StartupType = "Disabled" Then
               pboxStatus6.Image = My.Resources.Exclaim
@@ -524,7 +524,7 @@ Partial Public Class SystemMonitor
             blnStashFocus = True
           End If
         Case 7
-          tmpService = FindWinServiceByName(strIxvadorAssetsAgentServiceName)
+          tmpService = FindWinServiceByName(strVersaAssetsAgentServiceName)
           If Not IsNothing(tmpService) Then
             If tmpService.StartupType = "Disabled" Then
               pboxStatus7.Image = My.Resources.Exclaim
@@ -562,7 +562,7 @@ Partial Public Class SystemMonitor
             blnStashFocus = True
           End If
         Case 8
-          tmpService = FindWinServiceByName(strIxvador3CXServerServiceName)
+          tmpService = FindWinServiceByName(strVersa3CXServerServiceName)
           If Not IsNothing(tmpService) Then
             If tmpService.StartupType = "Disabled" Then
               pboxStatus8.Image = My.Resources.Exclaim

@@ -88,7 +88,7 @@ endofAppool:
             ' The site counts as reachable when GetResponse returns. HttpWebRequest throws a
             ' WebException for error status codes and after the 30000 ms timeout, and both land in
             ' the Catch below.
-            Dim requestSRS As HttpWebRequest = Net.WebRequest.Create(oGlobalSettings.ixvadorSRSURL)
+            Dim requestSRS As HttpWebRequest = Net.WebRequest.Create(oGlobalSettings.versaSRSURL)
             requestSRS.Timeout = 30000
             ' Sends the Windows credentials of the account running the monitor, so a site that
             ' needs integrated authentication can still be reached.
@@ -104,7 +104,7 @@ endofAppool:
             lblStatus.ForeColor = Color.FromArgb(57, 119, 189)
             lblStatus.Text = ""
             pboxStatus.Image = My.Resources.tick
-            lblError.Text = """" & oGlobalSettings.ixvadorSRSURL & """ accessed successfully."
+            lblError.Text = """" & oGlobalSettings.versaSRSURL & """ accessed successfully."
         Catch ex As Exception
             ' Same error state as the pool check, so both failures look alike in the panel.
             blnSystemError = True
@@ -280,7 +280,7 @@ endofAppool:
                 pboxStatus3.Image = My.Resources.loading
 
             Case "btnIxvadorCRMMailIn"
-                strCurrentServiceName = strIxvadorCRMMailInServiceName
+                strCurrentServiceName = strVersaCRMMailInServiceName
                 If sender.text = "Start" Then
                     objThread = New Thread(Sub() StartService())
                     objThread.Start()
@@ -290,7 +290,7 @@ endofAppool:
                 End If
                 pboxStatus5.Image = My.Resources.loading
             Case "btnIxvadorCRMMailOut"
-                strCurrentServiceName = strIxvadorCRMMailOutServiceName
+                strCurrentServiceName = strVersaCRMMailOutServiceName
                 If sender.text = "Start" Then
                     objThread = New Thread(Sub() StartService())
                     objThread.Start()
@@ -300,7 +300,7 @@ endofAppool:
                 End If
                 pboxStatus6.Image = My.Resources.loading
             Case "btnIxvadorAssetsAgent"
-                strCurrentServiceName = strIxvadorAssetsAgentServiceName
+                strCurrentServiceName = strVersaAssetsAgentServiceName
                 If sender.text = "Start" Then
                     objThread = New Thread(Sub() StartService())
                     objThread.Start()
@@ -310,7 +310,7 @@ endofAppool:
                 End If
                 pboxStatus7.Image = My.Resources.loading
             Case "btnIxvador3CXServer"
-                strCurrentServiceName = strIxvador3CXServerServiceName
+                strCurrentServiceName = strVersa3CXServerServiceName
                 If sender.text = "Start" Then
                     objThread = New Thread(Sub() StartService())
                     objThread.Start()
@@ -371,8 +371,8 @@ endofAppool:
 
 
             strSQL = "SELECT " _
-            & "ixvadorCRMMailIn, " _
-            & "ixvadorCRMMailOut " _
+            & "versaCRMMailIn, " _
+            & "versaCRMMailOut " _
             & "FROM tbl_VCRMServiceState " _
             & "WHERE RecID = 1"
 

@@ -296,10 +296,10 @@ Partial Public Class SystemMonitor
     Private Sub LinkLabel5_Click(sender As Object, e As EventArgs) Handles LinkLabel5.Click
         Dim strTempFolder As String = oGlobalSettings.TempFolder
         If System.IO.Directory.Exists(strTempFolder) Then
-            If System.IO.File.Exists(strTempFolder & "\ixvadorCRMMailInLog.txt") Then
-                Process.Start(strTempFolder & "\ixvadorCRMMailInLog.txt")
+            If System.IO.File.Exists(strTempFolder & "\versaCRMMailInLog.txt") Then
+                Process.Start(strTempFolder & "\versaCRMMailInLog.txt")
             Else
-                MessageBox.Show(strIxvadorCRMMailInServiceName & " log file does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show(strVersaCRMMailInServiceName & " log file does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Else
             MessageBox.Show("System defined ""TempFolder"" does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -308,10 +308,10 @@ Partial Public Class SystemMonitor
     Private Sub LinkLabel6_Click(sender As Object, e As EventArgs) Handles LinkLabel6.Click
         Dim strTempFolder As String = oGlobalSettings.TempFolder
         If System.IO.Directory.Exists(strTempFolder) Then
-            If System.IO.File.Exists(strTempFolder & "\ixvadorCRMMailOutLog.txt") Then
-                Process.Start(strTempFolder & "\ixvadorCRMMailOutLog.txt")
+            If System.IO.File.Exists(strTempFolder & "\versaCRMMailOutLog.txt") Then
+                Process.Start(strTempFolder & "\versaCRMMailOutLog.txt")
             Else
-                MessageBox.Show(strIxvadorCRMMailOutServiceName & " log file does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show(strVersaCRMMailOutServiceName & " log file does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Else
             MessageBox.Show("System defined ""TempFolder"" does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -328,7 +328,7 @@ Partial Public Class SystemMonitor
             If System.IO.File.Exists(strTempFolder & "\ixvadorAssetsAgentLog.txt") Then
                 Process.Start(strTempFolder & "\ixvadorAssetsAgentLog.txt")
             Else
-                MessageBox.Show(strIxvadorAssetsAgentServiceName & " log file does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show(strVersaAssetsAgentServiceName & " log file does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Else
             MessageBox.Show("System defined ""TempFolder"" does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -341,7 +341,7 @@ Partial Public Class SystemMonitor
             If System.IO.File.Exists(strTempFolder & "\ixvador3CXServerLog.txt") Then
                 Process.Start(strTempFolder & "\ixvador3CXServerLog.txt")
             Else
-                MessageBox.Show(strIxvador3CXServerServiceName & " log file does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                MessageBox.Show(strVersa3CXServerServiceName & " log file does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             End If
         Else
             MessageBox.Show("System defined ""TempFolder"" does not exists!", "priroRel View Log File Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)

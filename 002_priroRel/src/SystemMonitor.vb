@@ -107,6 +107,12 @@ Partial Public Class SystemMonitor
 
     Public Sub New()
         InitializeComponent()
+        ' The Versa names stand for the panels the designer creates under the Ixvador names.
+        PanelVersaSRS = PanelIxvadorSRS : lblVersaSRS = lblIxvadorSRS
+        PanelVersaCRMMailIn = PanelIxvadorCRMMailIn : lblVersaCRMMailIn = lblIxvadorCRMMailIn : btnVersaCRMMailIn = btnIxvadorCRMMailIn
+        PanelVersaCRMMailOut = PanelIxvadorCRMMailOut : lblVersaCRMMailOut = lblIxvadorCRMMailOut : btnVersaCRMMailOut = btnIxvadorCRMMailOut
+        PanelVersaAssetsAgent = PanelIxvadorAssetsAgent : lblVersaAssetsAgent = lblIxvadorAssetsAgent : btnVersaAssetsAgent = btnIxvadorAssetsAgent
+        PanelVersa3CXServer = PanelIxvador3CXServer : lblVersa3CXServer = lblIxvador3CXServer : btnVersa3CXServer = btnIxvador3CXServer
     End Sub
 
     Private Sub OnActionComplete()

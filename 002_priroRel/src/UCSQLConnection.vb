@@ -67,10 +67,10 @@ Public Class UCSQLConnection
     End Sub
 
     Private Sub UsrCtrlConnection_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim strIxvadorSRSServerName As String = System.Configuration.ConfigurationManager.AppSettings.Item("SQLServer")
-        Dim strIxvadorSRSDatabaseName As String = System.Configuration.ConfigurationManager.AppSettings.Item("SQLDatabase")
-        Dim strIxvadorSRSUsername As String = System.Configuration.ConfigurationManager.AppSettings.Item("SQLUsername")
-        Dim strIxvadorSRSPassword As String = System.Configuration.ConfigurationManager.AppSettings.Item("SQLPassword")
+        Dim strIxvadorSRSServerName As String = System.Configuration.ConfigurationManager.AppSettings.Item("DBServerName")
+        Dim strIxvadorSRSDatabaseName As String = System.Configuration.ConfigurationManager.AppSettings.Item("DatabaseName")
+        Dim strIxvadorSRSUsername As String = System.Configuration.ConfigurationManager.AppSettings.Item("DBUsername")
+        Dim strIxvadorSRSPassword As String = System.Configuration.ConfigurationManager.AppSettings.Item("DBPassword")
 
         ' A missing key returns Nothing, which VB compares equal to "", so absent and empty
         ' settings are treated the same.
