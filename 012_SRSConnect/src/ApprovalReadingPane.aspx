@@ -14,6 +14,10 @@
     <asp:Label ID="lblCustLabel3" runat="server" />
     <asp:Label ID="lblCustLabel5" runat="server" />
     <asp:Literal ID="ltChangeRequestAttachments" runat="server" />
+    <h3><%# Server.HtmlEncode(oChangeRequestDetails.ChangeRequest) %></h3>
+    <div><%# oChangeRequestDetails.Description %></div>
+    <div><%# DateEntered %> / <%# DueDate %> / <%# EstSolDate %></div>
+    <div><%# Instructions %></div>
     <asp:Label ID="lblCustLabel8" runat="server" />
     <asp:Label ID="lblCustLabel9" runat="server" />
     <asp:Label ID="lblCustLabel10" runat="server" />

@@ -11,7 +11,7 @@
     <div id="divButtonSend" runat="server"></div>
     <div id="divAttachment" runat="server"></div>
     <div id="divAttachmentSpacer" runat="server"></div>
-    <select id="lstApprovalStatus" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(lstApprovalStatus.Items); var selected = lstApprovalStatus.SelectedIndex; lstApprovalStatus.PreRender += (o, a) => { if (selected >= 0 && selected < lstApprovalStatus.Items.Count) lstApprovalStatus.SelectedIndex = selected; }; return items; }))() %>'></select>
+    <select id="lstApprovalStatus" runat="server"></select>
     <asp:TextBox ID="txtSubject" runat="server" />
     <input type="hidden" id="txtHTMLDocument" runat="server" />
     <iframe id="VersaEditFrame" runat="server"></iframe>

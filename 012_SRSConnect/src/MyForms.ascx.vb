@@ -27,12 +27,11 @@ Public Class MyForms
 
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        ' CheckForm formats dates with intRegion during binding, so Show_Forms must be called
-        ' after this load handler has run.
+        ' CheckForm formats dates with intRegion during binding, so it is set before Show_Forms runs.
         intRegion = oPortalGlobalSettings.Region
-        oClientSecurityCheck.RunCheck()
-        ' The holder is hidden on every load, and Show_Forms does not make it visible again.
-        gvHolder.Visible = False
+        ' A signed-in client sees the holder with their forms.
+        gvHolder.Visible = oClientSecurityCheck.RunCheck()
+        If gvHolder.Visible Then Show_Forms()
     End Sub
 
 

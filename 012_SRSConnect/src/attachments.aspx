@@ -6,6 +6,9 @@
 <form id="Form1" runat="server">
     <input type="hidden" id="hdnPageMode" runat="server" />
     <input type="hidden" id="hdnDelFilename" runat="server" />
+    <input type="hidden" name="recordid" value="<%# RecordID %>" />
+    <input type="hidden" name="recordtypeid" value="<%# RecordTypeID %>" />
+    <input type="hidden" name="updateguid" value="<%# UpdateGUID %>" />
     <asp:DataGrid ID="dgAttachments" runat="server" DataSource='<%# dgAttachments.DataSource ?? new object[0] %>' />
     <asp:Literal ID="ltAttachmentList" runat="server" />
 </form>

@@ -35,5 +35,14 @@ Public Class KnowledgeBaseTests
         Assert.Contains("<value>1</value>", browser.Post("SystemServiceTools.asmx/PriorityList", New Dictionary(Of String, String) From {{"intQueueID", "1"}}))
         Assert.Contains("<TemplateName>", browser.Post("SystemServiceTools.asmx/UpdateTemplate", New Dictionary(Of String, String) From {{"intTemplateID", "1"}, {"intRecordID", "0"}, {"intRecordTypeID", "1"}, {"strUpdateGUID", "x"}}))
         Assert.Contains("User One", browser.Post("type-ahead-contacts.asmx/GetContacts", New Dictionary(Of String, String) From {{"strFilter", "Us"}, {"intMode", "0"}}))
+        Assert.Contains("<EmailAddress1>user1@example.local</EmailAddress1>", browser.Post("type-ahead-contacts.asmx/GetContactDetails", New Dictionary(Of String, String) From {{"strContactID", "6F9619FF-8B86-D011-B42D-00C04FC964FF"}, {"strCompanyID", ""}}))
+        Assert.Contains("<StateName>England</StateName>", browser.Post("SystemServiceTools.asmx/GetStatesByCountry", New Dictionary(Of String, String) From {{"CountryID", "1"}}))
+        Assert.Contains("<text>Service Desk</text>", browser.Post("SystemServiceTools.asmx/Assignment", New Dictionary(Of String, String) From {{"intAssignmentLevel", "1"}, {"intParent1ID", "0"}, {"intParent2ID", "0"}}))
+        Assert.Contains("<text>Hardware</text>", browser.Post("SystemServiceTools.asmx/Keys", New Dictionary(Of String, String) From {{"intKeyLevel", "1"}, {"intParent1ID", "0"}, {"intParent2ID", "0"}, {"intQueueID", "1"}}))
+        ' queue 1 works 9:00 to 17:00 (UTC)
+        Assert.Contains("<duedate>12/15/2026 5:00:00 PM</duedate>", browser.Post("SystemServiceTools.asmx/Priority", New Dictionary(Of String, String) From {{"intReqPriority", "3"}, {"intQueueID", "1"}, {"intKey1", "0"}, {"intKey2", "0"}, {"intKey3", "0"}, {"strCallLogDate", "2026-12-15 09:00"}}))
+        ' the article filed under queue 1's key set 2/3/3
+        Assert.Contains("<ArticleNum>KB-0001</ArticleNum>", browser.Post("SystemServiceTools.asmx/GetKBArticlesByQueueKeySetAsXML", New Dictionary(Of String, String) From {{"QueueID", "1"}, {"Key1", "2"}, {"Key2", "3"}, {"Key3", "3"}, {"MaxRecords", "5"}, {"Weighting", "1"}}))
+        Assert.Contains("\""ArticleNum\"": \""KB-0001\""", browser.PostJson("SystemServiceTools.asmx/GetKBArticlesByQueueKeySetAsString", "{""QueueID"": 1, ""Key1"": 2, ""Key2"": 3, ""Key3"": 3, ""MaxRecords"": 5, ""Weighting"": 0}"))
     End Sub
 End Class

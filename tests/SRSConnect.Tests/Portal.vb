@@ -17,6 +17,8 @@ Public Class Portal
     Public ReadOnly Cookies As New CookieContainer()
     Private ReadOnly client As HttpClient
     Public Page As String
+    Public Bytes As Byte()
+    Public ContentType As String
     Public Status As HttpStatusCode
     Public Url As Uri
 
@@ -30,6 +32,8 @@ Public Class Portal
         Status = response.StatusCode
         Url = response.RequestMessage.RequestUri
         Page = response.Content.ReadAsStringAsync().Result
+        Bytes = response.Content.ReadAsByteArrayAsync().Result
+        ContentType = response.Content.Headers.ContentType?.MediaType
         ' a browser follows the default document's meta refresh
         Dim refresh = Regex.Match(Page, "http-equiv=""refresh"" content=""0; url=([^""]+)""")
         If refresh.Success Then Return Send(New HttpRequestMessage(HttpMethod.Get, New Uri(Url, refresh.Groups(1).Value)))
@@ -74,6 +78,11 @@ Public Class Portal
         Return Send(New HttpRequestMessage(HttpMethod.Post, path) With {.Content = New FormUrlEncodedContent(fields)})
     End Function
 
+    ' Posts a JSON body to a script method, as a page's script does.
+    Public Function PostJson(path As String, json As String) As String
+        Return Send(New HttpRequestMessage(HttpMethod.Post, path) With {.Content = New StringContent(json, Text.Encoding.UTF8, "application/json")})
+    End Function
+
     Private Shared Function Attributes(text As String) As Dictionary(Of String, String)
         Dim result As New Dictionary(Of String, String)
         For Each x As Match In Regex.Matches(text, "([\w-]+)=""([^""]*)""")
@@ -92,6 +101,32 @@ Public Class Portal
         Dim values As New Dictionary(Of String, String) From {{"txtUsername", username}, {"txtPassword", secret}}
         If remember Then values("cboxRemember") = "on"
         Return Post(values, "btnLogon")
+    End Function
+
+    ' Messages in a local POP3 mailbox (password = user name) that hold token; they are deleted.
+    Public Shared Function TakeMail(user As String, token As String) As List(Of String)
+        Dim found As New List(Of String)
+        Using tcp As New Sockets.TcpClient("127.0.0.1", 110), stream = tcp.GetStream(), reader As New IO.StreamReader(stream), writer As New IO.StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+            reader.ReadLine()
+            writer.WriteLine("USER " & user) : reader.ReadLine()
+            writer.WriteLine("PASS " & user) : reader.ReadLine()
+            writer.WriteLine("STAT")
+            For i = 1 To CInt(reader.ReadLine().Split(" "c)(1))
+                writer.WriteLine("RETR " & i) : reader.ReadLine()
+                Dim text As New Text.StringBuilder
+                Dim line = reader.ReadLine()
+                While line <> "."
+                    text.AppendLine(line)
+                    line = reader.ReadLine()
+                End While
+                If text.ToString().Contains(token) Then
+                    found.Add(text.ToString())
+                    writer.WriteLine("DELE " & i) : reader.ReadLine()
+                End If
+            Next
+            writer.WriteLine("QUIT") : reader.ReadLine()
+        End Using
+        Return found
     End Function
 
     Public Shared Function Scalar(sql As String, ParamArray args() As Object) As Object

@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-' Issue 7: a contact's requests, the reading pane and logging a call from the e-mail form.
+' Issue 7: a contact's requests, the reading pane, the e-mail form and attachments.
 Public Class RequestTests
 
     <Fact>
@@ -54,5 +54,62 @@ Public Class RequestTests
         browser.Open("call_manage.aspx?callid=" & callID)
         browser.Post(New Dictionary(Of String, String) From {{"hdnSave", "1"}, {"txtSubject", subject}})
         Assert.Equal(subject, Portal.Scalar("SELECT Subject FROM tbl_Calls WHERE CallID = @p0", CInt(callID)))
+    End Sub
+
+    <Fact>
+    Public Sub EmailFormRepliesToACallAndUpdatesATask()
+        Dim browser As New Portal()
+        browser.SignIn()
+        browser.Open("portalmain.aspx?pagemode=3")
+        Dim callID = CInt(Regex.Match(browser.Page, "CallReadingPane.aspx\?callid=(\d+)").Groups(1).Value)
+        Dim note = "<p>Reply " & Guid.NewGuid().ToString("N") & "</p>"
+        browser.Open("sendemail.aspx?recordid=" & callID & "&recordtypeid=1")
+        browser.Post(New Dictionary(Of String, String) From {{"txtHTMLDocument", note}})
+        Assert.EndsWith("close.aspx", browser.Url.AbsolutePath)
+        Assert.Equal(callID, CInt(Portal.Scalar("SELECT CallID FROM tbl_CallAudit WHERE ActionID = 19 AND Notes = @p0", note)))
+
+        browser.Open("portalmain.aspx?pagemode=4")
+        Dim taskID = CInt(Regex.Match(browser.Page, "Taskupdate.aspx\?taskid=(\d+)").Groups(1).Value)
+        browser.Open("sendemail.aspx?recordid=" & taskID & "&recordtypeid=2")
+        browser.Post(New Dictionary(Of String, String) From {{"txtHTMLDocument", note}})
+        Assert.Equal(taskID, CInt(Portal.Scalar("SELECT TaskID FROM tbl_ActionAudit WHERE ActionID = 76 AND Notes = @p0", note)))
+    End Sub
+
+    <Fact>
+    Public Sub EmailFormSendsThroughTheMailServerWhenNotLoggingToTheDatabase()
+        Dim subject = "Portal mail " & Guid.NewGuid().ToString("N")
+        Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = '0' WHERE Name = 'emailtodb'")
+        Try
+            Dim browser As New Portal()
+            browser.SignIn()
+            browser.Open("sendemail.aspx")
+            browser.Post(New Dictionary(Of String, String) From {{"txtSubject", subject}, {"txtHTMLDocument", "<p>Please call me back.</p>"}})
+            Assert.EndsWith("close.aspx", browser.Url.AbsolutePath)
+        Finally
+            ' the settings are read again when the next session starts
+            Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = '1' WHERE Name = 'emailtodb'")
+        End Try
+        Dim mail = Portal.TakeMail("helpdesk", subject)
+        Assert.Single(mail)
+        Assert.Contains("From: user1@example.local", mail(0))
+    End Sub
+
+    <Fact>
+    Public Sub CallAttachmentDownloadsAndAnUpdatesFilesAreListedAndDeleted()
+        Dim callID = CInt(Portal.Scalar("SELECT MIN(CallID) FROM tbl_CallAuditAttach WHERE FileName = 'screen.png'"))
+        Dim browser As New Portal()
+        browser.SignIn()
+        browser.Open("CallReadingPane.aspx?callid=" & callID)
+        browser.Open(Net.WebUtility.HtmlDecode(Regex.Match(browser.Page, "getattachment\.aspx\?[^'""]+").Value))
+        Assert.Equal(CType(Portal.Scalar("SELECT FileObject FROM tbl_CallAuditAttach WHERE CallID = @p0 AND FileName = 'screen.png'", callID), Byte()), browser.Bytes)
+
+        ' the files of an update in progress, found by its GUID
+        Dim updateGuid = Guid.NewGuid().ToString()
+        Portal.Scalar("INSERT INTO tbl_CallAuditAttach (CallID, ActionCount, SeqNum, FileName, FileSize, FileObject, UpdateGUID, SiteID) VALUES (@p0, 0, 1, 'notes.txt', 3, @p1, @p2, 1)", callID, New Byte() {65, 66, 67}, updateGuid)
+        browser.Open("attachments.aspx?recordid=" & callID & "&recordtypeid=1&updateguid=" & updateGuid)
+        Assert.Contains("<td>notes.txt</td>", browser.Page)
+        browser.Post(New Dictionary(Of String, String) From {{"hdnPageMode", "-1"}, {"hdnDelFilename", "notes.txt"}})
+        Assert.DoesNotContain("notes.txt", browser.Page)
+        Assert.Equal(0, CInt(Portal.Scalar("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE UpdateGUID = @p0", updateGuid)))
     End Sub
 End Class

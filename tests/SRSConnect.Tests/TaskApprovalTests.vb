@@ -21,20 +21,29 @@ Public Class TaskApprovalTests
         Dim browser As New Portal()
         browser.SignIn()
         browser.Open("portalmain.aspx?pagemode=5")
-        Dim link = Regex.Match(browser.Page, "ApprovalReadingPane.aspx\?changerequestid=(\d+)&amp;approvallogid=(\d+)")
+        ' the seeded change request (other suites add their own)
+        Dim seeded = Portal.Scalar("SELECT MIN(ChangeRequestID) FROM tbl_ChangeRequests WHERE Subject = 'Upgrade the office printers'").ToString()
+        Dim link = Regex.Match(browser.Page, "ApprovalReadingPane.aspx\?changerequestid=(" & seeded & ")&amp;approvallogid=(\d+)")
         Assert.True(link.Success)
         Dim query = "?changerequestid=" & link.Groups(1).Value & "&approvallogid=" & link.Groups(2).Value
         browser.Open("ApprovalReadingPane.aspx" & query)
         Assert.Contains("One approver from the change board", browser.Page)
 
-        browser.Open("ApprovalUpdate.aspx" & query)
-        browser.Post(New Dictionary(Of String, String) From {{"lstApprovalStatus", "3"}})
-        Assert.Equal(3, CInt(Portal.Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequestApprovalLog WHERE ApprovalLogID = @p0", CInt(link.Groups(2).Value))))
-        browser.Open("ApprovalUpdate.aspx" & query)
-        browser.Post(New Dictionary(Of String, String) From {{"lstApprovalStatus", "1"}})
-        Assert.Equal(1, CInt(Portal.Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequestApprovalLog WHERE ApprovalLogID = @p0", CInt(link.Groups(2).Value))))
-        ' back to awaiting approval, as seeded
-        browser.Open("ApprovalUpdate.aspx" & query)
-        browser.Post(New Dictionary(Of String, String) From {{"lstApprovalStatus", "2"}})
+        Dim logID = CInt(link.Groups(2).Value)
+        Dim decide = Function(status As String)
+                         browser.Open("ApprovalUpdate.aspx" & query)
+                         browser.Post(New Dictionary(Of String, String) From {{"lstApprovalStatus", status}})
+                         Return CInt(Portal.Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequestApprovalLog WHERE ApprovalLogID = @p0", logID))
+                     End Function
+        Try
+            Assert.Equal(3, decide("3"))
+            ' a decided approval takes no further decision
+            Assert.Equal(3, decide("1"))
+            Portal.Scalar("UPDATE tbl_ChangeRequestApprovalLog SET ApprovalStatusID = 2 WHERE ApprovalLogID = @p0", logID)
+            Assert.Equal(1, decide("1"))
+        Finally
+            ' back to awaiting approval, as seeded
+            Portal.Scalar("UPDATE tbl_ChangeRequestApprovalLog SET ApprovalStatusID = 2 WHERE ApprovalLogID = @p0", logID)
+        End Try
     End Sub
 End Class

@@ -307,6 +307,10 @@ INSERT INTO [dbo].[tbl_IP2Country] ([IPFrom], [IPTo], [CountryName]) VALUES (213
 INSERT INTO [dbo].[tbl_IP2Country] ([IPFrom], [IPTo], [CountryName]) VALUES (0, 2130706431, N'Unknown')
 INSERT INTO [dbo].[tbl_IP2Country] ([IPFrom], [IPTo], [CountryName]) VALUES (2147483648, 4294967295, N'Unknown')
 GO
+INSERT INTO [dbo].[tbl_RoutingRuleTypes] ([RuleTypeID], [Status]) VALUES (1, 1)
+INSERT INTO [dbo].[tbl_RoutingRuleTypes] ([RuleTypeID], [Status]) VALUES (2, 1)
+INSERT INTO [dbo].[tbl_RoutingRuleTypes] ([RuleTypeID], [Status]) VALUES (3, 1)
+GO
 INSERT INTO [dbo].[tbl_SystemTags] ([SystemTagID], [SystemTag]) VALUES (1, N'URGENT')
 INSERT INTO [dbo].[tbl_SystemTags] ([SystemTagID], [SystemTag]) VALUES (2, N'VIP')
 GO

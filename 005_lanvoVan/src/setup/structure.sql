@@ -3,7 +3,7 @@
 CREATE TABLE [dbo].[tbl_ActionAudit] (
     [TaskID] int NULL,
     [ActionCount] int NULL,
-    [IsUnRead] int NULL,
+    [IsUnRead] bit NULL DEFAULT 0,
     [SysReplication] int NULL,
     [SendMail] int NULL,
     [RecordID] int NULL,
@@ -118,11 +118,10 @@ CREATE TABLE [dbo].[tbl_ActionRisk] (
 )
 GO
 CREATE TABLE [dbo].[tbl_Actions] (
-    [NotificationWhenLogged] int NULL,
-    [TaskID] int NULL,
     [ActionStatusID] int NULL,
     [AssignedToEmail] nvarchar(4000) NULL,
     [DistributionGroupID] int NULL,
+    [TaskID] int NULL,
     [DueDate] datetime NULL,
     [HDUserID] int NULL,
     [ActionTypeID] int NULL,
@@ -159,12 +158,13 @@ CREATE TABLE [dbo].[tbl_Actions] (
     [CallActionID] int NULL,
     [RecordID] int NULL,
     [RecordTypeID] int NULL,
-    [AssignedToJobTitle] nvarchar(4000) NULL
+    [AssignedToJobTitle] nvarchar(4000) NULL,
+    [NotificationWhenLogged] int NULL
 )
 GO
 CREATE TABLE [dbo].[tbl_ActionStatus] (
-    [ActionStatus] nvarchar(4000) NULL,
-    [ActionStatusID] int NULL
+    [ActionStatusID] int NULL,
+    [ActionStatus] nvarchar(4000) NULL
 )
 GO
 CREATE TABLE [dbo].[tbl_ActionTemplates] (
@@ -307,7 +307,7 @@ CREATE TABLE [dbo].[tbl_CallAudit] (
     [Notes] nvarchar(max) NULL,
     [Subject] nvarchar(4000) NULL,
     [CallID] int NULL,
-    [IsUnread] int NULL,
+    [IsUnread] bit NULL DEFAULT 0,
     [SysReplication] int NULL,
     [SendMail] int NULL,
     [LinkID] int NULL,
@@ -328,10 +328,10 @@ CREATE TABLE [dbo].[tbl_CallAudit] (
 GO
 CREATE TABLE [dbo].[tbl_CallAuditAttach] (
     [SeqNum] int NULL,
-    [ActionCount] int NULL,
     [FileName] nvarchar(4000) NULL,
     [FileSize] int NULL,
     [SiteID] int NULL,
+    [ActionCount] int NULL,
     [CallID] int NULL,
     [UpdateGUID] uniqueidentifier NULL,
     [FileObject] varbinary(max) NULL,
@@ -463,8 +463,8 @@ CREATE TABLE [dbo].[tbl_CallSchedules] (
 )
 GO
 CREATE TABLE [dbo].[tbl_CallStatus] (
-    [CallStatusTitle] nvarchar(4000) NULL,
-    [CallStatusID] int NULL
+    [CallStatusID] int NULL,
+    [CallStatusTitle] nvarchar(4000) NULL
 )
 GO
 CREATE TABLE [dbo].[tbl_CallTemplates] (
@@ -594,7 +594,7 @@ CREATE TABLE [dbo].[tbl_ChangeRequestAudit] (
     [MailFrom] nvarchar(4000) NULL,
     [MailTo] nvarchar(max) NULL,
     [MailCc] nvarchar(max) NULL,
-    [IsUnRead] int NULL,
+    [IsUnRead] bit NULL DEFAULT 0,
     [SysReplication] int NULL,
     [SendMail] int NULL,
     [LinkID] int NULL,
@@ -1197,7 +1197,7 @@ CREATE TABLE [dbo].[tbl_ProblemAudit] (
     [ActionDate] datetime NULL,
     [ProblemID] int NULL,
     [ActionID] int NULL,
-    [IsUnRead] int NULL,
+    [IsUnRead] bit NULL DEFAULT 0,
     [SysReplication] int NULL,
     [ActionCount] int NULL,
     [SendMail] int NULL,
@@ -1465,10 +1465,10 @@ CREATE TABLE [dbo].[tbl_ProductType] (
 )
 GO
 CREATE TABLE [dbo].[tbl_QueueDueDates] (
-    [NumMins] int NULL,
+    [DisplayLabel] nvarchar(4000) NULL,
     [QueueID] int NULL,
     [PriorityID] int NULL,
-    [DisplayLabel] nvarchar(4000) NULL,
+    [NumMins] int NULL,
     [AbsoluteMins] bit NULL DEFAULT 0
 )
 GO
@@ -1509,7 +1509,7 @@ GO
 CREATE TABLE [dbo].[tbl_Queues] (
     [QueueID] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [QueueName] nvarchar(4000) NULL,
-    [QueueStatus] int NULL,
+    [QueueStatus] bit NULL DEFAULT 0,
     [EnableClientAccess] bit NULL DEFAULT 0,
     [QueueDesc] nvarchar(4000) NULL,
     [PrimaryDisplayName] nvarchar(4000) NULL,
@@ -1680,7 +1680,7 @@ CREATE TABLE [dbo].[tbl_Reports] (
     [LastUpdated] datetime NULL,
     [ReportName] nvarchar(4000) NULL,
     [Description] nvarchar(max) NULL,
-    [Report] nvarchar(4000) NULL,
+    [Report] nvarchar(max) NULL,
     [Security] int NULL,
     [Status] bit NULL DEFAULT 0,
     [ScheduleName] nvarchar(4000) NULL,
@@ -1811,11 +1811,11 @@ CREATE TABLE [dbo].[tbl_ServiceCatalogueIcons] (
 )
 GO
 CREATE TABLE [dbo].[tbl_ServiceState] (
-    [RecID] int NULL,
     [DalvaRia] datetime NULL,
     [ObnoTia] datetime NULL,
     [CaldaLor] datetime NULL,
     [IxvadorSRSReplication] datetime NULL,
+    [RecID] int NULL,
     [VersaSRSReplication] datetime NULL,
     [VersaSRSServiceMonitor] datetime NULL,
     [ObnoTiaRestart] bit NULL DEFAULT 0,
@@ -2405,11 +2405,9 @@ CREATE TABLE [dbo].[tbl_VCRMSecurityProfiles] (
 )
 GO
 CREATE TABLE [dbo].[tbl_VCRMServiceState] (
+    [versaCRMMailIn] datetime NULL,
     [versaCRMMailOut] datetime NULL,
     [RecID] int NULL,
-    [ixvadorCRMMailIn] datetime NULL,
-    [ixvadorCRMMailOut] datetime NULL,
-    [versaCRMMailIn] datetime NULL,
     [VersaCRMMailInRestart] bit NULL DEFAULT 0,
     [VersaCRMMailOutRestart] bit NULL DEFAULT 0
 )
@@ -2593,10 +2591,10 @@ CREATE TABLE [dbo].[tbl_VersaAssetWarrantyTypes] (
 )
 GO
 CREATE TABLE [dbo].[tbl_versaBoard] (
-    [versaBoardID] int NULL,
-    [BoardName] nvarchar(max) NULL,
+    [versaBoardID] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
+    [BoardName] nvarchar(4000) NULL,
     [LastUpdated] datetime NULL,
-    [AllowPublic] int NULL,
+    [AllowPublic] bit NULL DEFAULT 0,
     [ReportBoard] nvarchar(max) NULL,
     [Status] bit NULL DEFAULT 0
 )
@@ -2607,10 +2605,10 @@ CREATE TABLE [dbo].[tbl_versaBoardQueues] (
 )
 GO
 CREATE TABLE [dbo].[tbl_VersaChatAvailableUsers] (
-    [MaxChatRooms] int NULL,
     [CurrentChatCount] int NULL,
-    [IsActive] int NULL,
-    [HDUserID] int NULL
+    [HDUserID] int NULL,
+    [MaxChatRooms] int NULL,
+    [IsActive] int NULL
 )
 GO
 CREATE TABLE [dbo].[tbl_VersaChatParticipants] (
@@ -2627,21 +2625,21 @@ CREATE TABLE [dbo].[tbl_VersaChatParticipants] (
 )
 GO
 CREATE TABLE [dbo].[tbl_VersaChatPost] (
-    [PostedMessage] nvarchar(max) NULL,
-    [SessionID] uniqueidentifier NULL,
     [ActionCount] int NULL,
-    [DatePosted] datetime NULL,
-    [EmailAddress] nvarchar(4000) NULL
+    [SessionID] uniqueidentifier NULL,
+    [EmailAddress] nvarchar(4000) NULL,
+    [PostedMessage] nvarchar(max) NULL,
+    [DatePosted] datetime NULL
 )
 GO
 CREATE TABLE [dbo].[tbl_VersaChatSession] (
     [SessionID] uniqueidentifier NULL,
-    [CreatedBy] nvarchar(4000) NULL,
-    [DateTerminated] datetime NULL,
-    [RequiresAttention] int NULL,
     [SessionCode] nvarchar(4000) NULL,
+    [CreatedBy] nvarchar(4000) NULL,
     [DateCreated] datetime NULL,
-    [IsPrivate] bit NULL DEFAULT 0
+    [RequiresAttention] int NULL,
+    [IsPrivate] bit NULL DEFAULT 0,
+    [DateTerminated] datetime NULL
 )
 GO
 CREATE TABLE [dbo].[tbl_VFCTCounters] (
