@@ -10,7 +10,7 @@
 </div>
 <table><tr>
 <td valign="top">
-    <asp:DataGrid ID="dgCategories" runat="server" DataSource='<%# dgCategories.DataSource ?? new object[0] %>' AutoGenerateColumns="false" ShowHeader="false" OnItemDataBound="CheckCategory">
+    <asp:DataGrid ID="dgCategories" runat="server" AutoGenerateColumns="false" ShowHeader="false" OnItemDataBound="CheckCategory">
         <Columns>
             <asp:TemplateColumn><ItemTemplate>
                 <asp:LinkButton ID="LinkButton1" runat="server" CommandName="UpdateCategory" OnCommand="LinkButton_Command"><%# Eval("CategoryTitle") %></asp:LinkButton>
@@ -21,7 +21,7 @@
 </td>
 <td valign="top">
     <span id="spanResultsHeader" runat="server"></span>
-    <asp:DataGrid ID="dgSearchResults" runat="server" DataSource='<%# dgSearchResults.DataSource ?? new object[0] %>' AutoGenerateColumns="false" ShowHeader="false" OnItemDataBound="CheckArticle">
+    <asp:DataGrid ID="dgSearchResults" runat="server" AutoGenerateColumns="false" ShowHeader="false" OnItemDataBound="CheckArticle">
         <Columns>
             <asp:TemplateColumn><ItemTemplate>
                 <a href='kbview.aspx?kbaid=<%# Eval("ArticleID") %>'><%# Eval("ArticleNum") %> <%# Server.HtmlEncode(Convert.ToString(Eval("ArticleTitle"))) %></a>

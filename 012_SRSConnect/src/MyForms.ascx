@@ -4,7 +4,7 @@ function cmdRecordClick(row, formID, instanceID, formName) { }
 function cmdRecordDblClick(row, formID, instanceID, formName) { window.location = "Controls/versaForms/viewform.aspx?formid=" + formID + "&instanceid=" + instanceID; }
 </script>
 <div id="gvHolder" runat="server">
-    <asp:GridView ID="gvForms" runat="server" DataSource='<%# gvForms.DataSource ?? new object[0] %>' AutoGenerateColumns="false" OnRowDataBound="CheckForm">
+    <asp:GridView ID="gvForms" runat="server" AutoGenerateColumns="false" OnRowDataBound="CheckForm">
         <Columns>
             <asp:BoundField DataField="FormName" HeaderText="Form" />
             <asp:TemplateField HeaderText="Last updated"><ItemTemplate><asp:Label ID="lastdate" runat="server" /></ItemTemplate></asp:TemplateField>

@@ -29,11 +29,11 @@
     <label>BPhone3</label> <input type="text" id="txtBPhone3" runat="server" /><br />
     <label>BCity</label> <input type="text" id="txtBCity" runat="server" /><br />
     <label>BFax1</label> <input type="text" id="txtBFax1" runat="server" /><br />
-    <label>BStates</label> <select id="selBStates" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(selBStates.Items); var selected = selBStates.SelectedIndex; selBStates.PreRender += (o, a) => { if (selected >= 0 && selected < selBStates.Items.Count) selBStates.SelectedIndex = selected; }; return items; }))() %>'></select><br />
+    <label>BStates</label> <select id="selBStates" runat="server"></select><br />
     <label>BFax2</label> <input type="text" id="txtBFax2" runat="server" /><br />
     <label>BPCode</label> <input type="text" id="txtBPCode" runat="server" /><br />
     <label>BEmail1</label> <input type="text" id="txtBEmail1" runat="server" /><br />
-    <label>BCountries</label> <select id="selBCountries" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(selBCountries.Items); var selected = selBCountries.SelectedIndex; selBCountries.PreRender += (o, a) => { if (selected >= 0 && selected < selBCountries.Items.Count) selBCountries.SelectedIndex = selected; }; return items; }))() %>'></select><br />
+    <label>BCountries</label> <select id="selBCountries" runat="server"></select><br />
     <label>BEmail2</label> <input type="text" id="txtBEmail2" runat="server" /><br />
     <label>BWebURL</label> <input type="text" id="txtBWebURL" runat="server" /><br />
     <label>BFTP</label> <input type="text" id="txtBFTP" runat="server" /><br />
@@ -45,11 +45,11 @@
     <label>HPhone3</label> <input type="text" id="txtHPhone3" runat="server" /><br />
     <label>HCity</label> <input type="text" id="txtHCity" runat="server" /><br />
     <label>HFax1</label> <input type="text" id="txtHFax1" runat="server" /><br />
-    <label>HStates</label> <select id="selHStates" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(selHStates.Items); var selected = selHStates.SelectedIndex; selHStates.PreRender += (o, a) => { if (selected >= 0 && selected < selHStates.Items.Count) selHStates.SelectedIndex = selected; }; return items; }))() %>'></select><br />
+    <label>HStates</label> <select id="selHStates" runat="server"></select><br />
     <label>HFax2</label> <input type="text" id="txtHFax2" runat="server" /><br />
     <label>HPCode</label> <input type="text" id="txtHPCode" runat="server" /><br />
     <label>HEmail1</label> <input type="text" id="txtHEmail1" runat="server" /><br />
-    <label>HCountries</label> <select id="selHCountries" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(selHCountries.Items); var selected = selHCountries.SelectedIndex; selHCountries.PreRender += (o, a) => { if (selected >= 0 && selected < selHCountries.Items.Count) selHCountries.SelectedIndex = selected; }; return items; }))() %>'></select><br />
+    <label>HCountries</label> <select id="selHCountries" runat="server"></select><br />
     <label>HEmail2</label> <input type="text" id="txtHEmail2" runat="server" /><br />
     <label>HWebURL</label> <input type="text" id="txtHWebURL" runat="server" /><br />
     <label>HFTP</label> <input type="text" id="txtHFTP" runat="server" /><br />

@@ -14,7 +14,7 @@
         <asp:Button ID="btnForward" runat="server" Text="&gt;" />
         <span id="divPageCount" runat="server">Page <asp:Label ID="lblPageNum" runat="server" /> of <asp:Label ID="lblNumPages" runat="server" /> (<asp:Label ID="lblNumRecords" runat="server" /> records)</span>
         <asp:Literal ID="Literal9" runat="server" Text="Go to my request" /> <input type="text" id="txtCallID" runat="server" size="6" />
-        <asp:Button ID="btnGoto" runat="server" Text="Go" OnClientClick='<%# "window.location=\"CallReadingPane.aspx?callid=\" + document.getElementById(\"" + txtCallID.ClientID + "\").value; return false;" %>' />
+        <asp:Button ID="btnGoto" runat="server" Text="Go" OnClientClick="window.location='CallReadingPane.aspx?callid=' + document.getElementById('MyRequests1_txtCallID').value; return false;" />
     </div>
     <asp:DataList ID="dlCalls" runat="server" DataSource='<%# dlCalls.DataSource ?? new object[0] %>' OnItemDataBound="CheckDLCall">
         <ItemTemplate>

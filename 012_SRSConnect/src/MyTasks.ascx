@@ -13,7 +13,7 @@
         <asp:Button ID="btnForward" runat="server" Text="&gt;" />
         <span id="divPageCount" runat="server">Page <asp:Label ID="lblPageNum" runat="server" /> of <asp:Label ID="lblNumPages" runat="server" /> (<asp:Label ID="lblNumRecords" runat="server" /> records)</span>
         <asp:Literal ID="Literal9" runat="server" Text="Go to my task" /> <input type="text" id="txtTaskID" runat="server" size="6" />
-        <asp:Button ID="btnGoto" runat="server" Text="Go" OnClientClick='<%# "window.location=\"Taskupdate.aspx?taskid=\" + document.getElementById(\"" + txtTaskID.ClientID + "\").value; return false;" %>' />
+        <asp:Button ID="btnGoto" runat="server" Text="Go" OnClientClick="window.location='Taskupdate.aspx?taskid=' + document.getElementById('MyTasks1_txtTaskID').value; return false;" />
     </div>
     <asp:DataList ID="dlTasks" runat="server" DataSource='<%# dlTasks.DataSource ?? new object[0] %>' OnItemDataBound="CheckDLTask">
         <ItemTemplate>

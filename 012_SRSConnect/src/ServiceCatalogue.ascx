@@ -1,9 +1,9 @@
 <%@ Control Language="C#" AutoEventWireup="false" Inherits="SRSConnect.ServiceCatalogue" %>
     <input type="hidden" id="hdnKBBaseURL" runat="server" />
-    <select id="lstQueue" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(lstQueue.Items); var selected = lstQueue.SelectedIndex; lstQueue.PreRender += (o, a) => { if (selected >= 0 && selected < lstQueue.Items.Count) lstQueue.SelectedIndex = selected; }; return items; }))() %>'></select>
-    <select id="lstKey1" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(lstKey1.Items); var selected = lstKey1.SelectedIndex; lstKey1.PreRender += (o, a) => { if (selected >= 0 && selected < lstKey1.Items.Count) lstKey1.SelectedIndex = selected; }; return items; }))() %>'></select>
-    <select id="lstKey2" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(lstKey2.Items); var selected = lstKey2.SelectedIndex; lstKey2.PreRender += (o, a) => { if (selected >= 0 && selected < lstKey2.Items.Count) lstKey2.SelectedIndex = selected; }; return items; }))() %>'></select>
-    <select id="lstKey3" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(lstKey3.Items); var selected = lstKey3.SelectedIndex; lstKey3.PreRender += (o, a) => { if (selected >= 0 && selected < lstKey3.Items.Count) lstKey3.SelectedIndex = selected; }; return items; }))() %>'></select>
-    <asp:Repeater ID="repServiceCatalogue" runat="server" DataSource='<%# repServiceCatalogue.DataSource ?? new object[0] %>'>
+    <select id="lstQueue" runat="server"></select>
+    <select id="lstKey1" runat="server"></select>
+    <select id="lstKey2" runat="server"></select>
+    <select id="lstKey3" runat="server"></select>
+    <asp:Repeater ID="repServiceCatalogue" runat="server">
         <ItemTemplate><div class="service"><a href='sendemail.aspx?templateid=<%# Eval("UpdateTemplateID") %>&amp;calltemplateid=<%# Eval("CallTemplateID") %>'><%# Server.HtmlEncode(Convert.ToString(Eval("ServiceName"))) %></a></div></ItemTemplate>
     </asp:Repeater>

@@ -9,7 +9,7 @@
     <input type="hidden" name="recordid" value="<%# RecordID %>" />
     <input type="hidden" name="recordtypeid" value="<%# RecordTypeID %>" />
     <input type="hidden" name="updateguid" value="<%# UpdateGUID %>" />
-    <asp:DataGrid ID="dgAttachments" runat="server" DataSource='<%# dgAttachments.DataSource ?? new object[0] %>' />
+    <asp:DataGrid ID="dgAttachments" runat="server" />
     <asp:Literal ID="ltAttachmentList" runat="server" />
 </form>
 </body>

@@ -27,9 +27,9 @@ window.onload = function () {
 <form id="form1" runat="server">
     <input type="date" id="txtDate" />
     <asp:Panel ID="settime" runat="server">
-        <select id="hours" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(hours.Items); var selected = hours.SelectedIndex; hours.PreRender += (o, a) => { if (selected >= 0 && selected < hours.Items.Count) hours.SelectedIndex = selected; }; return items; }))() %>'></select> : <select id="mins" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(mins.Items); var selected = mins.SelectedIndex; mins.PreRender += (o, a) => { if (selected >= 0 && selected < mins.Items.Count) mins.SelectedIndex = selected; }; return items; }))() %>'></select>
+        <select id="hours" runat="server"></select> : <select id="mins" runat="server"></select>
         <input type="hidden" id="hdnAMPM" runat="server" />
-        <select id="time1" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(time1.Items); var selected = time1.SelectedIndex; time1.PreRender += (o, a) => { if (selected >= 0 && selected < time1.Items.Count) time1.SelectedIndex = selected; }; return items; }))() %>'><option value="AM">AM</option><option value="PM">PM</option></select>
+        <select id="time1" runat="server"><option value="AM">AM</option><option value="PM">PM</option></select>
     </asp:Panel>
     <asp:Literal ID="Literal2" runat="server" />
     <input type="button" value="OK" onclick="cmdOK();" />

@@ -17,13 +17,13 @@
     <div id="divSection7" runat="server"><%# oKnowledgeBase.Section7 %></div>
     <div id="divAdditionalResources" runat="server">
         <h3>Additional resources</h3>
-        <asp:Repeater ID="repAdditionalResources" runat="server" DataSource='<%# repAdditionalResources.DataSource ?? new object[0] %>'>
+        <asp:Repeater ID="repAdditionalResources" runat="server">
             <ItemTemplate><div><a href='kbview.aspx?kbaid=<%# Eval("RecordID") %>'><%# Eval("ArticleTitle") %></a></div></ItemTemplate>
         </asp:Repeater>
     </div>
     <div id="divAttachments" runat="server">
         <h3>Attachments</h3>
-        <asp:GridView ID="gvAttachments" runat="server" DataSource='<%# gvAttachments.DataSource ?? new object[0] %>' AutoGenerateColumns="false" ShowHeader="false" OnRowDataBound="CheckAttachment">
+        <asp:GridView ID="gvAttachments" runat="server" AutoGenerateColumns="false" ShowHeader="false" OnRowDataBound="CheckAttachment">
             <Columns>
                 <asp:TemplateField><ItemTemplate>
                     <img id="imgAttach" runat="server" alt="" />

@@ -2,7 +2,7 @@
 <div class="tools">
     <div id="toolmodule4" runat="server">
         <h3><asp:Literal ID="Literal9" runat="server" Text="Announcements" /></h3>
-        <asp:Repeater ID="dlHotNews" runat="server" DataSource='<%# dlHotNews.DataSource ?? new object[0] %>'>
+        <asp:Repeater ID="dlHotNews" runat="server">
             <ItemTemplate><div class="news"><b><%# Eval("NewsTitle") %></b> <%# SRSConnect.versaPortalTools.ShortText(Convert.ToString(Eval("NewsItem")), 200) %></div></ItemTemplate>
         </asp:Repeater>
     </div>

@@ -18,7 +18,7 @@ function cmdSave() {
 <body>
 <form id="form1" runat="server">
     <asp:PlaceHolder ID="plc1" runat="server" />
-    <select id="lstVersaSRSTags" runat="server" DataTextField="Text" DataValueField="Value" DataSource='<%# ((Func<object>)(() => { var items = new System.Collections.ArrayList(lstVersaSRSTags.Items); var selected = lstVersaSRSTags.SelectedIndex; lstVersaSRSTags.PreRender += (o, a) => { if (selected >= 0 && selected < lstVersaSRSTags.Items.Count) lstVersaSRSTags.SelectedIndex = selected; }; return items; }))() %>' onchange="cmdInsertTag(this);"></select>
+    <select id="lstVersaSRSTags" runat="server" onchange="cmdInsertTag(this);"></select>
     <input type="hidden" id="dfield" name="dfield" value="<%# Server.HtmlEncode(strDataField) %>" />
     <input type="hidden" id="edittxt" name="edittxt" value="" />
     <div id="divEditor" contenteditable="true" style="border: 1px solid #999; min-height: 200px;"><%# strDataValue %></div>
