@@ -385,14 +385,14 @@ Partial Public Class frmMain
 
                         'Get a reference to the xml patch data from the server
                         Dim xml As XmlElement = webService.AvailableUpdates("ixvadorSRS",
-                                                                            patch.CurrentVersion())
+                                                                            patch.CurrentVersion)
 
                         ' "-1" means no target version has been chosen yet, and "0" (set in the
                         ' Else branch below) means nothing is selected to apply. The checks after
                         ' the Try block treat these two values differently.
                         patch.NewerVersion = "-1"
 
-                        Dim strCurrentVersion As String() = patch.CurrentVersion().Split(".")
+                        Dim strCurrentVersion As String() = patch.CurrentVersion.Split(".")
                         Dim strNewerVersion As String() = patch.NewerVersion.Split(".")
 
                         ' LatestVersion is fetched only during the check phase. During the apply
@@ -401,7 +401,7 @@ Partial Public Class frmMain
                         If btnCheckUpdate.Text = "Check for Updates" Then
 
                             patch.LatestVersion = webService.LatestVersion("ixvadorSRS",
-                                                                           patch.CurrentVersion(),
+                                                                           patch.CurrentVersion,
                                                                            String.Empty,
                                                                            String.Empty,
                                                                            String.Empty,

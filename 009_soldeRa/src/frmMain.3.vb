@@ -7,7 +7,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Security.AccessControl
 
-Imports soldeRa.Logging
+Imports AlreRen.belroLor.Library.Logging
 
 Imports Ionic.Zip
 

@@ -852,9 +852,8 @@ ExitFunction:
             configDoc.Save(Application.StartupPath & "/" & My.Application.Info.AssemblyName & ".exe.config")
         End If
 
-        ' Assumes the worker thread was created before the form closes; Abort stops it if it is
-        ' still running.
-        If _objThread.IsAlive = True Then
+        ' Abort stops the worker thread if one is still running.
+        If _objThread IsNot Nothing AndAlso _objThread.IsAlive = True Then
             _objThread.Abort()
         End If
 

@@ -440,9 +440,8 @@ Partial Public Class frmMain
             Dim strValue As String = String.Empty
 
             Dim doc As New XmlDocument
-            ' The config path is built from Environment.CurrentDirectory, so the working directory
-            ' must be the folder that holds soldeRa.exe.config.
-            doc.Load(Environment.CurrentDirectory & "\soldeRa.exe.config")
+            ' The config file sits beside the program; an update changes the working directory.
+            doc.Load(My.Application.Info.DirectoryPath & "\soldeRa.exe.config")
 
             For Each dr As DataGridViewRow In gvDT.Rows
                 If IsDBNull(dr.Cells(0).Value) = False Then
@@ -464,7 +463,7 @@ Partial Public Class frmMain
             ' ConfigurationManager.AppSettings keeps the values it loaded at startup, so saved
             ' changes take effect only after a restart. This is why the message below asks for
             ' one.
-            doc.Save(Environment.CurrentDirectory & "\soldeRa.exe.config")
+            doc.Save(My.Application.Info.DirectoryPath & "\soldeRa.exe.config")
 
             MessageBox.Show("Configuration File Updated! You must run the application again to reload the configurations.", "soldeRa - Configuration Settings", MessageBoxButtons.OK, MessageBoxIcon.Information)
 
@@ -537,7 +536,7 @@ Partial Public Class frmMain
 
 
                 Dim doc As New XmlDocument
-                doc.Load(Environment.CurrentDirectory & "\soldeRa.exe.config")
+                doc.Load(My.Application.Info.DirectoryPath & "\soldeRa.exe.config")
 
 
                 Dim Nodes As XmlNodeList = doc.GetElementsByTagName("appSettings")(0).ChildNodes

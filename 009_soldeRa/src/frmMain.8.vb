@@ -9,7 +9,6 @@ Imports Microsoft.Web.Administration
 Imports Ionic.Zip
 Imports System.Management
 Imports System.Math
-Imports soldeRa.updateAra
 
 
 Partial Public Class frmMain

@@ -190,8 +190,8 @@ Partial Public Class frmMain
         ' Resets the mode so a later completion cannot repeat this outcome.
         intApplyMode = 0     'set apply mode to 0 :)
         Me.btnCheckUpdate.Enabled = True     'enable the BUTTON
-        ' Same rule as in UpdateLogText: _objThread must be non-null when this runs.
-        _objThread.Abort()
+        ' The worker waits in Invoke for this and ends by itself; aborting it there leaves Mono's
+        ' invoke machinery half done, and the next worker is aborted or hangs.
         _objThread = Nothing
     End Sub
 
