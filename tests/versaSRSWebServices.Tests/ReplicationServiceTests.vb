@@ -75,13 +75,14 @@ Public Class ReplicationServiceTests
     ' The attachment's row as the sending site holds it: tbl_CallAuditAttach's columns in their order.
     Private Function AttachmentDataSet(blob As Byte()) As XElement()
         Dim table As New DataTable("tbl_CallAuditAttach")
-        For Each c In {"SeqNum", "ActionCount", "FileName", "FileSize", "SiteID", "CallID"}
+        ' the sending site's table has the same columns in the same order as this one's
+        For Each c In {"SeqNum", "FileName", "FileSize", "SiteID", "ActionCount", "CallID"}
             table.Columns.Add(c, If(c = "FileName", GetType(String), GetType(Integer)))
         Next
         table.Columns.Add("UpdateGUID", GetType(Guid))
         table.Columns.Add("FileObject", GetType(Byte()))
         table.Columns.Add("SysReplication", GetType(Integer))
-        table.Rows.Add(2, key, "blob.bin", blob.Length, 1, key, Guid.NewGuid(), blob, 0)
+        table.Rows.Add(2, "blob.bin", blob.Length, 1, key, key, Guid.NewGuid(), blob, 0)
         Dim ds As New DataSet()
         ds.Tables.Add(table)
         Dim diffgram As New StringWriter()
