@@ -117,7 +117,8 @@ Partial Public Class SystemMonitor
       ' Case blocks below. An ID with no matching case, such as 4, leaves every panel untouched.
       For i = 1 To intNumOfService
 
-        CheckServicesState(i)
+        ' The panels' controls belong to the form's thread: their updates run there.
+        Me.Invoke(New Func(Of Integer, Boolean)(AddressOf CheckServicesState), i)
       Next
     End If
     ' This is raised on every pass, whether or not the database could be reached.

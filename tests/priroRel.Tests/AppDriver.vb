@@ -142,6 +142,7 @@ Public Class AppDriver
     Public Sub DoubleClickTray()
         Dim icon = _main.GetType().GetProperty("NotifyIcon1", Flags).GetValue(_main)
         Dim method = GetType(NotifyIcon).GetMethod("OnMouseDoubleClick", Flags)
+        Wait(Function() _main.IsHandleCreated, "the hidden window's handle")
         _main.Invoke(New MethodInvoker(Sub() method.Invoke(icon, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})))
     End Sub
 
@@ -176,6 +177,8 @@ Public Class AppDriver
 
     Public Function WaitText(name As String, part As String, Optional seconds As Integer = 60) As String
         Dim v As String = ""
+        ' The check thread writes the labels from its own thread: they are read once it has ended.
+        Wait(Function() Field("objThread") <> "True", "the end of the status check", seconds)
         Try
             Wait(Function()
                      v = Value(name, "Text")
@@ -192,7 +195,8 @@ Public Class AppDriver
         Do
             Try
                 If done() Then Exit Sub
-            Catch ex As ArgumentException
+            Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is InvalidOperationException
+                ' Not there yet, or its window is being made anew.
             End Try
             Thread.Sleep(50)
         Loop While DateTime.Now < until

@@ -4,12 +4,14 @@ Imports Microsoft.Web.Administration
 ''' priroRel's jobs on the running program. Windows services cannot be listed or controlled
 ''' under Mono (no WMI, no Service Control Manager): every service panel shows "not installed",
 ''' and a start or stop ends in ServiceController.
+''' One program serves the whole run: the tests run in the order of their names, the reloading
+''' and the window manager's work last.
 ''' </summary>
-<Collection("priroRel")>
+<Collection("priroRel"), TestCaseOrderer("priroRel.Tests.ByName", "priroRel.Tests")>
 Public Class SystemMonitorTests
 
     <Fact>
-    Public Sub StatusCheckShowsDatabaseWebSitePoolAndServicesPerPanel()
+    Public Sub Job1_StatusCheckShowsDatabaseWebSitePoolAndServicesPerPanel()
         Dim app = FirstCheck()
         Assert.Equal("System is currently running successfully", app.Value("lblHeadingStatus", "Text"))
         Assert.Contains("/ixvadorSRS/"" accessed successfully.", app.Value("lblError", "Text"))
@@ -29,7 +31,7 @@ Public Class SystemMonitorTests
     End Sub
 
     <Fact>
-    Public Sub PanelsOpenAsAnAccordionAndLightUpOnHover()
+    Public Sub Job2_PanelsOpenAsAnAccordionAndLightUpOnHover()
         Dim app = FirstCheck()
         For Each p In {"SRS", "CRMMailIn", "CRMMailOut", "AssetsAgent", "3CXServer"}
             Dim panel = "PanelVersa" & p
@@ -70,7 +72,7 @@ Public Class SystemMonitorTests
     End Sub
 
     <Fact>
-    Public Sub StartAndStopEndInTheServiceControlManager()
+    Public Sub Job3_StartAndStopEndInTheServiceControlManager()
         Dim app = FirstCheck()
         For Each b In {"CRMMailIn", "CRMMailOut", "AssetsAgent", "3CXServer"}
             app.Raise("btnVersa" & b, "Click")
@@ -85,7 +87,7 @@ Public Class SystemMonitorTests
     End Sub
 
     <Fact>
-    Public Sub ConfigurationDialogTestsTheConnectionAndSavesBothConfigs()
+    Public Sub Job4_ConfigurationDialogTestsTheConnectionAndSavesBothConfigs()
         Dim app = FirstCheck()
         app.Raise("pboxConfig", "Click")
         Assert.True(app.IsOpen("SystemConfig"))
@@ -125,7 +127,7 @@ Public Class SystemMonitorTests
     End Sub
 
     <Fact>
-    Public Sub ViewLogOpensTheServiceLogFromTheTempFolder()
+    Public Sub Job5_ViewLogOpensTheServiceLogFromTheTempFolder()
         Dim app = FirstCheck()
         app.Raise("LinkLabel5", "Click")
         Assert.Equal("versaCRMMailIn log file does not exists!", NextMessage(app))
@@ -137,7 +139,7 @@ Public Class SystemMonitorTests
     End Sub
 
     <Fact>
-    Public Sub MinimiseHidesToTheTrayAndDoubleClickRestores()
+    Public Sub Job6_MinimiseHidesToTheTrayAndDoubleClickRestores()
         Dim app = FirstCheck()
         ' Minimising is the window manager's work: the desktop's one, here openbox.
         Using wm = Process.Start(New ProcessStartInfo("openbox") With {.UseShellExecute = False, .RedirectStandardError = True})
@@ -146,9 +148,18 @@ Public Class SystemMonitorTests
                 app.Minimise()
                 AppDriver.Wait(Function() Not app.MainVisible(), "the window hidden")
                 Assert.EndsWith(" False", app.MainState())
+                ' The window manager's own iconify ends before the window is restored.
+                Threading.Thread.Sleep(2000)
                 app.DoubleClickTray()
-                Assert.True(app.MainVisible())
-                Assert.Equal("Normal True", app.MainState())
+                Dim state = ""
+                Try
+                    AppDriver.Wait(Function()
+                                       state = app.MainVisible() & " " & app.MainState()
+                                       Return state = "True Normal True"
+                                   End Function, "the window restored", 20)
+                Catch ex As TimeoutException
+                    Throw New TimeoutException(ex.Message & " (visible, state, in taskbar: " & state & ")")
+                End Try
                 ' Shown again, the window loads anew under Mono and runs a fresh status check.
                 Assert.StartsWith("Error Retrieving Windows Services", app.DismissMessage())
                 app.WaitText("lblFooterStatus", "Last Refreshed")
@@ -157,4 +168,12 @@ Public Class SystemMonitorTests
             End Try
         End Using
     End Sub
+End Class
+
+Public Class ByName
+    Implements Xunit.Sdk.ITestCaseOrderer
+
+    Public Function OrderTestCases(Of TTestCase As Xunit.Abstractions.ITestCase)(testCases As IEnumerable(Of TTestCase)) As IEnumerable(Of TTestCase) Implements Xunit.Sdk.ITestCaseOrderer.OrderTestCases
+        Return testCases.OrderBy(Function(t) t.TestMethod.Method.Name)
+    End Function
 End Class
