@@ -247,6 +247,7 @@ Public Class VersaAssets
             oVersaAuditLog.ConnectionString = connectionString
             oVersaAuditLog.Update_AuditLog(AssetID, oGlobalSettings.SiteID, 20, 1, Description)
             oGlobalSettings = Nothing
+            result = 0
         Catch ex As Exception
             Logging.WriteToLogFile(LogFile, Now & ">> Error in SaveAgentSoftwareScan() :" & ex.Message)
             Throw ex

@@ -1,38 +1,8 @@
 Imports System.ServiceProcess
-Imports System.ComponentModel
 Imports AlreRen.belroLor.Library
 
 ' Host of the dalvaRia worker, after its siblings 015 MailInService and 018 MailOutService: the
-' timer runs the worker's Process, and the installer registers the service as "dalvaRia".
-<RunInstaller(True)> Public Class ProjectInstaller
-    Inherits System.Configuration.Install.Installer
-
-    Friend WithEvents ServiceProcessInstaller1 As New ServiceProcessInstaller With {.Account = ServiceAccount.LocalSystem}
-    Friend WithEvents ServiceInstaller1 As New ServiceInstaller With {.ServiceName = "dalvaRia", .DisplayName = "dalvaRia", .Description = "Turns mail into versaSRS calls and updates"}
-
-    Public Sub New()
-        Me.Installers.AddRange(New System.Configuration.Install.Installer() {Me.ServiceProcessInstaller1, Me.ServiceInstaller1})
-    End Sub
-
-    Public Overrides Sub Install(stateSaver As System.Collections.IDictionary)
-        RetrieveServiceName()
-        MyBase.Install(stateSaver)
-    End Sub
-
-    Public Overrides Sub Uninstall(savedState As System.Collections.IDictionary)
-        RetrieveServiceName()
-        MyBase.Uninstall(savedState)
-    End Sub
-
-    Private Sub RetrieveServiceName()
-        Dim strServiceName As String = Me.Context.Parameters.Item("servicename")
-        If strServiceName <> String.Empty Then
-            Me.ServiceInstaller1.ServiceName = strServiceName
-            Me.ServiceInstaller1.DisplayName = strServiceName
-        End If
-    End Sub
-End Class
-
+' timer runs the worker's Process.
 Public Class MailInService
     Inherits System.ServiceProcess.ServiceBase
 

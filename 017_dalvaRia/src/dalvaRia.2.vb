@@ -13,6 +13,7 @@ Imports Parse
 Imports Microsoft.Win32
 
 Partial Public Class dalvaRia
+    Inherits System.ServiceProcess.ServiceBase
 
 #Region "Global Variables"
 #End Region

@@ -13,6 +13,7 @@ Imports Quiksoft.EasyMail.SMTP
 Imports AlreRen.belroLor.Library.AppLogging
 
 Partial Public Class obnoTia
+    Inherits System.ServiceProcess.ServiceBase
 
 #Region "--- Replace Embedded Images ---"
 

@@ -16,6 +16,7 @@ Imports Microsoft.Practices.EnterpriseLibrary.Data
 Imports Microsoft.Practices.EnterpriseLibrary.Data.Sql
 
 Partial Public Class obnoTia
+    Inherits System.ServiceProcess.ServiceBase
 
     ''' <summary>
     ''' Returns e-mail addresses in a table named Watchers with one Email column. Record types 1, 2,

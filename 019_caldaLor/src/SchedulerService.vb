@@ -1,48 +1,5 @@
 Imports System.ServiceProcess
-Imports System.ComponentModel
 Imports AlreRen.belroLor.Library
-
-''' <summary>
-''' Installs the scheduler to run as LocalSystem. A servicename parameter passed to the install
-''' tool overrides the default name.
-''' </summary>
-<RunInstaller(True)> Public Class ProjectInstaller
-    Inherits System.Configuration.Install.Installer
-
-    Friend WithEvents ServiceProcessInstaller1 As ServiceProcess.ServiceProcessInstaller
-    Friend WithEvents ServiceInstaller1 As ServiceProcess.ServiceInstaller
-
-    Public Sub New()
-        MyBase.New()
-        Me.ServiceProcessInstaller1 = New System.ServiceProcess.ServiceProcessInstaller()
-        Me.ServiceInstaller1 = New System.ServiceProcess.ServiceInstaller()
-        Me.ServiceProcessInstaller1.Account = System.ServiceProcess.ServiceAccount.LocalSystem
-        Me.ServiceProcessInstaller1.Password = Nothing
-        Me.ServiceProcessInstaller1.Username = Nothing
-        Me.ServiceInstaller1.Description = "Logs scheduled calls, reopens dormant calls and tasks and sends scheduled reports for versaSRS"
-        Me.ServiceInstaller1.DisplayName = "caldaLor"
-        Me.ServiceInstaller1.ServiceName = "caldaLor"
-        Me.Installers.AddRange(New System.Configuration.Install.Installer() {Me.ServiceProcessInstaller1, Me.ServiceInstaller1})
-    End Sub
-
-    Public Overrides Sub Install(stateSaver As System.Collections.IDictionary)
-        RetrieveServiceName()
-        MyBase.Install(stateSaver)
-    End Sub
-
-    Public Overrides Sub Uninstall(savedState As System.Collections.IDictionary)
-        RetrieveServiceName()
-        MyBase.Uninstall(savedState)
-    End Sub
-
-    Private Sub RetrieveServiceName()
-        Dim strServiceName As String = Me.Context.Parameters.Item("servicename")
-        If (strServiceName <> String.Empty) Then
-            Me.ServiceInstaller1.ServiceName = strServiceName
-            Me.ServiceInstaller1.DisplayName = strServiceName
-        End If
-    End Sub
-End Class
 
 ''' <summary>
 ''' Windows service host of the caldaLor scheduler: each timer tick runs one caldaLor.Process.

@@ -534,11 +534,36 @@ Public Class ReplicationService
                 Next
 
                 'Write the copied rows to the destination table.
-                Dim cmdInsert As DbCommand = soDBStatDB.GetSqlStringCommand("INSERT INTO [" & Replace(strTableName, "]", "]]") & "] VALUES (@p" & String.Join(", @p", objDestTable.Columns.Cast(Of DataColumn).Select(Function(c) c.Ordinal.ToString())) & ")")
-                For Each objColumn As DataColumn In objDestTable.Columns
-                    cmdInsert.Parameters.Add(New SqlParameter With {.ParameterName = "@p" & objColumn.Ordinal.ToString(), .SourceColumn = objColumn.ColumnName})
+                Dim cmdUpdate As DbCommand = soDBStatDB.GetSqlStringCommand("")
+                Dim strInsFields, strInsVals As String
+                Dim intColNum As Integer
+                Dim objDbType As DbType
+
+                strInsFields = ""
+                strInsVals = ""
+
+                For intColNum = 0 To objDestTable.Columns.Count - 1
+                    Select Case objDestTable.Columns(intColNum).DataType.Name
+                        Case "Byte[]"
+                            objDbType = DbType.Binary
+                        Case "TimeSpan"
+                            objDbType = DbType.Time
+                        Case Else
+                            objDbType = CType([Enum].Parse(GetType(DbType), objDestTable.Columns(intColNum).DataType.Name), DbType)
+                    End Select
+                    soDBStatDB.AddInParameter(cmdUpdate, "p" & intColNum.ToString(), objDbType, objDestTable.Columns(intColNum).ColumnName, DataRowVersion.Current)
+
+                    If intColNum > 0 Then
+                        strInsFields = strInsFields & ", "
+                        strInsVals = strInsVals & ", "
+                    End If
+                    strInsFields = strInsFields & "[" & Replace(objDestTable.Columns(intColNum).ColumnName, "]", "]]") & "]"
+                    strInsVals = strInsVals & "@p" & intColNum.ToString()
                 Next
-                soDBStatDB.UpdateDataSet(objDestDataSet, objDestTable.TableName, cmdInsert, Nothing, Nothing, UpdateBehavior.Standard)
+
+                cmdUpdate.CommandText = "Insert Into [" & Replace(strTableName, "]", "]]") & "] (" & strInsFields & ") Values (" & strInsVals & ")"
+
+                soDBStatDB.UpdateDataSet(objDestDataSet, objDestTable.TableName, cmdUpdate, Nothing, Nothing, UpdateBehavior.Standard)
 
             Catch ex As Exception
                 'Just return success or failure
