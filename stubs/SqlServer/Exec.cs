@@ -129,7 +129,11 @@ partial class Interp
                     using var cmd = new NpgsqlCommand("SELECT 1 FROM pg_roles WHERE rolname = $1", S.Pg);
                     cmd.Parameters.Add(new NpgsqlParameter { Value = cl.Name.Value.ToLowerInvariant() });
                     if (cmd.ExecuteScalar() != null) throw new TsqlError(15025, $"The server principal '{cl.Name.Value}' already exists.");
-                    Raw("CREATE ROLE " + Translator.Quote(cl.Name.Value.ToLowerInvariant()) + " LOGIN"); break;
+                    // the password goes to PostgreSQL, which checks it when the login signs in (a Windows login gets none)
+                    using var make = new NpgsqlCommand("SELECT format('CREATE ROLE %I LOGIN PASSWORD %L', $1::text, $2::text)", S.Pg);
+                    make.Parameters.Add(new NpgsqlParameter { Value = cl.Name.Value.ToLowerInvariant() });
+                    make.Parameters.Add(new NpgsqlParameter { Value = ((cl.Source as PasswordCreateLoginSource)?.Password as StringLiteral)?.Value ?? (object)DBNull.Value });
+                    Raw((string)make.ExecuteScalar()); break;
                 }
             case CreateUserStatement cu:
                 {
@@ -373,7 +377,7 @@ partial class Interp
                 return 0;
             case "sp_addlogin":
                 {
-                    var f0 = new Frame(); var tr = Parse("CREATE LOGIN [" + Conv.ToStr(args[0].value).Replace("]", "]]") + "] WITH PASSWORD = 'x'");
+                    var f0 = new Frame(); var tr = Parse("CREATE LOGIN [" + Conv.ToStr(args[0].value).Replace("]", "]]") + "] WITH PASSWORD = N'" + (args.Count > 1 ? Conv.ToStr(args[1].value) : "")?.Replace("'", "''") + "'");
                     RunList(tr.Batches[0].Statements, f0); return 0;
                 }
             case "sp_executesql":

@@ -68,6 +68,15 @@ static class Server
         return cmd.ExecuteScalar() != null;
     }
 
+    /// <summary>A SQL Server login is a PostgreSQL role with its password: PostgreSQL checks the pair.</summary>
+    public static bool LoginOk(string login, string password)
+    {
+        if (login == "" || password == "") return false; // Npgsql would take the OS user or a password file instead
+        var b = new NpgsqlConnectionStringBuilder(PgBase) { Username = login.ToLowerInvariant(), Password = password, Database = "postgres", Pooling = false };
+        try { using var c = new NpgsqlConnection(b.ConnectionString); c.Open(); return true; }
+        catch (PostgresException e) when (e.SqlState.StartsWith("28")) { return false; } // invalid password, or the role may not log in
+    }
+
     public static void EnsureDatabase(string db)
     {
         lock (DbLock)

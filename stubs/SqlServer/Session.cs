@@ -72,8 +72,18 @@ class Session
     bool Login(byte[] d, TdsWriter w)
     {
         int packetSize = BitConverter.ToInt32(d, 8);
-        string Field(int at) { int ib = BitConverter.ToUInt16(d, at), cch = BitConverter.ToUInt16(d, at + 2); return Encoding.Unicode.GetString(d, ib, cch * 2); }
+        string Field(int at, bool password = false)
+        {
+            int ib = BitConverter.ToUInt16(d, at), cch = BitConverter.ToUInt16(d, at + 2); var b = d.AsSpan(ib, cch * 2).ToArray();
+            if (password) for (int i = 0; i < b.Length; i++) { int x = b[i] ^ 0xA5; b[i] = (byte)((x << 4) | (x >> 4)); } // LOGIN7 scrambles the password
+            return Encoding.Unicode.GetString(b);
+        }
         string db = Field(68); if (string.IsNullOrWhiteSpace(db)) db = "master";
+        if (!Server.LoginOk(Field(40), Field(44, true)))
+        {
+            w.Message(true, 18456, 14, $"Login failed for user '{Field(40)}'.");
+            w.Done(0xFD, 2, 0, 0); return false;
+        }
         if (!Server.DatabaseExists(db))
         {
             w.Message(true, 4060, 11, $"Cannot open database \"{db}\" requested by the login. The login failed.");

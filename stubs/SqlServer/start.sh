@@ -19,8 +19,9 @@ if [ "$(su postgres -c "psql -qAtc 'SHOW max_connections'")" -lt 400 ]; then
 fi
 su postgres -c "psql -qAtc \"SELECT 1 FROM pg_roles WHERE rolname = 'sqlstandin'\"" | grep -q 1 ||
   su postgres -c "psql -qc \"CREATE ROLE sqlstandin LOGIN SUPERUSER PASSWORD 'sqlstandin'\""
+# a SQL login is a role with its password, which PostgreSQL checks (Debian's pg_hba asks for it on 127.0.0.1)
 su postgres -c "psql -qAtc \"SELECT 1 FROM pg_roles WHERE rolname = 'sa'\"" | grep -q 1 ||
-  su postgres -c "psql -qc \"CREATE ROLE sa LOGIN SUPERUSER\""
+  su postgres -c "psql -qc \"CREATE ROLE sa LOGIN SUPERUSER PASSWORD 'sa'\""
 if (exec 3<>/dev/tcp/127.0.0.1/"$PORT") 2>/dev/null; then echo "SQL Server stand-in already answers on $PORT"; exit 0; fi
 dotnet build -c Release -nologo -v q SqlServer.csproj >/tmp/sqlstandin-build.log 2>&1 || { cat /tmp/sqlstandin-build.log; exit 1; }
 nohup dotnet bin/Release/net10.0/SqlServerStandIn.dll --port "$PORT" >/tmp/sqlstandin.log 2>&1 &
