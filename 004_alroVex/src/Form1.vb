@@ -66,7 +66,7 @@ Public Class Form1
             ' treated as pre-existing.
             If InStr(what, "NewSite=1", CompareMethod.Text) > 0 Then bNewSite = True
 
-            arrLine = what.Split(vbCrLf)
+            arrLine = what.Split(vbCrLf.ToCharArray)
             For x = 0 To UBound(arrLine)
                 If InStr(arrLine(x), "SiteName=", CompareMethod.Text) > 0 Then
                     ' 9 is the length of "SiteName=", so "SiteName=Default Web Site" gives
@@ -130,7 +130,7 @@ Public Class Form1
 
             Dim arrLine() As String
 
-            arrLine = what.Split(vbCrLf)
+            arrLine = what.Split(vbCrLf.ToCharArray)
 
             For x = 0 To UBound(arrLine)
                 If InStr(arrLine(x), "ServiceName=", CompareMethod.Text) > 0 Then

@@ -72,7 +72,7 @@ Partial Public Class frmMain
     ' FUNCTION: gvUpdateList_CellContentDoubleClick
     ' PURPOSE: This function is to allow the user to click the Notes section to view the details of release notes
     '*******************************************************
-    Private Sub gvUpdateList_CellContentDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles gvUpdateList.CellContentDoubleClick
+    Private Sub gvUpdateList_CellContentDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles gvUpdateList.CellDoubleClick
         If e.RowIndex > -1 Then
             If e.ColumnIndex = 5 Then
                 Dim strNotes As String = gvUpdateList.Rows(e.RowIndex).Cells(6).Value
@@ -491,6 +491,7 @@ Partial Public Class frmMain
         ' and GoToNav and btnGoBack_Click set it back to "Settings".
         If lblSettings.Text = "Settings" Then 'Show Setting Info
             CustomButtonPanel.Visible = True
+            txtLogText.Visible = False
             lblNavTitle.Visible = True
             lblNavTitle.Text = "soldeRa Settings"
 
