@@ -18,6 +18,7 @@
     <div><%# oChangeRequestDetails.Description %></div>
     <div><%# DateEntered %> / <%# DueDate %> / <%# EstSolDate %></div>
     <div><%# Instructions %></div>
+    <a href='ApprovalUpdate.aspx?changerequestid=<%# hdnChangeRequestID.Value %>&amp;approvallogid=<%# hdnApprovalLogID.Value %>'>Approve or reject</a>
     <asp:Label ID="lblCustLabel8" runat="server" />
     <asp:Label ID="lblCustLabel9" runat="server" />
     <asp:Label ID="lblCustLabel10" runat="server" />

@@ -8,7 +8,7 @@
     <input type="hidden" id="hdnApprovalLogID" runat="server" />
     <input type="hidden" id="hdnApproverErrorCode" runat="server" />
     <input type="hidden" id="authtoken" runat="server" />
-    <div id="divButtonSend" runat="server"></div>
+    <div id="divButtonSend" runat="server"><input type="submit" value="Send" /></div>
     <div id="divAttachment" runat="server"></div>
     <div id="divAttachmentSpacer" runat="server"></div>
     <select id="lstApprovalStatus" runat="server"></select>

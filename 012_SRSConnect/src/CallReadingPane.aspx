@@ -8,6 +8,10 @@
     <input type="hidden" id="txtCallID" runat="server" />
     <input type="hidden" id="hdnAMode" runat="server" />
     <asp:Image ID="imgCorporateLogo1" runat="server" />
+    <h3><%# Server.HtmlEncode(oCallDetails.Problem) %></h3>
+    <div><%# Server.HtmlEncode(oCallDetails.CallStatus) %> / <%# DateEntered %> / <%# DueDate %> / <%# EstSolDate %></div>
+    <div><%# oCallDetails.Description %></div>
+    <div><%# oCallDetails.Solution %></div>
     <asp:Panel ID="pnlComments" runat="server" />
     <asp:CheckBox ID="cboxComments" runat="server" />
     <asp:CheckBox ID="cboxCorresepondence" runat="server" />

@@ -12,7 +12,7 @@
     <asp:DataList ID="dlDocuments" runat="server" DataSource='<%# dlDocuments.DataSource ?? new object[0] %>' OnItemDataBound="CheckDLDocument">
         <ItemTemplate>
             <div class="row">
-                <asp:Image ID="imgDocument" runat="server" /> <a href='getMyDoc.aspx?documentid=<%# Eval("DocumentID") %>'><%# Server.HtmlEncode(Convert.ToString(Eval("Title"))) %></a>
+                <img id="imgDocument" runat="server" alt="" /> <a href='getMyDoc.aspx?documentid=<%# Eval("DocumentID") %>'><%# Server.HtmlEncode(Convert.ToString(Eval("Title"))) %></a>
                 <asp:Label ID="lblDateEntered" runat="server" /> <asp:Label ID="lblLastUpdated" runat="server" />
             </div>
         </ItemTemplate>

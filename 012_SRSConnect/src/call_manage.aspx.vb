@@ -62,6 +62,10 @@ Partial Public Class call_manage
 
             If intCallID > 0 Then
 
+                Dim strLockedBy As String = String.Empty
+                oClientSecurityCheck.ConnectionString = strConnect
+                If oClientSecurityCheck.UserCanUpdateCall(intCallID, intSessionUserID, strLockedBy) = -1 Then Response.Redirect("locked-record.aspx?recordtypeid=1&recordid=" & intCallID & "&lockedby=" & Server.UrlEncode(strLockedBy))
+
                 'If the record exists then get the details, if it does not exist then the case ID will be zero
 
                 Dim oCallDetails1 = New AlreRen.belroLor.Library.CallDetails

@@ -6,6 +6,7 @@
 <form id="form1" runat="server">
     <input type="hidden" id="hdnRecordID" runat="server" />
     <input type="hidden" id="hdnRecordTypeID" runat="server" />
+    <p>This record is locked by <%# Server.HtmlEncode(RecordLockedBy) %>.</p>
 </form>
 </body>
 </html>

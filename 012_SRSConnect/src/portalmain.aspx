@@ -12,7 +12,7 @@
 <%@ Register TagPrefix="uc" TagName="MyTasks" Src="~/MyTasks.ascx" %>
 <%@ Register TagPrefix="uc" TagName="ServiceCatalogue" Src="~/ServiceCatalogue.ascx" %>
 <%@ Register TagPrefix="uc" TagName="SignUp" Src="~/SignUp.ascx" %>
-<%@ Register TagPrefix="uc" TagName="ixvadorPortalNavbarMenu" Src="~/ixvadorPortalNavbarMenu.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ixvadorPortalNavbarMenu" Src="~/Controls/ixvadorPortalNavbarMenu.ascx" %>
 <%@ Register TagPrefix="uc" TagName="versaBoardControl" Src="~/versaBoardControl.ascx" %>
 <%@ Register TagPrefix="uc" TagName="versaPortalMenu" Src="~/versaPortalMenu.ascx" %>
 <%@ Register TagPrefix="uc" TagName="versaPortalTools" Src="~/versaPortalTools.ascx" %>

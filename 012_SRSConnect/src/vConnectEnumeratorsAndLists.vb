@@ -3,7 +3,7 @@
 ''' </summary>
 Public Class vConnectEnumeratorsAndLists
     Public Enum CRMModules
-        VCRM = 5
-        VCRM7 = 6
+        VCRM = 1
+        VCRM7 = 2
     End Enum
 End Class

@@ -5,7 +5,7 @@
 <head runat="server"><title>Calendar</title>
 <script type="text/javascript">
 function update() {
-    var value = "<%# strSelectedDate %> <%# strSelectedTime %>";
+    var value = "<%# strSelectedDate + " " + strSelectedTime %>";
     var field = document.getElementById("hdnUpdateField").value;
     if (window.opener && window.opener.document.getElementById(field)) { window.opener.document.getElementById(field).value = value; window.close(); }
     else document.getElementById("divSelected").innerHTML = value;

@@ -37,7 +37,7 @@ INSERT INTO [dbo].[tbl_ApplicationSettings] ([Name], [Description], [TypeID], [V
 INSERT INTO [dbo].[tbl_ApplicationSettings] ([Name], [Description], [TypeID], [Value1], [Value2], [Value3], [Value4], [Status]) VALUES (N'crmcontactsearchwithin', N'crmcontactsearchwithin', 1, N'0', NULL, NULL, NULL, 1)
 INSERT INTO [dbo].[tbl_ApplicationSettings] ([Name], [Description], [TypeID], [Value1], [Value2], [Value3], [Value4], [Status]) VALUES (N'crmdomain', N'crmdomain', 2, N'', NULL, NULL, NULL, 1)
 INSERT INTO [dbo].[tbl_ApplicationSettings] ([Name], [Description], [TypeID], [Value1], [Value2], [Value3], [Value4], [Status]) VALUES (N'crmdsn', N'crmdsn', 6, N'<APP_DBSERVER>', N'<APP_DBNAME>', N'<APP_DBUSER>', N'<APP_DBPASS>', 1)
-INSERT INTO [dbo].[tbl_ApplicationSettings] ([Name], [Description], [TypeID], [Value1], [Value2], [Value3], [Value4], [Status]) VALUES (N'crmmodule', N'crmmodule', 1, N'6', NULL, NULL, NULL, 1)
+INSERT INTO [dbo].[tbl_ApplicationSettings] ([Name], [Description], [TypeID], [Value1], [Value2], [Value3], [Value4], [Status]) VALUES (N'crmmodule', N'crmmodule', 1, N'2', NULL, NULL, NULL, 1)
 INSERT INTO [dbo].[tbl_ApplicationSettings] ([Name], [Description], [TypeID], [Value1], [Value2], [Value3], [Value4], [Status]) VALUES (N'crmorganizationsearchwithin', N'crmorganizationsearchwithin', 1, N'0', NULL, NULL, NULL, 1)
 INSERT INTO [dbo].[tbl_ApplicationSettings] ([Name], [Description], [TypeID], [Value1], [Value2], [Value3], [Value4], [Status]) VALUES (N'crmpassword', N'crmpassword', 2, N'', NULL, NULL, NULL, 1)
 INSERT INTO [dbo].[tbl_ApplicationSettings] ([Name], [Description], [TypeID], [Value1], [Value2], [Value3], [Value4], [Status]) VALUES (N'crmusername', N'crmusername', 2, N'', NULL, NULL, NULL, 1)

@@ -5,7 +5,7 @@
 <body>
 <form id="Form1" runat="server">
     <input type="hidden" id="hdnFormID" runat="server" />
-    <input type="hidden" id="hdnResponseID" runat="server" />
+    <input type="hidden" id="hdnResponseID" runat="server" value="0" />
     <input type="hidden" id="hdnResponseGUID" runat="server" />
     <input type="hidden" id="hdnInstanceID" runat="server" />
     <table id="tblError" runat="server"></table>

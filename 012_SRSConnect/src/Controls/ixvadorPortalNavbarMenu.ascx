@@ -10,8 +10,8 @@
         <asp:HyperLink ID="lnkTasksDueToday" runat="server"><asp:Literal ID="Literal8" runat="server" Text="Tasks Due Today" /> <asp:Literal ID="ltTasksDueToday" runat="server" /></asp:HyperLink> |
         <asp:HyperLink ID="lnkOverdueTasks" runat="server"><asp:Literal ID="Literal9" runat="server" Text="Overdue Tasks" /> <asp:Literal ID="ltOverdueTasks" runat="server" /></asp:HyperLink>
     </div>
-    <a id="toolsKB" runat="server" href="portalmain.aspx?pagemode=6"><asp:Literal ID="Literal6" runat="server" Text="Knowledge Base" /></a>
-    <a id="toolsChat" runat="server" href="#"><asp:Literal ID="Literal10" runat="server" Text="Live Chat" /></a>
+    <a id="toolsKB" runat="server" href="../portalmain.aspx?pagemode=6"><asp:Literal ID="Literal6" runat="server" Text="Knowledge Base" /></a>
+    <a id="toolsChat" runat="server" href="javascript:void(0)"><asp:Literal ID="Literal10" runat="server" Text="Live Chat" /></a>
     <div id="navbarMenuLoggedIn" runat="server">
         <asp:Literal ID="Literal14" runat="server" Text="Welcome" /> <span id="lblUserFullname" runat="server"></span>
         <span id="ManageProfile" runat="server"><a href="MyProfile.aspx"><asp:Literal ID="Literal13" runat="server" Text="Update Profile" /></a> | <a href="Timezonesetting.aspx">Time zone</a></span>
