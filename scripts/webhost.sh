@@ -3,15 +3,17 @@
 # scripts/webapps.txt, behind nginx on 127.0.0.1:8080.
 #   scripts/webhost.sh [start]   install what is missing, start (or restart) and wait until it answers
 #   scripts/webhost.sh stop
-# Builds nothing: each application folder (linked as run/webhost/site/<name>) holds its markup and web.config with its build output in bin/.
+# Builds nothing: each application folder holds its markup and web.config with its build output in bin/. The host serves
+# copies of them (run/webhost/site/<name>, which git ignores), so that what the applications write into their folders
+# (the installer's connection strings, the admin password, charts, logs) leaves the checkout as it is. Each start
+# copies the folders afresh, keeping the connection strings written into the served web.config files.
 set -e
 ROOT="$(cd "$(dirname "$0")/.." && pwd)"
 RUN="$ROOT/run/webhost"
 PORT="${WEBHOST_PORT:-8080}"
 FCGI_PORT="${WEBHOST_FCGI_PORT:-9100}"
 export MONO_IOMAP=all
-# The applications are reached through links (below), which Mono's inotify watcher does not follow: the managed
-# watcher sees a changed web.config there and restarts the application, as ASP.NET does.
+# The managed watcher sees a changed web.config in a served copy and restarts the application, as ASP.NET does.
 export MONO_MANAGED_WATCHER=1
 
 stop() {
@@ -22,6 +24,20 @@ stop() {
 }
 
 if [ "$1" = "stop" ]; then stop; exit 0; fi
+
+keep_connection_strings() { # $1: a copy's web.config as served so far, $2: its refreshed web.config
+  python3 - "$1" "$2" <<'PY'
+import re, sys
+add = r"<add\b[^>]*\bconnectionString=[^>]*>"
+attr = lambda tag, name: (re.search(r'\b%s="([^"]*)"' % name, tag) or [None, None])[1]
+kept = {attr(t, "name"): attr(t, "connectionString") for t in re.findall(add, open(sys.argv[1], encoding="utf-8-sig").read())}
+def put(m):
+    value = kept.get(attr(m.group(0), "name"))
+    return m.group(0) if value is None else re.sub(r'\bconnectionString="[^"]*"', lambda _: 'connectionString="%s"' % value, m.group(0))
+text = re.sub(add, put, open(sys.argv[2], encoding="utf-8-sig").read())
+open(sys.argv[2], "w", encoding="utf-8").write(text)
+PY
+}
 
 if ! command -v nginx >/dev/null || ! command -v fastcgi-mono-server4 >/dev/null || ! command -v curl >/dev/null; then
   export DEBIAN_FRONTEND=noninteractive
@@ -38,7 +54,12 @@ APPS=""
 FIRST=""
 while read -r vpath dir; do
   case "$vpath" in ''|'#'*) continue ;; esac
-  ln -sfn "$ROOT/$dir" "$RUN/site${vpath}"
+  app="$RUN/site$vpath"
+  served=""
+  if [ -f "$app/web.config" ]; then served="$(mktemp)"; cp "$app/web.config" "$served"; fi
+  rm -rf "$app" # (where an earlier host linked the repository's folder, only the link)
+  cp -a "$ROOT/$dir" "$app"
+  if [ -n "$served" ]; then keep_connection_strings "$served" "$app/web.config"; rm -f "$served"; fi
   APPS="$APPS${APPS:+,}$vpath:$RUN/site$vpath"
   [ -n "$FIRST" ] || FIRST="$vpath"
 done < "$ROOT/scripts/webapps.txt"

@@ -4,6 +4,7 @@ Imports System.IO
 ' The core library's jobs as its callers run them, against the installed database (scripts/installdb.sh)
 ' on the SQL Server stand-in. LIBRARY_CONNECTIONSTRING overrides the connection string.
 Public Class LibraryTests
+    Implements IDisposable
     Shared ReadOnly ConnectionString As String = If(Environment.GetEnvironmentVariable("LIBRARY_CONNECTIONSTRING"),
         "Server=" & If(Environment.GetEnvironmentVariable("LANVOVAN_SQLSERVER"), "127.0.0.1,14330") &
         ";Database=" & If(Environment.GetEnvironmentVariable("LANVOVAN_DATABASE"), "versaSRS") &
@@ -19,11 +20,20 @@ Public Class LibraryTests
         End Using
     End Function
 
+    ' the call and action counters as the test found them, and the call it saves: put back and removed after it
+    Private ReadOnly counters As Object() = {Scalar("SELECT CallID FROM tbl_Counters WHERE RecID = 1"), Scalar("SELECT ActionCount FROM tbl_Counters WHERE RecID = 1")}
+    Private savedCallID As Integer
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Scalar("DELETE FROM tbl_CallEscalations WHERE CallID = @p2; DELETE FROM tbl_Calls WHERE CallID = @p2; UPDATE tbl_Counters SET CallID = @p0, ActionCount = @p1 WHERE RecID = 1", counters(0), counters(1), savedCallID)
+    End Sub
+
     <Fact>
     Public Sub SavedCallReadsBack()
         Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
         Dim saved As New CallDetails With {.ConnectionString = ConnectionString}
         saved.CallID = tools.Get_NewCall(False)
+        savedCallID = saved.CallID
         saved.SiteID = 1
         saved.QueueID = 1
         saved.Problem = "Printer jams on 'tray 2'"

@@ -10,12 +10,19 @@ Public Class KnowledgeBaseTests
         Assert.Contains("KB-0001", browser.Page)
         Assert.Contains("password-reset.txt", browser.Page)
         Dim before = CInt(Portal.Scalar("SELECT COALESCE(SUM(ArticleYes), 0) FROM tbl_kblog WHERE ArticleID = 1"))
-        browser.Post(New Dictionary(Of String, String) From {{"vote", "rbRadio1"}})
-        Assert.Contains("Thank you for your feedback.", browser.Page)
-        Assert.Equal(before + 1, CInt(Portal.Scalar("SELECT SUM(ArticleYes) FROM tbl_kblog WHERE ArticleID = 1")))
+        Dim votes = Portal.Keep("tbl_kblog", "ArticleID = @p0", 1)
+        Try
+            browser.Post(New Dictionary(Of String, String) From {{"vote", "rbRadio1"}})
+            Assert.Contains("Thank you for your feedback.", browser.Page)
+            Assert.Equal(before + 1, CInt(Portal.Scalar("SELECT SUM(ArticleYes) FROM tbl_kblog WHERE ArticleID = 1")))
+        Finally
+            votes()
+        End Try
 
         browser.Open("kbgetattachment.aspx?articleid=1&seqnum=1&siteid=1")
         Assert.StartsWith("Password reset steps", browser.Page)
+        ' the file type found by its extension
+        Assert.Equal("text/plain", browser.ContentType)
     End Sub
 
     <Fact>
@@ -35,7 +42,10 @@ Public Class KnowledgeBaseTests
         Assert.Contains("<value>1</value>", browser.Post("SystemServiceTools.asmx/PriorityList", New Dictionary(Of String, String) From {{"intQueueID", "1"}}))
         Assert.Contains("<TemplateName>", browser.Post("SystemServiceTools.asmx/UpdateTemplate", New Dictionary(Of String, String) From {{"intTemplateID", "1"}, {"intRecordID", "0"}, {"intRecordTypeID", "1"}, {"strUpdateGUID", "x"}}))
         Assert.Contains("User One", browser.Post("type-ahead-contacts.asmx/GetContacts", New Dictionary(Of String, String) From {{"strFilter", "Us"}, {"intMode", "0"}}))
-        Assert.Contains("<EmailAddress1>user1@example.local</EmailAddress1>", browser.Post("type-ahead-contacts.asmx/GetContactDetails", New Dictionary(Of String, String) From {{"strContactID", "6F9619FF-8B86-D011-B42D-00C04FC964FF"}, {"strCompanyID", ""}}))
+        Dim details = browser.Post("type-ahead-contacts.asmx/GetContactDetails", New Dictionary(Of String, String) From {{"strContactID", "6F9619FF-8B86-D011-B42D-00C04FC964FF"}, {"strCompanyID", ""}})
+        Assert.Contains("<EmailAddress1>user1@example.local</EmailAddress1>", details)
+        ' that contact alone, by the CRM module setting
+        Assert.Single(Regex.Matches(details, "<EmailAddress1>"))
         Assert.Contains("<StateName>England</StateName>", browser.Post("SystemServiceTools.asmx/GetStatesByCountry", New Dictionary(Of String, String) From {{"CountryID", "1"}}))
         Assert.Contains("<text>Service Desk</text>", browser.Post("SystemServiceTools.asmx/Assignment", New Dictionary(Of String, String) From {{"intAssignmentLevel", "1"}, {"intParent1ID", "0"}, {"intParent2ID", "0"}}))
         Assert.Contains("<text>Hardware</text>", browser.Post("SystemServiceTools.asmx/Keys", New Dictionary(Of String, String) From {{"intKeyLevel", "1"}, {"intParent1ID", "0"}, {"intParent2ID", "0"}, {"intQueueID", "1"}}))

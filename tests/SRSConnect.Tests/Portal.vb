@@ -10,7 +10,7 @@ Imports System.Text.RegularExpressions
 Public Class Portal
     Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("SRSCONNECT_URL"), "http://127.0.0.1:8080/SRSConnect/")
     Public Shared ReadOnly ConnectionString As String = If(Environment.GetEnvironmentVariable("SRSCONNECT_DSN"),
-        Xml.Linq.XDocument.Load(IO.Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "012_SRSConnect", "src", "web.config")).Descendants("add").First(Function(x) CStr(x.Attribute("name")) = "DSN").Attribute("connectionString").Value)
+        Xml.Linq.XDocument.Load(IO.Path.Combine(AppContext.BaseDirectory, "..", "..", "..", "..", "run", "webhost", "site", "SRSConnect", "web.config")).Descendants("add").First(Function(x) CStr(x.Attribute("name")) = "DSN").Attribute("connectionString").Value)
     Public Const User As String = "user1@example.local"
     Public Const Password As String = "user1"
 
@@ -103,36 +103,114 @@ Public Class Portal
         Return Post(values, "btnLogon")
     End Function
 
-    ' Messages in a local POP3 mailbox (password = user name) that hold token; they are deleted.
-    Public Shared Function TakeMail(user As String, token As String) As List(Of String)
+    ' Messages in a local POP3 mailbox (password = user name) that hold token; they are deleted. Waits up
+    ' to the given seconds for the first to come.
+    Public Shared Function TakeMail(user As String, token As String, Optional seconds As Integer = 10) As List(Of String)
         Dim found As New List(Of String)
-        Using tcp As New Sockets.TcpClient("127.0.0.1", 110), stream = tcp.GetStream(), reader As New IO.StreamReader(stream), writer As New IO.StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
-            reader.ReadLine()
-            writer.WriteLine("USER " & user) : reader.ReadLine()
-            writer.WriteLine("PASS " & user) : reader.ReadLine()
-            writer.WriteLine("STAT")
-            For i = 1 To CInt(reader.ReadLine().Split(" "c)(1))
-                writer.WriteLine("RETR " & i) : reader.ReadLine()
-                Dim text As New Text.StringBuilder
-                Dim line = reader.ReadLine()
-                While line <> "."
-                    text.AppendLine(line)
-                    line = reader.ReadLine()
+        Dim until = Now.AddSeconds(seconds)
+        Do
+            Using tcp As New Sockets.TcpClient("127.0.0.1", 110), stream = tcp.GetStream(), reader As New IO.StreamReader(stream), writer As New IO.StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                reader.ReadLine()
+                writer.WriteLine("USER " & user) : reader.ReadLine()
+                writer.WriteLine("PASS " & user) : reader.ReadLine()
+                writer.WriteLine("STAT")
+                For i = 1 To CInt(reader.ReadLine().Split(" "c)(1))
+                    writer.WriteLine("RETR " & i) : reader.ReadLine()
+                    Dim text As New Text.StringBuilder
+                    Dim line = reader.ReadLine()
+                    While line IsNot Nothing AndAlso line <> "."
+                        text.AppendLine(line)
+                        line = reader.ReadLine()
+                    End While
+                    If text.ToString().Contains(token) Then
+                        found.Add(text.ToString())
+                        writer.WriteLine("DELE " & i) : reader.ReadLine()
+                    End If
+                Next
+                writer.WriteLine("QUIT") : reader.ReadLine()
+            End Using
+            If found.Count > 0 OrElse Now > until Then Return found
+            Threading.Thread.Sleep(500)
+        Loop
+    End Function
+
+    ' Tests put back what they change: Keep reads the row that the condition picks (one or none) and
+    ' returns what writes back the values that changed since, or deletes the row when there was none.
+    Public Shared Function Keep(table As String, condition As String, ParamArray args() As Object) As Action
+        Dim read = Function()
+                       Dim row As New Dictionary(Of String, Object)
+                       Using connection As New SqlClient.SqlConnection(ConnectionString), command As New SqlClient.SqlCommand("SELECT * FROM " & table & " WHERE " & condition, connection)
+                           For i = 0 To args.Length - 1
+                               command.Parameters.AddWithValue("@p" & i, args(i))
+                           Next
+                           connection.Open()
+                           Using reader = command.ExecuteReader()
+                               If reader.Read() Then
+                                   For i = 0 To reader.FieldCount - 1
+                                       row(reader.GetName(i)) = reader(i)
+                                   Next
+                               End If
+                           End Using
+                       End Using
+                       Return row
+                   End Function
+        Dim kept = read()
+        If kept.Count = 0 Then Return Sub() Scalar("DELETE FROM " & table & " WHERE " & condition, args)
+        Return Sub()
+                   ' only the changed values: one written back takes the database's date precision
+                   Dim now = read()
+                   Dim columns = kept.Keys.Where(Function(c) Not now.ContainsKey(c) OrElse Not Equals(kept(c), now(c))).ToList()
+                   If columns.Count > 0 Then Scalar("UPDATE " & table & " SET " & String.Join(", ", columns.Select(Function(c, i) c & " = @p" & (args.Length + i))) & " WHERE " & condition, args.Concat(columns.Select(Function(c) kept(c))).ToArray())
+               End Sub
+    End Function
+
+    ' A record's rows (by its key column) as they are now, and its audit entries added after now: the
+    ' action deletes those entries and puts the rows back.
+    Public Shared Function KeepRecord(key As String, id As Integer, auditTable As String, ParamArray tables() As String) As Action
+        Dim lastAction = Scalar("SELECT ActionCount FROM tbl_Counters WHERE RecID = 1")
+        Dim rows = tables.Select(Function(table) Keep(table, key & " = @p0", id)).ToList()
+        ' the entries not yet read, which reading the record marks read
+        Dim unread As New List(Of Object)
+        Using connection As New SqlClient.SqlConnection(ConnectionString), command As New SqlClient.SqlCommand("SELECT ActionCount FROM " & auditTable & " WHERE " & key & " = @p0 AND IsUnRead = 1", connection)
+            command.Parameters.AddWithValue("@p0", id)
+            connection.Open()
+            Using reader = command.ExecuteReader()
+                While reader.Read()
+                    unread.Add(reader(0))
                 End While
-                If text.ToString().Contains(token) Then
-                    found.Add(text.ToString())
-                    writer.WriteLine("DELE " & i) : reader.ReadLine()
-                End If
-            Next
-            writer.WriteLine("QUIT") : reader.ReadLine()
+            End Using
         End Using
-        Return found
+        rows.AddRange(unread.Select(Function(entry) Keep(auditTable, "ActionCount = @p0", entry)))
+        Return Sub()
+                   Scalar("DELETE FROM " & auditTable & " WHERE " & key & " = @p0 AND ActionCount > @p1", id, lastAction)
+                   Scalar("DELETE FROM tbl_WatcherNotificationsLog WHERE RecordID = @p0 AND ActionCount > @p1", id, lastAction)
+                   rows.ForEach(Sub(row) row())
+               End Sub
+    End Function
+
+    ' Deletes a call that a test logged, with its entries.
+    Public Shared Sub DeleteCall(callID As Integer)
+        For Each table In {"tbl_CallAudit", "tbl_CallAuditAttach", "tbl_CallEscalations", "tbl_Calls"}
+            Scalar("DELETE FROM " & table & " WHERE CallID = @p0", callID)
+        Next
+        Scalar("DELETE FROM tbl_WatcherNotificationsLog WHERE RecordID = @p0 AND RecordTypeID = 1", callID)
+    End Sub
+
+    ' The record counters, put back by the action when no row above their old values is left.
+    Public Shared Function KeepCounters() As Action
+        Dim callID = Scalar("SELECT CallID FROM tbl_Counters WHERE RecID = 1"), actionCount = Scalar("SELECT ActionCount FROM tbl_Counters WHERE RecID = 1")
+        Return Sub()
+                   Scalar("UPDATE tbl_Counters SET CallID = @p0 WHERE RecID = 1 AND NOT EXISTS (SELECT CallID FROM tbl_Calls WHERE CallID > @p0) AND NOT EXISTS (SELECT ProblemID FROM tbl_Problems WHERE ProblemID > @p0) AND NOT EXISTS (SELECT ChangeRequestID FROM tbl_ChangeRequests WHERE ChangeRequestID > @p0)", callID)
+                   Scalar("UPDATE tbl_Counters SET ActionCount = @p0 WHERE RecID = 1 AND NOT EXISTS (SELECT ActionCount FROM tbl_CallAudit WHERE ActionCount > @p0) AND NOT EXISTS (SELECT ActionCount FROM tbl_ActionAudit WHERE ActionCount > @p0) AND NOT EXISTS (SELECT ActionCount FROM tbl_ProblemAudit WHERE ActionCount > @p0) AND NOT EXISTS (SELECT ActionCount FROM tbl_ChangeRequestAudit WHERE ActionCount > @p0)", actionCount)
+               End Sub
     End Function
 
     Public Shared Function Scalar(sql As String, ParamArray args() As Object) As Object
         Using connection As New SqlClient.SqlConnection(ConnectionString), command As New SqlClient.SqlCommand(sql, connection)
             For i = 0 To args.Length - 1
-                command.Parameters.AddWithValue("@p" & i, args(i))
+                Dim parameter = command.Parameters.AddWithValue("@p" & i, args(i))
+                ' dates keep their milliseconds
+                If TypeOf args(i) Is Date Then parameter.SqlDbType = Data.SqlDbType.DateTime2
             Next
             connection.Open()
             Return command.ExecuteScalar()

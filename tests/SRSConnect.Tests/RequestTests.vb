@@ -2,6 +2,16 @@ Imports System.Text.RegularExpressions
 
 ' Issue 7: a contact's requests, the reading pane, the e-mail form and attachments.
 Public Class RequestTests
+    Implements IDisposable
+
+    ' What the tests change is put back after each: the rows they keep here, then the record counters.
+    Private ReadOnly undo As New List(Of Action) From {Portal.KeepCounters()}
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For i = undo.Count - 1 To 0 Step -1
+            undo(i)()
+        Next
+    End Sub
 
     <Fact>
     Public Sub MyRequestsListsOpensAndGuardsTheContactsCalls()
@@ -19,6 +29,9 @@ Public Class RequestTests
 
         browser.Open("CallReadingPane.aspx?callid=" & ownCall)
         Assert.Contains("[ Call # " & ownCall & " ]", browser.Page)
+        ' the call's own subject and status
+        Assert.Contains("<h3>" & Web.HttpUtility.HtmlEncode(Portal.Scalar("SELECT Subject FROM tbl_Calls WHERE CallID = @p0", CInt(ownCall))) & "</h3>", browser.Page)
+        Assert.Contains("<div>" & CStr(Portal.Scalar("SELECT CallStatusTitle FROM tbl_CallStatus INNER JOIN tbl_Calls ON tbl_Calls.CallStatusID = tbl_CallStatus.CallStatusID WHERE CallID = @p0", CInt(ownCall))) & " / ", browser.Page)
 
         ' another contact's call (or, without one, a call number nobody holds) is refused
         Dim otherCall = Portal.Scalar("SELECT COALESCE(MAX(CallID), 999999) FROM tbl_Calls WHERE Email <> @p0 OR Email IS NULL", Portal.User)
@@ -36,9 +49,15 @@ Public Class RequestTests
         Dim lastCall = CInt(Portal.Scalar("SELECT COALESCE(MAX(CallID), 0) FROM tbl_Calls WHERE Email = @p0", Portal.User))
 
         browser.Open(link)
-        browser.Post(New Dictionary(Of String, String) From {{"txtHTMLDocument", "<p>My screen is blank.</p>"}})
+        Dim subject = "Blank screen " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        browser.Post(New Dictionary(Of String, String) From {{"txtSubject", subject}, {"txtHTMLDocument", "<p>My screen is blank.</p>"}})
         Assert.EndsWith("close.aspx", browser.Url.AbsolutePath)
-        Assert.True(CInt(Portal.Scalar("SELECT COALESCE(MAX(CallID), 0) FROM tbl_Calls WHERE Email = @p0", Portal.User)) > lastCall)
+        Dim newCall = CInt(Portal.Scalar("SELECT COALESCE(MAX(CallID), 0) FROM tbl_Calls WHERE Email = @p0", Portal.User))
+        Assert.True(newCall > lastCall)
+        undo.Add(Sub() Portal.DeleteCall(newCall))
+        ' the catalogue's call template keeps the subject and text the user wrote
+        Assert.Equal(subject, Portal.Scalar("SELECT Subject FROM tbl_Calls WHERE CallID = @p0", newCall))
+        Assert.Contains("My screen is blank.", CStr(Portal.Scalar("SELECT Description FROM tbl_Calls WHERE CallID = @p0", newCall)))
     End Sub
     <Fact>
     Public Sub AgentSeesMyCallsAndUpdatesACall()
@@ -47,6 +66,7 @@ Public Class RequestTests
         browser.Open("portalmain.aspx?pagemode=12")
         Dim callID = Regex.Match(browser.Page, "callauditdetails.aspx\?callid=(\d+)").Groups(1).Value
         Assert.NotEqual("", callID)
+        undo.Add(Portal.KeepRecord("CallID", CInt(callID), "tbl_CallAudit", "tbl_Calls", "tbl_CallEscalations"))
         browser.Open("callauditdetails.aspx?callid=" & callID)
         Assert.Contains("Audit Details", browser.Page)
 
@@ -54,6 +74,18 @@ Public Class RequestTests
         browser.Open("call_manage.aspx?callid=" & callID)
         browser.Post(New Dictionary(Of String, String) From {{"hdnSave", "1"}, {"txtSubject", subject}})
         Assert.Equal(subject, Portal.Scalar("SELECT Subject FROM tbl_Calls WHERE CallID = @p0", CInt(callID)))
+
+        ' a call locked by another user opens the notice that names that user, not the form
+        Dim locked = Portal.Scalar("SELECT CallLocked FROM tbl_Calls WHERE CallID = @p0", CInt(callID))
+        Dim locker = CInt(Portal.Scalar("SELECT MIN(UserID) FROM tbl_Users WHERE Email <> 'agent@example.local'"))
+        Portal.Scalar("UPDATE tbl_Calls SET CallLocked = @p0 WHERE CallID = @p1", locker, CInt(callID))
+        Try
+            browser.Open("call_manage.aspx?callid=" & callID)
+            Assert.EndsWith("locked-record.aspx", browser.Url.AbsolutePath)
+            Assert.Contains("This record is locked by " & CStr(Portal.Scalar("SELECT FirstName FROM tbl_Users WHERE UserID = @p0", locker)), browser.Page)
+        Finally
+            Portal.Scalar("UPDATE tbl_Calls SET CallLocked = @p0 WHERE CallID = @p1", locked, CInt(callID))
+        End Try
     End Sub
 
     <Fact>
@@ -63,6 +95,7 @@ Public Class RequestTests
         browser.Open("portalmain.aspx?pagemode=3")
         Dim callID = CInt(Regex.Match(browser.Page, "CallReadingPane.aspx\?callid=(\d+)").Groups(1).Value)
         Dim note = "<p>Reply " & Guid.NewGuid().ToString("N") & "</p>"
+        undo.Add(Portal.KeepRecord("CallID", callID, "tbl_CallAudit", "tbl_Calls", "tbl_CallEscalations"))
         browser.Open("sendemail.aspx?recordid=" & callID & "&recordtypeid=1")
         browser.Post(New Dictionary(Of String, String) From {{"txtHTMLDocument", note}})
         Assert.EndsWith("close.aspx", browser.Url.AbsolutePath)
@@ -70,6 +103,7 @@ Public Class RequestTests
 
         browser.Open("portalmain.aspx?pagemode=4")
         Dim taskID = CInt(Regex.Match(browser.Page, "Taskupdate.aspx\?taskid=(\d+)").Groups(1).Value)
+        undo.Add(Portal.KeepRecord("TaskID", taskID, "tbl_ActionAudit", "tbl_Actions", "tbl_ActionEscalations"))
         browser.Open("sendemail.aspx?recordid=" & taskID & "&recordtypeid=2")
         browser.Post(New Dictionary(Of String, String) From {{"txtHTMLDocument", note}})
         Assert.Equal(taskID, CInt(Portal.Scalar("SELECT TaskID FROM tbl_ActionAudit WHERE ActionID = 76 AND Notes = @p0", note)))
@@ -78,6 +112,7 @@ Public Class RequestTests
     <Fact>
     Public Sub EmailFormSendsThroughTheMailServerWhenNotLoggingToTheDatabase()
         Dim subject = "Portal mail " & Guid.NewGuid().ToString("N")
+        Dim emailToDB = Portal.Scalar("SELECT Value1 FROM tbl_PortalSettings WHERE Name = 'emailtodb'")
         Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = '0' WHERE Name = 'emailtodb'")
         Try
             Dim browser As New Portal()
@@ -87,7 +122,7 @@ Public Class RequestTests
             Assert.EndsWith("close.aspx", browser.Url.AbsolutePath)
         Finally
             ' the settings are read again when the next session starts
-            Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = '1' WHERE Name = 'emailtodb'")
+            Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = @p0 WHERE Name = 'emailtodb'", emailToDB)
         End Try
         Dim mail = Portal.TakeMail("helpdesk", subject)
         Assert.Single(mail)

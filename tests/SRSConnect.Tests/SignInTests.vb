@@ -33,6 +33,13 @@ Public Class SignInTests
         Assert.Contains("portalmain.aspx", browser.Url.ToString().ToLower())
         Assert.Contains("User One", browser.Page)
         Assert.Contains("My Requests Summary", browser.Page)
+
+        ' the summary's links (filled from the session's second page) lead to the lists inside the portal
+        browser.Open("portalmain.aspx")
+        Dim pending = Text.RegularExpressions.Regex.Match(browser.Page, "lnkPendingRequests"" href=""([^""]+)""").Groups(1).Value
+        browser.Open(New Uri(browser.Url, WebUtility.HtmlDecode(pending)).ToString())
+        Assert.Equal(HttpStatusCode.OK, browser.Status)
+        Assert.Equal(New Uri(New Uri(Portal.BaseUrl), "portalmain.aspx?pagemode=3&callstatusid=4"), browser.Url)
     End Sub
 
     <Fact>
@@ -65,6 +72,7 @@ Public Class SignInTests
         browser.Open("portalmain.aspx?pagemode=-100")
         browser.Post(New Dictionary(Of String, String) From {{"Login1$txtReminderEmail", Portal.User}}, "Login1$btnReminder")
         Assert.Contains("A password reminder has been sent to your e-mail address.", browser.Page)
+        Assert.NotEmpty(Portal.TakeMail("user1", "Your portal password"))
     End Sub
 
     <Fact>
@@ -76,13 +84,31 @@ Public Class SignInTests
         Assert.Contains("Please check your e-mail to complete your sign-up.", browser.Page)
         Dim contactID = Portal.Scalar("SELECT ContactID FROM tbl_VCRMContact WHERE Username = @p0", email)
         Assert.NotNull(contactID)
-
-        browser.Open("PortalMain.aspx?pagemode=-101&verify=" & contactID.ToString())
-        browser.Post(New Dictionary(Of String, String) From {{"SignUp1$txtAccountPassword", "secret1"}, {"SignUp1$txtConfirmPassword", "other1"}}, "SignUp1$btnCreateAccount")
-        Assert.Contains("The passwords do not match.", browser.Page)
-        browser.Post(New Dictionary(Of String, String) From {{"SignUp1$txtAccountPassword", "secret1"}, {"SignUp1$txtConfirmPassword", "secret1"}}, "SignUp1$btnCreateAccount")
-        Assert.Contains("New Contact", browser.Page)
+        Try
+            ' the welcome mail's link finishes the account
+            Dim mail = Portal.TakeMail("crm", email)
+            Assert.Single(mail)
+            Dim link = WebUtility.HtmlDecode(Text.RegularExpressions.Regex.Match(mail(0), "href=""([^""]*verify=" & contactID.ToString() & ")""").Groups(1).Value)
+            Assert.NotEqual("", link)
+            browser.Open(link)
+            browser.Post(New Dictionary(Of String, String) From {{"SignUp1$txtAccountPassword", "secret1"}, {"SignUp1$txtConfirmPassword", "other1"}}, "SignUp1$btnCreateAccount")
+            Assert.Contains("The passwords do not match.", browser.Page)
+            browser.Post(New Dictionary(Of String, String) From {{"SignUp1$txtAccountPassword", "secret1"}, {"SignUp1$txtConfirmPassword", "secret1"}}, "SignUp1$btnCreateAccount")
+            Assert.Contains("New Contact", browser.Page)
+        Finally
+            For Each row In {"tbl_VCRMAddresses WHERE ParentID", "tbl_VCRMContactOrganization WHERE ContactID", "tbl_VCRMRecordSecurity WHERE ParentID", "tbl_VCRMCorrespondence WHERE ContactID", "tbl_VCRMContact WHERE ContactID"}
+                Portal.Scalar("DELETE FROM " & row & " = @p0", contactID)
+            Next
+        End Try
     End Sub
+
+    ' The portal contact's rows that the profile and time zone pages write, put back by the action.
+    Private Shared Function KeepContact() As Action
+        Dim contactID = Portal.Scalar("SELECT ContactID FROM tbl_VCRMContact WHERE Username = @p0", Portal.User)
+        Dim rows = {Portal.Keep("tbl_VCRMContact", "ContactID = @p0", contactID), Portal.Keep("tbl_VCRMContactOrganization", "ContactID = @p0", contactID),
+                    Portal.Keep("tbl_VCRMAddresses", "ParentID = @p0 AND AddressNumber = 1", contactID), Portal.Keep("tbl_VCRMAddresses", "ParentID = @p0 AND AddressNumber = 2", contactID)}
+        Return Sub() Array.ForEach(rows, Sub(row) row())
+    End Function
 
     <Fact>
     Public Sub ProfileIsSaved()
@@ -90,10 +116,15 @@ Public Class SignInTests
         browser.SignIn()
         browser.Open("MyProfile.aspx")
         Dim jobTitle = "Tester " & Guid.NewGuid().ToString("N").Substring(0, 6)
-        browser.Post(New Dictionary(Of String, String) From {{"txtJobTitle", jobTitle}})
-        Assert.Contains("close.aspx", browser.Url.ToString())
-        browser.Open("MyProfile.aspx")
-        Assert.Contains(jobTitle, browser.Page)
+        Dim contact = KeepContact()
+        Try
+            browser.Post(New Dictionary(Of String, String) From {{"txtJobTitle", jobTitle}})
+            Assert.Contains("close.aspx", browser.Url.ToString())
+            browser.Open("MyProfile.aspx")
+            Assert.Contains(jobTitle, browser.Page)
+        Finally
+            contact()
+        End Try
     End Sub
 
     <Fact>
@@ -101,10 +132,15 @@ Public Class SignInTests
         Dim browser As New Portal()
         browser.SignIn()
         browser.Open("Timezonesetting.aspx")
-        browser.Post(New Dictionary(Of String, String) From {{"lstTimezone", "America/New_York"}, {"lstRegion", "en-US"}})
-        Assert.Equal("America/New_York", Portal.Scalar("SELECT Timezone FROM tbl_VCRMContact WHERE Username = @p0", Portal.User))
-        browser.Post(New Dictionary(Of String, String) From {{"lstTimezone", "UTC"}, {"lstRegion", "en-GB"}})
-        Assert.Equal("UTC", Portal.Scalar("SELECT Timezone FROM tbl_VCRMContact WHERE Username = @p0", Portal.User))
+        Dim contact = KeepContact()
+        Try
+            browser.Post(New Dictionary(Of String, String) From {{"lstTimezone", "America/New_York"}, {"lstRegion", "en-US"}})
+            Assert.Equal("America/New_York", Portal.Scalar("SELECT Timezone FROM tbl_VCRMContact WHERE Username = @p0", Portal.User))
+            browser.Post(New Dictionary(Of String, String) From {{"lstTimezone", "UTC"}, {"lstRegion", "en-GB"}})
+            Assert.Equal("UTC", Portal.Scalar("SELECT Timezone FROM tbl_VCRMContact WHERE Username = @p0", Portal.User))
+        Finally
+            contact()
+        End Try
     End Sub
 
     <Fact>

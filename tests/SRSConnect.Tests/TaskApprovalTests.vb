@@ -2,6 +2,16 @@ Imports System.Text.RegularExpressions
 
 ' Issue 8: a contact's tasks and approvals, from the portal's lists (seeded task and approval for user1).
 Public Class TaskApprovalTests
+    Implements IDisposable
+
+    ' What the tests change is put back after each: the rows they keep here, then the record counters.
+    Private ReadOnly undo As New List(Of Action) From {Portal.KeepCounters()}
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For i = undo.Count - 1 To 0 Step -1
+            undo(i)()
+        Next
+    End Sub
 
     <Fact>
     Public Sub TaskIsUpdatedFromMyTasks()
@@ -10,6 +20,7 @@ Public Class TaskApprovalTests
         browser.Open("portalmain.aspx?pagemode=4")
         Dim taskID = Regex.Match(browser.Page, "Taskupdate.aspx\?taskid=(\d+)").Groups(1).Value
         Assert.NotEqual("", taskID)
+        undo.Add(Portal.KeepRecord("TaskID", CInt(taskID), "tbl_ActionAudit", "tbl_Actions", "tbl_ActionEscalations"))
         browser.Open("Taskupdate.aspx?taskid=" & taskID)
         browser.Post(New Dictionary(Of String, String) From {{"lstStatus", "3"}, {"lstPercentComplete", "50"}, {"txtNotes", "Checked"}}, "btnOK")
         Assert.Equal(50, CInt(Portal.Scalar("SELECT PercentComplete FROM tbl_Actions WHERE TaskID = @p0", CInt(taskID))))
@@ -25,13 +36,19 @@ Public Class TaskApprovalTests
         Dim seeded = Portal.Scalar("SELECT MIN(ChangeRequestID) FROM tbl_ChangeRequests WHERE Subject = 'Upgrade the office printers'").ToString()
         Dim link = Regex.Match(browser.Page, "ApprovalReadingPane.aspx\?changerequestid=(" & seeded & ")&amp;approvallogid=(\d+)")
         Assert.True(link.Success)
+        undo.Add(Portal.KeepRecord("ChangeRequestID", CInt(seeded), "tbl_ChangeRequestAudit", "tbl_ChangeRequests"))
+        undo.Add(Portal.Keep("tbl_ChangeRequestApprovalLog", "ApprovalLogID = @p0", CInt(link.Groups(2).Value)))
         Dim query = "?changerequestid=" & link.Groups(1).Value & "&approvallogid=" & link.Groups(2).Value
         browser.Open("ApprovalReadingPane.aspx" & query)
         Assert.Contains("One approver from the change board", browser.Page)
+        ' the pane's link to the decision form, which has a send button
+        Dim update = Net.WebUtility.HtmlDecode(Regex.Match(browser.Page, "href='(ApprovalUpdate\.aspx[^']*)'").Groups(1).Value)
+        Assert.Equal("ApprovalUpdate.aspx" & query, update)
 
         Dim logID = CInt(link.Groups(2).Value)
         Dim decide = Function(status As String)
-                         browser.Open("ApprovalUpdate.aspx" & query)
+                         browser.Open(update)
+                         Assert.Contains("<div id=""divButtonSend""><input type=""submit"" value=""Send"" /></div>", browser.Page)
                          browser.Post(New Dictionary(Of String, String) From {{"lstApprovalStatus", status}})
                          Return CInt(Portal.Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequestApprovalLog WHERE ApprovalLogID = @p0", logID))
                      End Function

@@ -85,15 +85,12 @@ Public Class SetupTests
     <Fact>
     Public Sub UninstallRemovesNewSiteAndServices()
         Using iis As New ServerManager()
-            iis.Sites.Add("SRS Site", "/srv/ixvadorSRS", 8080)
-            iis.ApplicationPools.Add("SRS Site")
-            iis.ApplicationPools.Add("SRS Site - SRSConnect")
             iis.ApplicationPools.Add("Other")
             iis.CommitChanges()
         End Using
+        ' The install on a new site writes the uninstall.ini that the uninstall reads.
+        FormDriver.Create(_installDir).Install(0, "SRS Site", "8080", "", "crmsvc")
         Dim programDir = Path.Combine(_installDir, "alroVex")
-        FormDriver.Create(_installDir)
-        File.WriteAllText(Path.Combine(programDir, "uninstall.ini"), "NewSite=1" & vbCrLf & "SiteName=SRS Site" & vbCrLf & "ServiceName=crmsvc" & vbCrLf)
 
         ' The program is started with /u as the uninstall shortcut does.
         Using p = Process.Start(New ProcessStartInfo("bash", "-c ""exec mono alroVex.exe /u > /dev/null 2>&1""") With {.WorkingDirectory = programDir, .UseShellExecute = False})

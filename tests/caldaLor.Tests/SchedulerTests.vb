@@ -1,9 +1,37 @@
 Imports System.Configuration
 Imports System.Data.SqlClient
-Imports System.Net
 
-' One pass of the scheduler (caldaLor.Process, as its timer runs it) against the installed database.
+' One pass of the scheduler (caldaLor.Process, as its timer runs it) against the installed database; reports
+' come from the report page stand-in (stubs/ReportingDashboard) at App.config ReportURL. Each test removes the
+' rows it and the pass add, and puts back the counters and the heartbeat that the pass moves.
 Public Class SchedulerTests
+    Implements IDisposable
+
+    Private ReadOnly lstAdded As New List(Of Tuple(Of String, String, Integer))
+    Private ReadOnly aryCounters As String() = {"CallID", "TaskID", "ActionCount"}
+    Private aryCountersBefore As Object()
+    Private objHeartbeat As Object
+
+    Private Function Added(table As String, column As String, id As Integer) As Integer
+        lstAdded.Add(Tuple.Create(table, column, id))
+        Return id
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each objRow In lstAdded
+            Scalar("DELETE FROM " & objRow.Item1 & " WHERE " & objRow.Item2 & " = @p0", objRow.Item3)
+        Next
+        If aryCountersBefore Is Nothing Then Return
+        ' what the pass logged took its numbers from the counters: those numbers' rows go, the counters go back
+        Dim aryTables As String()() = {New String() {"tbl_Calls", "tbl_CallAudit", "tbl_CallEscalations", "tbl_Actions"}, New String() {"tbl_Actions", "tbl_ActionAudit"}, New String() {"tbl_CallAudit", "tbl_ActionAudit", "tbl_CallAuditAttach"}}
+        For i As Integer = 0 To aryCounters.Length - 1
+            For Each strTable As String In aryTables(i)
+                Scalar("DELETE FROM " & strTable & " WHERE " & aryCounters(i) & " > @p0 AND " & aryCounters(i) & " <= (SELECT " & aryCounters(i) & " FROM tbl_Counters WHERE RecID = 1)", aryCountersBefore(i))
+            Next
+            Scalar("UPDATE tbl_Counters SET " & aryCounters(i) & " = @p0 WHERE RecID = 1", aryCountersBefore(i))
+        Next
+        Scalar("UPDATE tbl_ServiceState SET CaldaLor = @p0 WHERE RecID = 1", objHeartbeat)
+    End Sub
 
     Private Shared Function Scalar(sql As String, ParamArray values() As Object) As Object
         Using cn As New SqlConnection(ConfigurationManager.ConnectionStrings("SqlServerConnectionString").ConnectionString), cmd As New SqlCommand(sql, cn)
@@ -19,7 +47,9 @@ Public Class SchedulerTests
         Return CInt(Scalar("SELECT COALESCE(MAX(" & column & "), 0) + 1000 FROM " & table))
     End Function
 
-    Private Shared Sub RunOnce()
+    Private Sub RunOnce()
+        aryCountersBefore = aryCounters.Select(Function(c) Scalar("SELECT " & c & " FROM tbl_Counters WHERE RecID = 1")).ToArray()
+        objHeartbeat = Scalar("SELECT CaldaLor FROM tbl_ServiceState WHERE RecID = 1")
         Dim oScheduler As New Global.caldaLor.caldaLor
         oScheduler.OnStart()
         oScheduler.Process()
@@ -27,8 +57,9 @@ Public Class SchedulerTests
 
     <Fact>
     Public Sub DueScheduleLogsCallFromTemplateAndAdvances()
-        Dim intScheduleID As Integer = NewID("tbl_CallSchedules", "ScheduleID")
-        Dim intTemplateID As Integer = CInt(Scalar("SELECT MIN(TemplateID) FROM tbl_CallTemplates WHERE Subject <> ''"))
+        Dim intScheduleID As Integer = Added("tbl_CallSchedules", "ScheduleID", NewID("tbl_CallSchedules", "ScheduleID"))
+        Added("tbl_CallSchedules", "ScheduleID", intScheduleID + 1)
+        Dim intTemplateID As Integer = CInt(Scalar("SELECT MIN(TemplateID) FROM tbl_CallTemplates WHERE Subject NOT IN ('', '[IGNORE]')"))
         Dim datDue As Date = Now.AddMinutes(-2)
         datDue = datDue.AddTicks(-(datDue.Ticks Mod TimeSpan.TicksPerSecond))
         ' daily, ends after 2 runs; a second schedule ends by a date before its next run
@@ -53,8 +84,8 @@ Public Class SchedulerTests
 
     <Fact>
     Public Sub LastRunOfRepeatLimitSwitchesScheduleOff()
-        Dim intScheduleID As Integer = NewID("tbl_CallSchedules", "ScheduleID")
-        Dim intTemplateID As Integer = CInt(Scalar("SELECT MIN(TemplateID) FROM tbl_CallTemplates WHERE Subject <> ''"))
+        Dim intScheduleID As Integer = Added("tbl_CallSchedules", "ScheduleID", NewID("tbl_CallSchedules", "ScheduleID"))
+        Dim intTemplateID As Integer = CInt(Scalar("SELECT MIN(TemplateID) FROM tbl_CallTemplates WHERE Subject NOT IN ('', '[IGNORE]')"))
         Scalar("INSERT INTO tbl_CallSchedules (ScheduleID, ScheduleName, TemplateID, ScheduleStatus, EndDateStatus, NextDate, Repeat, RepeatCount, Frequency, Every, Weekdays) VALUES (@p0, 'last', @p1, 1, 2, @p2, 2, 1, 1, 1, 0)", intScheduleID, intTemplateID, Now.AddMinutes(-2))
         Dim strSubject As String = CStr(Scalar("SELECT Subject FROM tbl_CallTemplates WHERE TemplateID = @p0", intTemplateID))
         Dim intCalls As Integer = CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE Subject = @p0", strSubject))
@@ -89,8 +120,8 @@ Public Class SchedulerTests
 
     <Fact>
     Public Sub DormantCallAndTaskAreReopenedWithAuditAndNotification()
-        Dim intCallID As Integer = NewID("tbl_Calls", "CallID")
-        Dim intTaskID As Integer = NewID("tbl_Actions", "TaskID")
+        Dim intCallID As Integer = Added("tbl_Calls", "CallID", NewID("tbl_Calls", "CallID"))
+        Dim intTaskID As Integer = Added("tbl_Actions", "TaskID", NewID("tbl_Actions", "TaskID"))
         Scalar("INSERT INTO tbl_Calls (CallID, CallPID, SiteID, QueueID, CallStatusID, DateEntered, LastUpdated, DueDate, Subject, Description, PriorityID, HDUserID, UserID) VALUES (@p0, @p0, 1, 1, 8, @p1, @p1, @p1, 'dormant call', 'wake up', 1, 1, 1)", intCallID, Now.AddHours(-1))
         Scalar("INSERT INTO tbl_Actions (TaskID, RecordID, RecordTypeID, CallID, SiteID, ActionStatusID, NotificationWhenLogged, DateEntered, LastUpdated, DueDate, ActionTitle, ActionDescription, AssignedToEmail, HDUserID) VALUES (@p0, @p1, 1, @p1, 1, 9, 1, @p2, @p2, @p2, 'dormant task', 'wake up', 'user1@example.local', 1)", intTaskID, intCallID, Now.AddHours(-1))
 
@@ -106,45 +137,42 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
-    Public Sub ScheduledReportIsFetchedAndQueuedAsMailWithAttachment()
+    Public Sub ScheduledReportIsComputedAndQueuedAsMailAttachedOrInline()
+        ' the report lists its own row (the schedule's parameter names it); export 4 is attached as .pdf, 0 is inline
+        Dim strDefinition As String = "<ReportDefinition><Report><Title>Own row</Title><Query>SELECT ReportName, MailTo FROM tbl_Reports WHERE ReportID = [ID]</Query></Report></ReportDefinition>"
         Dim intReportID As Integer = NewID("tbl_Reports", "ReportID")
         Dim intScheduleID As Integer = NewID("tbl_ReportSchedules", "ScheduleID")
-        Scalar("INSERT INTO tbl_Reports (ReportID, ReportName, Frequency, Every, Weekdays, EndDateStatus, MailTo, ExportReportAs) VALUES (@p0, 'Open calls/week', 1, 7, 0, 1, 'user1@example.local', '4')", intReportID)
-        Scalar("INSERT INTO tbl_ReportSchedules (ScheduleID, ReportID, ScheduleStatus, NextDate, RepeatCount) VALUES (@p0, @p1, 1, @p2, 0)", intScheduleID, intReportID, Now.AddMinutes(-2))
-        Dim strRequested As String = ""
-        Dim bytReport As Byte() = Text.Encoding.ASCII.GetBytes("%PDF-1.4 report " & intReportID)
+        For Each objReport In {Tuple.Create(0, "Open calls/week", "4"), Tuple.Create(1, "Inline calls", "0")}
+            Dim intID As Integer = Added("tbl_Reports", "ReportID", intReportID + objReport.Item1)
+            Scalar("INSERT INTO tbl_Reports (ReportID, ReportName, Report, Frequency, Every, Weekdays, EndDateStatus, MailTo, ReportParameters, ExportReportAs) VALUES (@p0, @p1, @p2, 1, 7, 0, 1, 'user1@example.local', @p3, @p4)", intID, objReport.Item2, strDefinition, "id=" & intID, objReport.Item3)
+            Scalar("INSERT INTO tbl_ReportSchedules (ScheduleID, ReportID, ScheduleStatus, NextDate, RepeatCount) VALUES (@p0, @p1, 1, @p2, 0)", Added("tbl_ReportSchedules", "ScheduleID", intScheduleID + objReport.Item1), intID, Now.AddMinutes(-2))
+        Next
 
-        Using listener As New HttpListener
-            listener.Prefixes.Add("http://127.0.0.1:18089/")
-            listener.Start()
-            listener.BeginGetContext(Sub(ar)
-                                         Dim ctx As HttpListenerContext = listener.EndGetContext(ar)
-                                         strRequested = ctx.Request.Url.PathAndQuery
-                                         ctx.Response.OutputStream.Write(bytReport, 0, bytReport.Length)
-                                         ctx.Response.Close()
-                                     End Sub, Nothing)
-            RunOnce()
-        End Using
+        RunOnce()
 
-        Assert.Equal("/report.aspx?reportid=" & intReportID & "&export=4", strRequested)
-        Dim intActionCount As Integer = CInt(Scalar("SELECT MAX(ActionCount) FROM tbl_CallAudit WHERE ActionID = -54 AND SendMail = 1 AND MailTo = 'user1@example.local'"))
-        Assert.Contains("Open_calls_week", CStr(Scalar("SELECT Subject FROM tbl_CallAudit WHERE ActionCount = @p0", intActionCount)))
-        Assert.Equal(bytReport, CType(Scalar("SELECT FileObject FROM tbl_CallAuditAttach WHERE ActionCount = @p0 AND Filename = 'Open_calls_week.pdf'", intActionCount), Byte()))
+        Dim intActionCount As Integer = CInt(Scalar("SELECT MAX(ActionCount) FROM tbl_CallAudit WHERE ActionID = -54 AND SendMail = 1 AND MailTo = 'user1@example.local' AND Subject LIKE 'Open_calls_week%'"))
+        Dim strAttached As String = Text.Encoding.UTF8.GetString(CType(Scalar("SELECT FileObject FROM tbl_CallAuditAttach WHERE ActionCount = @p0 AND Filename = 'Open_calls_week.pdf'", intActionCount), Byte()))
+        Assert.Contains("<tr><td>Open calls/week</td><td>user1@example.local</td></tr>", strAttached)
         ' replicated to this site: bit 2 ^ SiteID
         Assert.Equal(CInt(2 ^ CInt(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'siteid'"))), CInt(Scalar("SELECT SysReplication FROM tbl_CallAuditAttach WHERE ActionCount = @p0", intActionCount)))
         Assert.True(CDate(Scalar("SELECT NextDate FROM tbl_ReportSchedules WHERE ScheduleID = @p0", intScheduleID)) > Now.AddDays(6))
+        intActionCount = CInt(Scalar("SELECT MAX(ActionCount) FROM tbl_CallAudit WHERE ActionID = -54 AND SendMail = 1 AND Subject LIKE 'Inline_calls%'"))
+        Assert.Contains("<tr><td>Inline calls</td><td>user1@example.local</td></tr>", CStr(Scalar("SELECT Notes FROM tbl_CallAudit WHERE ActionCount = @p0", intActionCount)))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE ActionCount = @p0", intActionCount)))
     End Sub
 
     <Fact>
     Public Sub ReportThatCannotBeFetchedIsStillMailedWithNotice()
-        Dim intReportID As Integer = NewID("tbl_Reports", "ReportID")
+        Dim intReportID As Integer = Added("tbl_Reports", "ReportID", NewID("tbl_Reports", "ReportID"))
         Scalar("INSERT INTO tbl_Reports (ReportID, ReportName, Frequency, Every, Weekdays, EndDateStatus, MailTo, ExportReportAs) VALUES (@p0, 'Unreachable', 1, 1, 0, 1, 'user1@example.local', '4')", intReportID)
-        Scalar("INSERT INTO tbl_ReportSchedules (ScheduleID, ReportID, ScheduleStatus, NextDate, RepeatCount) VALUES (@p0, @p1, 1, @p2, 0)", NewID("tbl_ReportSchedules", "ScheduleID"), intReportID, Now.AddMinutes(-2))
+        Scalar("INSERT INTO tbl_ReportSchedules (ScheduleID, ReportID, ScheduleStatus, NextDate, RepeatCount) VALUES (@p0, @p1, 1, @p2, 0)", Added("tbl_ReportSchedules", "ScheduleID", NewID("tbl_ReportSchedules", "ScheduleID")), intReportID, Now.AddMinutes(-2))
 
-        RunOnce() ' nothing listens on the report URL
+        RunOnce() ' the report has no definition: the report page answers 404
 
         Dim intActionCount As Integer = CInt(Scalar("SELECT MAX(ActionCount) FROM tbl_CallAudit WHERE ActionID = -54 AND Subject LIKE 'Unreachable%'"))
-        Assert.Contains("Unable to download report", CStr(Scalar("SELECT Notes FROM tbl_CallAudit WHERE ActionCount = @p0", intActionCount)))
+        Dim strNotes As String = CStr(Scalar("SELECT Notes FROM tbl_CallAudit WHERE ActionCount = @p0", intActionCount))
+        Assert.Contains("Unable to download report", strNotes)
+        Assert.Contains("(404)", strNotes)
         Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE ActionCount = @p0", intActionCount)))
     End Sub
 

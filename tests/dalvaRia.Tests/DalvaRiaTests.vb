@@ -5,6 +5,28 @@ Imports MimeKit
 ' the helpdesk mailbox (POP3, as the setup scripts configure it), then one Process turns it into a
 ' call or an update. Queue 1 "Service Desk" (helpdesk@example.local) comes from the setup scripts.
 Public Class DalvaRiaTests
+    Implements IDisposable
+
+    ' what a test adds, removed after it, and the counters and heartbeat it moves, put back
+    Private ReadOnly undo As New List(Of Action)
+    Private ReadOnly state As Object() = {Scalar("SELECT CallID FROM tbl_Counters WHERE RecID = 1"), Scalar("SELECT TaskID FROM tbl_Counters WHERE RecID = 1"), Scalar("SELECT ActionCount FROM tbl_Counters WHERE RecID = 1"), Scalar("SELECT DalvaRia FROM tbl_ServiceState WHERE RecID = 1")}
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        undo.ForEach(Sub(a) a())
+        Execute("UPDATE tbl_Counters SET CallID = @p0, TaskID = @p1, ActionCount = @p2 WHERE RecID = 1; UPDATE tbl_ServiceState SET DalvaRia = @p3 WHERE RecID = 1", state)
+    End Sub
+
+    Private Sub RemoveAfter(sql As String, ParamArray values() As Object)
+        undo.Add(Sub() Execute(sql, values))
+    End Sub
+
+    ' the call, problem or change request with this number, with its audit, files, escalations and tasks
+    Private Sub RemoveRecordAfter(recordID As Object)
+        RemoveAfter("DELETE FROM tbl_ActionAudit WHERE TaskID IN (SELECT TaskID FROM tbl_Actions WHERE RecordID = @p0); DELETE FROM tbl_ActionEscalations WHERE TaskID IN (SELECT TaskID FROM tbl_Actions WHERE RecordID = @p0); DELETE FROM tbl_Actions WHERE RecordID = @p0; " &
+                    "DELETE FROM tbl_CallAuditAttach WHERE CallID = @p0; DELETE FROM tbl_CallAudit WHERE CallID = @p0; DELETE FROM tbl_CallEscalations WHERE CallID = @p0; DELETE FROM tbl_Calls WHERE CallID = @p0; " &
+                    "DELETE FROM tbl_ProblemAudit WHERE ProblemID = @p0; DELETE FROM tbl_ProblemEscalations WHERE ProblemID = @p0; DELETE FROM tbl_Problems WHERE ProblemID = @p0; " &
+                    "DELETE FROM tbl_ChangeRequestAudit WHERE ChangeRequestID = @p0; DELETE FROM tbl_ChangeRequests WHERE ChangeRequestID = @p0", recordID)
+    End Sub
 
     Private Shared Sub MailToHelpdesk(subject As String, body As String, Optional attachment As String = Nothing, Optional htmlBody As String = Nothing)
         Dim message As New MimeMessage()
@@ -28,12 +50,16 @@ Public Class DalvaRiaTests
     ' worker uses) swaps the configuration system, so a second worker would find no connection string.
     Private Shared ReadOnly Service As New Lazy(Of Global.dalvaRia.dalvaRia)(
         Function()
-            ' XML call logging, tag routing and custom routing are off in the seeded settings
-            SetSetting("CheckEmailXML", "1")
-            SetSetting("EnableTagRoutingRules", "1")
-            SetSetting("ApplyCustomRoutingRules", "1")
+            ' XML call logging, tag routing and custom routing are off in the seeded settings; the
+            ' worker reads them when it is made, so they are put back after its start
+            Dim names As String() = {"CheckEmailXML", "EnableTagRoutingRules", "ApplyCustomRoutingRules"}
+            Dim found = names.Select(Function(name) CStr(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = LOWER(@p0)", name))).ToList()
+            Array.ForEach(names, Sub(name) SetSetting(name, "1"))
             Dim worker As New Global.dalvaRia.dalvaRia()
             worker.OnStart()
+            For i As Integer = 0 To names.Length - 1
+                SetSetting(names(i), found(i))
+            Next
             Return worker
         End Function)
 
@@ -53,6 +79,7 @@ Public Class DalvaRiaTests
         RunOneTick()
 
         Dim callID As Object = Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject)
+        RemoveRecordAfter(callID)
         Assert.NotNull(callID)
         Assert.Equal(1, CInt(Scalar("SELECT QueueID FROM tbl_Calls WHERE CallID = @p0", callID)))
         Assert.Equal("user1@example.local", CStr(Scalar("SELECT Email FROM tbl_Calls WHERE CallID = @p0", callID)))
@@ -68,6 +95,7 @@ Public Class DalvaRiaTests
         Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
         Dim c As New CallDetails With {.ConnectionString = ConnectionString}
         c.CallID = tools.Get_NewCall(False)
+        RemoveRecordAfter(c.CallID)
         c.SiteID = 1
         c.QueueID = 1
         c.CallStatusID = 3
@@ -92,6 +120,7 @@ Public Class DalvaRiaTests
     Public Sub ReplyWithProblemTagUpdatesTheProblem()
         Dim p As New ProblemDetails With {.ConnectionString = ConnectionString}
         p.ProblemID = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewCall(False)
+        RemoveRecordAfter(p.ProblemID)
         p.SiteID = 1
         p.QueueID = 1
         p.ProblemStatusID = 2
@@ -117,6 +146,7 @@ Public Class DalvaRiaTests
         RunOneTick()
 
         Dim callID As Object = Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject)
+        RemoveRecordAfter(callID)
         Assert.NotNull(callID)
         ' queue 1 starts calls at priority 3; the XML sets 2
         Assert.Equal(2, CInt(Scalar("SELECT PriorityID FROM tbl_Calls WHERE CallID = @p0", callID)))
@@ -129,6 +159,7 @@ Public Class DalvaRiaTests
             Execute("INSERT INTO tbl_ActionTemplates (TemplateID, TemplateName, ActionTitle, ActionDescription, ActionTypeID, ActionStatusID, PercentComplete) VALUES (90, 'Laptop', 'Prepare laptop', 'Prepare [TASK_TAG_DETAILS]', 1, 2, 0)")
             Execute("INSERT INTO tbl_TagRoutingRules (TagRoutingName, TagRoutingStatus, TagRoutingOrder, OpenConfirmation, TagRoutingData) VALUES ('New starter', 1, 1, 0, @p0)",
                     "<TagRoute><CallTag><Tag>#NEWSTARTER#</Tag><CallTemplate>4</CallTemplate></CallTag><TaskTags><Task id=""1""><TagStart>{laptop}</TagStart><TagEnd>{/laptop}</TagEnd><TaskTemplate>90</TaskTemplate><TaskDueDate relativeto=""3"" relativetime=""3600"" /></Task></TaskTags></TagRoute>")
+            RemoveAfter("DELETE FROM tbl_TagRoutingRules WHERE TagRoutingName = @p0; DELETE FROM tbl_ActionTemplates WHERE TemplateID = 90", "New starter")
         End If
         Dim laptop As String = "laptop " & Guid.NewGuid().ToString("N")
         MailToHelpdesk("New starter", "#NEWSTARTER# {laptop}" & laptop & "{/laptop}")
@@ -136,6 +167,7 @@ Public Class DalvaRiaTests
         RunOneTick()
 
         Dim callID As Object = Scalar("SELECT RecordID FROM tbl_Actions WHERE ActionDescription = @p0", "Prepare " & laptop)
+        RemoveRecordAfter(callID)
         Assert.NotNull(callID)
         ' the call takes template 4's priority (1; queue 1 would give 3) and keeps the mail's subject
         Assert.Equal(1, CInt(Scalar("SELECT PriorityID FROM tbl_Calls WHERE CallID = @p0", callID)))
@@ -145,17 +177,22 @@ Public Class DalvaRiaTests
     <Fact>
     Public Sub CustomRoutingRuleOnTheSubjectSetsTheCallsRoute()
         For ruleType As Integer = 1 To 3
-            If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)) = 0 Then Execute("INSERT INTO tbl_RoutingRuleTypes (RuleTypeID, Status) VALUES (@p0, 1)", ruleType)
+            If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)) = 0 Then
+                Execute("INSERT INTO tbl_RoutingRuleTypes (RuleTypeID, Status) VALUES (@p0, 1)", ruleType)
+                RemoveAfter("DELETE FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)
+            End If
         Next
         If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRules WHERE RuleID = 90")) = 0 Then
             Execute("INSERT INTO tbl_RoutingRules (RuleID, RuleName, TemplateID, QueueID, PriorityID, CallTypeID, OpenConfirmation, Status, RuleOrder) VALUES (90, 'Printers', 0, 1, 1, 2, 0, 1, 1)")
             Execute("INSERT INTO tbl_RoutingRuleTypeData (RuleID, RuleTypeID, RuleData) VALUES (90, 3, '*PRINTROUTE*')")
+            RemoveAfter("DELETE FROM tbl_RoutingRuleTypeData WHERE RuleID = 90; DELETE FROM tbl_RoutingRules WHERE RuleID = 90")
         End If
         Dim subject As String = "PRINTROUTE jam " & Guid.NewGuid().ToString("N")
         MailToHelpdesk(subject, "Jammed again.")
 
         RunOneTick()
 
+        RemoveRecordAfter(Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject))
         ' the rule's priority (1) instead of queue 1's starting priority (3)
         Assert.Equal(1, CInt(Scalar("SELECT PriorityID FROM tbl_Calls WHERE Subject = @p0", subject)))
         Assert.Equal(2, CInt(Scalar("SELECT CallType FROM tbl_Calls WHERE Subject = @p0", subject)))
@@ -169,6 +206,7 @@ Public Class DalvaRiaTests
         RunOneTick()
 
         Dim callID As Object = Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject)
+        RemoveRecordAfter(callID)
         Assert.NotNull(callID)
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE CallID = @p0 AND FileSize = 70", callID)))
         Assert.Contains("getstream.aspx?", CStr(Scalar("SELECT Description FROM tbl_Calls WHERE CallID = @p0", callID)))
@@ -178,8 +216,10 @@ Public Class DalvaRiaTests
     Public Sub RepliesWithTaskOrChangeRequestTagUpdateThoseRecords()
         Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
         Dim taskID As Integer = tools.Get_NewTask(False)
+        RemoveAfter("DELETE FROM tbl_ActionAudit WHERE TaskID = @p0; DELETE FROM tbl_Actions WHERE TaskID = @p0", taskID)
         Execute("INSERT INTO tbl_Actions (TaskID, SiteID, RecordID, RecordTypeID, ActionStatusID, ActionTitle, DateEntered) VALUES (@p0, 1, 0, 1, 2, 'Replace toner', @p1)", taskID, Now)
         Dim rfcID As Integer = tools.Get_NewCall(False)
+        RemoveRecordAfter(rfcID)
         Execute("INSERT INTO tbl_ChangeRequests (ChangeRequestID, SiteID, QueueID, Subject, ChangeRequestStatusID, ApprovalStatusID) VALUES (@p0, 1, 1, 'New printer', 2, 1)", rfcID)
 
         MailToHelpdesk("RE: [TASK:" & taskID & "] Replace toner " & Guid.NewGuid().ToString("N"), "Toner is on its way.")

@@ -22,13 +22,14 @@ Public Class InstallerTests
 
     ' Signs in, tests the connection with the update panel's partial postback and hands the encrypted password
     ' from CmdConnectionTested to CheckSqlConnection, as the page script does.
-    Private Shared Function Connect(b As Browser, login As String) As String
+    Private Shared Function Connect(b As Browser, login As String, Optional password As String = Nothing) As String
+        password = If(password, SqlPassword)
         Assert.Equal("1", b.SignIn("admin"))
         Dim delta = b.Post("install.aspx", New Dictionary(Of String, String) From {
             {"ScriptManager1", "UpdatePanel1|btnConnect"}, {"__ASYNCPOST", "true"}, {"btnConnect", "Test connection"},
-            {"txtServerName", SqlServer}, {"auth", "radSQL"}, {"txtUsername", login}, {"txtPassword", SqlPassword}}, async:=True)
+            {"txtServerName", SqlServer}, {"auth", "radSQL"}, {"txtUsername", login}, {"txtPassword", password}}, async:=True)
         Dim tested = Regex.Match(delta, "CmdConnectionTested\((?:'|\\u0027)([^'\\]*)(?:'|\\u0027), (\d+)\)")
-        Assert.Equal(SqlPassword.Length.ToString(), tested.Groups(2).Value)
+        Assert.Equal(password.Length.ToString(), tested.Groups(2).Value)
         Return b.CallService("CheckSqlConnection", New Dictionary(Of String, String) From {
             {"ServerName", SqlServer}, {"Username", login}, {"Password", tested.Groups(1).Value}, {"IsWinNT", "false"}})
     End Function
@@ -64,8 +65,9 @@ Public Class InstallerTests
     <Fact>
     Public Sub Tests_the_SQL_connection()
         Assert.StartsWith("true:Successfully Connected to SQL Server!:", Connect(New Browser, SqlLogin))
-        ' A login without the right to create databases is refused.
-        Assert.StartsWith("false:User 'nobody' does not have the access rights", Connect(New Browser, "nobody"))
+        ' The server refuses a wrong password; the application's login (installdb.sh made it) may not create databases.
+        Assert.StartsWith("false:Login failed for user '" & SqlLogin & "'.", Connect(New Browser, SqlLogin, "wrong"))
+        Assert.StartsWith("false:User '" & AppLogin & "' does not have the access rights", Connect(New Browser, AppLogin, AppPassword))
     End Sub
 
     <Fact>

@@ -4,10 +4,75 @@ Imports AlreRen.belroLor.Library
 ' the suite's own library does, runs one Process and reads the mail back from the local mail server.
 ' Queue 1 "Service Desk" (helpdesk@example.local) and its templates come from the setup scripts.
 Public Class ObnoTiaTests
+    Implements IDisposable
+
+    ' Each test leaves the shared database and mailboxes as it found them: what it logs is deleted with
+    ' every row the worker writes for it, the mails it looks for are deleted, and the counters, the
+    ' heartbeat and the queues it copies are put back. Mail that others queued waits (SendMail 0) while
+    ' the test runs, so that the worker sends only the test's own.
+    Private Shared ReadOnly MailQueues As String() = {"tbl_CallAudit.ActionCount", "tbl_ActionAudit.ActionCount", "tbl_ProblemAudit.ActionCount", "tbl_ChangeRequestAudit.ActionCount", "tbl_WatcherNotificationsLog.NotificationID"}
+    Private ReadOnly waiting As New List(Of List(Of Object))
+    Private ReadOnly counters As Object()
+    Private ReadOnly heartbeat As Object = Scalar("SELECT ObnoTia FROM tbl_ServiceState WHERE RecID = 1")
+    Private ReadOnly records As New List(Of Integer) ' calls, problems and change requests (one counter)
+    Private ReadOnly tasks As New List(Of Integer)
+    Private ReadOnly queues As New List(Of Integer)
+
+    Public Sub New()
+        For Each queue In MailQueues
+            Dim table = queue.Split("."c)
+            Dim keys As New List(Of Object)
+            Using cn As New Data.SqlClient.SqlConnection(ConnectionString), cmd As New Data.SqlClient.SqlCommand("SELECT " & table(1) & " FROM " & table(0) & " WHERE SendMail = 1", cn)
+                cn.Open()
+                Using reader = cmd.ExecuteReader()
+                    While reader.Read()
+                        keys.Add(reader(0))
+                    End While
+                End Using
+            End Using
+            For Each key In keys
+                Execute("UPDATE " & table(0) & " SET SendMail = 0 WHERE " & table(1) & " = @p0", key)
+            Next
+            waiting.Add(keys)
+        Next
+        counters = {"CallID", "TaskID", "ActionCount"}.Select(Function(c) Scalar("SELECT " & c & " FROM tbl_Counters WHERE RecID = 1")).ToArray()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each id In records
+            For Each table In {"tbl_CallAudit.CallID", "tbl_CallAuditAttach.CallID", "tbl_CallEscalations.CallID", "tbl_Calls.CallID", "tbl_SMTPRetries.RecordID", "tbl_WatcherNotificationsLog.RecordID",
+                               "tbl_ProblemAudit.ProblemID", "tbl_ProblemEscalations.ProblemID", "tbl_Problems.ProblemID",
+                               "tbl_ChangeRequestAudit.ChangeRequestID", "tbl_ChangeRequestApprovalLog.ChangeRequestID", "tbl_ChangeRequests.ChangeRequestID"}
+                Execute("DELETE FROM " & table.Replace(".", " WHERE ") & " = @p0", id)
+            Next
+        Next
+        For Each id In tasks
+            For Each table In {"tbl_ActionAudit", "tbl_ActionEscalations", "tbl_Actions"}
+                Execute("DELETE FROM " & table & " WHERE TaskID = @p0", id)
+            Next
+        Next
+        For Each id In queues
+            Execute("DELETE FROM tbl_NewCallQueueWatchers WHERE QueueID = @p0", id)
+            Execute("DELETE FROM tbl_Queues WHERE QueueID = @p0", id)
+        Next
+        ' a counter goes back when no row above its old value is left
+        Execute("UPDATE tbl_Counters SET CallID = @p0 WHERE RecID = 1 AND NOT EXISTS (SELECT CallID FROM tbl_Calls WHERE CallID > @p0) AND NOT EXISTS (SELECT ProblemID FROM tbl_Problems WHERE ProblemID > @p0) AND NOT EXISTS (SELECT ChangeRequestID FROM tbl_ChangeRequests WHERE ChangeRequestID > @p0)", counters(0))
+        Execute("UPDATE tbl_Counters SET TaskID = @p0 WHERE RecID = 1 AND NOT EXISTS (SELECT TaskID FROM tbl_Actions WHERE TaskID > @p0)", counters(1))
+        Execute("UPDATE tbl_Counters SET ActionCount = @p0 WHERE RecID = 1 AND NOT EXISTS (SELECT ActionCount FROM tbl_CallAudit WHERE ActionCount > @p0) AND NOT EXISTS (SELECT ActionCount FROM tbl_ActionAudit WHERE ActionCount > @p0) AND NOT EXISTS (SELECT ActionCount FROM tbl_ProblemAudit WHERE ActionCount > @p0) AND NOT EXISTS (SELECT ActionCount FROM tbl_ChangeRequestAudit WHERE ActionCount > @p0)", counters(2))
+        Execute("UPDATE tbl_ServiceState SET ObnoTia = @p0 WHERE RecID = 1", heartbeat)
+        For i = 0 To MailQueues.Length - 1
+            Dim table = MailQueues(i).Split("."c)
+            For Each key In waiting(i)
+                Execute("UPDATE " & table(0) & " SET SendMail = 1 WHERE " & table(1) & " = @p0", key)
+            Next
+        Next
+        RemoveMails()
+    End Sub
 
     ' A copy of queue 1 with its templates, under its own ID and with the given columns changed.
-    Private Shared Sub CopyQueue(queueID As Integer, ParamArray columnValues() As Object)
+    Private Sub CopyQueue(queueID As Integer, ParamArray columnValues() As Object)
         If CInt(Scalar("SELECT COUNT(*) FROM tbl_Queues WHERE QueueID = @p0", queueID)) > 0 Then Return
+        queues.Add(queueID)
         Dim columns As New List(Of String)
         Using cn As New Data.SqlClient.SqlConnection(ConnectionString), cmd As New Data.SqlClient.SqlCommand("SELECT * FROM tbl_Queues WHERE QueueID = 1", cn)
             cn.Open()
@@ -26,10 +91,11 @@ Public Class ObnoTiaTests
         Execute("INSERT INTO tbl_Queues (" & String.Join(", ", columns) & ") SELECT " & String.Join(", ", values) & " FROM tbl_Queues WHERE QueueID = 1", parameters.ToArray())
     End Sub
 
-    Private Shared Function NewCall(email As String, Optional dueInMinutes As Integer = 600, Optional priorityID As Integer = 3, Optional problem As String = "Mail-out test call", Optional queueID As Integer = 1) As Integer
+    Private Function NewCall(email As String, Optional dueInMinutes As Integer = 600, Optional priorityID As Integer = 3, Optional problem As String = "Mail-out test call", Optional queueID As Integer = 1) As Integer
         Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
         Dim c As New CallDetails With {.ConnectionString = ConnectionString}
         c.CallID = tools.Get_NewCall(False)
+        records.Add(c.CallID)
         c.SiteID = 1
         c.QueueID = queueID
         c.CallStatusID = 1
@@ -88,11 +154,12 @@ Public Class ObnoTiaTests
         Dim subject As String = "Chat transcript " & Guid.NewGuid().ToString("N")
         Dim actionCount As Integer = QueueAudit(callID, 26, "", subject, "<p>Transcript</p>")
         Execute("UPDATE tbl_CallAudit SET MailTo = NULL WHERE ActionCount = @p0", actionCount)
+        Dim errorEmail = CStr(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'erroremail'"))
         SetSetting("ErrorEmail", "user1@example.local")
         Try
             RunOneTick()
         Finally
-            SetSetting("ErrorEmail", "helpdesk@example.local")
+            SetSetting("ErrorEmail", errorEmail)
         End Try
 
         Dim mail = FindMail("user1", subject)
@@ -103,14 +170,16 @@ Public Class ObnoTiaTests
 
     <Fact>
     Public Sub CallNearItsDueDateIsEscalatedOnceAndItsPriorityRaised()
+        ' in a copy of queue 1, so that no other call is escalated
+        CopyQueue(90, "QueueName", "Alert tests", "SecondaryAddress", "user1@example.local", "DDAlert", 1)
         Dim problem As String = "Escalation " & Guid.NewGuid().ToString("N")
-        Dim callID As Integer = NewCall("user1@example.local", 30, 3, problem)
-        Execute("INSERT INTO tbl_QueueEscalations (QueueID, EscalationLevel, AlertTime, Recipients) VALUES (1, 1, 60, 'user1@example.local')")
+        Dim callID As Integer = NewCall("user1@example.local", 30, 3, problem, 90)
+        Execute("INSERT INTO tbl_QueueEscalations (QueueID, EscalationLevel, AlertTime, Recipients) VALUES (90, 1, 60, 'user1@example.local')")
         Try
             RunOneTick()
             RunOneTick()
         Finally
-            Execute("DELETE FROM tbl_QueueEscalations WHERE QueueID = 1 AND Recipients = 'user1@example.local'")
+            Execute("DELETE FROM tbl_QueueEscalations WHERE QueueID = 90")
         End Try
 
         Dim mail = FindMail("user1", "Call escalated: " & problem)
@@ -125,6 +194,7 @@ Public Class ObnoTiaTests
     Public Sub TaskPastItsTriggerIsEscalated()
         Dim callID As Integer = NewCall("user1@example.local")
         Dim taskID As Integer = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewTask(False)
+        tasks.Add(taskID)
         Execute("INSERT INTO tbl_Actions (TaskID, SiteID, RecordID, RecordTypeID, ActionStatusID, ActionTitle, DateEntered) VALUES (@p0, 1, @p1, 1, 2, 'Replace toner', @p2)", taskID, callID, Now)
         Execute("INSERT INTO tbl_ActionEscalations (TaskID, SiteID, Trigger1, Recipients1, TriggerStatus1) VALUES (@p0, 1, @p1, 'user1@example.local', 0)", taskID, Now.AddMinutes(-5))
 
@@ -139,6 +209,7 @@ Public Class ObnoTiaTests
     Public Sub QueuedTaskMailGoesToItsRecipients()
         Dim callID As Integer = NewCall("user1@example.local")
         Dim taskID As Integer = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewTask(False)
+        tasks.Add(taskID)
         Dim subject As String = "Task assigned " & Guid.NewGuid().ToString("N")
         Dim audit As New TaskActionDetails With {.ConnectionString = ConnectionString}
         Dim actionCount As Integer = audit.Update_AuditLog(taskID, callID, 1, 1, 74, 1, "task notification", "", "user1@example.local", "", "", subject, "<p>Please replace the toner.</p>", "", 0, 0, 1, 0)
@@ -155,6 +226,7 @@ Public Class ObnoTiaTests
     Public Sub QueuedProblemUpdateIsMailedToTheRequestor()
         Dim p As New ProblemDetails With {.ConnectionString = ConnectionString}
         p.ProblemID = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewCall(False)
+        records.Add(p.ProblemID)
         p.SiteID = 1
         p.QueueID = 1
         p.ProblemStatusID = 1
@@ -176,8 +248,9 @@ Public Class ObnoTiaTests
     End Sub
 
     ' A change request waiting for approval (ApprovalStatusID 2) with one approver in the given state.
-    Private Shared Function ChangeRequestWithApprover(approverStatus As Integer, subject As String) As Integer
+    Private Function ChangeRequestWithApprover(approverStatus As Integer, subject As String) As Integer
         Dim rfcID As Integer = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewCall(False)
+        records.Add(rfcID)
         Execute("INSERT INTO tbl_ChangeRequests (ChangeRequestID, SiteID, QueueID, Subject, ChangeRequestStatusID, ApprovalStatusID, PolicyID, PolicyType, MinNumApprovers) VALUES (@p0, 1, 1, @p1, 1, 2, 1, 2, 1)", rfcID, subject)
         Execute("INSERT INTO tbl_ChangeRequestApprovalLog (ChangeRequestID, SeqNum, FirstName, LastName, Email, IsMandatory, ApprovalStatusID) VALUES (@p0, 1, 'User', 'One', 'user1@example.local', 1, @p1)", rfcID, approverStatus)
         Return rfcID

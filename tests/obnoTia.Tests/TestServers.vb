@@ -16,7 +16,9 @@ Public Module TestServers
     Public Function Scalar(sql As String, ParamArray values() As Object) As Object
         Using cn As New SqlConnection(ConnectionString), cmd As New SqlCommand(sql, cn)
             For i As Integer = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
+                Dim parameter = cmd.Parameters.AddWithValue("@p" & i, If(values(i), DBNull.Value))
+                ' dates keep their milliseconds
+                If TypeOf values(i) Is Date Then parameter.SqlDbType = SqlDbType.DateTime2
             Next
             cn.Open()
             Return cmd.ExecuteScalar()
@@ -36,8 +38,12 @@ Public Module TestServers
         End If
     End Sub
 
+    ' The mails looked for (account, subject text): RemoveMails deletes them afterwards.
+    Public ReadOnly LookedFor As New List(Of String())
+
     ' Waits for a mail whose subject holds the text in the account's inbox; Nothing when none comes.
     Public Function FindMail(account As String, subjectText As String, Optional seconds As Integer = 15) As MimeMessage
+        LookedFor.Add({account, subjectText})
         Dim until As Date = Now.AddSeconds(seconds)
         Do
             Using client As New ImapClient()
@@ -51,6 +57,20 @@ Public Module TestServers
             Threading.Thread.Sleep(500)
         Loop
     End Function
+
+    ' Deletes the mails looked for since the last call.
+    Public Sub RemoveMails()
+        For Each looked In LookedFor
+            Using client As New ImapClient()
+                client.Connect("127.0.0.1", 143, MailKit.Security.SecureSocketOptions.None)
+                client.Authenticate(looked(0), looked(0))
+                client.Inbox.Open(FolderAccess.ReadWrite)
+                client.Inbox.AddFlags(client.Inbox.Search(SearchQuery.SubjectContains(looked(1))), MessageFlags.Deleted, True)
+                client.Inbox.Expunge()
+            End Using
+        Next
+        LookedFor.Clear()
+    End Sub
 
     ' Puts a mail on the local SMTP server for delivery to the given address.
     Public Sub SendMail(message As MimeMessage)

@@ -3,12 +3,18 @@ Imports System.Text.RegularExpressions
 ' TestForm.aspx and ModalForm.aspx as a browser uses them: the page is opened, then its form is
 ' posted back with every rendered field and the view state.
 Public Class TestFormTests
+    Implements IDisposable
     Private ReadOnly url As String = Soap.WebHost & "obsaTix/TestForm.aspx?ParentTypeID=2"
+    ' the contact whose tab fields a test saves, removed after it
+    Private ReadOnly contact As String = Guid.NewGuid().ToString()
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Soap.Query("DELETE FROM tbl_CustomControlData WHERE ParentID = @p0", New Guid(contact))
+    End Sub
 
     <Fact>
     Public Sub ContactTabSavesItsFieldsAndShowsThemAgain()
         Dim browser As New Browser()
-        Dim contact = Guid.NewGuid().ToString()
         Dim reference = "REF-" & contact.Substring(0, 8)
         browser.Open(url)
         ' the seeded tab of contacts, and no fields until a contact is chosen

@@ -31,13 +31,21 @@ Public Module TestEnvironment
         End Using
     End Function
 
-    Public Function App() As AppDriver
-        If _app IsNot Nothing Then Return _app
+    Private Sub Master(sql As String)
         Using cn As New SqlConnection("Server=" & Server & ";Database=master;uid=sa;pwd=sa;Encrypt=False")
             cn.Open()
-            Call New SqlCommand("IF DB_ID('" & DatabaseName & "') IS NOT NULL DROP DATABASE " & DatabaseName, cn).ExecuteNonQuery()
-            Call New SqlCommand("CREATE DATABASE " & DatabaseName, cn).ExecuteNonQuery()
+            Call New SqlCommand(sql, cn).ExecuteNonQuery()
         End Using
+    End Sub
+
+    Public Sub DropDatabase()
+        Master("IF DB_ID('" & DatabaseName & "') IS NOT NULL DROP DATABASE " & DatabaseName)
+    End Sub
+
+    Public Function App() As AppDriver
+        If _app IsNot Nothing Then Return _app
+        DropDatabase()
+        Master("CREATE DATABASE " & DatabaseName)
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
@@ -113,3 +121,17 @@ Public Module TestEnvironment
         Return text
     End Function
 End Module
+
+''' <summary>The run's tests share the program; the database they made goes when they are done.</summary>
+<CollectionDefinition("priroRel")>
+Public Class PriroRelRun
+    Implements ICollectionFixture(Of TestDatabase)
+End Class
+
+Public Class TestDatabase
+    Implements IDisposable
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DropDatabase()
+    End Sub
+End Class

@@ -100,22 +100,17 @@ Public Class AppDriver
         Wait(Function() done.IsCompleted OrElse Application.OpenForms.Count > windows, "the end of the click on " & name)
     End Sub
 
-    ''' <summary>A double click on a grid cell's content.</summary>
+    ''' <summary>A double click on a grid cell with the display's own pointer (xdotool), as the
+    ''' user's mouse makes it. Returns when the handler has opened another window.</summary>
     Public Sub DoubleClickCell(grid As String, row As Integer, column As Integer)
-        Dim c = Find(grid)
+        Dim g = CType(Find(grid), DataGridView)
+        Dim at = CType(g.Invoke(New Func(Of Drawing.Point)(Function()
+                                                                Dim r = g.GetCellDisplayRectangle(column, row, False)
+                                                                Return g.PointToScreen(New Drawing.Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
+                                                            End Function)), Drawing.Point)
         Dim windows = Application.OpenForms.Count
-        Dim done = c.BeginInvoke(New MethodInvoker(Sub() GetType(DataGridView).GetMethod("OnCellContentDoubleClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, {New DataGridViewCellEventArgs(column, row)})))
-        Wait(Function() done.IsCompleted OrElse Application.OpenForms.Count > windows, "the end of the double click")
-    End Sub
-
-    ''' <summary>Ticks a grid row's check box as a click on it does.</summary>
-    Public Sub TickCell(grid As String, row As Integer, column As Integer)
-        OnUi(grid, Function(c)
-                       Dim g = CType(c, DataGridView)
-                       g.Rows(row).Cells(column).Value = "True"
-                       GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(g, {New DataGridViewCellEventArgs(column, row)})
-                       Return True
-                   End Function)
+        Process.Start("xdotool", "mousemove --sync " & at.X & " " & at.Y & " click --repeat 2 --delay 100 1").WaitForExit()
+        Wait(Function() Application.OpenForms.Count > windows, "the window the double click opens")
     End Sub
 
     Public Function Text(name As String) As String
@@ -163,19 +158,6 @@ Public Class AppDriver
     Public Sub CloseForm(name As String)
         Dim f = OpenForm(name)
         f.Invoke(New MethodInvoker(Sub() f.Close()))
-    End Sub
-
-    ''' <summary>In the open-file window that the form's dialog shows, types the file name and
-    ''' clicks Open.</summary>
-    Public Sub ChooseFile(dialogName As String, fileName As String)
-        Dim dialog = CType(_main.GetType().GetProperty(dialogName, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(_main), FileDialog)
-        Dim field = Function(n As String) GetType(FileDialog).GetField(n, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(dialog)
-        Dim window = CType(field("form"), Form)
-        Wait(Function() window.Visible, "the file dialog")
-        window.Invoke(New MethodInvoker(Sub()
-                                            CType(field("fileNameComboBox"), Control).Text = fileName
-                                            CType(field("openSaveButton"), Button).PerformClick()
-                                        End Sub))
     End Sub
 
     ''' <summary>Waits for a message box, closes it as its OK button does and returns its text.</summary>

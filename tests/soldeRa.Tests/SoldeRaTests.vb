@@ -70,42 +70,6 @@ Public Class SoldeRaTests
         app.CloseForm("ViewLog")
     End Sub
 
-    <Fact(Skip:="Flaky under Mono: the program writes its status box from its worker thread, and Monos text box then fails while painting (NullReferenceException in Document.Draw) or the worker hangs.")>
-    Public Sub Job5_ApplyingAnUpdateDownloadsReadsAndStopsSafely()
-        CheckForUpdates()
-        app.TickCell("gvUpdateList", 0, 0)
-        app.Click("btnCheckUpdate")
-
-        ' The package is downloaded from the update service and read. Under Mono the program then
-        ' stops before changing anything: folder access rules are not supported, and with
-        ' MONO_IOMAP the full path of "dir\file" is "dir/file", so the backup's check that a file
-        ' lies inside the application folder refuses it.
-        Assert.StartsWith("Update was not successful.", app.DismissMessage())
-        Dim status = app.Text("txtStatus")
-        Assert.Contains("Downloading update file 'ixvadorSRS_1.0.1.zip'", status)
-        Assert.Contains("Error with backing up files.", status)
-        Assert.Equal("version 1.0.0", File.ReadAllText(Path.Combine(InstallDir, "default.aspx")))
-        Assert.Equal("1.0.0", Db("SELECT CurrentVersion FROM tbl_CurrentVersion"))
-        Assert.Equal("Fixes the portal page.", Db("SELECT ReleaseNotes FROM tbl_ApplicationUpdateHistory WHERE NextVersion = '1.0.1' AND UpdateSuccess = '0' AND ErrorMessage LIKE 'Error with backing up%'"))
-    End Sub
-
-    <Fact(Skip:="Flaky under Mono: the program writes its status box from its worker thread, and Monos text box then fails while painting (NullReferenceException in Document.Draw) or the worker hangs.")>
-    Public Sub Job7_ManualUpdateReadsTheChosenPackage()
-        Connect()
-        GoHome()
-        app.Click("btnGotoUpdate")
-        app.Type("txtApplicationDirectory", InstallDir)
-        app.Click("lblManualUpdate")
-        app.ChooseFile("OpenFileDialog1", Path.Combine(PackageDir, "ixvadorSRS", "ixvadorSRS_1.0.1.zip"))
-        app.WaitText("txtStatus", "Reading update package.")
-        ' The program clicks Check for Updates itself from the dialog's FileOk, but Mono disables
-        ' the other windows while a dialog is open, so that click is lost and the user makes it.
-        If Not app.Text("txtStatus").Contains("Click 'Apply Update'") Then app.Click("btnCheckUpdate")
-
-        Assert.Contains("Click 'Apply Update' to proceed with ixvadorSRS version: 1.0.1 updates.", app.WaitText("txtStatus", "Click 'Apply Update'"))
-        app.WaitText("btnCheckUpdate", "Apply Update")
-    End Sub
-
     <Fact>
     Public Sub Job2_EditsAndSavesSettings()
         GoHome()
@@ -132,6 +96,13 @@ Public Class SoldeRaTests
         ' The log folder's access rules cannot be set under Mono, so the program keeps no log file.
         Assert.Equal("Log file do not exists!", app.WaitText("txtLogText", "Log"))
         Assert.Equal("soldeRa Log", app.Text("lblNavTitle"))
+
+        ' Settings, opened after the log, shows its grid and Save button again in place of the log.
+        GoHome()
+        app.Click("lblSettings")
+        Assert.False(app.Visible("txtLogText"))
+        Assert.True(app.Visible("gvSettings"))
+        Assert.True(app.Visible("btnUpdateSetting"))
     End Sub
 
     <Fact>

@@ -30,17 +30,23 @@ Public Module TestEnvironment
         End Using
     End Function
 
-    Public Function App() As AppDriver
-        If _app IsNot Nothing Then Return _app
+    Private Sub Master(sql As String)
         Using cn As New SqlConnection("Server=" & Server & ";Database=master;uid=sa;pwd=sa;Encrypt=False")
             cn.Open()
-            Call New SqlCommand("IF DB_ID('" & DatabaseName & "') IS NOT NULL DROP DATABASE " & DatabaseName, cn).ExecuteNonQuery()
-            Call New SqlCommand("CREATE DATABASE " & DatabaseName, cn).ExecuteNonQuery()
+            Call New SqlCommand(sql, cn).ExecuteNonQuery()
         End Using
+    End Sub
+
+    Private Sub DropDatabase()
+        Master("IF DB_ID('" & DatabaseName & "') IS NOT NULL DROP DATABASE " & DatabaseName)
+    End Sub
+
+    Public Function App() As AppDriver
+        If _app IsNot Nothing Then Return _app
+        DropDatabase()
+        Master("CREATE DATABASE " & DatabaseName)
         Db("CREATE TABLE tbl_ApplicationSettings (ID int NOT NULL PRIMARY KEY, Value1 nvarchar(max) NULL, Name nvarchar(4000) NULL)")
         Db("CREATE TABLE tbl_CurrentVersion (CurrentVersion nvarchar(4000) NULL)")
-        Db("CREATE TABLE tbl_ApplicationUpdateHistory (PerformedOn datetime NULL, PreVersion nvarchar(4000) NULL, NextVersion nvarchar(4000) NULL, UpdateSuccess nvarchar(4000) NULL, ErrorMessage nvarchar(max) NULL, ReleaseNotes nvarchar(max) NULL)")
-        Db("CREATE TABLE tbl_Patched (Note nvarchar(100) NULL)")
         Db("INSERT INTO tbl_ApplicationSettings (ID, Value1, Name) VALUES (2, 'Service Desk', 'apptitle'), (199, 'http://127.0.0.1:8080/ixvadorSRS/', 'baseurl')")
         Db("INSERT INTO tbl_CurrentVersion (CurrentVersion) VALUES ('1.0.0')")
 
@@ -83,12 +89,16 @@ Public Module TestEnvironment
         Return _app
     End Function
 
-    ''' <summary>Closes the program, so that the test process can end.</summary>
+    ''' <summary>Closes the program, so that the test process can end, and drops the test's database.</summary>
     Public Sub Quit()
         If _app Is Nothing Then Return
-        _app.Quit()
-        _service.Stop()
-        _app = Nothing
+        Try
+            _app.Quit()
+            _service.Stop()
+        Finally
+            _app = Nothing
+            DropDatabase()
+        End Try
     End Sub
 
     Private Sub MakePackage(before As String, after As String, notes As String)
@@ -97,10 +107,8 @@ Public Module TestEnvironment
             zip.AddEntry(name & ".xml",
                 "<Update><UpdateInformation><PreviousVersion>" & before & "</PreviousVersion><UpdateVersion>" & after & "</UpdateVersion>" &
                 "<ReleaseNotes>" & notes & "</ReleaseNotes></UpdateInformation>" &
-                "<File>default.aspx</File>" &
-                "<Script intransaction=""true"">update_" & after & ".sql</Script></Update>")
+                "<File>default.aspx</File></Update>")
             zip.AddEntry("default.aspx", "version " & after)
-            zip.AddEntry("update_" & after & ".sql", "INSERT INTO tbl_Patched (Note) VALUES ('" & after & "')" & vbCrLf & "GO" & vbCrLf)
             zip.Save(Path.Combine(PackageDir, "ixvadorSRS", name & ".zip"))
         End Using
     End Sub

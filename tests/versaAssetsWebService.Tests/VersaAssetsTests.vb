@@ -1,11 +1,29 @@
 ' The inventory agent's calls to the assets web service, as SOAP over HTTP, checked in the database.
 Public Class VersaAssetsTests
+    Implements IDisposable
     Private ReadOnly svc As New Soap("ixvadorAssetsWebService/versaAssetsWebService.asmx", "http://alreRen.example/")
     Private ReadOnly tag As String = Guid.NewGuid().ToString("N").Substring(0, 10)
+    Private ReadOnly assets As New List(Of Integer)
 
     Private Function NewAsset() As Integer
-        Return CInt(svc.Call("Get_NewVersaAsset"))
+        assets.Add(CInt(svc.Call("Get_NewVersaAsset")))
+        Return assets.Last()
     End Function
+
+    ' Removes the test's assets with every row that names them and its software product, and puts the asset
+    ' counter back unless another caller has taken a number since.
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each id In assets
+            For Each table In {"tbl_VersaAssets", "tbl_VersaAsset_SNMP_Printer", "tbl_versaAssets_AgentScans", "tbl_VersaAssetsAuditLog", "tbl_versaAssets_Disk", "tbl_versaAssets_LogicalDisk", "tbl_versaAssets_Enclosure", "tbl_versaAssets_Memory", "tbl_versaAssets_Network", "tbl_versaAssets_Processor", "tbl_versaAssets_ComputerSystem", "tbl_versaAssets_Video", "tbl_versaAssets_Sound", "tbl_versaAssets_AntiVirus", "tbl_versaAssets_SoftwareFiles"}
+                Soap.Query("DELETE FROM " & table & " WHERE AssetID = @p0", id)
+            Next
+            Soap.Query("DELETE FROM tbl_versaAssets_SoftwareInventory WHERE ClientID = @p0", id)
+        Next
+        Soap.Query("DELETE FROM tbl_versaAssets_SoftwareProducts WHERE ProductName = @p0", "Product " & tag)
+        If assets.Count > 0 AndAlso assets.Max() - assets.Min() + 1 = assets.Count Then
+            Soap.Query("UPDATE tbl_Counters SET AssetID = @p0 WHERE RecID = 1 AND AssetID = @p1", assets.Min() - 1, assets.Max())
+        End If
+    End Sub
 
     Private Function Count(table As String, assetID As Integer) As Integer
         Return CInt(Soap.Query("SELECT COUNT(*) FROM " & table & " WHERE AssetID = @p0", assetID))
@@ -67,7 +85,7 @@ Public Class VersaAssetsTests
         Assert.True(CBool(svc.Call("UpdateSoftwareProductLicenseCount")))
         Assert.Equal(0, CInt(Soap.Query("SELECT LicenseCount FROM tbl_versaAssets_SoftwareProducts WHERE FileID = @p0", fileID)))
 
-        svc.Call("SaveAgentSoftwareScan", "AssetID", client, "Description", "software " & tag, "AssetStatusID", 1)
+        Assert.Equal(0, CInt(svc.Call("SaveAgentSoftwareScan", "AssetID", client, "Description", "software " & tag, "AssetStatusID", 1)))
         Assert.Equal(1, CInt(Soap.Query("SELECT COUNT(*) FROM tbl_VersaAssetsAuditLog WHERE AssetID = @p0 AND Description = @p1", client, "software " & tag)))
     End Sub
 

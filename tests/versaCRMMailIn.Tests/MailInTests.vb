@@ -6,6 +6,7 @@ Imports MimeKit
 ' A mail put on the local SMTP server for crm@example.local becomes a CRM correspondence when the
 ' worker's Process runs (as its timer calls it), read from the CRM mailbox by POP3, IMAP or EWS.
 Public Class MailInTests
+    Implements IDisposable
 
     Private Shared Function Scalar(sql As String, ParamArray values() As Object) As Object
         Using cn As New SqlConnection(ConfigurationManager.ConnectionStrings("SqlServerConnectionString").ConnectionString), cmd As New SqlCommand(sql, cn)
@@ -21,10 +22,17 @@ Public Class MailInTests
         Scalar("UPDATE tbl_ApplicationSettings SET Value1 = @p1 WHERE LOWER(Name) = LOWER(@p0)", name, value)
     End Sub
 
+    ' the heartbeat as the test found it, put back after it with the correspondence its mail becomes removed
+    Private ReadOnly heartbeat As Object = Scalar("SELECT versaCRMMailIn FROM tbl_VCRMServiceState WHERE RecID = 1")
+    Private ReadOnly strSubject As String = "CRM mail " & Guid.NewGuid.ToString("N")
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Scalar("DELETE FROM tbl_VCRMCorrespondenceAttachments WHERE CorrespondenceID IN (SELECT CorrespondenceID FROM tbl_VCRMCorrespondence WHERE Subject = @p0); DELETE FROM tbl_VCRMCorrespondence WHERE Subject = @p0; UPDATE tbl_VCRMServiceState SET versaCRMMailIn = @p1 WHERE RecID = 1", strSubject, heartbeat)
+    End Sub
+
     ' Sends a mail from user1 with an inline image and an attachment, runs one pass with the given
     ' mailbox protocol and server, and returns the correspondence's ID.
-    Private Shared Function DeliverAndProcess(protocol As Integer, server As String) As Guid
-        Dim strSubject As String = "CRM mail " & Guid.NewGuid.ToString("N")
+    Private Function DeliverAndProcess(protocol As Integer, server As String) As Guid
         Dim oBuilder As New BodyBuilder
         Dim oImage As MimeEntity = oBuilder.LinkedResources.Add("dot.png", Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg=="))
         oImage.ContentId = "dot1"
@@ -43,6 +51,7 @@ Public Class MailInTests
 
         Dim strOldProtocol As String = CStr(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'mailboxprotocol'"))
         Dim strOldServer As String = CStr(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'crmmailserver'"))
+        Dim strOldEmbedded As String = CStr(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'emailembeddedobjects'"))
         Try
             SetSetting("MailboxProtocol", protocol.ToString)
             SetSetting("CRMMailServer", server)
@@ -59,6 +68,7 @@ Public Class MailInTests
         Finally
             SetSetting("MailboxProtocol", strOldProtocol)
             SetSetting("CRMMailServer", strOldServer)
+            SetSetting("EmailEmbeddedObjects", strOldEmbedded)
         End Try
         Throw New Xunit.Sdk.XunitException("no correspondence for " & strSubject)
     End Function

@@ -35,9 +35,14 @@ Public Module ChatClient
         Return JObject.Parse(Http.GetStringAsync(BaseUrl & "GetCurrentChatRooms?UserEmail=" & Uri.EscapeDataString(userEmail)).Result)
     End Function
 
+    ' The rooms the tests open (ChatTests deletes them with what was logged from them).
+    Public ReadOnly Opened As New List(Of Guid)
+
     ' A customer opens a room: returns its SessionID.
     Public Function StartChat(email As String) As String
-        Return PostAction("InitiateChatRoom", "FirstName", "Una", "LastName", "Customer", "ClientAddress", "127.0.0.1", "EmailAddress", email, "SysUser", "false")
+        Dim sessionID = PostAction("InitiateChatRoom", "FirstName", "Una", "LastName", "Customer", "ClientAddress", "127.0.0.1", "EmailAddress", email, "SysUser", "false")
+        Opened.Add(New Guid(sessionID))
+        Return sessionID
     End Function
 
     Public Function JoinAsAgent(sessionID As String) As String
@@ -80,7 +85,7 @@ Public Module ChatClient
                 Dim sb As New System.Text.StringBuilder
                 Dim line = rd.ReadLine()
                 line = rd.ReadLine()
-                While line <> "."
+                While line IsNot Nothing AndAlso line <> "."
                     sb.Append(line).Append(vbCrLf)
                     line = rd.ReadLine()
                 End While

@@ -4,6 +4,33 @@ Imports Newtonsoft.Json.Linq
 
 ' One test a job of the chat Web API, run in order in one class (they share the seeded operator agent, HDUserID 2).
 Public Class ChatTests
+    Implements IDisposable
+
+    ' Each test leaves the shared database as it found it: the rooms it opens go, with their posts and
+    ' the calls logged from them, and the operator's chat count, state and the counters are put back.
+    Private ReadOnly operatorState As Object() = {Scalar("SELECT CurrentChatCount FROM tbl_VersaChatAvailableUsers WHERE HDUserID = 2"), Scalar("SELECT IsActive FROM tbl_VersaChatAvailableUsers WHERE HDUserID = 2")}
+    Private ReadOnly counters As Object() = {Scalar("SELECT CallID FROM tbl_Counters WHERE RecID = 1"), Scalar("SELECT ActionCount FROM tbl_Counters WHERE RecID = 1")}
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each sessionID In Opened
+            Do ' the calls logged from the room
+                Dim callID = Scalar("SELECT MAX(RecordID) FROM tbl_RecordVersaChats WHERE SessionID = @p0", sessionID)
+                If IsDBNull(callID) Then Exit Do
+                For Each table In {"tbl_CallAudit", "tbl_CallAuditAttach", "tbl_CallEscalations", "tbl_Calls"}
+                    Scalar("DELETE FROM " & table & " WHERE CallID = @p0", callID)
+                Next
+                Scalar("DELETE FROM tbl_RecordVersaChats WHERE SessionID = @p0 AND RecordID = @p1", sessionID, callID)
+            Loop
+            For Each table In {"tbl_VersaChatPost", "tbl_VersaChatParticipants", "tbl_VersaChatSession"}
+                Scalar("DELETE FROM " & table & " WHERE SessionID = @p0", sessionID)
+            Next
+        Next
+        Opened.Clear()
+        Scalar("UPDATE tbl_VersaChatAvailableUsers SET CurrentChatCount = @p0, IsActive = @p1 WHERE HDUserID = 2", operatorState)
+        ' a counter goes back when no row above its old value is left
+        Scalar("UPDATE tbl_Counters SET CallID = @p0 WHERE RecID = 1 AND NOT EXISTS (SELECT CallID FROM tbl_Calls WHERE CallID > @p0) AND NOT EXISTS (SELECT ProblemID FROM tbl_Problems WHERE ProblemID > @p0) AND NOT EXISTS (SELECT ChangeRequestID FROM tbl_ChangeRequests WHERE ChangeRequestID > @p0)", counters(0))
+        Scalar("UPDATE tbl_Counters SET ActionCount = @p0 WHERE RecID = 1 AND NOT EXISTS (SELECT ActionCount FROM tbl_CallAudit WHERE ActionCount > @p0) AND NOT EXISTS (SELECT ActionCount FROM tbl_ActionAudit WHERE ActionCount > @p0) AND NOT EXISTS (SELECT ActionCount FROM tbl_ProblemAudit WHERE ActionCount > @p0) AND NOT EXISTS (SELECT ActionCount FROM tbl_ChangeRequestAudit WHERE ActionCount > @p0)", counters(1))
+    End Sub
 
     Private Function AgentChatCount() As Integer
         Return CInt(Scalar("SELECT CurrentChatCount FROM tbl_VersaChatAvailableUsers WHERE HDUserID = 2"))
@@ -57,19 +84,22 @@ Public Class ChatTests
 
     <Fact>
     Public Sub InitiateSystemChat_OpensOnePrivateRoomWithTheOperator()
-        Exec("UPDATE tbl_VersaChatSession SET DateTerminated = GETDATE() WHERE DateTerminated IS NULL")
+        ' the rooms open before are closed (marked by a date of 1900) while the test runs and opened again after it
+        Exec("UPDATE tbl_VersaChatSession SET DateTerminated = '19000101' WHERE DateTerminated IS NULL")
+        Dim logonStatus = Scalar("SELECT LogonStatus FROM tbl_Users WHERE UserID = 2")
         Exec("UPDATE tbl_Users SET LogonStatus = 1 WHERE UserID = 2")
         Try
             Dim email = NewEmail()
             Dim fields = {"FirstName", "Una", "LastName", "Customer", "EmailAddress", email, "SysUserID", "2"}
             Dim sessionID = PostAction("InitiateSystemChat", fields)
+            Opened.Add(New Guid(sessionID))
             Assert.True(CBool(Scalar("SELECT IsPrivate FROM tbl_VersaChatSession WHERE SessionID = @p0", New Guid(sessionID))))
             Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tbl_VersaChatParticipants WHERE SessionID = @p0 AND EmailAddress IN ('agent@example.local', @p1)", New Guid(sessionID), email)))
             ' the operator's open system chat is handed back, not a second one
             Assert.Equal(sessionID, PostAction("InitiateSystemChat", fields))
         Finally
-            Exec("UPDATE tbl_Users SET LogonStatus = 0 WHERE UserID = 2")
-            Exec("UPDATE tbl_VersaChatSession SET DateTerminated = GETDATE() WHERE DateTerminated IS NULL")
+            Scalar("UPDATE tbl_Users SET LogonStatus = @p0 WHERE UserID = 2", logonStatus)
+            Exec("UPDATE tbl_VersaChatSession SET DateTerminated = NULL WHERE DateTerminated = '19000101'")
         End Try
     End Sub
 
@@ -119,8 +149,8 @@ Public Class ChatTests
         Assert.Contains("no longer valid", CStr(answer("UpdateConversation")))
     End Sub
 
-    ' CallLoggingMethod is the app's web.config setting: the test sets it there (the host restarts the
-    ' application on the change) and puts the file back afterwards.
+    ' CallLoggingMethod is the app's web.config setting: the test sets it in the copy the web host serves
+    ' (the host restarts the application on the change) and puts the file back afterwards.
     <Theory>
     <InlineData(1)>
     <InlineData(2)>
@@ -130,7 +160,7 @@ Public Class ChatTests
         While Not Directory.Exists(Path.Combine(dir, "006_versaChatWebAPIControllers"))
             dir = Path.GetDirectoryName(dir.TrimEnd("/"c))
         End While
-        Dim config = Path.Combine(dir, "006_versaChatWebAPIControllers", "src", "web.config")
+        Dim config = Path.Combine(dir, "run", "webhost", "site", "ixvadorChatWebAPI", "web.config")
         Dim original = File.ReadAllText(config)
         Dim sessionID = StartChat("user1@example.local")
         Dim token = "tok" & Guid.NewGuid().ToString("N").Substring(0, 10)
@@ -180,6 +210,8 @@ Public Class ChatTests
                     End Try
                 Next
             End If
+            ' the mails of the tries, also those that came after the last look
+            TakeMail("user1", token)
         End Try
     End Sub
 End Class

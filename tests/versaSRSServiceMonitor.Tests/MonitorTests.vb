@@ -9,6 +9,7 @@ Imports MimeKit
 ' The monitor's Process (as its timer calls it) against the heartbeats in the installed database;
 ' its mails go through the local SMTP server to user1@example.local (EmailTemplates.xml).
 Public Class MonitorTests
+    Implements IDisposable
 
     Private Shared Function Scalar(sql As String, ParamArray values() As Object) As Object
         Using cn As New SqlConnection(ConfigurationManager.ConnectionStrings("SqlServerConnectionString").ConnectionString), cmd As New SqlCommand(sql, cn)
@@ -19,6 +20,22 @@ Public Class MonitorTests
             Return cmd.ExecuteScalar()
         End Using
     End Function
+
+    ' the heartbeats a test changes, put back after it with the mails it finds and the log it writes removed
+    Private ReadOnly state As Object() = {Scalar("SELECT CaldaLor FROM tbl_ServiceState WHERE RecID = 1"), Scalar("SELECT CaldaLorRestart FROM tbl_ServiceState WHERE RecID = 1"), Scalar("SELECT VersaSRSServiceMonitor FROM tbl_ServiceState WHERE RecID = 1")}
+    Private ReadOnly found As New List(Of UniqueId)
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Scalar("UPDATE tbl_ServiceState SET CaldaLor = @p0, CaldaLorRestart = @p1, VersaSRSServiceMonitor = @p2 WHERE RecID = 1", state)
+        File.Delete(Path.Combine(LogFolder, "caldaLorLog_test.bak"))
+        Using client As New ImapClient()
+            client.Connect("127.0.0.1", 143, MailKit.Security.SecureSocketOptions.None)
+            client.Authenticate("user1", "user1")
+            client.Inbox.Open(FolderAccess.ReadWrite)
+            client.Inbox.AddFlags(found, MessageFlags.Deleted, True)
+            client.Inbox.Expunge(found)
+        End Using
+    End Sub
 
     Private Shared ReadOnly Property LogFolder As String
         Get
@@ -38,7 +55,7 @@ Public Class MonitorTests
     End Function
 
     ' The newest mail to user1 whose subject holds the text and that came after the given time.
-    Private Shared Function FindMail(subjectText As String, after As DateTimeOffset) As MimeMessage
+    Private Function FindMail(subjectText As String, after As DateTimeOffset) As MimeMessage
         Dim until As Date = Now.AddSeconds(15)
         Do
             Using client As New ImapClient()
@@ -47,7 +64,7 @@ Public Class MonitorTests
                 client.Inbox.Open(FolderAccess.ReadOnly)
                 For Each uid In client.Inbox.Search(SearchQuery.SubjectContains(subjectText)).Reverse()
                     Dim oMessage As MimeMessage = client.Inbox.GetMessage(uid)
-                    If oMessage.Date >= after.AddSeconds(-1) Then Return oMessage
+                    If oMessage.Date >= after.AddSeconds(-1) Then found.Add(uid) : Return oMessage
                 Next
             End Using
             If Now > until Then Return Nothing

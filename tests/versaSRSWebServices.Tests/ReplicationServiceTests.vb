@@ -3,11 +3,20 @@ Imports System.Net.Http
 
 ' A remote site's replication calls to the ReplicationService, as SOAP over HTTP, checked in the database.
 Public Class ReplicationServiceTests
+    Implements IDisposable
     Private Const Path As String = "ixvadorSRSWebServices/ReplicationService.asmx"
     Private ReadOnly svc As New Soap(Path, "http://alreren.com/webservices/")
     Private Shared ReadOnly rnd As New Random()
     Private ReadOnly key As Integer = 700000000 + rnd.Next(100000000)
     Private Shared wsdl As XElement
+    ' the rows the tests write, each found by the test's key
+    Private Shared ReadOnly Written As String() = {"tbl_Calls WHERE CallID", "tbl_CallAudit WHERE ActionCount", "tbl_CallAuditAttach WHERE ActionCount", "tbl_CallEscalations WHERE CallID", "tbl_Billing WHERE CallID", "tbl_CallAssets WHERE CallID", "tbl_Actions WHERE TaskID", "tbl_ActionEscalations WHERE TaskID"}
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each table In Written
+            Soap.Query("DELETE FROM " & table & " = @p0", key)
+        Next
+    End Sub
 
     ' Every parameter of a web method, in the order the service describes them: 0 for numbers and
     ' "" for text, then the given name/value pairs.
@@ -67,7 +76,7 @@ Public Class ReplicationServiceTests
         Assert.True(Upsert("Set_ActionEscalations", "intTaskID", key, "intSiteID", 1, "strTrigger1", "", "strRecipients1", "b@example.local", "intTriggerStatus1", 1))
         Assert.Equal(1, Value("SELECT TriggerStatus1 FROM tbl_ActionEscalations WHERE Recipients1 = N'b@example.local' AND Trigger1 IS NULL AND TaskID = @p0", key))
 
-        For Each table In {"tbl_Calls WHERE CallID", "tbl_CallAudit WHERE ActionCount", "tbl_CallAuditAttach WHERE ActionCount", "tbl_CallEscalations WHERE CallID", "tbl_Billing WHERE CallID", "tbl_CallAssets WHERE CallID", "tbl_Actions WHERE TaskID", "tbl_ActionEscalations WHERE TaskID"}
+        For Each table In Written
             Assert.Equal(1, Value("SELECT COUNT(*) FROM " & table & " = @p0", key))
         Next
     End Sub
@@ -106,7 +115,8 @@ Public Class ReplicationServiceTests
 
     <Fact>
     Public Sub ManageDBRecordsReplacesOrAppendsATablesRows()
-        Dim table = "tbl_ReplicationTest" & key.ToString()
+        ' a lower-case name: the SQL Server stand-in keeps no record of it after the drop
+        Dim table = "tbl_replicationtest" & key.ToString()
         Soap.Query("CREATE TABLE " & table & " (ID int NULL, Name nvarchar(50) NULL)")
         Try
             Soap.Query("INSERT INTO " & table & " (ID, Name) VALUES (1, N'old')")
