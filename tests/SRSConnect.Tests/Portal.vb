@@ -217,3 +217,17 @@ Public Class Portal
         End Using
     End Function
 End Class
+
+' Test classes whose tests change shared rows: what each test changes is put back after it, the rows it
+' keeps in undo (last first), then the record counters.
+Public MustInherit Class RestoringTests
+    Implements IDisposable
+
+    Protected ReadOnly undo As New List(Of Action) From {Portal.KeepCounters()}
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For i = undo.Count - 1 To 0 Step -1
+            undo(i)()
+        Next
+    End Sub
+End Class

@@ -2,16 +2,7 @@ Imports System.Text.RegularExpressions
 
 ' Issue 7: a contact's requests, the reading pane, the e-mail form and attachments.
 Public Class RequestTests
-    Implements IDisposable
-
-    ' What the tests change is put back after each: the rows they keep here, then the record counters.
-    Private ReadOnly undo As New List(Of Action) From {Portal.KeepCounters()}
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For i = undo.Count - 1 To 0 Step -1
-            undo(i)()
-        Next
-    End Sub
+    Inherits RestoringTests
 
     <Fact>
     Public Sub MyRequestsListsOpensAndGuardsTheContactsCalls()

@@ -2,16 +2,7 @@ Imports System.Text.RegularExpressions
 
 ' Issue 8: a contact's tasks and approvals, from the portal's lists (seeded task and approval for user1).
 Public Class TaskApprovalTests
-    Implements IDisposable
-
-    ' What the tests change is put back after each: the rows they keep here, then the record counters.
-    Private ReadOnly undo As New List(Of Action) From {Portal.KeepCounters()}
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For i = undo.Count - 1 To 0 Step -1
-            undo(i)()
-        Next
-    End Sub
+    Inherits RestoringTests
 
     <Fact>
     Public Sub TaskIsUpdatedFromMyTasks()
