@@ -531,7 +531,7 @@ namespace Pelrorix.SpellChecker
                         }
 
                         //now check if the word is in the word list:
-                        if (!ht.ContainsKey(strct[i].ToLower()))
+                        if (!ht.ContainsKey(strct[i]) && !ht.ContainsKey(strct[i].ToLower()))
                         {
                             sKey = this.getSoundexCode(strct[i]); //get the Soundex Code from the word.
                             // A word with no soundex group in the dictionary is left out of the
