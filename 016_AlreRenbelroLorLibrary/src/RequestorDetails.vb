@@ -241,12 +241,12 @@ Public Class RequestorDetails
         ' ExecuteReader, so the command goes out with empty text instead of the method
         ' returning False.
         Select Case intRecordTypeID
-            Case 1 'Calls
+            Case ModuleEnums.Record.Incident 'Calls
                 ' Both queries select the same eighteen columns under the same names, so the
                 ' reads below work for either table.
                 strQuery = "SELECT FirstName, LastName, Email, Username, Phone, Division, Department, Location, Computer, ReqFirstName, ReqLastName, ReqEmail, ReqUsername, ReqPhone, ReqDivision, ReqDepartment, ReqLocation, ReqComputer FROM tbl_Calls WHERE CallID = " & intRecordID.ToString
 
-            Case 4 'Problems
+            Case ModuleEnums.Record.Problem 'Problems
                 strQuery = "SELECT FirstName, LastName, Email, Username, Phone, Division, Department, Location, Computer, ReqFirstName, ReqLastName, ReqEmail, ReqUsername, ReqPhone, ReqDivision, ReqDepartment, ReqLocation, ReqComputer FROM tbl_Problems WHERE ProblemID = " & intRecordID.ToString
 
         End Select

@@ -2623,7 +2623,7 @@ Public Class TaskDetails
             ' predecessor steps below. Those steps act only on neighbours of type 1, 4 or 8.
             Select Case oTaskDetails.RecordTypeID
 
-                Case 1
+                Case ModuleEnums.Record.Incident
                     Dim oCallDetails As New CallDetails
                     oCallDetails.ConnectionString = strConn
                     oCallDetails.CallID = oTaskDetails.RecordID
@@ -2697,7 +2697,7 @@ Public Class TaskDetails
 
 
                     oCallDetails = Nothing
-                Case 4
+                Case ModuleEnums.Record.Problem
                     Dim oProblemDetails As New ProblemDetails
                     oProblemDetails.ConnectionString = strConn
                     oProblemDetails.ProblemID = oTaskDetails.RecordID
@@ -2757,7 +2757,7 @@ Public Class TaskDetails
                                                                                                             strGeoLocation)
                     oProblemDetails = Nothing
 
-                Case 8
+                Case ModuleEnums.Record.ChangeRequest
 
                     Dim oChangeRequestDetails As New ChangeRequestDetails
                     oChangeRequestDetails.ConnectionString = strConn
@@ -2845,7 +2845,7 @@ Public Class TaskDetails
                         Else
                             Select Case TaskDetails.RecordTypeID
 
-                                Case 1
+                                Case ModuleEnums.Record.Incident
                                     Dim oCallDetails As New CallDetails
                                     Dim oNextAuditDetails As New TaskActionDetails
                                     oCallDetails.ConnectionString = strConn
@@ -2906,7 +2906,7 @@ Public Class TaskDetails
 
                                     oCallDetails = Nothing
                                     oNextAuditDetails = Nothing
-                                Case 4
+                                Case ModuleEnums.Record.Problem
                                     Dim oProblemDetails As New ProblemDetails
                                     Dim oNextAuditDetails As New TaskActionDetails
                                     oProblemDetails.ConnectionString = strConn
@@ -2935,7 +2935,7 @@ Public Class TaskDetails
 
                                     oProblemDetails = Nothing
                                     oNextAuditDetails = Nothing
-                                Case 8
+                                Case ModuleEnums.Record.ChangeRequest
                                     Dim oChangeRequestDetails As New ChangeRequestDetails
                                     Dim oNextAuditDetails As New TaskActionDetails
                                     oChangeRequestDetails.ConnectionString = strConn
@@ -2987,7 +2987,7 @@ Public Class TaskDetails
                         TaskDetailsOld.GetTaskDetails()
                         Select Case TaskDetails.RecordTypeID
 
-                            Case 1
+                            Case ModuleEnums.Record.Incident
                                 Dim oCallDetails As New CallDetails
                                 Dim oPrevAuditDetails As New TaskActionDetails
                                 oCallDetails.ConnectionString = strConn
@@ -3024,7 +3024,7 @@ Public Class TaskDetails
 
                                 oCallDetails = Nothing
                                 oPrevAuditDetails = Nothing
-                            Case 4
+                            Case ModuleEnums.Record.Problem
                                 Dim oProblemDetails As New ProblemDetails
                                 Dim oPrevAuditDetails As New TaskActionDetails
                                 oProblemDetails.ConnectionString = strConn
@@ -3057,7 +3057,7 @@ Public Class TaskDetails
 
                                 oProblemDetails = Nothing
                                 oPrevAuditDetails = Nothing
-                            Case 8
+                            Case ModuleEnums.Record.ChangeRequest
                                 Dim oChangeRequestDetails As New ChangeRequestDetails
                                 Dim oPrevAuditDetails As New TaskActionDetails
                                 oChangeRequestDetails.ConnectionString = strConn
