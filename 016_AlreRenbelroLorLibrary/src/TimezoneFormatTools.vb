@@ -98,13 +98,13 @@ Public Class TimezoneFormatTools
     Else
       'get time formatting based on provided region
       Select Case _intRegionID
-        Case -1 'American English
+        Case Regions.USAMil 'American English
           FunctionResult = Format(datFormDate, "HH:mm:ss")
-        Case -2 'English Australia, canada, New Zealand, Great Britain, Singapore
+        Case Regions.UKMil 'English Australia, canada, New Zealand, Great Britain, Singapore
           FunctionResult = Format(datFormDate, "HH:mm:ss")
-        Case 1 'American English
+        Case Regions.USA 'American English
           FunctionResult = Format(datFormDate, "h:mm:ss tt")
-        Case 2 'English Australia, canada, New Zealand, Great Britain, Singapore
+        Case Regions.UK 'English Australia, canada, New Zealand, Great Britain, Singapore
           FunctionResult = Format(datFormDate, "h:mm:ss tt")
         Case Else
           FunctionResult = Format(datFormDate, "h:mm:ss tt")
@@ -186,13 +186,13 @@ Public Class TimezoneFormatTools
       Select Case _intRegionID
         ' Regions -1 and 1 put the month first, every other value the day first. The sign only
         ' picks 24-hour or 12-hour time.
-        Case -1 'American English
+        Case Regions.USAMil 'American English
           FunctionResult = Format(datFormDate, "MM/dd/yyyy HH:mm:ss")
-        Case -2 'English Australia, canada, New Zealand, Great Britain, Singapore
+        Case Regions.UKMil 'English Australia, canada, New Zealand, Great Britain, Singapore
           FunctionResult = Format(datFormDate, "dd/MM/yyyy HH:mm:ss")
-        Case 1 'American English
+        Case Regions.USA 'American English
           FunctionResult = Format(datFormDate, "MM/dd/yyyy h:mm:ss tt")
-        Case 2 'English Australia, canada, New Zealand, Great Britain, Singapore
+        Case Regions.UK 'English Australia, canada, New Zealand, Great Britain, Singapore
           FunctionResult = Format(datFormDate, "dd/MM/yyyy h:mm:ss tt")
         Case Else
           FunctionResult = Format(datFormDate, "dd/MM/yyyy h:mm:ss tt")
@@ -265,13 +265,13 @@ Public Class TimezoneFormatTools
     Else
       'get time formatting based on provided region
       Select Case _intRegionID
-        Case -1 'American English
+        Case Regions.USAMil 'American English
           FunctionResult = Format(datFormDate, "MM/dd/yyyy")
-        Case -2 'English Australia, canada, New Zealand, Great Britain, Singapore
+        Case Regions.UKMil 'English Australia, canada, New Zealand, Great Britain, Singapore
           FunctionResult = Format(datFormDate, "dd/MM/yyyy")
-        Case 1 'American English
+        Case Regions.USA 'American English
           FunctionResult = Format(datFormDate, "MM/dd/yyyy")
-        Case 2 'English Australia, canada, New Zealand, Great Britain, Singapore
+        Case Regions.UK 'English Australia, canada, New Zealand, Great Britain, Singapore
           FunctionResult = Format(datFormDate, "dd/MM/yyyy")
         Case Else
           FunctionResult = Format(datFormDate, "dd/MM/yyyy")
@@ -328,13 +328,13 @@ Public Class TimezoneFormatTools
       Select Case _intRegionID
         ' The month-first region formats pad the day to two digits; the day-first ones leave it
         ' unpadded.
-        Case -1 'American English
+        Case Regions.USAMil 'American English
           FunctionResult = Format(datFormDate, "dddd, MMMM dd, yyyy HH:mm:ss")
-        Case -2 'English Australia, canada, New Zealand, Great Britain, Singapore
+        Case Regions.UKMil 'English Australia, canada, New Zealand, Great Britain, Singapore
           FunctionResult = Format(datFormDate, "dddd, d MMMM yyyy HH:mm:ss")
-        Case 1 'American English
+        Case Regions.USA 'American English
           FunctionResult = Format(datFormDate, "dddd, MMMM dd, yyyy h:mm:ss tt")
-        Case 2 'English Australia, canada, New Zealand, Great Britain, Singapore
+        Case Regions.UK 'English Australia, canada, New Zealand, Great Britain, Singapore
           FunctionResult = Format(datFormDate, "dddd, d MMMM yyyy h:mm:ss tt")
         Case Else
           FunctionResult = Format(datFormDate, "dddd, d MMMM, yyyy h:mm:ss tt")
@@ -446,13 +446,13 @@ Public Class TimezoneFormatTools
       ' day-month-year. Example: "03/20/2019 9:05" with region 1 gives "2019-03-20 9:05", returned
       ' in that rebuilt form.
       Select Case _intRegionID
-        Case -1
+        Case Regions.USAMil
           tmpRes = tmpArr(3) & "-" & tmpArr(1) & "-" & tmpArr(2)
-        Case -2
+        Case Regions.UKMil
           tmpRes = tmpArr(3) & "-" & tmpArr(2) & "-" & tmpArr(1)
-        Case 1
+        Case Regions.USA
           tmpRes = tmpArr(3) & "-" & tmpArr(1) & "-" & tmpArr(2)
-        Case 2
+        Case Regions.UK
           tmpRes = tmpArr(3) & "-" & tmpArr(2) & "-" & tmpArr(1)
         Case Else
           tmpRes = tmpArr(3) & "-" & tmpArr(2) & "-" & tmpArr(1)
