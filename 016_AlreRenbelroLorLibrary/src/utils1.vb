@@ -536,7 +536,7 @@ Public Class utils1
         intClientSum = CalcCheckSum(strAllGreeting)
 
         'Compare the passed in checksum and the calculated checksum.
-        If Int(intServerSum) = Int(intClientSum) Then
+        If intServerSum = intClientSum Then
             Return True
         Else
             Return False
