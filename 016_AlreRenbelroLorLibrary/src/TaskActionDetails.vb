@@ -398,13 +398,13 @@ Public Class TaskActionDetails
         ' IndexOutOfRangeException. CDbl and CInt parse with the current culture. The literal text
         ' "NULL" skips conversion and is stored as given.
         If strGeoLocation <> "" And strGeoLocation <> "NULL" Then
-            Dim ltfLoc As String()
+            Dim arrGeoLocation As String()
 
-            ltfLoc = Split(strGeoLocation, ",")
+            arrGeoLocation = Split(strGeoLocation, ",")
             Dim myLocation As GeoLocation = New GeoLocation
-            myLocation.Latitude = CDbl(ltfLoc(0))
-            myLocation.Longitude = CDbl(ltfLoc(1))
-            myLocation.Accuracy = CInt(ltfLoc(2))
+            myLocation.Latitude = CDbl(arrGeoLocation(0))
+            myLocation.Longitude = CDbl(arrGeoLocation(1))
+            myLocation.Accuracy = CInt(arrGeoLocation(2))
 
             ' The parsed location is re-serialized to JSON. The JSON text, not the comma-separated
             ' input, is what goes into the GeoLocation column.
