@@ -62,7 +62,7 @@ Public Class CallAuditDetails
         oClientSecurityCheck.ConnectionString = oGlobalSettings.ConnectionString
         oUtils1.ConnectionString = oGlobalSettings.ConnectionString
 
-        'SD-501 Check security
+        'Check security
         If (oClientSecurityCheck.RunCheck() = False) Then
             Response.Redirect("denied.aspx")
         Else
@@ -148,7 +148,7 @@ Public Class CallAuditDetails
                     hdnMessage.Value = oActionDetails1.Message
                 End If
 
-                'SD-739 Form variables now part of ActionDetails
+                'Form variables now part of ActionDetails
                 txtFrom.Text = oActionDetails1.MailFrom
 
                 Select Case oActionDetails1.ActionID
@@ -241,11 +241,11 @@ Public Class CallAuditDetails
 
     Public Function BuildAttachmentLinks(ByVal intActionCount As Integer) As String
 
-        'SD-379 Added intSiteID column
+        'Added intSiteID column
         'The hyperlink defined here should not be specific to a virtual directory & can be resolved
         'by the provider depending on the site config.
 
-        'SD-417 Define temp sb as String not stringbuilder!
+        'Define temp sb as String not stringbuilder!
         Dim strSB As String = ""
         Dim i As Integer = 0
         Dim intSeqNum As Integer = 0
@@ -254,10 +254,10 @@ Public Class CallAuditDetails
         Dim intSiteID As Integer = 0
         Dim strSiteID As String = ""
 
-        'SD-11
+        'Number of attachment links built
         Dim intAttachmentCount As Integer = 0
 
-        'SD-291 New DataSet and get Attachment List
+        'New DataSet and get Attachment List
         Dim objAttachDataSet As New DataSet
 
         If intActionCount <> -1 Then
@@ -300,8 +300,8 @@ Public Class CallAuditDetails
                     strSiteID = ""
                 End If
 
-                'SD-379 Added siteid
-                'SD-417 Only display if file still exists
+                'Added siteid
+                'Only display if file still exists
                 If intSeqNum <> -1 Then
 
                     If Not IsDBNull(objAttachDataSet.Tables(0).Rows(i).Item("Filename")) Then
@@ -326,7 +326,7 @@ Public Class CallAuditDetails
         objAttachDataSet.Dispose()
         objAttachDataSet = Nothing
 
-        'SD-11
+        'With no links the text is "No Attachments"
         If strSB = "" Then
             BuildAttachmentLinks = "No Attachments"
         Else
@@ -335,7 +335,7 @@ Public Class CallAuditDetails
 
     End Function
 
-    'SD-291 New function GetAttachmentList
+    'Returns the attachments of one audit entry (ActionCount)
     Public Function GetAttachmentList(ByVal intActionCount As Integer) As DataSet
 
         'Declare variables - Database, DBCommand and Dataset
@@ -363,7 +363,6 @@ Public Class CallAuditDetails
     End Function
 
     'Checks whether there are still unread emails, and returns the oldest intActionCount of that email
-    'SD-739
     Public Function GetLastUnreadEmail(ByVal intCallID As Integer, ByRef intActionCount As Integer) As Integer
 
         Dim db As Database

@@ -622,7 +622,6 @@ Public Class sendemail
 
     'Last Updated 14.04.2010'
     'added in geolocations '
-    'fixed FIR00570 and FIR00591 '
     'added in asset support'
     Public Function DBLogNewCall(ByVal MailFrom As String, ByVal MailFromFirstName As String, ByVal MailFromLastName As String, ByVal MailTo As String, ByVal MailCc As String, ByVal MailBcc As String, ByVal MailSubject As String, ByVal MailBody As String, ByVal blnContactLookup As Boolean, ByVal strContactLookupDSN As String, ByVal strContactLookupQuery As String, ByVal strDomainLookupQuery As String, ByVal blnApplyCustomRoutingRules As Boolean, ByVal intNewCallTemplateID As Integer) As Boolean
 
@@ -1035,7 +1034,6 @@ Public Class sendemail
     End Function
 
     'last update 08.02.2010'
-    'fixed FIR00487'
     'Added in GeoLocation feature'
     Public Function DBUpdateTask(ByVal MailFrom As String, ByVal MailTo As String, ByVal MailCc As String, ByVal MailBcc As String, ByVal MailSubject As String, ByVal MailBody As String) As Boolean
         Dim intSysUpdateID As Integer = 0
@@ -1058,7 +1056,6 @@ Public Class sendemail
     End Function
 
     'last updated 08.02.2010'
-    'fixed FIR00487'
     'added in GeoLocation feature '
     Public Function DBUpdateCall(ByVal MailFrom As String, ByVal MailTo As String, ByVal MailCc As String, ByVal MailBcc As String, ByVal MailSubject As String, ByVal MailBody As String) As Boolean
 
