@@ -20,17 +20,17 @@ Public Class Login
     End Sub
 
     Sub btnLogin_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnLogin.Click
-        Dim clientid As Integer = -1
-        Dim ClientName As String = String.Empty
-        Dim CompanyName As String = String.Empty
-        Dim ClientEmailAddress As String = String.Empty
+        Dim SystemUserID As Integer = -1
+        Dim EmailAddress As String = String.Empty
+        Dim CompanyID As String = String.Empty
+        Dim ContactID As String = String.Empty
         Dim UserName As String = String.Empty
         Dim Password As String = String.Empty
-        Dim GroupList As String = String.Empty
-        Dim PublicGroupList As String = String.Empty
-        Dim ClientAddress As String = String.Empty
+        Dim FirstName As String = String.Empty
+        Dim LastName As String = String.Empty
+        Dim Timezone As String = String.Empty
         Dim aliasemail As String = String.Empty
-        Dim sizecode As String = String.Empty
+        Dim Culture As String = String.Empty
 
         ' Reset per click so an earlier failure's code or text does not carry over.
         ErrorCode = 0
@@ -43,26 +43,26 @@ Public Class Login
         ' A blank or whitespace-only username skips the lookup and reports -1007. The password is
         ' not checked for blanks here.
         If Not UserName.Trim = String.Empty Then
-            ClientName = oClientSecurityTools.CheckUser(1,
+            EmailAddress = oClientSecurityTools.CheckUser(1,
                                                         oPortalGlobalSettings.ClientValidationConnectionString,
                                                         oPortalGlobalSettings.ClientValidationQuery,
-                                                        CompanyName,
-                                                        ClientEmailAddress,
-                                                        clientid,
+                                                        CompanyID,
+                                                        ContactID,
+                                                        SystemUserID,
                                                         UserName,
                                                         Password,
-                                                        GroupList,
-                                                        PublicGroupList,
+                                                        FirstName,
+                                                        LastName,
                                                         oPortalGlobalSettings.ClientValidationVersaCRM,
                                                         oPortalGlobalSettings.CanManageProfile,
                                                         "",
-                                                        ClientAddress,
-                                                        sizecode,
+                                                        Timezone,
+                                                        Culture,
                                                         False
                                                         )
-            ' A non-empty client name is the only success signal; on failure the reason is read
+            ' A non-empty e-mail address is the only success signal; on failure the reason is read
             ' from the tools' ErrorCode.
-            If Not ClientName = "" Then
+            If Not EmailAddress = "" Then
                 ' The alias lookup runs only when a query is configured; otherwise an empty alias
                 ' is stored in the session.
                 If Not oPortalGlobalSettings.ClientAliasEmailQuery = "" Then
@@ -73,18 +73,18 @@ Public Class Login
 
                 ' The session must be set before redirecting. Response.Redirect(url) ends the
                 ' response, so the message call below is reached only when login fails.
-                oClientSecurityTools.SetUserSession(CompanyName,
-                                            ClientEmailAddress,
-                                            clientid,
+                oClientSecurityTools.SetUserSession(CompanyID,
+                                            ContactID,
+                                            SystemUserID,
                                             UserName,
-                                            GroupList,
-                                            PublicGroupList,
-                                            ClientName,
+                                            FirstName,
+                                            LastName,
+                                            EmailAddress,
                                             aliasemail,
                                             oPortalGlobalSettings.CanManageProfile,
                                             cboxRemember.Checked,
-                                            ClientAddress,
-                                            sizecode)
+                                            Timezone,
+                                            Culture)
 
                 ' The choice between pagemode 10 and 1 depends only on EnableDashboard.
                 If oPortalGlobalSettings.EnableDashboard Then

@@ -98,19 +98,19 @@ Public Class Logon1
     Public Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Dim strRURL As String = String.Empty
-        Dim iClientValidationLOF As Integer = -1
-        Dim strClientValidationID As String = String.Empty
-        Dim strClientValidationName As String = String.Empty
+        Dim intSystemUserID As Integer = -1
+        Dim strCompanyID As String = String.Empty
+        Dim strContactID As String = String.Empty
         Dim strUsername As String = String.Empty
         Dim strLogonUsername As String = String.Empty
         Dim strPassword As String = String.Empty
-        Dim strClientDomainv As String = String.Empty
+        Dim strEmail As String = String.Empty
         Dim strAliasEmail As String = String.Empty
-        Dim strUserID As String = String.Empty
-        Dim strClientDetails As String = String.Empty
+        Dim strUserFirstName As String = String.Empty
+        Dim strUserLastName As String = String.Empty
         Dim blnCanManageProfile As Boolean = False
-        Dim strArticleID As String = String.Empty
-        Dim strMessageID As String = String.Empty
+        Dim strTimezone As String = String.Empty
+        Dim strCulture As String = String.Empty
         Dim iClientValidationMode As Integer = 0
         Dim blnReminder As Boolean = False
 
@@ -164,22 +164,22 @@ Public Class Logon1
         If Not IsPostBack Then
             If strUsername <> "" Then
                 'INTEGRATED SECURITY
-                strClientDomainv = oClientSecurityTools.CheckUser(iClientValidationMode, _
-                oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strClientValidationID, _
-                strClientValidationName, iClientValidationLOF, strUsername, "", strUserID, strClientDetails, _
-                oPortalGlobalSettings.ClientValidationVersaCRM, blnCanManageProfile, strClientDomain, strArticleID, strMessageID, False)
+                strEmail = oClientSecurityTools.CheckUser(iClientValidationMode, _
+                oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strCompanyID, _
+                strContactID, intSystemUserID, strUsername, "", strUserFirstName, strUserLastName, _
+                oPortalGlobalSettings.ClientValidationVersaCRM, blnCanManageProfile, strClientDomain, strTimezone, strCulture, False)
 
-                ' A non-empty domain from CheckUser means the user was found. The session must be
+                ' A non-empty e-mail address from CheckUser means the user was found. The session must be
                 ' set before Response.Redirect, because Redirect ends the response and nothing
                 ' after it runs.
-                If strClientDomainv <> "" Then
+                If strEmail <> "" Then
                     If oPortalGlobalSettings.ClientAliasEmailQuery <> "" Then
                         'GET EMAILS
                         strAliasEmail = oClientSecurityTools.GetAliasEmail(strLogonUsername, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientAliasEmailQuery)
                     End If
 
-                    oClientSecurityTools.SetUserSession(strClientValidationID, strClientValidationName, iClientValidationLOF, strUsername, _
-                        strUserID, strClientDetails, strClientDomainv, strAliasEmail, blnCanManageProfile, False, strArticleID, strMessageID)
+                    oClientSecurityTools.SetUserSession(strCompanyID, strContactID, intSystemUserID, strUsername, _
+                        strUserFirstName, strUserLastName, strEmail, strAliasEmail, blnCanManageProfile, False, strTimezone, strCulture)
 
                     If strRURL <> "" Then
                         Response.Redirect(strRURL)
@@ -207,19 +207,19 @@ Public Class Logon1
                     strLogonUsername = username_authenticated
                     ' Validation mode 1 with an empty password. The last argument tells CheckUser
                     ' the name came from the remember-me cookie.
-                    strClientDomainv = oClientSecurityTools.CheckUser(1, _
-                               oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strClientValidationID, _
-                               strClientValidationName, iClientValidationLOF, strLogonUsername, "", strUserID, strClientDetails, _
-                               oPortalGlobalSettings.ClientValidationVersaCRM, blnCanManageProfile, strClientDomain, strArticleID, strMessageID, remember)
+                    strEmail = oClientSecurityTools.CheckUser(1, _
+                               oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strCompanyID, _
+                               strContactID, intSystemUserID, strLogonUsername, "", strUserFirstName, strUserLastName, _
+                               oPortalGlobalSettings.ClientValidationVersaCRM, blnCanManageProfile, strClientDomain, strTimezone, strCulture, remember)
 
-                    If strClientDomainv <> "" Then
+                    If strEmail <> "" Then
                         If oPortalGlobalSettings.ClientAliasEmailQuery <> "" Then
                             'GET EMAILS
                             strAliasEmail = oClientSecurityTools.GetAliasEmail(strLogonUsername, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientAliasEmailQuery)
                         End If
 
-                        oClientSecurityTools.SetUserSession(strClientValidationID, strClientValidationName, iClientValidationLOF, strLogonUsername, _
-                            strUserID, strClientDetails, strClientDomainv, strAliasEmail, blnCanManageProfile, True, strArticleID, strMessageID)
+                        oClientSecurityTools.SetUserSession(strCompanyID, strContactID, intSystemUserID, strLogonUsername, _
+                            strUserFirstName, strUserLastName, strEmail, strAliasEmail, blnCanManageProfile, True, strTimezone, strCulture)
 
                         remember = True
 
@@ -274,19 +274,19 @@ Public Class Logon1
             Else
                 strLogonUsername = txtUsername.Text
                 strPassword = txtPassword.Text
-                strClientDomainv = oClientSecurityTools.CheckUser(1, _
-                    oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strClientValidationID, _
-                    strClientValidationName, iClientValidationLOF, strLogonUsername, strPassword, strUserID, strClientDetails, _
-                    oPortalGlobalSettings.ClientValidationVersaCRM, blnCanManageProfile, strClientDomain, strArticleID, strMessageID, False)
+                strEmail = oClientSecurityTools.CheckUser(1, _
+                    oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strCompanyID, _
+                    strContactID, intSystemUserID, strLogonUsername, strPassword, strUserFirstName, strUserLastName, _
+                    oPortalGlobalSettings.ClientValidationVersaCRM, blnCanManageProfile, strClientDomain, strTimezone, strCulture, False)
 
-                If strClientDomainv <> "" Then
+                If strEmail <> "" Then
                     If oPortalGlobalSettings.ClientAliasEmailQuery <> "" Then
                         'GET EMAILS
                         strAliasEmail = oClientSecurityTools.GetAliasEmail(strLogonUsername, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientAliasEmailQuery)
                     End If
 
-                    oClientSecurityTools.SetUserSession(strClientValidationID, strClientValidationName, iClientValidationLOF, strLogonUsername, _
-                        strUserID, strClientDetails, strClientDomainv, strAliasEmail, blnCanManageProfile, cboxRemember.Checked, strArticleID, strMessageID)
+                    oClientSecurityTools.SetUserSession(strCompanyID, strContactID, intSystemUserID, strLogonUsername, _
+                        strUserFirstName, strUserLastName, strEmail, strAliasEmail, blnCanManageProfile, cboxRemember.Checked, strTimezone, strCulture)
 
                     If strRURL <> "" Then
                         System.Web.Security.FormsAuthentication.SetAuthCookie(txtUsername.Text, False)

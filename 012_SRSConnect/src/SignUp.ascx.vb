@@ -52,8 +52,8 @@ Public Class SignUp
         Dim tEmailAddress As String = String.Empty
         Dim tFirstName As String = String.Empty
         Dim tLastName As String = String.Empty
-        Dim tIP As String = String.Empty
-        Dim tToken As String = String.Empty
+        Dim tCompanyID As String = String.Empty
+        Dim tClientID As String = String.Empty
         Dim tUsername As String = String.Empty
 
         Dim tAliasEmail As String = String.Empty
@@ -93,7 +93,7 @@ Public Class SignUp
 
                     oContactDetails.Set_ContactDetails()
 
-                    tUsername = oClientSecurityTools.CheckUser(1, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, tIP, tToken, tUserID, tEmailAddress, tPassword, tFirstName, tLastName, oPortalGlobalSettings.ClientValidationVersaCRM, oPortalGlobalSettings.CanManageProfile, "", "", "", False)
+                    tUsername = oClientSecurityTools.CheckUser(1, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, tCompanyID, tClientID, tUserID, tEmailAddress, tPassword, tFirstName, tLastName, oPortalGlobalSettings.ClientValidationVersaCRM, oPortalGlobalSettings.CanManageProfile, "", "", "", False)
 
                     If tUsername <> "" Then
 
@@ -101,7 +101,7 @@ Public Class SignUp
                             tAliasEmail = oClientSecurityTools.GetAliasEmail(tEmailAddress, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientAliasEmailQuery)
                         End If
 
-                        oClientSecurityTools.SetUserSession(tIP, tToken, tUserID, tEmailAddress, tFirstName, tLastName, tUsername, tAliasEmail, oPortalGlobalSettings.CanManageProfile, False, "", "")
+                        oClientSecurityTools.SetUserSession(tCompanyID, tClientID, tUserID, tEmailAddress, tFirstName, tLastName, tUsername, tAliasEmail, oPortalGlobalSettings.CanManageProfile, False, "", "")
 
                         Response.Redirect("PortalMain.aspx?pagemode=1")
                     Else

@@ -27,8 +27,8 @@ Partial Class TimezoneSetting
     ''' </summary>
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         'Declare the variables
-        Dim strFirstName As String = String.Empty
-        Dim strLastName As String = String.Empty
+        Dim strCompanyID As String = String.Empty
+        Dim strContactID As String = String.Empty
         Dim strUsername As String = String.Empty
 
         'Security check
@@ -39,8 +39,8 @@ Partial Class TimezoneSetting
         End If
 
         Dim strAliasEmail As String = String.Empty
-        Dim strAuthToken As String = String.Empty
-        Dim strCurrentPageLocation As String = String.Empty
+        Dim strLastName As String = String.Empty
+        Dim strCulture As String = String.Empty
         If Not Page.IsPostBack Then
             DisplayTimezones()
             DisplayRegions()
@@ -49,24 +49,24 @@ Partial Class TimezoneSetting
             UpdateTimezone(strUsername)
 
             'Re-login to reload session
-            Dim intProspectID As Integer = -1
-            Dim strNewTimezone As String = String.Empty
+            Dim intSystemUserID As Integer = -1
+            Dim strPassword As String = String.Empty
 
-            Dim strClientRegionID As String = String.Empty
-            strAuthToken = String.Empty
-            strCurrentPageLocation = String.Empty
-            Dim strClientManagerID As String = String.Empty
+            Dim strFirstName As String = String.Empty
+            strLastName = String.Empty
+            strCulture = String.Empty
+            Dim strTimezone As String = String.Empty
 
             ' Reruns the user check to read back fresh values, including the new time zone. It
             ' runs even if the update failed. An empty result leaves the session unchanged.
-            Dim strClientAuthentication As String = oClientSecurityCheck.CheckUser(0, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strFirstName, strLastName, intProspectID, strUsername, strNewTimezone, strClientRegionID, strAuthToken, oPortalGlobalSettings.ClientValidationVersaCRM, oPortalGlobalSettings.CanManageProfile, "", strClientManagerID, strCurrentPageLocation, False)
-            If strClientAuthentication <> "" Then
+            Dim strEmail As String = oClientSecurityCheck.CheckUser(0, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strCompanyID, strContactID, intSystemUserID, strUsername, strPassword, strFirstName, strLastName, oPortalGlobalSettings.ClientValidationVersaCRM, oPortalGlobalSettings.CanManageProfile, "", strTimezone, strCulture, False)
+            If strEmail <> "" Then
                 ' The alias email is looked up only when a query is configured. Otherwise an empty
                 ' string is stored.
                 If oPortalGlobalSettings.ClientAliasEmailQuery <> "" Then
                     strAliasEmail = oClientSecurityCheck.GetAliasEmail(strUsername, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientAliasEmailQuery)
                 End If
-                oClientSecurityCheck.SetUserSession(strFirstName, strLastName, intProspectID, strUsername, strClientRegionID, strAuthToken, strClientAuthentication, strAliasEmail, oPortalGlobalSettings.CanManageProfile, False, strClientManagerID, strCurrentPageLocation)
+                oClientSecurityCheck.SetUserSession(strCompanyID, strContactID, intSystemUserID, strUsername, strFirstName, strLastName, strEmail, strAliasEmail, oPortalGlobalSettings.CanManageProfile, False, strTimezone, strCulture)
             End If
         End If
     End Sub

@@ -49,9 +49,9 @@ Public Class PortalMain
         ElseIf oPortalGlobalSettings.ClientValidationMode = ValidationMode.StandardAndCookies Then
             If Not oClientSecurityCheck.RunCheck Then
 
-                Dim strVersaSRSKey As String = String.Empty
+                Dim strCookieUsername As String = String.Empty
                 Dim myCookie As HttpCookie = Request.Cookies("versaPortal")
-                Dim blnRememberMe As Boolean = oClientSecurityCheck.CheckForRememberMe(myCookie, strVersaSRSKey)
+                Dim blnRememberMe As Boolean = oClientSecurityCheck.CheckForRememberMe(myCookie, strCookieUsername)
                 myCookie = Nothing
                 ' Only a remembered sign-in is sent to logon1.aspx; otherwise the page carries on
                 ' as a guest.
