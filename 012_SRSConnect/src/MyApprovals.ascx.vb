@@ -13,13 +13,13 @@ Public Class MyApprovals
 
     Dim strSQL As String = String.Empty
     Dim strConnect As String = ConfigurationManager.ConnectionStrings("DSN").ConnectionString
-    Dim intRegion As Integer = Integer.Parse(0)
-    Dim intMaxPages As Integer = Integer.Parse(0)
-    Dim intPageSize As Integer = Integer.Parse(10)
-    Dim intPageNum As Integer = Integer.Parse(1)
-    Dim intTotalRecords As Integer = Integer.Parse(0)
-    Dim intOrderByID As Integer = Integer.Parse(1)
-    Dim intApprovalStatusID As Integer = Integer.Parse(0)
+    Dim intRegion As Integer = 0
+    Dim intMaxPages As Integer = 0
+    Dim intPageSize As Integer = 10
+    Dim intPageNum As Integer = 1
+    Dim intTotalRecords As Integer = 0
+    Dim intOrderByID As Integer = 1
+    Dim intApprovalStatusID As Integer = 0
 
     Dim oClientSecurityCheck As New ClientSecurityTools
     Dim oGlobalSettings As New GlobalSettings
@@ -30,7 +30,7 @@ Public Class MyApprovals
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim blnSecurityCheck As Boolean = False
         intRegion = oPortalGlobalSettings.Region
-        intPageSize = Integer.Parse(10)
+        intPageSize = 10
         intPageSize = oPortalGlobalSettings.PageSize
         ' Page size is kept within 1..200; a value below 1 falls back to 10.
         If intPageSize < 1 Then intPageSize = 10
@@ -74,7 +74,7 @@ Public Class MyApprovals
         Dim strSearchEmail1 = String.Empty
         Dim strSearchEmail2 = String.Empty
         Dim strKeywords = String.Empty
-        Dim intSearchUsing As Integer = Integer.Parse(2)
+        Dim intSearchUsing As Integer = 2
 
 
         strSearchEmail1 = oClientSecurityCheck.ClientDetails.Email
@@ -200,7 +200,7 @@ Public Class MyApprovals
 
     Public Function Set_Status(intListValue As Integer) As Boolean
 
-        Dim intTmp As Integer = Integer.Parse(0)
+        Dim intTmp As Integer = 0
 
         Dim db As New SqlDatabase(strConnect)
         Dim objDS As New DataSet
@@ -226,8 +226,8 @@ Public Class MyApprovals
     End Function
 
     Public Sub ChangeStatus() Handles lstStatus.SelectedIndexChanged
-        If IsNumeric(lstStatus.SelectedValue) Then intApprovalStatusID = lstStatus.SelectedValue Else intApprovalStatusID = Integer.Parse(0)
-        If IsNumeric(hdnOrderByID.Value) Then intOrderByID = hdnOrderByID.Value Else intOrderByID = Integer.Parse(1)
+        If IsNumeric(lstStatus.SelectedValue) Then intApprovalStatusID = lstStatus.SelectedValue Else intApprovalStatusID = 0
+        If IsNumeric(hdnOrderByID.Value) Then intOrderByID = hdnOrderByID.Value Else intOrderByID = 1
         intPageNum = 1
         ' Changing the status always restarts at page 1 sorted by column 1.
         intOrderByID = 1
@@ -239,8 +239,8 @@ Public Class MyApprovals
 
     Public Sub btnBack_Click(sender As Object, e As EventArgs) Handles btnBack.Click
 
-        If IsNumeric(lstStatus.SelectedValue) Then intApprovalStatusID = lstStatus.SelectedValue Else intApprovalStatusID = Integer.Parse(0)
-        If IsNumeric(hdnOrderByID.Value) Then intOrderByID = hdnOrderByID.Value Else intOrderByID = Integer.Parse(1)
+        If IsNumeric(lstStatus.SelectedValue) Then intApprovalStatusID = lstStatus.SelectedValue Else intApprovalStatusID = 0
+        If IsNumeric(hdnOrderByID.Value) Then intOrderByID = hdnOrderByID.Value Else intOrderByID = 1
         ' Moving back from page 1 gives 0, which Show_Approvals_By_Page clamps to 1.
         intPageNum = txtPageNum.Value
         intPageNum -= 1
@@ -254,8 +254,8 @@ Public Class MyApprovals
 
     Public Sub btnForward_Click(sender As Object, e As EventArgs) Handles btnForward.Click
 
-        If IsNumeric(lstStatus.SelectedValue) Then intApprovalStatusID = lstStatus.SelectedValue Else intApprovalStatusID = Integer.Parse(0)
-        If IsNumeric(hdnOrderByID.Value) Then intOrderByID = hdnOrderByID.Value Else intOrderByID = Integer.Parse(1)
+        If IsNumeric(lstStatus.SelectedValue) Then intApprovalStatusID = lstStatus.SelectedValue Else intApprovalStatusID = 0
+        If IsNumeric(hdnOrderByID.Value) Then intOrderByID = hdnOrderByID.Value Else intOrderByID = 1
         intPageNum = txtPageNum.Value
         intPageNum += 1
         Dim intDir As New Integer

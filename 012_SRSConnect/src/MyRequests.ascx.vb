@@ -204,7 +204,7 @@ Public Class MyRequests
 
         ' Status 0 means no filter and is sent as 100, the same value as the "Current" list entry.
         If intCallStatusID = 0 Then
-            sql.AddInParameter(cmdCalls, "ReqStatusID", SqlDbType.Int, CInt(100))
+            sql.AddInParameter(cmdCalls, "ReqStatusID", SqlDbType.Int, 100)
         Else
             sql.AddInParameter(cmdCalls, "ReqStatusID", SqlDbType.Int, intCallStatusID)
         End If

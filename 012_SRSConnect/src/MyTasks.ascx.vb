@@ -128,7 +128,7 @@ Public Class MyTasks
             End If
             ' hdnMaxPages holds the page count from the previous render; 0 or non-numeric means no
             ' limit. With 3 pages, a request for page 4 becomes page 3.
-            If CInt(intPageNum) > CInt(intMaxPages) And CInt(intMaxPages) > 0 Then intPageNum = intMaxPages
+            If intPageNum > intMaxPages And intMaxPages > 0 Then intPageNum = intMaxPages
         Else
             ' Page 0 after an empty result, or -1 after Back, starts again at page 1.
             intPageNum = 1
@@ -147,26 +147,26 @@ Public Class MyTasks
             db.AddInParameter(dbCommand, "SearchUsing", SqlDbType.Int, intSearchUsing)
         End If
         db.AddInParameter(dbCommand, "ReqUserEmail", SqlDbType.NVarChar, strEmail)
-        db.AddInParameter(dbCommand, "ReqQueueID", SqlDbType.Int, CInt(0))
-        db.AddInParameter(dbCommand, "ReqGroupID", SqlDbType.Int, CInt(0))
-        db.AddInParameter(dbCommand, "ReqUserID", SqlDbType.Int, CInt(0))
+        db.AddInParameter(dbCommand, "ReqQueueID", SqlDbType.Int, 0)
+        db.AddInParameter(dbCommand, "ReqGroupID", SqlDbType.Int, 0)
+        db.AddInParameter(dbCommand, "ReqUserID", SqlDbType.Int, 0)
         If Not intActionStatusID = 0 Then
-            db.AddInParameter(dbCommand, "ReqStatusIDs", SqlDbType.Int, CInt(intActionStatusID))
+            db.AddInParameter(dbCommand, "ReqStatusIDs", SqlDbType.Int, intActionStatusID)
         Else
             ' No status selected is sent as 100, the same value as the "Current" list item.
-            db.AddInParameter(dbCommand, "ReqStatusIDs", SqlDbType.Int, CInt(100))
+            db.AddInParameter(dbCommand, "ReqStatusIDs", SqlDbType.Int, 100)
         End If
         ' The sign of intOrderByID carries the direction: -3 sends SortBy 3 with SortOrder 1, and
         ' 3 sends SortBy 3 with SortOrder 0.
-        db.AddInParameter(dbCommand, "SortBy", SqlDbType.Int, CInt(Math.Abs(intOrderByID)))
+        db.AddInParameter(dbCommand, "SortBy", SqlDbType.Int, Math.Abs(intOrderByID))
 
         If intOrderByID > 0 Then
             db.AddInParameter(dbCommand, "SortOrder", SqlDbType.Int, 0)
         Else
             db.AddInParameter(dbCommand, "SortOrder", SqlDbType.Int, 1)
         End If
-        db.AddInParameter(dbCommand, "CurrentPage", SqlDbType.Int, CInt(intPageNum))
-        db.AddInParameter(dbCommand, "PageSize", SqlDbType.Int, CInt(intPageSize))
+        db.AddInParameter(dbCommand, "CurrentPage", SqlDbType.Int, intPageNum)
+        db.AddInParameter(dbCommand, "PageSize", SqlDbType.Int, intPageSize)
 
         ' Add Out params
         db.AddOutParameter(dbCommand, "TotalRecords", SqlDbType.Int, 4)

@@ -954,7 +954,7 @@ Partial Public Class call_manage
                             strItem1 = strItem1 + " (Archived)"
                         End If
                     End If
-                    lstUser.Items.Add(New ListItem(CStr(strItem1), CStr(oDataReader.Item(strValue)))) 'for the user choosing firstname and lastname as text
+                    lstUser.Items.Add(New ListItem(strItem1, CStr(oDataReader.Item(strValue)))) 'for the user choosing firstname and lastname as text
                 End While
                 'Check to see if current value exists and if so select it
                 If intAssignmentValue <> 0 Then

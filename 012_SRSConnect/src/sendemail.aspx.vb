@@ -1740,13 +1740,13 @@ Public Class sendemail
 
                             '/// Set new due date.
                             intNewMins = intStart + intRemMins
-                            datDueDate = DateAdd("d", intCount, CDate(datCallDate))
+                            datDueDate = DateAdd("d", intCount, datCallDate)
                             sngDueDate = Year(datDueDate) & "-" & Month(datDueDate).ToString("00") & "-" & Day(datDueDate).ToString("00") & " " & MinsToTime(intNewMins)
 
                         End If
                     End If
                 Else
-                    datDueDate = DateAdd(DateInterval.Minute, intEstMins, CDate(datCallDate))
+                    datDueDate = DateAdd(DateInterval.Minute, intEstMins, datCallDate)
                     If (blnOnlyWeekdays) Then
                         '///  Only check weekdays.
                         blnDateFound = False
