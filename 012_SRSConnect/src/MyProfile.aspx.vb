@@ -207,7 +207,7 @@ Public Class MyProfile
             objAddressDetails = New AddressDetails
             objAddressDetails.ConnectionString = CRMDSN
             objAddressDetails.ParentID = guidContactID
-            objAddressDetails.ParentTypeID = 2
+            objAddressDetails.ParentTypeID = SystemData.Modules.Contacts
             objAddressDetails.AddressNumber = 1
             objAddressDetails.AddressTypeID = 1
             objAddressDetails.Get_AddressDetails()
@@ -245,7 +245,7 @@ Public Class MyProfile
             objAddressDetails = New AddressDetails
             objAddressDetails.ConnectionString = CRMDSN
             objAddressDetails.ParentID = guidContactID
-            objAddressDetails.ParentTypeID = 2
+            objAddressDetails.ParentTypeID = SystemData.Modules.Contacts
             objAddressDetails.AddressNumber = 2
             objAddressDetails.AddressTypeID = 2
             objAddressDetails.Get_AddressDetails()
@@ -407,7 +407,7 @@ Public Class MyProfile
 
         objAddress.ConnectionString = CRMDSN
         objAddress.ParentID = guidContactID
-        objAddress.ParentTypeID = 2
+        objAddress.ParentTypeID = SystemData.Modules.Contacts
         objAddress.AddressNumber = 1
         objAddress.AddressTypeID = 1
 
@@ -455,7 +455,7 @@ Public Class MyProfile
 
         objAddress.ConnectionString = CRMDSN
         objAddress.ParentID = guidContactID
-        objAddress.ParentTypeID = 2
+        objAddress.ParentTypeID = SystemData.Modules.Contacts
         objAddress.AddressNumber = 2
         objAddress.AddressTypeID = 2
 
