@@ -620,7 +620,7 @@ Public Class ClientSecurityTools
                     Exit While
                 End If
 
-                If intMode = 1 Then
+                If intMode = ValidationMode.StandardAndCookies Then
                     '''''' Password check
                     If Not IsDBNull(Clientrdr("Password")) Then
                         strDBPassword = Clientrdr("Password")
@@ -677,7 +677,7 @@ Public Class ClientSecurityTools
 
             End While
 
-            If intMode = 1 Then
+            If intMode = ValidationMode.StandardAndCookies Then
                 If Not blnAuthByCookie Then
                     '''''' Decrypt Password if stored in Database Encrypted or HASH altered
                     If blnVersaCRMEnabled Then

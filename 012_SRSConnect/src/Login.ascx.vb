@@ -43,7 +43,7 @@ Public Class Login
         ' A blank or whitespace-only username skips the lookup and reports -1007. The password is
         ' not checked for blanks here.
         If Not UserName.Trim = String.Empty Then
-            EmailAddress = oClientSecurityTools.CheckUser(1,
+            EmailAddress = oClientSecurityTools.CheckUser(ValidationMode.StandardAndCookies,
                                                         oPortalGlobalSettings.ClientValidationConnectionString,
                                                         oPortalGlobalSettings.ClientValidationQuery,
                                                         CompanyID,

@@ -126,7 +126,7 @@ Public Class Logon1
 
         ' Only mode 0 reads the Windows identity. In any other mode strUsername stays empty, so
         ' the first request falls through to the cookie and form path.
-        If iClientValidationMode = 0 Then
+        If iClientValidationMode = ValidationMode.Standard Then
             strUsername = User.Identity.Name
             ' Keeps the part after the first "\". "DOMAIN\jsmith" gives InStr 7, so Mid starts at
             ' 8 with length 13-7=6, giving "jsmith". With no "\", InStr is 0 and the name is kept
@@ -207,7 +207,7 @@ Public Class Logon1
                     strLogonUsername = username_authenticated
                     ' Validation mode 1 with an empty password. The last argument tells CheckUser
                     ' the name came from the remember-me cookie.
-                    strEmail = oClientSecurityTools.CheckUser(1, _
+                    strEmail = oClientSecurityTools.CheckUser(ValidationMode.StandardAndCookies, _
                                oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strCompanyID, _
                                strContactID, intSystemUserID, strLogonUsername, "", strUserFirstName, strUserLastName, _
                                oPortalGlobalSettings.ClientValidationVersaCRM, blnCanManageProfile, strClientDomain, strTimezone, strCulture, remember)
@@ -274,7 +274,7 @@ Public Class Logon1
             Else
                 strLogonUsername = txtUsername.Text
                 strPassword = txtPassword.Text
-                strEmail = oClientSecurityTools.CheckUser(1, _
+                strEmail = oClientSecurityTools.CheckUser(ValidationMode.StandardAndCookies, _
                     oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strCompanyID, _
                     strContactID, intSystemUserID, strLogonUsername, strPassword, strUserFirstName, strUserLastName, _
                     oPortalGlobalSettings.ClientValidationVersaCRM, blnCanManageProfile, strClientDomain, strTimezone, strCulture, False)

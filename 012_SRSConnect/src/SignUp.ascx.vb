@@ -93,7 +93,7 @@ Public Class SignUp
 
                     oContactDetails.Set_ContactDetails()
 
-                    tUsername = oClientSecurityTools.CheckUser(1, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, tCompanyID, tClientID, tUserID, tEmailAddress, tPassword, tFirstName, tLastName, oPortalGlobalSettings.ClientValidationVersaCRM, oPortalGlobalSettings.CanManageProfile, "", "", "", False)
+                    tUsername = oClientSecurityTools.CheckUser(ValidationMode.StandardAndCookies, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, tCompanyID, tClientID, tUserID, tEmailAddress, tPassword, tFirstName, tLastName, oPortalGlobalSettings.ClientValidationVersaCRM, oPortalGlobalSettings.CanManageProfile, "", "", "", False)
 
                     If tUsername <> "" Then
 

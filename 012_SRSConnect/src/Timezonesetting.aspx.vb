@@ -59,7 +59,7 @@ Partial Class TimezoneSetting
 
             ' Reruns the user check to read back fresh values, including the new time zone. It
             ' runs even if the update failed. An empty result leaves the session unchanged.
-            Dim strEmail As String = oClientSecurityCheck.CheckUser(0, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strCompanyID, strContactID, intSystemUserID, strUsername, strPassword, strFirstName, strLastName, oPortalGlobalSettings.ClientValidationVersaCRM, oPortalGlobalSettings.CanManageProfile, "", strTimezone, strCulture, False)
+            Dim strEmail As String = oClientSecurityCheck.CheckUser(ValidationMode.Standard, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientValidationQuery, strCompanyID, strContactID, intSystemUserID, strUsername, strPassword, strFirstName, strLastName, oPortalGlobalSettings.ClientValidationVersaCRM, oPortalGlobalSettings.CanManageProfile, "", strTimezone, strCulture, False)
             If strEmail <> "" Then
                 ' The alias email is looked up only when a query is configured. Otherwise an empty
                 ' string is stored.
