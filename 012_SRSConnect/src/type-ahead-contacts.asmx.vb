@@ -264,16 +264,15 @@ Public Class type_ahead_contacts
 
         strSQL = sContactLookupQuery
 
-        ' These module numbers are compared as literals, unlike the enumerator values used in
-        ' GetContacts. For any other value no WHERE is added.
+        ' For any other module value no WHERE is added.
         Select Case intCRMModule
-            Case 1
+            Case vConnectEnumeratorsAndLists.CRMModules.VCRM
                 'Original CRM
                 strSQL = strSQL & "WHERE (RecNum = @ContactID) "
             ' Rows flagged ToBeDeleted are excluded, and AddressNumber = 1 limits the result to
             ' one address row per contact. ContactID is cast to text so that it compares with the
             ' string parameter.
-            Case 2
+            Case vConnectEnumeratorsAndLists.CRMModules.VCRM7
                 'vCRM 7
                 strSQL = strSQL & _
                          "WHERE (ToBeDeleted = 0 OR ToBeDeleted Is NULL) AND (CAST(ContactID As nvarchar(50)) = @ContactID) AND (AddressNumber = 1) "
