@@ -185,29 +185,29 @@ Partial Public Class obnoTia
             Select Case intRecordTypeID
                 Case 1
                     oCallDetails = New CallDetails
-                    oCallDetails.ConnectionString = CStr(strConnect)
+                    oCallDetails.ConnectionString = strConnect
                     oCallDetails.CallID = intRecordID
                     oCallDetails.GetCallDetails()
                     oQueueDetails = New QueueDetails
-                    oQueueDetails.ConnectionString = CStr(strConnect)
+                    oQueueDetails.ConnectionString = strConnect
                     oQueueDetails.QueueID = oCallDetails.CallID
                     oQueueDetails.GetQueueDetails()
 
                 Case 2
                     oTaskDetails = New TaskDetails
-                    oTaskDetails.ConnectionString = CStr(strConnect)
+                    oTaskDetails.ConnectionString = strConnect
                     oTaskDetails.TaskID = intRecordID
                     oTaskDetails.GetTaskDetails()
 
                     Select Case oTaskDetails.RecordTypeID
                         Case 1
                             oCallDetails = New CallDetails
-                            oCallDetails.ConnectionString = CStr(strConnect)
+                            oCallDetails.ConnectionString = strConnect
                             oCallDetails.CallID = oTaskDetails.RecordID
                             oCallDetails.GetCallDetails()
 
                             oQueueDetails = New QueueDetails
-                            oQueueDetails.ConnectionString = CStr(strConnect)
+                            oQueueDetails.ConnectionString = strConnect
                             oQueueDetails.QueueID = oCallDetails.CallID
                             oQueueDetails.GetQueueDetails()
                         Case 4
@@ -232,12 +232,12 @@ Partial Public Class obnoTia
                             oQueueDetails.GetQueueDetails()
                         Case Else
                             oCallDetails = New CallDetails
-                            oCallDetails.ConnectionString = CStr(strConnect)
+                            oCallDetails.ConnectionString = strConnect
                             oCallDetails.CallID = oTaskDetails.RecordID
                             oCallDetails.GetCallDetails()
 
                             oQueueDetails = New QueueDetails
-                            oQueueDetails.ConnectionString = CStr(strConnect)
+                            oQueueDetails.ConnectionString = strConnect
                             oQueueDetails.QueueID = oCallDetails.CallID
                             oQueueDetails.GetQueueDetails()
                     End Select
@@ -265,12 +265,12 @@ Partial Public Class obnoTia
                     oQueueDetails.GetQueueDetails()
                 Case Else
                     oCallDetails = New CallDetails
-                    oCallDetails.ConnectionString = CStr(strConnect)
+                    oCallDetails.ConnectionString = strConnect
                     oCallDetails.CallID = intRecordID
                     oCallDetails.GetCallDetails()
 
                     oQueueDetails = New QueueDetails
-                    oQueueDetails.ConnectionString = CStr(strConnect)
+                    oQueueDetails.ConnectionString = strConnect
                     oQueueDetails.QueueID = oCallDetails.CallID
                     oQueueDetails.GetQueueDetails()
             End Select
