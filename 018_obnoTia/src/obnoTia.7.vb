@@ -267,7 +267,7 @@ Partial Public Class obnoTia
 
                     ' True here means stop mailing for this request, not send. The send branch
                     ' runs only while it is False.
-                    Dim bDoMail As Boolean = False
+                    Dim bStopMailing As Boolean = False
                     ' Starting at 0 lets the first approver in SeqNum order be mailed, as if the
                     ' approver before it had approved.
                     Dim intLastApprovalStatus As Integer = 0
@@ -317,14 +317,14 @@ Partial Public Class obnoTia
 
                             If (intPolicyType <> 1) Then
                                 If ((intLastApprovalStatus = 0) Or (intLastApprovalStatus = 1)) = False Then
-                                    bDoMail = True
+                                    bStopMailing = True
                                 End If
                             End If
 
                             ' send the email
-                            If bDoMail = False Then
+                            If bStopMailing = False Then
 
-                                bDoMail = True
+                                bStopMailing = True
 
                                 ' get request details for mailing, etc.
                                 Dim changeReqDetails As New ChangeRequestDetails
@@ -429,10 +429,10 @@ Partial Public Class obnoTia
 
                                 db = Nothing
 
-                                ' Policy type 1 clears bDoMail after each send, so every approver
+                                ' Policy type 1 clears bStopMailing after each send, so every approver
                                 ' at status 4 is mailed in the same pass instead of one at a time.
                                 If intPolicyType = 1 Then
-                                    bDoMail = False
+                                    bStopMailing = False
                                 End If
 
                                 strMailSubj = Nothing
