@@ -45,7 +45,7 @@ Partial Public Class dalvaRia
         strResolution = ""
 
         Try
-            'Case 970 - Take the email body taging and convert it to XML for processing
+            'Take the email body taging and convert it to XML for processing
             intStartIndex = InStr(strBody, "{ActionUpdate}", CompareMethod.Text)
             ' Both markers are found in any letter case, but XmlDocument matches the element names
             ' read below exactly.
@@ -565,7 +565,7 @@ Partial Public Class dalvaRia
 
             intFileLen = CType(ms.Length, Integer)
 
-            Add_EmbeddedAttachment(intSiteID, strFileName, intFileLen, ms.GetBuffer(), intRecordID, intRecordTypeID, intActionCount, intEmbeddedSeqNum, strUpdateGUID)  '#77 added UpdateGUID to update_auditlog
+            Add_EmbeddedAttachment(intSiteID, strFileName, intFileLen, ms.GetBuffer(), intRecordID, intRecordTypeID, intActionCount, intEmbeddedSeqNum, strUpdateGUID)  'UpdateGUID ties the attachment to its audit log entry
 
         End If
 
@@ -575,7 +575,7 @@ Partial Public Class dalvaRia
     End Function
 
     Public Function Add_EmbeddedAttachment(ByVal intSiteID As Integer, ByVal strFilename As String, ByVal intFileLen As Integer, ByVal byteArray As Array, ByVal intRecordID As Integer, ByVal intRecordTypeID As Integer, ByVal intActionCount As Integer, ByVal intSeqNum As Integer, ByVal strUpdateGUID As String) As Integer
-        ' #93 - audit log
+        ' Audit log attachment
         ' Purpose: Adds email attachment
         WriteToDebugLog(Now() & " >> Add to database embedded attachment """ & strFilename & """")
 
@@ -637,7 +637,7 @@ Partial Public Class dalvaRia
         db.AddInParameter(dbCmd, "@FileObject", SqlDbType.VarBinary, byteArray)
         ' Together with ActionCount, this ties all attachments saved from one message to one
         ' update.
-        db.AddInParameter(dbCmd, "@UpdateGUID", SqlDbType.NVarChar, strUpdateGUID)   '#77
+        db.AddInParameter(dbCmd, "@UpdateGUID", SqlDbType.NVarChar, strUpdateGUID)
         db.AddInParameter(dbCmd, "@SiteID", SqlDbType.Int, intSiteID)
         db.AddInParameter(dbCmd, "@SysReplication", SqlDbType.Int, intSysReplication)
 

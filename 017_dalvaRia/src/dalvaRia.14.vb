@@ -295,7 +295,7 @@ Partial Public Class dalvaRia
         oTaskActionDetails.ConnectionString = strConnect
         intReturnCode = oTaskActionDetails.Update_AuditLog(oTaskDetails1.TaskID, oTaskDetails1.RecordID, 1, intSiteID, 74, intHDUserID, strEventLogDescription, "", strTo, "", "", strSubject, strMessage, "", 0, 0, 1, 0, "")
 
-        'CR10497
+        'Copy the task's attachments to the notification
         If blnIncludeAttachments = True Then
 
             intActiveAttachmentsCount = oTaskDetails1.IsActionAttachmentsLog(oTaskDetails1.TaskID, oTaskDetails1.RecordID, 1)
