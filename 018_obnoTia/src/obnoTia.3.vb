@@ -486,7 +486,7 @@ Partial Public Class obnoTia
                 End If
             End If
 
-            'VDO-3802
+            'Fax (action 80): mailed to the fax gateway address
             If (intActionID = 80) Then
                 If Not IsDBNull(objDataSet.Tables("AuditLog").Rows(i)("Subject")) Then
                     strSubject = objDataSet.Tables("AuditLog").Rows(i)("Subject")
