@@ -80,11 +80,11 @@ Partial Public Class dalvaRia
                             ' Process_Email stays unchanged, so a value of 7 is logged as POP3 but
                             ' passed on as 7.
                             Select Case intMailProtocol
-                                Case 1
+                                Case MAILINPROTOCOL.POP3
                                     strMailProtocol = "POP3"
-                                Case 2
+                                Case MAILINPROTOCOL.IMAP4
                                     strMailProtocol = "IMAP"
-                                Case 3
+                                Case MAILINPROTOCOL.EWS
                                     strMailProtocol = "EWS"
                                 Case Else
                                     strMailProtocol = "POP3"

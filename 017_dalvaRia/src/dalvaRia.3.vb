@@ -56,17 +56,17 @@ Partial Public Class dalvaRia
         strLocalTempFolder = strTempFolder
 
         Select Case intMailProtocol
-            Case 1
+            Case MAILINPROTOCOL.POP3
                 ' Port 0 means "use the default": 110 for POP3 and 143 for IMAP. These
                 ' defaults apply whether or not SSL is on.
                 If intLocalMailServerPort = 0 Then
                     intLocalMailServerPort = 110
                 End If
-            Case 2
+            Case MAILINPROTOCOL.IMAP4
                 If intLocalMailServerPort = 0 Then
                     intLocalMailServerPort = 143
                 End If
-            Case 3
+            Case MAILINPROTOCOL.EWS
                 If intLocalMailServerPort = 0 Then
                     intLocalMailServerPort = 443
                 End If
@@ -104,7 +104,7 @@ Partial Public Class dalvaRia
         ' in debug mode. A repeated message ID by itself does not end it.
         While blnLoopThroughMessages = True
             Select Case intMailProtocol
-                Case 1
+                Case MAILINPROTOCOL.POP3
                     WriteToDebugLog(Now & " >> Logging on to POP3 Server - " & strMailServer & ", Port " & intLocalMailServerPort.ToString)
                     Try
                         ' Specify a TimeOut of x seconds on all operations
@@ -141,7 +141,7 @@ Partial Public Class dalvaRia
                         blnLoopThroughMessages = False
                         WriteToDebugLog(Now & " >> Unable to logon to POP3 server: " & oEx.Source & " - " & oEx.Message)
                     End Try
-                Case 2
+                Case MAILINPROTOCOL.IMAP4
                     WriteToDebugLog(Now & " >> Logging on to IMAP Server - " & strMailServer & ", Port " & intLocalMailServerPort.ToString)
                     Try
                         ' Specify a TimeOut of x seconds on all operations
@@ -173,7 +173,7 @@ Partial Public Class dalvaRia
                         blnLoopThroughMessages = False
                         WriteToDebugLog(Now & " >> Unable to logon to IMAP server: " & oEx.Source & " - " & oEx.Message)
                     End Try
-                Case 3
+                Case MAILINPROTOCOL.EWS
                     WriteToDebugLog(Now & " >> Logging on to EWS Server: " & strMailServer)
 
                     Dim strEWSNetworkDomain As String = String.Empty
@@ -238,12 +238,12 @@ Partial Public Class dalvaRia
 
                 Try
                     Select Case intMailProtocol
-                        Case 1
+                        Case MAILINPROTOCOL.POP3
                             intMessageCount = objPOP3.GetMessageCount()
-                        Case 2
+                        Case MAILINPROTOCOL.IMAP4
                             objIMAP4.SelectMailbox("Inbox")
                             intMessageCount = objIMAP4.MessageCount
-                        Case 3
+                        Case MAILINPROTOCOL.EWS
                             ' The large view is used only to read TotalCount. The item
                             ' actually processed is fetched again below with a one-item view.
                             objEWSFindClientResults = objEWS.FindItems(Microsoft.Exchange.WebServices.Data.WellKnownFolderName.Inbox, New Microsoft.Exchange.WebServices.Data.ItemView(Integer.MaxValue))
@@ -269,7 +269,7 @@ Partial Public Class dalvaRia
                 blnSendToProcessing = True
 
                 Select Case intMailProtocol
-                    Case 1
+                    Case MAILINPROTOCOL.POP3
                         Try
                             ' Always message 1, because each pass deletes the first message
                             ' and reconnects. The next message then becomes number 1 in the
@@ -281,7 +281,7 @@ Partial Public Class dalvaRia
                             WriteToDebugLog(Now & " >> Unable to process mail on POP3 server: " & oEx.Source & " - " & oEx.Message)
                         End Try
 
-                    Case 2
+                    Case MAILINPROTOCOL.IMAP4
                         Try
                             Dim objEnvs As Quiksoft.EasyMail.IMAP4.EnvelopeCollection = Nothing
                             ' Reads only sequence number 1 and keeps its UniqueID. Sequence
@@ -299,7 +299,7 @@ Partial Public Class dalvaRia
                             WriteToDebugLog(Now & " >> Unable to process mail on IMAP server: " & oEx.Source & " - " & oEx.Message)
                         End Try
 
-                    Case 3
+                    Case MAILINPROTOCOL.EWS
                         Try
                             ' Fetches one item per pass. Outside debug the oldest received
                             ' mail comes first. With debug on it is the newest, and the loop
@@ -349,11 +349,11 @@ Partial Public Class dalvaRia
                         ' Both parsers read the same stream. Each read starts by resetting
                         ' Position to 0, because the download and each parse leave it at the
                         ' end.
-                        If intMailProtocol = 1 Or intMailProtocol = 2 Then
+                        If intMailProtocol = MAILINPROTOCOL.POP3 Or intMailProtocol = MAILINPROTOCOL.IMAP4 Then
                             Select Case intMailProtocol
-                                Case 1
+                                Case MAILINPROTOCOL.POP3
                                     objPOP3.DownloadMessage(1, objEmailStream)
-                                Case 2
+                                Case MAILINPROTOCOL.IMAP4
                                     objIMAP4.DownloadMessage(1, Quiksoft.EasyMail.IMAP4.MessageID.SequenceNumber, objEmailStream)
                             End Select
 
@@ -418,7 +418,7 @@ Partial Public Class dalvaRia
                         WriteToDebugLog(Now & " >> Message " & strCurrentMessageID & " has been downloaded. Checking fields")
 
                         Select Case intMailProtocol
-                            Case 1, 2
+                            Case MAILINPROTOCOL.POP3, MAILINPROTOCOL.IMAP4
                                 ' Applies to POP3 and IMAP only. EWS takes its subject
                                 ' straight from the loaded item.
                                 If strProblemEmailSender <> "" Then
@@ -429,7 +429,7 @@ Partial Public Class dalvaRia
                                     WriteToDebugLog(Now & " >> Using default subject")
                                 End If
 
-                            Case 3
+                            Case MAILINPROTOCOL.EWS
                                 strMailSubject = objEWSEmailMessage.Subject
                         End Select
 
@@ -479,14 +479,14 @@ Partial Public Class dalvaRia
                         ' check then keeps the message from being processed twice.
                         WriteToDebugLog(Now & " >> About to delete the email from the mail server")
                         Select Case intMailProtocol
-                            Case 1
+                            Case MAILINPROTOCOL.POP3
                                 Try
                                     objPOP3.DeleteMessage(1)
                                     WriteToDebugLog(Now & " >> Current email has been processed and deleted from the POP3 server")
                                 Catch oEx As Exception
                                     WriteToDebugLog(Now & " >> Failed to delete the email from the POP3 server: " & oEx.Source & " - " & oEx.Message)
                                 End Try
-                            Case 2
+                            Case MAILINPROTOCOL.IMAP4
                                 Try
                                     ' Deletes by the unique ID captured earlier, not by
                                     ' sequence number. Expunge then removes it for good, so
@@ -497,7 +497,7 @@ Partial Public Class dalvaRia
                                 Catch oEx As Exception
                                     WriteToDebugLog(Now & " >> Failed to delete the email from the IMAP server: " & oEx.Source & " - " & oEx.Message)
                                 End Try
-                            Case 3
+                            Case MAILINPROTOCOL.EWS
                                 Try
                                     ' HardDelete removes the item permanently instead of
                                     ' moving it to Deleted Items.
@@ -530,7 +530,7 @@ Partial Public Class dalvaRia
             End If
 
             Select Case intMailProtocol
-                Case 1
+                Case MAILINPROTOCOL.POP3
                     Try
                         ' Under POP3, messages marked for deletion are only removed when the
                         ' session ends with QUIT. So disconnecting at the end of each pass is
@@ -540,14 +540,14 @@ Partial Public Class dalvaRia
                     Catch oEx As Exception
                         WriteToDebugLog(Now & " >> Error disconnecting from POP3 server: " & oEx.Source & " - " & oEx.Message)
                     End Try
-                Case 2
+                Case MAILINPROTOCOL.IMAP4
                     Try
                         objIMAP4.Logout()
                         WriteToDebugLog(Now & " >> Disconnect from the IMAP server")
                     Catch oEx As Exception
                         WriteToDebugLog(Now & " >> Error disconnecting from IMAP server: " & oEx.Source & " - " & oEx.Message)
                     End Try
-                Case 3
+                Case MAILINPROTOCOL.EWS
                     Try
                         ' Clears the process-wide certificate callback set at logon. EWS has
                         ' no session to close.

@@ -592,11 +592,11 @@ Partial Public Class dalvaRia
                ' startup continues. Protocol values other than 1, 2 and 3 log nothing.
                If strMailServerProfile = "" Or strTempFolder = "" Then
                    Select Case intMailProtocol
-                       Case 1
+                       Case MAILINPROTOCOL.POP3
                            WriteToDebugLog(">> POP3 profile and/or Tempfolder not defined")
-                       Case 2
+                       Case MAILINPROTOCOL.IMAP4
                            WriteToDebugLog(">> IMAP profile and/or Tempfolder not defined")
-                       Case 3
+                       Case MAILINPROTOCOL.EWS
                            WriteToDebugLog(">> EWS profile and/or Tempfolder not defined")
                    End Select
                End If
