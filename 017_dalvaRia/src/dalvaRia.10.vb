@@ -186,20 +186,20 @@ Partial Public Class dalvaRia
                 If streams.Length > 1 Then
                     'Log to audit table that there's an embedded objects and put the ActionCount into the SeqNum field.
                     Select Case intRecordTypeID
-                        Case 1
+                        Case RECORDTYPE.Call
                             intNewActionCount = oActionDetails.Update_AuditLog(intRecordID, 0, intSiteID, 81, 1, "Email Embeded Objects", "", "", "", "", "", "", "", 0, 0, 0, 1, "")
                         
-                        Case 2
+                        Case RECORDTYPE.Task
                             Dim oTaskActionDetails As New TaskActionDetails()
                             oTaskActionDetails.ConnectionString = strConnect
                             intNewActionCount = oTaskActionDetails.Update_AuditLog(intRecordID, 0, 0, intSiteID, 81, 1, "Email Embeded Objects", "", "", "", "", "", "", "", 0, 0, 0, 1, "")
                         
-                        Case 4
+                        Case RECORDTYPE.Problem
                             Dim oProblemActionDetails As New ProblemActionDetails()
                             oProblemActionDetails.ConnectionString = strConnect
                             intNewActionCount = oProblemActionDetails.Update_AuditLog(intRecordID, 0, intSiteID, 147, 1, "Email Embeded Objects", "", "", "", "", "", "", "", 0, 0, 0, 1, "")
                         
-                        Case 8
+                        Case RECORDTYPE.ChangeRequest
                             Dim oChangeRequestActionDetails As New ChangeRequestActionDetails()
                             oChangeRequestActionDetails.ConnectionString = strConnect
                             intNewActionCount = oChangeRequestActionDetails.Update_AuditLog(intRecordID, 0, intSiteID, 256, 1, "Email Embeded Objects", "", "", "", "", "", "", "", 0, 0, 0, 1, "")
@@ -414,20 +414,20 @@ Partial Public Class dalvaRia
                             If intEmbeddedImageSeqNum = 1 Then
                                 'Log to audit table that there's an embedded objects and put the ActionCount into the SeqNum field.
                                 Select Case intRecordTypeID
-                                    Case 1
+                                    Case RECORDTYPE.Call
                                         intActionCount = oActionDetails.Update_AuditLog(intRecordID, 0, intSiteID, 81, 1, "Email Embeded Objects", "", "", "", "", "", "", "", 0, 0, 0, 1, "")
 
-                                    Case 2
+                                    Case RECORDTYPE.Task
                                         Dim oTaskActionDetails As New TaskActionDetails()
                                         oTaskActionDetails.ConnectionString = strConnect
                                         intActionCount = oTaskActionDetails.Update_AuditLog(intRecordID, 0, 0, intSiteID, 81, 1, "Email Embeded Objects", "", "", "", "", "", "", "", 0, 0, 0, 1, "")
 
-                                    Case 4
+                                    Case RECORDTYPE.Problem
                                         Dim oProblemActionDetails As New ProblemActionDetails()
                                         oProblemActionDetails.ConnectionString = strConnect
                                         intActionCount = oProblemActionDetails.Update_AuditLog(intRecordID, 0, intSiteID, 147, 1, "Email Embeded Objects", "", "", "", "", "", "", "", 0, 0, 0, 1, "")
 
-                                    Case 8
+                                    Case RECORDTYPE.ChangeRequest
                                         Dim oChangeRequestActionDetails As New ChangeRequestActionDetails()
                                         oChangeRequestActionDetails.ConnectionString = strConnect
                                         intActionCount = oChangeRequestActionDetails.Update_AuditLog(intRecordID, 0, intSiteID, 256, 1, "Email Embeded Objects", "", "", "", "", "", "", "", 0, 0, 0, 1, "")
@@ -589,22 +589,22 @@ Partial Public Class dalvaRia
         Dim dbCmd As DbCommand
 
         Select Case intRecordTypeID
-            Case 1
+            Case RECORDTYPE.Call
                 Dim strFieldList As String = "(CallID, ActionCount, SeqNum, FileName, FileSize, FileObject, UpdateGUID, SiteID, SysReplication)"
                 Dim strValues As String = "(@CallID, @ActionCount, @SeqNum, @FileName, @FileSize, @FileObject, @UpdateGUID, @SiteID, @SysReplication)"
 
                 strSQL = "INSERT INTO tbl_CallAuditAttach " + strFieldList + " VALUES " + strValues
-            Case 2
+            Case RECORDTYPE.Task
                 Dim strFieldList As String = "(TaskID, ActionCount, SeqNum, FileName, FileSize, FileObject, UpdateGUID, SiteID, SysReplication)"
                 Dim strValues As String = "(@TaskID, @ActionCount, @SeqNum, @FileName, @FileSize, @FileObject, @UpdateGUID, @SiteID, @SysReplication)"
 
                 strSQL = "INSERT INTO tbl_ActionAuditAttach " + strFieldList + " VALUES " + strValues
-            Case 4
+            Case RECORDTYPE.Problem
                 Dim strFieldList As String = "(ProblemID, ActionCount, SeqNum, FileName, FileSize, FileObject, UpdateGUID, SiteID, SysReplication)"
                 Dim strValues As String = "(@ProblemID, @ActionCount, @SeqNum, @FileName, @FileSize, @FileObject, @UpdateGUID, @SiteID, @SysReplication)"
 
                 strSQL = "INSERT INTO tbl_ProblemAuditAttach " + strFieldList + " VALUES " + strValues
-            Case 8
+            Case RECORDTYPE.ChangeRequest
                 Dim strFieldList As String = "(ChangeRequestID, ActionCount, SeqNum, FileName, FileSize, FileObject, UpdateGUID, SiteID, SysReplication)"
                 Dim strValues As String = "(@ChangeRequestID, @ActionCount, @SeqNum, @FileName, @FileSize, @FileObject, @UpdateGUID, @SiteID, @SysReplication)"
 
@@ -618,13 +618,13 @@ Partial Public Class dalvaRia
 
         ' The parameter name must match the key placeholder chosen in the first Select Case.
         Select Case intRecordTypeID
-            Case 1
+            Case RECORDTYPE.Call
                 db.AddInParameter(dbCmd, "@CallID", SqlDbType.Int, intRecordID)
-            Case 2
+            Case RECORDTYPE.Task
                 db.AddInParameter(dbCmd, "@TaskID", SqlDbType.Int, intRecordID)
-            Case 4
+            Case RECORDTYPE.Problem
                 db.AddInParameter(dbCmd, "@ProblemID", SqlDbType.Int, intRecordID)
-            Case 8
+            Case RECORDTYPE.ChangeRequest
                 db.AddInParameter(dbCmd, "@ChangeRequestID", SqlDbType.Int, intRecordID)
             Case 3
                 'Right now there is no filestore for eLearning

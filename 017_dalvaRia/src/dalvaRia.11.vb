@@ -23,15 +23,15 @@ Partial Public Class dalvaRia
         Dim datStalledDate As Date = Nothing
 
         Select Case intRecordTypeID
-            Case 1
+            Case RECORDTYPE.Call
                 ' TOP 1 with ORDER BY DESC takes only the most recent entry, so earlier hold
                 ' periods are not added.
                 strSQL = "SELECT TOP 1 ActionDate FROM tbl_CallAudit " & _
                          "WHERE CallID = " & intRecordID.ToString & " AND ActionID = 17 ORDER BY ActionDate DESC"
-            Case 4
+            Case RECORDTYPE.Problem
                 strSQL = "SELECT TOP 1 ActionDate FROM tbl_ProblemAudit " & _
                          "WHERE ProblemID = " & intRecordID.ToString & " AND ActionID = 130 ORDER BY ActionDate DESC"
-            Case 8
+            Case RECORDTYPE.ChangeRequest
                 strSQL = "SELECT TOP 1 ActionDate FROM tbl_ChangeRequestAudit " & _
                          "WHERE ChangeRequestID = " & intRecordID.ToString & " AND ActionID = 239 ORDER BY ActionDate DESC"
         End Select

@@ -264,7 +264,7 @@ Partial Public Class dalvaRia
                         oTaskDetails.SiteID = intSiteID
                         oTaskDetails.TaskID = intNewTaskID
                         oTaskDetails.RecordID = intCallID
-                        oTaskDetails.RecordTypeID = 1 ' Calls
+                        oTaskDetails.RecordTypeID = RECORDTYPE.Call ' Calls
                         oTaskDetails.HDUserID = 1
 
                         oTaskDetails.ActionTypeID = oActionTemplate.ActionTypeID

@@ -51,22 +51,22 @@ Partial Public Class dalvaRia
             ' parameter with that same name, or the insert fails for want of a value.
             Select Case intRecordTypeID
 
-                Case 1
+                Case RECORDTYPE.Call
                     Dim campos As String = "(CallID, ActionCount, SeqNum, FileName, FileSize, FileObject, UpdateGUID, SiteID, SysReplication)"
                     Dim valores As String = "(@CallID, @ActionCount, @SeqNum, @FileName, @FileSize, @FileObject, @UpdateGUID, @SiteID, @SysReplication)"
                     Me.strSQL = "INSERT INTO tbl_CallAuditAttach " & campos & " VALUES " & valores
 
-                Case 2
+                Case RECORDTYPE.Task
                     Dim campos As String = "(TaskID, ActionCount, SeqNum, FileName, FileSize, FileObject, UpdateGUID, SiteID, SysReplication)"
                     Dim valores As String = "(@TaskID, @ActionCount, @SeqNum, @FileName, @FileSize, @FileObject, @UpdateGUID, @SiteID, @SysReplication)"
                     Me.strSQL = "INSERT INTO tbl_ActionAuditAttach " & campos & " VALUES " & valores
 
-                Case 4
+                Case RECORDTYPE.Problem
                     Dim campos As String = "(ProblemID, ActionCount, SeqNum, FileName, FileSize, FileObject, UpdateGUID, SiteID, SysReplication)"
                     Dim valores As String = "(@ProblemID, @ActionCount, @SeqNum, @FileName, @FileSize, @FileObject, @UpdateGUID, @SiteID, @SysReplication)"
                     Me.strSQL = "INSERT INTO tbl_ProblemAuditAttach " & campos & " VALUES " & valores
 
-                Case 8
+                Case RECORDTYPE.ChangeRequest
                     Dim campos As String = "(ChangeRequestID, ActionCount, SeqNum, FileName, FileSize, FileObject, UpdateGUID, SiteID, SysReplication)"
                     Dim valores As String = "(@ChangeRequestID, @ActionCount, @SeqNum, @FileName, @FileSize, @FileObject, @UpdateGUID, @SiteID, @SysReplication)"
                     Me.strSQL = "INSERT INTO tbl_ChangeRequestAuditAttach " & campos & " VALUES " & valores
@@ -80,13 +80,13 @@ Partial Public Class dalvaRia
 
             Select Case intRecordTypeID
 
-                Case 1
+                Case RECORDTYPE.Call
                     objDataLib.AddInParameter(objCommand, "@CallID", SqlDbType.Int, intRecordID)
-                Case 2
+                Case RECORDTYPE.Task
                     objDataLib.AddInParameter(objCommand, "@TaskID", SqlDbType.Int, intRecordID)
-                Case 4
+                Case RECORDTYPE.Problem
                     objDataLib.AddInParameter(objCommand, "@ProblemID", SqlDbType.Int, intRecordID)
-                Case 8
+                Case RECORDTYPE.ChangeRequest
                     objDataLib.AddInParameter(objCommand, "@ChangeRequestID", SqlDbType.Int, intRecordID)
                 Case 3
 
@@ -168,13 +168,13 @@ Partial Public Class dalvaRia
 
         'Update the Record
         Select Case intRecordTypeID
-            Case 1
+            Case RECORDTYPE.Call
                 strSQL = "UPDATE tbl_Calls SET CallStatusID = " & intCallStatusID.ToString & ", SysReplication = " & intBinarySysRep.ToString & ", LastUpdated = '" & DBTools.DBDateWriteFormat(Now) & "' WHERE CallID = " & intRecordID.ToString
 
-            Case 4
+            Case RECORDTYPE.Problem
                 strSQL = "UPDATE tbl_Problems SET ProblemStatusID = " & intCallStatusID.ToString & ", SysReplication = " & intBinarySysRep.ToString & ", LastUpdated = '" & DBTools.DBDateWriteFormat(Now) & "' WHERE ProblemID = " & intRecordID.ToString
 
-            Case 8
+            Case RECORDTYPE.ChangeRequest
                 strSQL = "UPDATE tbl_ChangeRequests SET ChangeRequestStatusID = " & intCallStatusID.ToString & ", SysReplication = " & intBinarySysRep.ToString & ", LastUpdated = '" & DBTools.DBDateWriteFormat(Now) & "' WHERE ChangeRequestID = " & intRecordID.ToString
 
         End Select
@@ -209,11 +209,11 @@ Partial Public Class dalvaRia
         strStatus = String.Empty
 
         Select Case intRecordTypeID
-            Case 1
+            Case RECORDTYPE.Call
                 strSQL = "SELECT CallStatusTitle AS RecordStatusTitle FROM tbl_CallStatus WHERE CallStatusID = " & intRecordStatusID.ToString
-            Case 4
+            Case RECORDTYPE.Problem
                 strSQL = "SELECT ProblemStatusTitle AS RecordStatusTitle FROM tbl_ProblemStatus WHERE ProblemStatusID = " & intRecordStatusID.ToString
-            Case 8
+            Case RECORDTYPE.ChangeRequest
                 strSQL = "SELECT ChangeRequestStatusTitle AS RecordStatusTitle FROM tbl_ChangeRequestStatus WHERE ChangeRequestStatusID = " & intRecordStatusID.ToString
         End Select
 
@@ -304,13 +304,13 @@ Partial Public Class dalvaRia
 
         Select Case intRecordTypeID
 
-            Case 1
+            Case RECORDTYPE.Call
                 ' DueDateNotification is set to 0 in the same statement as the new DueDate, so the
                 ' record and its notification flag never disagree.
                 strSQL = "UPDATE tbl_Calls SET DueDateNotification = 0, DueDate = '" & DBTools.DBDateWriteFormat(datDueDate) & "', SysReplication = " & intBinarySysRep.ToString & ", LastUpdated = '" & DBTools.DBDateWriteFormat(Now) & "' WHERE CallID=" & intRecordID.ToString
-            Case 4
+            Case RECORDTYPE.Problem
                 strSQL = "UPDATE tbl_Problems SET DueDateNotification = 0, DueDate = '" & DBTools.DBDateWriteFormat(datDueDate) & "', SysReplication = " & intBinarySysRep.ToString & ", LastUpdated = '" & DBTools.DBDateWriteFormat(Now) & "' WHERE ProblemID=" & intRecordID.ToString
-            Case 8
+            Case RECORDTYPE.ChangeRequest
                 strSQL = "UPDATE tbl_ChangeRequests SET DueDateNotification = 0, DueDate = '" & DBTools.DBDateWriteFormat(datDueDate) & "', SysReplication = " & intBinarySysRep.ToString & ", LastUpdated = '" & DBTools.DBDateWriteFormat(Now) & "' WHERE ChangeRequestID=" & intRecordID.ToString
 
         End Select
@@ -337,11 +337,11 @@ Partial Public Class dalvaRia
 
         'Reset the triggers
         Select Case intRecordTypeID
-            Case 1
+            Case RECORDTYPE.Call
                 strSQL = "UPDATE tbl_CallEscalations SET Trigger1 = 0, Trigger2 = 0, Trigger3 = 0, Trigger4 = 0, Trigger5 = 0, Trigger6 = 0, Trigger7 = 0, Trigger8 = 0, Trigger9 = 0, Trigger10 = 0, SysReplication = " & intBinarySysRep.ToString & " WHERE CallID=" & intRecordID.ToString
-            Case 4
+            Case RECORDTYPE.Problem
                 strSQL = "UPDATE tbl_ProblemEscalations SET Trigger1 = 0, Trigger2 = 0, Trigger3 = 0, Trigger4 = 0, Trigger5 = 0, Trigger6 = 0, Trigger7 = 0, Trigger8 = 0, Trigger9 = 0, Trigger10 = 0, SysReplication = " & intBinarySysRep.ToString & " WHERE ProblemID=" & intRecordID.ToString
-            Case 8
+            Case RECORDTYPE.ChangeRequest
                 strSQL = "UPDATE tbl_ChangeRequestEscalations SET Trigger1 = 0, Trigger2 = 0, Trigger3 = 0, Trigger4 = 0, Trigger5 = 0, Trigger6 = 0, Trigger7 = 0, Trigger8 = 0, Trigger9 = 0, Trigger10 = 0, SysReplication = " & intBinarySysRep.ToString & " WHERE ChangeRequestID=" & intRecordID.ToString
 
         End Select
