@@ -340,7 +340,7 @@ Partial Public Class SystemMonitor
     '**************************************************************************************************************************************
     ' Checks the windows services run state.
     '**************************************************************************************************************************************
-    Dim blnStashFocus As Boolean = False
+    Dim blnServiceOK As Boolean = False
     Dim tmpService As ixvadorServices = Nothing
 
     Try
@@ -362,7 +362,7 @@ Partial Public Class SystemMonitor
               ' Pending states match neither branch. The icon and button keep whatever the
               ' previous pass set.
               If tmpService.ServiceState = "Running" Then
-                blnStashFocus = True
+                blnServiceOK = True
                 pboxStatus1.Image = My.Resources.tick
                 btnDalvaRia.Text = "Stop"
                 btnDalvaRia.Visible = True
@@ -383,7 +383,7 @@ Partial Public Class SystemMonitor
             lblStatus1.Text = "Service is not installed."
             btnDalvaRia.Visible = False
             LinkLabel1.Visible = False
-            blnStashFocus = True
+            blnServiceOK = True
           End If
 
         Case 2
@@ -399,7 +399,7 @@ Partial Public Class SystemMonitor
               lblError2.Text = "Service is currently not being monitored."
             Else
               If tmpService.ServiceState = "Running" Then
-                blnStashFocus = True
+                blnServiceOK = True
                 pboxStatus2.Image = My.Resources.tick
                 btnObnoTia.Text = "Stop"
                 btnObnoTia.Visible = True
@@ -418,7 +418,7 @@ Partial Public Class SystemMonitor
             lblStatus2.Text = "Service is not installed."
             btnObnoTia.Visible = False
             LinkLabel2.Visible = False
-            blnStashFocus = True
+            blnServiceOK = True
           End If
         Case 3
           tmpService = FindWinServiceByName(strCaldaLorServiceName)
@@ -433,7 +433,7 @@ Partial Public Class SystemMonitor
               lblError3.Text = "Service is currently not being monitored."
             Else
               If tmpService.ServiceState = "Running" Then
-                blnStashFocus = True
+                blnServiceOK = True
                 pboxStatus3.Image = My.Resources.tick
                 btnCaldaLor.Text = "Stop"
                 btnCaldaLor.Visible = True
@@ -452,7 +452,7 @@ Partial Public Class SystemMonitor
             lblStatus3.Text = "Service is not installed."
             btnCaldaLor.Visible = False
             LinkLabel3.Visible = False
-            blnStashFocus = True
+            blnServiceOK = True
           End If
 
         Case 5
@@ -468,7 +468,7 @@ Partial Public Class SystemMonitor
               lblError5.Text = "Service is currently not being monitored."
             Else
               If tmpService.ServiceState = "Running" Then
-                blnStashFocus = True
+                blnServiceOK = True
                 pboxStatus5.Image = My.Resources.tick
                 btnIxvadorCRMMailIn.Text = "Stop"
                 btnIxvadorCRMMailIn.Visible = True
@@ -487,7 +487,7 @@ Partial Public Class SystemMonitor
             lblStatus5.Text = "Service is not installed."
             btnIxvadorCRMMailIn.Visible = False
             LinkLabel5.Visible = False
-            blnStashFocus = True
+            blnServiceOK = True
           End If
 
         Case 6
@@ -503,7 +503,7 @@ Partial Public Class SystemMonitor
               lblError6.Text = "Service is currently not being monitored."
             Else
               If tmpService.ServiceState = "Running" Then
-                blnStashFocus = True
+                blnServiceOK = True
                 pboxStatus6.Image = My.Resources.tick
                 btnIxvadorCRMMailOut.Text = "Stop"
                 btnIxvadorCRMMailOut.Visible = True
@@ -522,7 +522,7 @@ Partial Public Class SystemMonitor
             lblStatus6.Text = "Service is not installed."
             btnIxvadorCRMMailOut.Visible = False
             LinkLabel6.Visible = False
-            blnStashFocus = True
+            blnServiceOK = True
           End If
         Case 7
           tmpService = FindWinServiceByName(strVersaAssetsAgentServiceName)
@@ -537,7 +537,7 @@ Partial Public Class SystemMonitor
               lblError7.Text = "Service is currently not being monitored."
             Else
               If tmpService.ServiceState = "Running" Then
-                blnStashFocus = True
+                blnServiceOK = True
                 pboxStatus7.Image = My.Resources.tick
                 btnIxvadorAssetsAgent.Text = "Stop"
                 btnIxvadorAssetsAgent.Visible = True
@@ -560,7 +560,7 @@ Partial Public Class SystemMonitor
             btnIxvadorAssetsAgent.Visible = False
             LinkLabel7.Visible = False
             lblStatus7.Visible = True
-            blnStashFocus = True
+            blnServiceOK = True
           End If
         Case 8
           tmpService = FindWinServiceByName(strVersa3CXServerServiceName)
@@ -575,7 +575,7 @@ Partial Public Class SystemMonitor
               lblError8.Text = "Service is currently not being monitored."
             Else
               If tmpService.ServiceState = "Running" Then
-                blnStashFocus = True
+                blnServiceOK = True
                 pboxStatus8.Image = My.Resources.tick
                 btnIxvador3CXServer.Text = "Stop"
                 btnIxvador3CXServer.Visible = True
@@ -596,7 +596,7 @@ Partial Public Class SystemMonitor
             btnIxvador3CXServer.Visible = False
             LinkLabel8.Visible = False
             lblStatus8.Visible = True
-            blnStashFocus = True
+            blnServiceOK = True
           End If
 
       End Select
@@ -608,17 +608,17 @@ Partial Public Class SystemMonitor
         If tmpService.StartupType <> "Disabled" Then
           CheckServicesTimestamp(ServiceID)
         Else
-          blnStashFocus = True
+          blnServiceOK = True
         End If
       End If
 
     Catch ex As Exception
       ' Any failure marks the system in error, and the function returns False because
-      ' blnStashFocus is still False at this point unless an earlier branch set it.
+      ' blnServiceOK is still False at this point unless an earlier branch set it.
       blnSystemError = True
     End Try
 
-    Return blnStashFocus
+    Return blnServiceOK
 
   End Function
 
