@@ -311,7 +311,7 @@ Partial Public Class SystemMonitor
         ' The refresh rate is read in seconds and stored from here on in milliseconds, so 60
         ' becomes 60000, which Form1_Load passes straight to Timer1.Interval. Settings above
         ' 2147483 seconds overflow Integer here and throw.
-        intRefreshRate = CType(intRefreshRate * 1000, Integer)
+        intRefreshRate = intRefreshRate * 1000
 
         lblHeadingStatus.BackColor = Color.Transparent
         lblHeadingStatus.ForeColor = Color.FromArgb(&H39, &H77, &HBD)
