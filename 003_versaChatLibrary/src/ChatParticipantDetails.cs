@@ -212,7 +212,7 @@ namespace versaChatLibrary
         /// Takes the session and email as arguments instead of using SessionID and EmailAddress, so
         /// those properties need not be set before calling.
         /// </summary>
-        public void ParticipantLeavesConversation(System.Guid pelrorix, string email)
+        public void ParticipantLeavesConversation(System.Guid sessionID, string email)
         {
             string strSQL = string.Empty;
 
@@ -225,7 +225,7 @@ namespace versaChatLibrary
 
             objSQLCommand = objDatabase.GetSqlStringCommand(strSQL);
             objDatabase.AddInParameter(objSQLCommand, "DateLeave", SqlDbType.DateTime, Strings.Format(DateAndTime.Now, "yyyy/MM/dd HH:mm:ss"));
-            objDatabase.AddInParameter(objSQLCommand, "SessionID", SqlDbType.UniqueIdentifier, pelrorix);
+            objDatabase.AddInParameter(objSQLCommand, "SessionID", SqlDbType.UniqueIdentifier, sessionID);
             objDatabase.AddInParameter(objSQLCommand, "EmailAddress", SqlDbType.NVarChar, email ?? string.Empty);
             objDatabase.ExecuteNonQuery(objSQLCommand);
             objSQLCommand.Dispose();
