@@ -37,18 +37,18 @@ Public Class Form2
         End If
 
         ' Start the process
-        Dim calc As Process = Process.Start(PsiProc)
+        Dim processInstall As Process = Process.Start(PsiProc)
 
         ' wait for the process to exit
-        calc.WaitForExit()
+        processInstall.WaitForExit()
 
         ' ...or a set number of milliseconds 
-        If Not calc.WaitForExit(120000) Then
+        If Not processInstall.WaitForExit(120000) Then
             _intErrorCode = -1001
             Exit Sub
         End If
 
-        If calc.HasExited Then
+        If processInstall.HasExited Then
 
             'Set ServiceName if Application defined as "vddefault" - Due to the NServiceBus file not setting the name when installing as ddefault
             If strServiceName = "" Then
