@@ -60,17 +60,17 @@ Public Class dbinstall
 
             Dim dr As SqlClient.SqlDataReader = Nothing
             Dim SQLVersion As Integer = 0
-            Dim musUse As String = String.Empty
+            Dim strVersion As String = String.Empty
 
             tempSql = "SELECT SERVERPROPERTY('productversion') As SQLVersion"
             dr = db.ExecuteReader(CommandType.Text, tempSql)
             If dr.Read AndAlso Not IsDBNull(dr("SQLVersion")) Then
-                musUse = dr("SQLVersion")
-                musUse = Mid(musUse, 1, InStr(musUse, ".", CompareMethod.Text))
-                If IsNumeric(musUse) Then
-                    SQLVersion = CInt(musUse)
+                strVersion = dr("SQLVersion")
+                strVersion = Mid(strVersion, 1, InStr(strVersion, ".", CompareMethod.Text))
+                If IsNumeric(strVersion) Then
+                    SQLVersion = CInt(strVersion)
                 Else
-                    SQLVersion = CInt(Left(musUse, Len(musUse) - 1))
+                    SQLVersion = CInt(Left(strVersion, Len(strVersion) - 1))
                 End If
             End If
             dr.Close()
@@ -134,7 +134,7 @@ Public Class dbinstall
                 End If
 
                 Dim sqlDbStruct As String = String.Empty
-                Dim sqlDbDataCreator As String = String.Empty
+                Dim sqlDbDrop As String = String.Empty
 
                 Dim sqlDbCreate As String = String.Empty
 
@@ -160,7 +160,7 @@ Public Class dbinstall
                     For Each xChildNode In xChildNodeColl
                         Select Case xChildNode.Name
                             Case "sqldrop"
-                                sqlDbDataCreator = xChildNode.InnerText
+                                sqlDbDrop = xChildNode.InnerText
                             Case "sqlcreate"
                                 sqlDbCreate = xChildNode.InnerText
                             Case "sqlstruct"
@@ -178,7 +178,7 @@ Public Class dbinstall
 
                 If DropDatabase And CurrentStep = 0 Then
                     Logging.WriteToLogFile(strLogFile, Now & " > Delete existing " & strAppName & " database '" & DatabaseName & "'.")
-                    If Not (ExecuteSQLScriptFile(SqlConnectionString, SqlServer, DatabaseName, installPath & "\setup\" & sqlDbDataCreator, strScriptMessage)) Then
+                    If Not (ExecuteSQLScriptFile(SqlConnectionString, SqlServer, DatabaseName, installPath & "\setup\" & sqlDbDrop, strScriptMessage)) Then
                         bolSuccess = 1
                     Else
                         bolSuccess = -1
@@ -584,18 +584,18 @@ Public Class dbinstall
                                 For Each configNode As XmlNode In connectionStringNode
                                     Dim keyAttributes As XmlAttributeCollection = configNode.Attributes
                                     Dim strKeyValue As String
-                                    Dim derpDerp As XmlAttribute
+                                    Dim keyAttribute As XmlAttribute
                                     Dim connectionAttribute As XmlAttribute
 
                                     Try
                                         If InStr(configNode.Name, "#", vbTextCompare) = 0 Then
-                                            For Each derpDerp In keyAttributes
-                                                If (String.Compare(derpDerp.Name, "name") = 0) Then
-                                                    strKeyValue = derpDerp.InnerXml.ToString()
+                                            For Each keyAttribute In keyAttributes
+                                                If (String.Compare(keyAttribute.Name, "name") = 0) Then
+                                                    strKeyValue = keyAttribute.InnerXml.ToString()
                                                 End If
 
-                                                If (String.Compare(derpDerp.Name, "connectionString") = 0) Then
-                                                    connectionAttribute = derpDerp
+                                                If (String.Compare(keyAttribute.Name, "connectionString") = 0) Then
+                                                    connectionAttribute = keyAttribute
                                                 End If
                                             Next
 
@@ -656,13 +656,13 @@ Public Class dbinstall
                     Dim keyAttributes As XmlAttributeCollection = child.Attributes
                     If InStr(child.Name, "#", vbTextCompare) = 0 Then
                         Dim strKeyValue As String = ""
-                        Dim gerd As XmlAttribute
-                        For Each gerd In keyAttributes
-                            If (String.Compare(gerd.Name, "name") = 0) Then
-                                strKeyValue = gerd.Value
+                        Dim keyAttribute As XmlAttribute
+                        For Each keyAttribute In keyAttributes
+                            If (String.Compare(keyAttribute.Name, "name") = 0) Then
+                                strKeyValue = keyAttribute.Value
                             End If
                             If strKeyValue <> "" Then
-                                If (String.Compare(gerd.Name, "connectionString") = 0) Then
+                                If (String.Compare(keyAttribute.Name, "connectionString") = 0) Then
                                     If (String.Compare(strKeyValue, keyName) = 0) Then
                                         GetConfigDSNValue = True
                                         Logging.WriteToLogFile(strLogFile, keyName & " value found")
