@@ -5,14 +5,14 @@ Imports System.Security.Cryptography
 Public Module EncryptionHelper
     'Generic function
     Public Function Encrypt(ByVal strText As String, ByVal strEncrKey As String) As String
-        Dim byKey() As Byte = {&H1, &H2, &H3, &H4, &H5, &H6, &H7, &H8}
+        Dim byteIV() As Byte = {&H1, &H2, &H3, &H4, &H5, &H6, &H7, &H8}
 
         Try
             Dim byteKey() As Byte = Encoding.UTF8.GetBytes(Left(strEncrKey, 8))
             Dim byteText() As Byte = Encoding.UTF8.GetBytes(strText)
             Dim des As New DESCryptoServiceProvider()
             Dim ms As New MemoryStream()
-            Dim cs As New CryptoStream(ms, des.CreateEncryptor(byteKey, byKey), CryptoStreamMode.Write)
+            Dim cs As New CryptoStream(ms, des.CreateEncryptor(byteKey, byteIV), CryptoStreamMode.Write)
             cs.Write(byteText, 0, byteText.Length)
             cs.FlushFinalBlock()
             Return Convert.ToBase64String(ms.ToArray())
@@ -23,7 +23,7 @@ Public Module EncryptionHelper
     End Function
 
     Public Function Decrypt(ByVal strText As String, ByVal sDecrKey As String) As String
-        Dim byKey() As Byte = {&H1, &H2, &H3, &H4, &H5, &H6, &H7, &H8}
+        Dim byteIV() As Byte = {&H1, &H2, &H3, &H4, &H5, &H6, &H7, &H8}
         Dim inputByteArray(strText.Length) As Byte
 
         Try
@@ -31,7 +31,7 @@ Public Module EncryptionHelper
             Dim des As New DESCryptoServiceProvider()
             inputByteArray = Convert.FromBase64String(strText)
             Dim ms As New MemoryStream()
-            Dim cs As New CryptoStream(ms, des.CreateDecryptor(byteKey, byKey), CryptoStreamMode.Write)
+            Dim cs As New CryptoStream(ms, des.CreateDecryptor(byteKey, byteIV), CryptoStreamMode.Write)
             cs.Write(inputByteArray, 0, inputByteArray.Length)
             cs.FlushFinalBlock()
             Return Encoding.UTF8.GetString(ms.ToArray())
