@@ -230,7 +230,7 @@ Public Class versaChatServiceController
             Dim nChatRoomDetails As New versaChatRoomData.ChatRoomDetails
             nChatRoomDetails.SessionID = nEncryption.EncryptString(CType(dr.item("SessionID"), Guid).ToString)
             nChatRoomDetails.SessionCode = nEncryption.EncryptString(dr.item("SessionCode"))
-            nChatRoomDetails.DateCreated = CType(CDate(Format(CDate(dr.item("DateCreated")), "yyyy-MM-dd HH:mm:ss")), Date)
+            nChatRoomDetails.DateCreated = CDate(Format(CDate(dr.item("DateCreated")), "yyyy-MM-dd HH:mm:ss"))
             nChatRoomDetails.FirstName = nEncryption.EncryptString(dr.item("FirstName"))
             nChatRoomDetails.LastName = nEncryption.EncryptString(dr.item("LastName"))
             nChatRoomDetails.EmailAddress = nEncryption.EncryptString(dr.item("EmailAddress"))
