@@ -69,10 +69,10 @@ Partial Public Class frmMain
     End Sub
 
     '*******************************************************
-    ' FUNCTION: gvUpdateList_CellContentDoubleClick
+    ' FUNCTION: gvUpdateList_CellDoubleClick
     ' PURPOSE: This function is to allow the user to click the Notes section to view the details of release notes
     '*******************************************************
-    Private Sub gvUpdateList_CellContentDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles gvUpdateList.CellDoubleClick
+    Private Sub gvUpdateList_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles gvUpdateList.CellDoubleClick
         If e.RowIndex > -1 Then
             If e.ColumnIndex = 5 Then
                 Dim strNotes As String = gvUpdateList.Rows(e.RowIndex).Cells(6).Value

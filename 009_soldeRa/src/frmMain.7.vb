@@ -53,7 +53,7 @@ Partial Public Class frmMain
     '----------------------------------------------------------------------------
     Private Sub pboxMinMax_Click(ByVal sender As Object, ByVal e As EventArgs) Handles pboxMinMax.Click
         ' The button image and the corner colours switch together with WindowState.
-        ' lblWinTitle_Click repeats these steps, so a change here must be made there too.
+        ' lblWinTitle_DoubleClick repeats these steps, so a change here must be made there too.
         If WindowState = FormWindowState.Maximized Then
             pboxMinMax.Image = My.Resources.minmax
             WindowState = FormWindowState.Normal
@@ -94,7 +94,7 @@ Partial Public Class frmMain
     '----------------------------------------------------------------------------
     'mini-window logic allowing extra functionality on lbl click event
     '----------------------------------------------------------------------------
-    Private Sub lblWinTitle_Click(ByVal sender As Object, ByVal e As EventArgs) Handles lblWinTitle.DoubleClick
+    Private Sub lblWinTitle_DoubleClick(ByVal sender As Object, ByVal e As EventArgs) Handles lblWinTitle.DoubleClick
         ' This is the same toggle as pboxMinMax_Click. It is bound to DoubleClick even though the
         ' handler is named Click.
         If WindowState = FormWindowState.Maximized Then
