@@ -695,7 +695,7 @@ ExitFunction:
         If IO.Directory.Exists(currentDir) Then
             Dim dirInfo As IO.DirectoryInfo
             Dim dirSecurity As System.Security.AccessControl.DirectorySecurity = Nothing
-            Dim strDirectory As String
+            Dim strFile As String
             Dim subdir As String
 
             For Each subdir In Directory.GetDirectories(currentDir)
@@ -709,8 +709,8 @@ ExitFunction:
                 ClearAttributes(subdir)
             Next
 
-            For Each strDirectory In Directory.GetFiles(currentDir)
-                File.SetAttributes(strDirectory, FileAttributes.Normal)
+            For Each strFile In Directory.GetFiles(currentDir)
+                File.SetAttributes(strFile, FileAttributes.Normal)
             Next
         End If
     End Sub
