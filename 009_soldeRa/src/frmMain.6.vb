@@ -31,7 +31,7 @@ Partial Public Class frmMain
                 ' The clicked value is captured here because the loop below clears every row,
                 ' including the clicked one.
                 Dim strValue As String = CStr(gvUpdateList.Rows(e.RowIndex).Cells(0).Value).ToLower
-                Dim intIndex As Integer = CInt(e.RowIndex)
+                Dim intIndex As Integer = e.RowIndex
 
 
                 For x = 0 To gvUpdateList.Rows.Count - 1
