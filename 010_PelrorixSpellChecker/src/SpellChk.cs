@@ -433,17 +433,17 @@ namespace Pelrorix.SpellChecker
             try
             {
                 int orgWordLen;
-                string firstSection, lastSection;
+                string wordEnding, suggestions;
 
                 // Half the length, rounded down. For "spelng" (6 letters) this is 3, and the match
                 // text starts at index 4, giving "ng". Callers only pass words longer than two
                 // characters, so the start index never passes the end of the word.
                 orgWordLen = Math.Abs(orgWord.Length / 2);
-                firstSection = orgWord.Substring(orgWordLen + 1, orgWord.Length - (orgWordLen + 1));
+                wordEnding = orgWord.Substring(orgWordLen + 1, orgWord.Length - (orgWordLen + 1));
 
                 // Escaped so that punctuation left in the word is matched literally, not read as a
                 // pattern.
-                string patt1 = Regex.Escape(firstSection);
+                string patt1 = Regex.Escape(wordEnding);
                 System.Text.RegularExpressions.Match mchF;
                 string predStr = "";
                 System.Text.RegularExpressions.Regex r = new System.Text.RegularExpressions.Regex(patt1, RegexOptions.RightToLeft);
@@ -461,17 +461,17 @@ namespace Pelrorix.SpellChecker
                     }
                 }
 
-                lastSection = "";
+                suggestions = "";
                 if (predStr == "")
                 {
-                    lastSection = "Not in List";
+                    suggestions = "Not in List";
                 }
                 else
                 {
-                    lastSection = predStr.Substring(0, predStr.Length - 1);
+                    suggestions = predStr.Substring(0, predStr.Length - 1);
                 }
 
-                return lastSection;
+                return suggestions;
             }
             catch (Exception ex)
             {
