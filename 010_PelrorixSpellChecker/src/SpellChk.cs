@@ -346,7 +346,7 @@ namespace Pelrorix.SpellChecker
 				if (s.Length > 0) 
 				{
 					// First character is kept literally
-					result.Append((char)(Char.ToUpper(s[0])));
+					result.Append(Char.ToUpper(s[0]));
 			
 					// Process rest of characters
 					for (int i = 1; i < s.Length && result.Length < 4; i++)
