@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-' Issue 8: the knowledge base (007) inside the portal and the portal's web services, as the pages' scripts call them.
+' The knowledge base (007) inside the portal and the portal's web services, as the pages' scripts call them.
 Public Class KnowledgeBaseTests
 
     <Fact>

@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-' Issue 8: the captcha example (013), the editor with 001's menu, the date pickers, the dashboard and the
+' The captcha example (013), the editor with 001's menu, the date pickers, the dashboard and the
 ' contact's documents, assets and forms.
 Public Class PortalToolsTests
 

@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-' Issue 7: a contact's requests, the reading pane, the e-mail form and attachments.
+' A contact's requests, the reading pane, the e-mail form and attachments.
 Public Class RequestTests
     Inherits RestoringTests
 

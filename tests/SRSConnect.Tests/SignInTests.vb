@@ -1,6 +1,6 @@
 Imports System.Net
 
-' Issue 6: the portal frame, sign-in and profile jobs, through the hosted /SRSConnect application.
+' The portal frame, sign-in and profile jobs, through the hosted /SRSConnect application.
 Public Class SignInTests
 
     <Fact>

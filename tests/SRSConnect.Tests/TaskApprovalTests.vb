@@ -1,6 +1,6 @@
 Imports System.Text.RegularExpressions
 
-' Issue 8: a contact's tasks and approvals, from the portal's lists (seeded task and approval for user1).
+' A contact's tasks and approvals, from the portal's lists (seeded task and approval for user1).
 Public Class TaskApprovalTests
     Inherits RestoringTests
 
