@@ -62,17 +62,17 @@ Public Class ModuleSettings
             Return after
         End If
 
-        Dim [object] As Integer = CType(value, ModuleSettings).ControlOrder
+        Dim compareOrder As Integer = CType(value, ModuleSettings).ControlOrder
 
-        If (Me.ControlOrder = [object]) Then
+        If (Me.ControlOrder = compareOrder) Then
             Return equal
         End If
 
-        If (Me.ControlOrder < [object]) Then
+        If (Me.ControlOrder < compareOrder) Then
             Return before
         End If
 
-        If (Me.ControlOrder > [object]) Then
+        If (Me.ControlOrder > compareOrder) Then
             Return after
         End If
 
