@@ -1314,21 +1314,21 @@ Public Class versaCRMMailIn
             strUpdateGUID = Guid.NewGuid.ToString
 
             'Embedded Image stuff
-            Dim strSeqNum As Integer
-            strSeqNum = 0
+            Dim intSeqNum As Integer
+            intSeqNum = 0
 
             If blnEmailEmbeddedObjects = True Then
                 WriteToDebugLog(Now() & " >> Checking for embedded email objects")
                 Dim strBodyEmbedded As String = ""
                 Select Case intMailProtocol
                     Case 1, 2
-                        strBodyEmbedded = Process_EmbeddedObjects(strCorrespondenceID, strUpdateGUID, objMail, strSeqNum)
+                        strBodyEmbedded = Process_EmbeddedObjects(strCorrespondenceID, strUpdateGUID, objMail, intSeqNum)
                         If strBodyEmbedded <> "" Then
                             WriteToDebugLog(Now() & " >> Embedded email objects detected")
                             strMessageBody = strBodyEmbedded
                         End If
                     Case 3
-                        strBodyEmbedded = Process_EWSEmbeddedObjects(strCorrespondenceID, strUpdateGUID, EWSEmailMessage, strSeqNum)
+                        strBodyEmbedded = Process_EWSEmbeddedObjects(strCorrespondenceID, strUpdateGUID, EWSEmailMessage, intSeqNum)
                         If strBodyEmbedded <> "" Then
                             WriteToDebugLog(Now() & " >> Embedded email objects detected")
                             strMessageBody = strBodyEmbedded
@@ -1360,7 +1360,7 @@ Public Class versaCRMMailIn
             objCorrespondence = Nothing
 
             'Check the Attachments and Create the Document Objects from Them
-            Process_Attachments(objMail, EWSEmailMessage, strCorrespondenceID, strUpdateGUID, strTempAttFolder, strSeqNum)
+            Process_Attachments(objMail, EWSEmailMessage, strCorrespondenceID, strUpdateGUID, strTempAttFolder, intSeqNum)
 
             WriteToDebugLog(Now() & " >> Finished processing standard mail")
         End With
