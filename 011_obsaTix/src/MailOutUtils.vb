@@ -306,31 +306,31 @@ Public Class MailOutUtils
         ' Values other than 0, 1, 2 and 4 fall back to mode 0.
         Select Case intFaxSMTPAuthentication
             Case 0
-                objSMTP.SMTPServers(0).AuthMode = CType(0, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.None
             Case 1
-                objSMTP.SMTPServers(0).AuthMode = CType(1, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.NTLM
             Case 2
-                objSMTP.SMTPServers(0).AuthMode = CType(2, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.Login
             Case 4
-                objSMTP.SMTPServers(0).AuthMode = CType(4, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.Kerberos
             Case Else
-                objSMTP.SMTPServers(0).AuthMode = CType(0, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.None
         End Select
 
         ' SSL / TLS settings
         Select Case intFAXSMTPSSLTLS
             Case 0
-                objSSL.SecureProtocol = CType(0, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.None
             Case 1
-                objSSL.SecureProtocol = CType(3, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.SSL2orSSL3
             Case 2
-                objSSL.SecureProtocol = CType(252, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.TLS
             Case 3
-                objSSL.SecureProtocol = CType(12, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.TLS1_0
             Case 4
-                objSSL.SecureProtocol = CType(48, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.TLS1_1
             Case 5
-                objSSL.SecureProtocol = CType(192, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.TLS1_2
         End Select
 
         ' Values outside 0–5 leave SecureProtocol at the SSL object's default. Any value above 0
@@ -483,31 +483,31 @@ Public Class MailOutUtils
 
         Select Case intSMTPAuthenticationMode
             Case 0
-                objSMTP.SMTPServers(0).AuthMode = CType(0, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.None
             Case 1
-                objSMTP.SMTPServers(0).AuthMode = CType(1, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.NTLM
             Case 2
-                objSMTP.SMTPServers(0).AuthMode = CType(2, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.Login
             Case 4
-                objSMTP.SMTPServers(0).AuthMode = CType(4, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.Kerberos
             Case Else
-                objSMTP.SMTPServers(0).AuthMode = CType(0, Quiksoft.EasyMail.SMTP.SMTPAuthMode)
+                objSMTP.SMTPServers(0).AuthMode = Quiksoft.EasyMail.SMTP.SMTPAuthMode.None
         End Select
 
         ' SSL / TLS settings
         Select Case intSMTPSSLTLS
             Case 0
-                objSSL.SecureProtocol = CType(0, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.None
             Case 1
-                objSSL.SecureProtocol = CType(3, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.SSL2orSSL3
             Case 2
-                objSSL.SecureProtocol = CType(252, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.TLS
             Case 3
-                objSSL.SecureProtocol = CType(12, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.TLS1_0
             Case 4
-                objSSL.SecureProtocol = CType(48, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.TLS1_1
             Case 5
-                objSSL.SecureProtocol = CType(192, Quiksoft.EasyMail.SSL.SecureProtocol)
+                objSSL.SecureProtocol = Quiksoft.EasyMail.SSL.SecureProtocol.TLS1_2
         End Select
 
         If intSMTPSSLTLS > 0 Then objSSL.StartTLS = blnSMTPStartTLS
@@ -561,7 +561,7 @@ Public Class MailOutUtils
                 Try
                     ' The flag is set before the header is built. If formatting fails afterwards,
                     ' the flag stays set while no Date header is added.
-                    objMsg.OptionFlags = CType(2, Quiksoft.EasyMail.SMTP.OptionFlags)
+                    objMsg.OptionFlags = Quiksoft.EasyMail.SMTP.OptionFlags.set
                     Dim objDateHeader As New Quiksoft.EasyMail.SMTP.CustomHeader
                     objDateHeader.Name = "Date"
                     ' The time-zone text is appended verbatim after one space. It is not derived
