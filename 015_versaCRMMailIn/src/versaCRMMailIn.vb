@@ -788,7 +788,7 @@ Public Class versaCRMMailIn
                         Try
                             Dim myEnvelopeCollection As EnvelopeCollection = Nothing
                             Dim myEnvelope As Envelope
-                            myEnvelopeCollection = oIMAP.GetEnvelopes("1", 1)
+                            myEnvelopeCollection = oIMAP.GetEnvelopes("1", Quiksoft.EasyMail.IMAP4.MessageID.SequenceNumber)
                             For Each myEnvelope In myEnvelopeCollection
                                 myEnvelope.From.MoveNext()
                                 strCurrentMessageID = myEnvelope.UniqueID.ToString  '- USE UID, IT PERSISTS
@@ -843,7 +843,7 @@ Public Class versaCRMMailIn
                                 Case 1
                                     oPOP.DownloadMessage(1, outs)
                                 Case 2
-                                    oIMAP.DownloadMessage("1", 1, outs)
+                                    oIMAP.DownloadMessage("1", Quiksoft.EasyMail.IMAP4.MessageID.SequenceNumber, outs)
                             End Select
 
                             outs.Position = 0
@@ -965,7 +965,7 @@ Public Class versaCRMMailIn
                         Case 2
                             Try
                                 'Delete the Mail the email
-                                oIMAP.DeleteMessages(strCurrentMessageID, 0)
+                                oIMAP.DeleteMessages(strCurrentMessageID, Quiksoft.EasyMail.IMAP4.MessageID.UniqueID)
                                 oIMAP.Expunge()
                                 WriteToDebugLog(Now() & " >> Current email has been processed and deleted from the IMAP server")
                             Catch ex As Exception
