@@ -23,9 +23,9 @@ Public Class TestFormTests
         Assert.DoesNotContain("txtReference", browser.Page)
 
         browser.Post(url, New Dictionary(Of String, String) From {{"hdnContactID", contact}})
-        Dim reference_ = Regex.Match(browser.Page, "name=""([^""]*txtReference)""").Groups(1).Value
-        Assert.NotEqual("", reference_)
-        Dim prefix = reference_.Replace("txtReference", "")
+        Dim referenceField = Regex.Match(browser.Page, "name=""([^""]*txtReference)""").Groups(1).Value
+        Assert.NotEqual("", referenceField)
+        Dim prefix = referenceField.Replace("txtReference", "")
         ' the drop-down is filled from its lookup table, after the placeholder
         Assert.Matches("<option value=""0"">\{ Select Below \}</option>\s*<option value=""1"">Critical</option>", browser.Page)
 
