@@ -83,8 +83,8 @@ Public Module ChatClient
             For i = 1 To count
                 wr.WriteLine("RETR " & i)
                 Dim sb As New System.Text.StringBuilder
+                rd.ReadLine()
                 Dim line = rd.ReadLine()
-                line = rd.ReadLine()
                 While line IsNot Nothing AndAlso line <> "."
                     sb.Append(line).Append(vbCrLf)
                     line = rd.ReadLine()
