@@ -92,7 +92,7 @@ Public Class LibraryTests
         Dim settings As New GlobalSettings With {.ConnectionString = ConnectionString}
         Assert.True(settings.LoadGlobalSettings())
         Assert.Equal(0, settings.LoadErrors)
-        Assert.Equal("" & Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'versasrsurl' AND Status = 1").ToString, settings.versaSRSURL)
+        Assert.Equal(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'versasrsurl' AND Status = 1").ToString, settings.versaSRSURL)
         Assert.Equal(CInt(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'siteid' AND Status = 1")), settings.SiteID)
     End Sub
 
