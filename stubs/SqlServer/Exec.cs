@@ -377,8 +377,8 @@ partial class Interp
                 return 0;
             case "sp_addlogin":
                 {
-                    var f0 = new Frame(); var tr = Parse("CREATE LOGIN [" + Conv.ToStr(args[0].value).Replace("]", "]]") + "] WITH PASSWORD = N'" + (args.Count > 1 ? Conv.ToStr(args[1].value) : "")?.Replace("'", "''") + "'");
-                    RunList(tr.Batches[0].Statements, f0); return 0;
+                    var f0 = new Frame(); var script = Parse("CREATE LOGIN [" + Conv.ToStr(args[0].value).Replace("]", "]]") + "] WITH PASSWORD = N'" + (args.Count > 1 ? Conv.ToStr(args[1].value) : "")?.Replace("'", "''") + "'");
+                    RunList(script.Batches[0].Statements, f0); return 0;
                 }
             case "sp_executesql":
                 {
