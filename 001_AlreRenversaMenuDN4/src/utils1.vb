@@ -134,12 +134,12 @@ Public Class utils1
 
 
     ''' <summary>
-    ''' Returns yyMMddhhmmss as 12 digits. hh is the 12-hour clock with no AM/PM marker, so a
-    ''' morning time and an evening time can give the same stamp.
+    ''' Returns yyMMddHHmmss as 12 digits. HH is the 24-hour clock, so a morning time and an
+    ''' evening time give different stamps.
     ''' </summary>
     Public Function GenerateDateTimeStamp() As String
 
-        Return (Replace(Replace(Replace(Format(Now(), "yy/MM/dd hh:mm:ss"), "/", ""), " ", ""), ":", ""))
+        Return (Replace(Replace(Replace(Format(Now(), "yy/MM/dd HH:mm:ss"), "/", ""), " ", ""), ":", ""))
 
     End Function
 
