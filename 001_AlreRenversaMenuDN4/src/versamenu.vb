@@ -192,6 +192,8 @@ Public Class versamenu
         Dim intGroupDepth As Integer = 0
         Dim intParentGroupID As Integer = 0
         Dim blnHasChildren As Boolean = False
+        ' Group that owns the items walked in this call
+        Dim intItemGroupID As Integer = intGroupID
 
         Dim nodelist As XmlNodeList = parentNode.ChildNodes
         Dim objNode As XmlNode
@@ -235,7 +237,7 @@ Public Class versamenu
                     Dim oMenuItemProperties As New MenuItemProperies
                     oMenuItemProperties = GetItemAttributes(objNode)
 
-                    strHTML = strHTML & CreateItemHTML(intMenuDepth, intGroupID, intListID, oMenuItemProperties, blnHasChildren)
+                    strHTML = strHTML & CreateItemHTML(intMenuDepth, intItemGroupID, intListID, oMenuItemProperties, blnHasChildren)
 
                 Case Else
                     intGroupDepth = 0
@@ -245,7 +247,7 @@ Public Class versamenu
             If objNode.ChildNodes.Count > 0 Then
                 ' When the child is a group, it has already written itself to strMenuHTML, and
                 ' the text returned after it is empty.
-                strHTML = strHTML & GetChildren(objNode, intGroupDepth, strHTML)
+                strHTML = strHTML & GetChildren(objNode, intGroupDepth, "")
             End If
 
             ' Finish off if group
@@ -351,9 +353,8 @@ Public Class versamenu
         ' Ensure we have a base ID
         If oMenuProperties.BaseID = "" Then
             oMenuProperties.BaseID = "MB1_"
-        Else
-            strBaseID = oMenuProperties.BaseID
         End If
+        strBaseID = oMenuProperties.BaseID
 
         ' If in demo mode modify text for level two demo entries
         If blnDemoMode And intDepth > 1 Then
@@ -373,10 +374,10 @@ Public Class versamenu
         Dim intTemp As Integer
 
         If blnHasChildren Then
-            ' An item's submenu is the next MenuGroup opened, and intParentID is the latest
-            ' group number, so the submenu is numbered intParentID+1. Example: with groups 1
+            ' An item's submenu is the next MenuGroup opened, and intGroupID is the latest
+            ' group number, so the submenu is numbered intGroupID+1. Example: with groups 1
             ' to 3 already opened, the item's submenu becomes Group4.
-            strChildGroupCheck = "'" & strBaseID & "Group" & CInt((intParentID) + 1).ToString & "'"
+            strChildGroupCheck = "'" & strBaseID & "Group" & CInt((intGroupID) + 1).ToString & "'"
 
             If oMenuProperties.ExpandIcon <> "" Then
                 strChildDiv = "<img class=""ExpandIcon"" src=""" & oMenuProperties.ImageBaseURL & oMenuProperties.ExpandIcon & """ />"
@@ -389,15 +390,15 @@ Public Class versamenu
         Else
             strClickAction = "onclick=""return false;"""
         End If
-        strMouseOver = "onmouseover=""vm_menuItemOver('" & strBaseID & "Item" & intListID.ToString & "', '" & (strBaseID).ToUpper & "Group" & intParentID.ToString & "', " & strChildGroupCheck & ", " & intDepth.ToString & ", '" & strDirection & "')"""
+        strMouseOver = "onmouseover=""vm_menuItemOver('" & strBaseID & "Item" & intListID.ToString & "', '" & (strBaseID) & "Group" & intParentID.ToString & "', " & strChildGroupCheck & ", " & intDepth.ToString & ", '" & strDirection & "')"""
         strMouseOut = "onmouseout=""vm_menuItemOut('" & strBaseID & "Item" & intListID.ToString & "')"""
 
         ' tweak event handling for menubar style top level events
         If oMenuProperties.MenuType = 1 And intDepth = 1 Then
             If oMenuProperties.EnableRootOnclick Then
                 ' Used when no contextual submenu is present
-                strMouseOver = "onmouseover=""vm_menuItemOver('" & strBaseID & "Item" & intListID.ToString & "', '" & (strBaseID).ToUpper & "Group" & intParentID.ToString & "', " & strChildGroupCheck & ", " & intDepth.ToString & ", '')"""
-                strClickAction = "onclick=""vm_menuItemOver('" & strBaseID & "Item" & intListID.ToString & "', '" & (strBaseID).ToUpper & "Group" & intParentID.ToString & "', " & strChildGroupCheck & ", " & intDepth.ToString & ", '" & strDirection & "')"""
+                strMouseOver = "onmouseover=""vm_menuItemOver('" & strBaseID & "Item" & intListID.ToString & "', '" & (strBaseID) & "Group" & intParentID.ToString & "', " & strChildGroupCheck & ", " & intDepth.ToString & ", '')"""
+                strClickAction = "onclick=""vm_menuItemOver('" & strBaseID & "Item" & intListID.ToString & "', '" & (strBaseID) & "Group" & intParentID.ToString & "', " & strChildGroupCheck & ", " & intDepth.ToString & ", '" & strDirection & "')"""
             End If
         End If
 

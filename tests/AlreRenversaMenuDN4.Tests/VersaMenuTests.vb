@@ -33,4 +33,20 @@ Public Class VersaMenuTests
         Assert.True(html.IndexOf("M_Group2") < html.IndexOf("id=""M_Group1"""))
     End Sub
 
+    <Fact>
+    Public Sub BuildMenu_LaterItemNamesItsOwnGroup_Once()
+        ' Help follows File, whose submenu is Group2; Help has only a comment inside.
+        Dim xml As String =
+            "<MenuData MenuType=""Sidebar"" BaseID=""m_"">" &
+            "<MenuGroup>" &
+            "<MenuItem Text=""File""><MenuGroup><MenuItem Text=""Open"" /></MenuGroup></MenuItem>" &
+            "<MenuItem Text=""Help""><!-- no submenu --></MenuItem>" &
+            "</MenuGroup></MenuData>"
+        Dim html As String = New versamenu With {.MenuXML = xml}.BuildMenu()
+
+        Assert.Contains("vm_menuItemOver('m_Item3', 'm_Group1',", html)
+        ' File's row is written once, not again after Help.
+        Assert.Equal(1, html.Split(New String() {"id=""m_Item1"""}, StringSplitOptions.None).Length - 1)
+    End Sub
+
 End Class
