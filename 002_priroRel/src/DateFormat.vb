@@ -96,7 +96,7 @@ Public Class DateFormat
             Case 2
                 strDummy = strFormatArr(3) & "-" & strFormatArr(2) & "-" & strFormatArr(1)
             Case Else
-                strDummy = strFormatArr(3) & "-" & strFormatArr(2) & "-" & strFormatArr(1)
+                strDummy = strFormatArr(3) & "-" & strFormatArr(1) & "-" & strFormatArr(2)
         End Select
 
         strFormatted = Trim(strDummy & strDummy1)
