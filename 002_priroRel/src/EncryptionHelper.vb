@@ -19,7 +19,7 @@ Public Module EncryptionHelper
 
             Return Convert.ToBase64String(ms.ToArray())
         Catch e As Exception
-            Return e.Message
+            Throw
         End Try
 
     End Function
@@ -44,7 +44,7 @@ Public Module EncryptionHelper
 
             Return System.Text.Encoding.UTF8.GetString(ms.ToArray())
         Catch e As Exception
-            Return e.Message
+            Throw
         End Try
 
 
