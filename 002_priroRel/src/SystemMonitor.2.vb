@@ -31,7 +31,8 @@ Partial Public Class SystemMonitor
     Dim search As ManagementObjectSearcher = New ManagementObjectSearcher(selectQuery)
 
     Try
-      For Each info As ManagementObject In search.Get()
+      Using results As ManagementObjectCollection = search.Get()
+      For Each info As ManagementObject In results
 
         Dim WinService As New ixvadorServices
         WinService.Name = CStr(info("Name"))
@@ -46,11 +47,14 @@ Partial Public Class SystemMonitor
         WinService = Nothing
 
       Next
+      End Using
     Catch ex As Exception
 
       ' The message box is modal, so the check pass waits here until it is dismissed and then
       ' continues with whatever list was built.
       MessageBox.Show("Error Retrieving Windows Services. " + vbCrLf + ex.Message + vbCrLf, "priroRel Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+    Finally
+      search.Dispose()
     End Try
 
   End Sub
@@ -128,7 +132,7 @@ Partial Public Class SystemMonitor
 
 
   ''' <summary>
-  ''' Only a failure writes blnDBConnect here. A successful query leaves it as it was, and that
+  ''' A successful query sets blnDBConnect to True and a failure sets it to False, and that
   ''' value is returned.
   ''' </summary>
   Function ConnectSQLServer() As Boolean
@@ -139,6 +143,7 @@ Partial Public Class SystemMonitor
       ' The result is discarded. The call only proves that the server and the table can be reached
       ' with strConnect.
       db.ExecuteNonQuery(CommandType.Text, strSelect)
+      blnDBConnect = True
 
     Catch
       blnDBConnect = False
@@ -603,10 +608,14 @@ Partial Public Class SystemMonitor
 
 
       ' This runs after the state display, so the timestamp check's icon and status text replace
-      ' those set above for any enabled service.
+      ' those set above for any enabled service that is not stopped.
       If Not IsNothing(tmpService) Then
         If tmpService.StartupType <> "Disabled" Then
-          CheckServicesTimestamp(ServiceID)
+          If tmpService.ServiceState = "Stopped" Then
+            blnSystemError = True
+          Else
+            CheckServicesTimestamp(ServiceID)
+          End If
         Else
           blnServiceOK = True
         End If

@@ -31,6 +31,21 @@ Public Class SystemMonitorTests
     End Sub
 
     <Fact>
+    Public Sub Job1_StatusCheckWorksAgainWhenTheDatabaseIsBack()
+        Dim app = FirstCheck()
+        ' One pass cannot reach the database; the next pass, with it back, runs every check again:
+        ' the site, down since Job1, is seen again.
+        Db("DROP TABLE tbl_CurrentVersion")
+        app.Raise("pboxRefresh", "Click")
+        app.WaitText("lblHeadingStatus", "Error Connecting to SQL Server")
+        Db("CREATE TABLE tbl_CurrentVersion (CurrentVersion nvarchar(50) NULL)")
+        Db("INSERT INTO tbl_CurrentVersion (CurrentVersion) VALUES ('6.1.7')")
+        app.Raise("pboxRefresh", "Click")
+        Assert.Contains("Error Retrieving Windows Services", app.DismissMessage())
+        app.WaitText("lblHeadingStatus", "System has error(s) please review")
+    End Sub
+
+    <Fact>
     Public Sub Job2_PanelsOpenAsAnAccordionAndLightUpOnHover()
         Dim app = FirstCheck()
         For Each p In {"SRS", "CRMMailIn", "CRMMailOut", "AssetsAgent", "3CXServer"}
