@@ -92,7 +92,7 @@ Partial Public Class SystemMonitor
             PanelIxvadorCRMMailIn.BackgroundImageLayout = ImageLayout.Stretch
         End If
     End Sub
-    Private Sub PanelIxvadorCRMMailIn_MouseLeave(sender As Object, e As EventArgs) Handles PanelIxvadorCRMMailIn.MouseLeave, lblStatus5.MouseLeave, lblError5.MouseEnter, LinkLabel5.MouseEnter
+    Private Sub PanelIxvadorCRMMailIn_MouseLeave(sender As Object, e As EventArgs) Handles PanelIxvadorCRMMailIn.MouseLeave, lblStatus5.MouseLeave, lblError5.MouseLeave, LinkLabel5.MouseLeave
         PanelIxvadorCRMMailIn.BackgroundImage = Nothing
     End Sub
 
@@ -121,7 +121,7 @@ Partial Public Class SystemMonitor
             PanelIxvadorCRMMailOut.BackgroundImageLayout = ImageLayout.Stretch
         End If
     End Sub
-    Private Sub PanelIxvadorCRMMailOut_MouseLeave(sender As Object, e As EventArgs) Handles PanelIxvadorCRMMailOut.MouseLeave, lblStatus6.MouseLeave, lblError6.MouseEnter, LinkLabel6.MouseEnter
+    Private Sub PanelIxvadorCRMMailOut_MouseLeave(sender As Object, e As EventArgs) Handles PanelIxvadorCRMMailOut.MouseLeave, lblStatus6.MouseLeave, lblError6.MouseLeave, LinkLabel6.MouseLeave
         PanelIxvadorCRMMailOut.BackgroundImage = Nothing
     End Sub
 
@@ -149,7 +149,7 @@ Partial Public Class SystemMonitor
             PanelIxvadorAssetsAgent.BackgroundImageLayout = ImageLayout.Stretch
         End If
     End Sub
-    Private Sub PanelIxvadorAssetsAgent_MouseLeave(sender As Object, e As EventArgs) Handles PanelIxvadorAssetsAgent.MouseLeave, lblStatus7.MouseLeave, LinkLabel7.MouseEnter, lblError7.MouseEnter
+    Private Sub PanelIxvadorAssetsAgent_MouseLeave(sender As Object, e As EventArgs) Handles PanelIxvadorAssetsAgent.MouseLeave, lblStatus7.MouseLeave, LinkLabel7.MouseLeave, lblError7.MouseLeave
         PanelIxvadorAssetsAgent.BackgroundImage = Nothing
     End Sub
 
@@ -176,7 +176,7 @@ Partial Public Class SystemMonitor
             PanelIxvador3CXServer.BackgroundImageLayout = ImageLayout.Stretch
         End If
     End Sub
-    Private Sub PanelIxvador3CXServer_MouseLeave(sender As Object, e As EventArgs) Handles PanelIxvador3CXServer.MouseLeave, lblStatus8.MouseLeave, lblError8.MouseEnter, LinkLabel8.MouseEnter
+    Private Sub PanelIxvador3CXServer_MouseLeave(sender As Object, e As EventArgs) Handles PanelIxvador3CXServer.MouseLeave, lblStatus8.MouseLeave, lblError8.MouseLeave, LinkLabel8.MouseLeave
         PanelIxvador3CXServer.BackgroundImage = Nothing
     End Sub
 
@@ -220,10 +220,10 @@ Partial Public Class SystemMonitor
             ' StartService runs only after strCurrentServiceName has been switched to the custom
             ' service name, and before the new instance is launched.
             StartService(True, False)
-            ' The path is built from the current working directory, not the executable's folder,
-            ' so starting the app with a different working directory changes which priroRel.exe is
-            ' launched.
-            Process.Start(Environment.CurrentDirectory & "\priroRel.exe")
+            ' The path is built from the executable's folder, not the current working directory,
+            ' so starting the app with a different working directory does not change which
+            ' priroRel.exe is launched.
+            Process.Start(Application.StartupPath & "\priroRel.exe")
             ' The new instance is started before this form closes, so both run side by side for a
             ' moment.
             Me.Close()
