@@ -210,7 +210,7 @@ Partial Public Class SystemMonitor
             lblHeadingStatus.Text = "New Configuration Settings Reloaded"
             lblFooterStatus.Text = ""
             'reset Timer 
-            Timer1.Interval = CType(intRefreshRate * 1000, Double)
+            Timer1.Interval = intRefreshRate
             Timer1.AutoReset = True
             Timer1.Enabled = True
             Timer1.Start()
