@@ -136,12 +136,12 @@ Public Class UCSQLConnection
             If radWinNT.Checked Then
                 'Note: eliminate ( & ) in strServerName before creating connection string
                 'If it is a local instance [i.e. [ServerName]\[InstanceName]]
-                strConnectionString = "Server=" & Replace(Replace(strServerName, ")", ""), "(", "") & "; Database=" & strDatabase & "; Integrated Security=SSPI;"
+                strConnectionString = "Server=" & Replace(Replace(strServerName, ")", ""), "(", "") & "; " & ConnectionPair("Database", strDatabase) & "; Integrated Security=SSPI;"
                 strUsername = Environment.UserDomainName & "\" & Environment.UserName
             Else
                 'Note: eliminate ( & ) in strServerName before creating connection string
                 'If it is a local instance [i.e. [ServerName]\[InstanceName]]
-                strConnectionString = "Server=" & Replace(Replace(strServerName, ")", ""), "(", "") & "; Database=" & strDatabase & "; uid=" & strUsername & "; pwd=" & strPassword
+                strConnectionString = "Server=" & Replace(Replace(strServerName, ")", ""), "(", "") & "; " & ConnectionPair("Database", strDatabase) & "; " & ConnectionPair("uid", strUsername) & "; " & ConnectionPair("pwd", strPassword)
             End If
 
             TestConnection(strDatabase, strUsername)
@@ -154,6 +154,16 @@ Public Class UCSQLConnection
             MsgBox(strMessage, MsgBoxStyle.Exclamation)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Gives key=value for the connection string. A value holding a ";", "=", a quote or an outer
+    ''' space is quoted, so it cannot end or change the string; plain values stay as typed.
+    ''' </summary>
+    Private Function ConnectionPair(ByVal strKey As String, ByVal strValue As String) As String
+        Dim sbPair As New System.Text.StringBuilder()
+        System.Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(sbPair, strKey, strValue)
+        Return sbPair.ToString()
+    End Function
 
     Public Sub TestConnection(ByVal strDatabase As String, ByVal strUsername As String)
         Dim strSQL As String
