@@ -97,19 +97,23 @@ Public Class Form1
             ' The record is deleted only after the IIS and service removal calls, so a missing
             ' file means nothing is removed.
             File.Delete(My.Application.Info.DirectoryPath & "\uninstall.ini")
-            PictureBox2.Visible = False
-            lblUninstallText.Location = New Point(42, 56)
-            lblUninstallText.Text = "You have successfully removed ixvadorSRS application site." & vbCrLf & strMsg
+            Me.Invoke(New MethodInvoker(Sub()
+                                            PictureBox2.Visible = False
+                                            lblUninstallText.Location = New Point(42, 56)
+                                            lblUninstallText.Text = "You have successfully removed ixvadorSRS application site." & vbCrLf & strMsg
+                                        End Sub))
         Else
-            PictureBox2.Visible = False
-            lblUninstallText.Location = New Point(42, 56)
-            lblUninstallText.Text = ""
+            Me.Invoke(New MethodInvoker(Sub()
+                                            PictureBox2.Visible = False
+                                            lblUninstallText.Location = New Point(42, 56)
+                                            lblUninstallText.Text = ""
+                                        End Sub))
             ' Without uninstall.ini nothing is known about the site, so no IIS or service change
             ' is made.
             MessageBox.Show(ControlChars.Quote & My.Application.Info.DirectoryPath & "\uninstall.ini" & ControlChars.Quote & " not found.")
         End If
 
-        btnCancel.Visible = True
+        Me.Invoke(New MethodInvoker(Sub() btnCancel.Visible = True))
 
     End Sub
 
@@ -152,13 +156,13 @@ Public Class Form1
         Dim processinstall As Process = Process.Start(New ProcessStartInfo(strProcessName, strProcessArgs))
 
         'wait 2 minutes before timeout
-        processinstall.WaitForExit()
         ' -1002 marks a timeout and 1002 completion; UninstallWebsite maps these codes to
         ' messages.
         If processinstall.WaitForExit(120000) = False Then
             intErrorCode = -1002  'TIMEOUT   
             Exit Sub
         End If
+        processinstall.WaitForExit()
 
         If processinstall.HasExited = True Then intErrorCode = 1002  'DONE
     End Sub
@@ -238,18 +242,29 @@ Public Class Form1
 
         Dim bSuccess As Boolean = False
         ' OK stays disabled after this so setup cannot start twice.
-        btnOK.Enabled = False
+        Me.Invoke(New MethodInvoker(Sub() btnOK.Enabled = False))
 
         ' Same derivation as for uninstall: the parent folder of this tool holds the application
         ' folders and shipped files.
         gInstallPath = Replace(My.Application.Info.DirectoryPath(), "alroVex", "")
 
-        Dim strSiteName As String = txtSiteName.Text
+        Dim strSiteName As String = String.Empty
+        Dim strSitePort As String = String.Empty
+        Dim strHostName As String = String.Empty
+        Dim intSelectedIndex As Integer = -1
+        Dim strSelectedItem As String = String.Empty
+        Me.Invoke(New MethodInvoker(Sub()
+                                        strSiteName = txtSiteName.Text
+                                        strSitePort = txtSitePort.Text
+                                        strHostName = txtHostName.Text
+                                        intSelectedIndex = cbWebsite.SelectedIndex
+                                        strSelectedItem = CStr(cbWebsite.SelectedItem)
+                                    End Sub))
         ' "8080" gives 8080; blank or non-numeric text gives 80.
-        Dim intSitePort As Integer = If(IsNumeric(txtSitePort.Text) = True, CInt(txtSitePort.Text), 80)
-        Dim strHostName As String = txtHostName.Text
+        Dim intSitePort As Integer = If(IsNumeric(strSitePort) = True, CInt(strSitePort), 80)
 
-        If cbWebsite.SelectedIndex = 0 Then 'new sitename
+        Try
+        If intSelectedIndex = 0 Then 'new sitename
 
             Dim siteProtocol As String = String.Empty
             Dim siteIpPort As String = String.Empty
@@ -313,7 +328,7 @@ Public Class Form1
                 For Each iisSite As Site In iisManager.Sites
                     ' Site names are matched case-insensitively; strSiteName takes the name as IIS
                     ' spells it.
-                    If String.Compare(iisSite.Name, CStr(cbWebsite.SelectedItem), True) = 0 Then
+                    If String.Compare(iisSite.Name, strSelectedItem, True) = 0 Then
                         ' Reset so that 0 remains only when no binding uses a port other than 80;
                         ' the URL rewriting below branches on that.
                         intSitePort = 0
@@ -347,7 +362,11 @@ Public Class Form1
         End If
 
         bSuccess = True
+        Catch ex As Exception
+            Me.Invoke(New MethodInvoker(Sub() MessageBox.Show(Me, ex.Message, "alroVex - Setup", MessageBoxButtons.OK, MessageBoxIcon.Error)))
+        End Try
 
+        If bSuccess = True Then
         '*** create uninstall.ini
         If File.Exists(My.Application.Info.DirectoryPath & "\uninstall.ini") = True Then
             File.Delete(My.Application.Info.DirectoryPath & "\uninstall.ini")
@@ -357,7 +376,7 @@ Public Class Form1
         ' applications.
         Using sw As StreamWriter = File.CreateText(My.Application.Info.DirectoryPath & "\uninstall.ini")
             sw.WriteLine("; alroVex for ixvadorSRS")
-            sw.WriteLine("NewSite=" & If(cbWebsite.SelectedIndex = 0, 1, 0))
+            sw.WriteLine("NewSite=" & If(intSelectedIndex = 0, 1, 0))
             sw.WriteLine("SiteName=" & strSiteName)
             sw.WriteLine("DateInstalled=" & Format(Now, "yyyy-MM-dd HH:mm:ss"))
         End Using
@@ -489,7 +508,9 @@ Public Class Form1
             End If
         Else
             ' Port 80 adds no suffix, so "" with 8080 gives "localhost:8080" and "myhost" with 80
-            ' gives "myhost". These URLs point at the site root.
+            ' gives "myhost". These URLs point at the site root for a new site and under
+            ' /ixvadorSRS for an existing one.
+            Dim strAppPath As String = If(intSelectedIndex = 0, "", "/ixvadorSRS")
             If strHostName = "" Then
                 strHostName = "localhost" & If(intSitePort = "80", "", ":" & intSitePort.ToString)
             Else
@@ -505,7 +526,7 @@ Public Class Form1
 
                 'replace old url string with new
                 what = Replace(what, "[LANVOVANURL]", "http://" & strHostName & "/lanvoVan/startup.aspx", 1, -1, CompareMethod.Text)
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/default.aspx", 1, -1, CompareMethod.Text)
+                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "Installation_Notes.htm", False)
@@ -540,7 +561,7 @@ Public Class Form1
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/default.aspx", 1, -1, CompareMethod.Text)
+                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS_shortcut.url", False)
@@ -556,7 +577,7 @@ Public Class Form1
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/default.aspx", 1, -1, CompareMethod.Text)
+                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "lanvoVan\install.aspx", False)
@@ -572,7 +593,7 @@ Public Class Form1
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/default.aspx", 1, -1, CompareMethod.Text)
+                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS\guide.htm", False)
@@ -604,7 +625,7 @@ Public Class Form1
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/default.aspx", 1, -1, CompareMethod.Text)
+                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS\quick_links.htm", False)
@@ -614,8 +635,10 @@ Public Class Form1
 
         End If
 
+        End If
 
         If bSuccess = True Then
+            Me.Invoke(New MethodInvoker(Sub()
 
             'Install services
             Dim frmServices As New Form2
@@ -646,11 +669,14 @@ Public Class Form1
             ' Close takes the place of the hidden OK button.
             btnCancel.Location = New Point(477, 13)
             btnOK.Visible = False
+                                        End Sub))
 
         Else
-            strLaunchURL = ""
-            pbInstall.Visible = False
-            lblSetupText.Visible = False
+            Me.Invoke(New MethodInvoker(Sub()
+                                            strLaunchURL = ""
+                                            pbInstall.Visible = False
+                                            lblSetupText.Visible = False
+                                        End Sub))
         End If
 
     End Sub
@@ -659,7 +685,7 @@ Public Class Form1
 
         Dim bAppPoolExists As Boolean = False
 
-        Dim iisManager As ServerManager = New ServerManager()
+        Using iisManager As ServerManager = New ServerManager()
 
         'check if exists
         For Each pool As ApplicationPool In iisManager.ApplicationPools
@@ -690,6 +716,7 @@ Public Class Form1
 
             iisManager.CommitChanges()
         End If
+        End Using
 
     End Sub
 
@@ -697,7 +724,7 @@ Public Class Form1
 
         Dim bAppPathExists As Boolean = False
 
-        Dim iisManager As ServerManager = New ServerManager()
+        Using iisManager As ServerManager = New ServerManager()
 
         'check if exists
         For Each app As Microsoft.Web.Administration.Application In iisManager.Sites.Item(siteName).Applications
@@ -736,11 +763,13 @@ Public Class Form1
 
             iisManager.CommitChanges()
         End If
+        End Using
     End Sub
 
     Private Sub IISRemoveWebsite(ByVal siteName As String, ByVal NewSite As Boolean)
         Dim iisManager As ServerManager = New ServerManager()
         Dim sites = iisManager.Sites
+        If iisManager.Sites([siteName]) Is Nothing Then Exit Sub
         Dim apps = iisManager.Sites([siteName]).Applications
         Dim appPools = iisManager.ApplicationPools
 

@@ -37,21 +37,27 @@ Public Class FormDriver
         Find(f, "txtSiteName").Text = siteName
         Find(f, "txtSitePort").Text = port
         Find(f, "txtHostName").Text = hostName
+        ' The services prompt is modal on the form's thread, so it is answered by a timer that
+        ' ticks inside the prompt's own message loop.
+        Dim answered As Boolean = False
+        Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   Dim prompt = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) TypeOf x Is alroVex.Form2 AndAlso x.Visible)
+                                   If prompt Is Nothing Then Return
+                                   timer.Stop()
+                                   answered = True
+                                   If serviceName Is Nothing Then
+                                       CType(Find(prompt, "btnCancel"), Button).PerformClick()
+                                   Else
+                                       Find(prompt, "txtServiceName").Text = serviceName
+                                       CType(Find(prompt, "btnOK"), Button).PerformClick()
+                                   End If
+                               End Sub
+        timer.Start()
         CType(Find(f, "btnOK"), Button).PerformClick()
 
-        Dim prompt As Form = Nothing
-        Pump(Function()
-                 prompt = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) TypeOf x Is alroVex.Form2 AndAlso x.Visible)
-                 Return prompt IsNot Nothing
-             End Function, "services prompt")
-        prompt.Invoke(Sub()
-                          If serviceName Is Nothing Then
-                              CType(Find(prompt, "btnCancel"), Button).PerformClick()
-                          Else
-                              Find(prompt, "txtServiceName").Text = serviceName
-                              CType(Find(prompt, "btnOK"), Button).PerformClick()
-                          End If
-                      End Sub)
+        Pump(Function() answered, "services prompt")
+        timer.Dispose()
         Dim setupText = Find(f, "lblSetupText")
         Pump(Function() setupText.Text.Contains("successfully"), "setup result")
         Dim result = setupText.Text

@@ -111,4 +111,39 @@ Public Class SetupTests
         End Using
         Assert.Equal("crmsvc", File.ReadAllText(Path.Combine(_installDir, "uninstall_services.cmd.ran")).Trim())
     End Sub
+
+    <Fact>
+    Public Sub InstallOnExistingSiteWithAnotherPort()
+        Using iis As New ServerManager()
+            iis.Sites.Add("Intranet", "http", "*:8080:intranet", "/var/www")
+            iis.CommitChanges()
+        End Using
+
+        FormDriver.Create(_installDir).Install(1, "", "", "", Nothing)
+
+        Assert.Contains("http://intranet:8080/ixvadorSRS/default.aspx", File.ReadAllText(Path.Combine(_installDir, "Installation_Notes.htm")))
+    End Sub
+
+    <Fact>
+    Public Sub UninstallAfterTheSiteWasDeleted()
+        FormDriver.Create(_installDir).Install(0, "SRS Site", "8080", "", Nothing)
+        Using iis As New ServerManager()
+            iis.Sites.Remove(iis.Sites("SRS Site"))
+            iis.CommitChanges()
+        End Using
+        Dim programDir = Path.Combine(_installDir, "alroVex")
+
+        Using p = Process.Start(New ProcessStartInfo("bash", "-c ""exec mono alroVex.exe /u > /dev/null 2>&1""") With {.WorkingDirectory = programDir, .UseShellExecute = False})
+            Try
+                Dim until = DateTime.Now.AddSeconds(60)
+                While File.Exists(Path.Combine(programDir, "uninstall.ini")) AndAlso Not p.HasExited AndAlso DateTime.Now < until
+                    Threading.Thread.Sleep(100)
+                End While
+            Finally
+                If Not p.HasExited Then p.Kill()
+            End Try
+        End Using
+
+        Assert.False(File.Exists(Path.Combine(programDir, "uninstall.ini")))
+    End Sub
 End Class
