@@ -17,7 +17,7 @@ Public Module EncryptionHelper
             cs.FlushFinalBlock()
             Return Convert.ToBase64String(ms.ToArray())
         Catch ex As Exception
-            Return (ex.Message)
+            Throw
         End Try
 
     End Function
@@ -36,7 +36,7 @@ Public Module EncryptionHelper
             cs.FlushFinalBlock()
             Return Encoding.UTF8.GetString(ms.ToArray())
         Catch ex As Exception
-            Return (ex.Message)
+            Throw
         End Try
     End Function
 End Module
