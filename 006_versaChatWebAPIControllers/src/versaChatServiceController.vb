@@ -485,6 +485,7 @@ Public Class versaChatServiceController
                             intMyUserID = CInt(dr.Item("UserID"))
                         End If
                     End If
+                    dr.Close() : dr = Nothing
 
                     If intMyUserID > 0 Then
                         'This should trigger the notification
@@ -566,8 +567,8 @@ Public Class versaChatServiceController
         strCssStyle = CheckForScript(strCssStyle)
 
         If ValidSession(strSessionID, strEmailAddress, strFullName) Then
-            strMessage = CheckForScript(HttpUtility.HtmlDecode(strMessage))
-            strCssStyle = CheckForScript(HttpUtility.HtmlDecode(strCssStyle))
+            strMessage = HttpUtility.HtmlEncode(HttpUtility.HtmlDecode(strMessage))
+            strCssStyle = HttpUtility.HtmlAttributeEncode(HttpUtility.HtmlDecode(strCssStyle))
 
             strHeader = "<span class=""chatStyle1"">" + strFullName + " says</span><span class=""chatDateTime1"">[" + strTodayDateTime + "]</span>"
             strMessage = strHeader + "<div class=""speechBubble1"" style=""" + strCssStyle + """>" + strMessage + "</div></span>"
@@ -925,7 +926,7 @@ Public Class versaChatServiceController
         Dim strCode As String = String.Empty
         Dim strSqlCmd As String = String.Empty
 
-        strSqlCmd = "SELECT SessionCode FROM tbl_versaChatSession VCS INNER JOIN tbl_VersaChatParticipants VCP ON VCP.SessionID = VCS.SessionID WHERE ((VCP.EmailAddress = N'" + Replace(SysEmail1, "'", "''") + "' AND VCP.IsSystemUser = 1 AND VCP.DateLeave IS NULL) OR (VCP.EmailAddress = N'" + Replace(SysEmail2, "'", "''") + "' AND VCP.IsSystemUser = 1 AND VCP.DateLeave IS NULL)) AND (VCS.DateTerminated IS NULL)"
+        strSqlCmd = "SELECT SessionCode FROM tbl_versaChatSession VCS INNER JOIN tbl_VersaChatParticipants VCP ON VCP.SessionID = VCS.SessionID WHERE ((VCP.EmailAddress = N'" + Replace(SysEmail1, "'", "''") + "' AND VCP.IsSystemUser = 1 AND VCP.DateLeave IS NULL) AND EXISTS (SELECT 1 FROM tbl_VersaChatParticipants VCP2 WHERE VCP2.SessionID = VCS.SessionID AND VCP2.EmailAddress = N'" + Replace(SysEmail2, "'", "''") + "' AND VCP2.IsSystemUser = 1 AND VCP2.DateLeave IS NULL)) AND (VCS.DateTerminated IS NULL)"
         Dim db As SqlDatabase = New SqlDatabase(strSqlConnectionString)
         Dim dr As SqlDataReader = db.ExecuteReader(CommandType.Text, strSqlCmd)
         If dr.Read Then
@@ -977,6 +978,7 @@ Public Class versaChatServiceController
                             intMyUserID = CInt(myDR.Item("UserID"))
                         End If
                     End If
+                    myDR.Close() : myDR = Nothing
 
                     If intMyUserID > 0 Then
                         'This should trigger the notification
@@ -1037,7 +1039,7 @@ Public Class versaChatServiceController
         Dim myDB As New SqlDatabase(strSqlConnectionString)
         Dim myDR As SqlDataReader = myDB.ExecuteReader(CommandType.Text, strSQLCmd)
         If myDR.Read Then
-            nStartActionCount = myDR.Item("MinActionCount")
+            If IsDBNull(myDR.Item("MinActionCount")) = False Then nStartActionCount = CInt(myDR.Item("MinActionCount"))
         End If
         myDR.Close() : myDR = Nothing
 
@@ -1056,7 +1058,8 @@ Public Class versaChatServiceController
                 Dim nCallTemplate As New AlreRen.belroLor.Library.CallTemplateDetails
                 nCallTemplate.ConnectionString = strSqlConnectionString
                 nCallTemplate.TemplateID = intCallTemplateID
-                If nCallTemplate.GetCallTemplateDetails = True Then
+                Dim blnTemplateLoaded As Boolean = nCallTemplate.GetCallTemplateDetails
+                If blnTemplateLoaded = True Then
 
                     If InStr(nCallTemplate.Problem, "[IGNORE]", CompareMethod.Text) = 0 Then
                         If nCallTemplate.Problem.Trim <> "" Then
@@ -1298,11 +1301,13 @@ Public Class versaChatServiceController
 
                 '----------------------------------------------------------------------------------------------------------------
                 'HISTORY TRACKING
-                strSQLCmd = "INSERT INTO tbl_RecordVersaChats (RecordID, RecordTypeID, SessionID) VALUES (" + CStr(CallID) + ", 1, '" + Replace(SessionID, "'", "''") + "')"
-                myDB.ExecuteNonQuery(CommandType.Text, strSQLCmd)
-                '---------------------------------------------------------------------------------------------------------------
+                If blnTemplateLoaded = True Then
+                    strSQLCmd = "INSERT INTO tbl_RecordVersaChats (RecordID, RecordTypeID, SessionID) VALUES (" + CStr(CallID) + ", 1, '" + Replace(SessionID, "'", "''") + "')"
+                    myDB.ExecuteNonQuery(CommandType.Text, strSQLCmd)
+                    '---------------------------------------------------------------------------------------------------------------
 
-                blnCallLogged = True
+                    blnCallLogged = True
+                End If
 
             Case 2 'email piping
                 'Log to SRS manually (Toolbar)

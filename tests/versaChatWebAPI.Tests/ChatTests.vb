@@ -97,6 +97,10 @@ Public Class ChatTests
             Assert.Equal(2, CInt(Scalar("SELECT COUNT(*) FROM tbl_VersaChatParticipants WHERE SessionID = @p0 AND EmailAddress IN ('agent@example.local', @p1)", New Guid(sessionID), email)))
             ' the operator's open system chat is handed back, not a second one
             Assert.Equal(sessionID, PostAction("InitiateSystemChat", fields))
+            ' another customer gets a private room of its own, not the first customer's
+            Dim otherID = PostAction("InitiateSystemChat", {"FirstName", "Otto", "LastName", "Customer", "EmailAddress", NewEmail(), "SysUserID", "2"})
+            Opened.Add(New Guid(otherID))
+            Assert.NotEqual(sessionID, otherID)
         Finally
             Scalar("UPDATE tbl_Users SET LogonStatus = @p0 WHERE UserID = 2", logonStatus)
             Exec("UPDATE tbl_VersaChatSession SET DateTerminated = NULL WHERE DateTerminated = '19000101'")
