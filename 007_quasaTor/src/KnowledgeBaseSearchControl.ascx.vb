@@ -506,6 +506,8 @@ Public Class KnowledgeBaseSearchControl
            Dim intPageSize As Integer = 0
 
            Dim objTimer As New System.Timers.Timer
+           Dim objStopwatch As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
+           Try
 
            'Setup Timer
            AddHandler objTimer.Elapsed, AddressOf OnTimer
@@ -600,7 +602,8 @@ Public Class KnowledgeBaseSearchControl
 
                ''Convert String to Array
                If blnSearchUsingOR = True Then
-                   arrSearchTerms = Split(strKeywords, " ")
+                   arrSearchTerms = strKeywords.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                   If arrSearchTerms.Length = 0 Then arrSearchTerms = New String() {strKeywords}
                    intKeywordsMaxCount = UBound(arrSearchTerms)
                Else
                    intKeywordsMaxCount = 0
@@ -731,7 +734,7 @@ Public Class KnowledgeBaseSearchControl
            objTimer.Stop()
 
            'Get total seconds
-           strSearchTime = Format(intElapsed / 1000, "####.000").ToString + " seconds"
+           strSearchTime = Format(objStopwatch.ElapsedMilliseconds / 1000, "####.000").ToString + " seconds"
 
            'Get Max Pages
            intMaxPages = Math.Ceiling(intTotalRecords / intPageSize)
@@ -783,6 +786,10 @@ Public Class KnowledgeBaseSearchControl
            Page.DataBind()
 
            Return True
+
+           Finally
+               objTimer.Dispose()
+           End Try
 
        End Function
 

@@ -34,6 +34,19 @@ Public Class KnowledgeBaseTests
     End Sub
 
     <Fact>
+    Public Sub AnyWordSearchIgnoresExtraSpaces()
+        Dim browser As New Portal()
+        Dim found = Function(words As String)
+                        browser.Open("kbsearch.aspx")
+                        browser.Post(New Dictionary(Of String, String) From {{"kb1$txtSearchFor", words}, {"kb1$lstUsing", "1"}}, "kb1$btnSearch")
+                        Return String.Join(" ", Regex.Matches(browser.Page, "kbview\.aspx\?kbaid=\d+").Cast(Of Match)().Select(Function(m) m.Value).Distinct())
+                    End Function
+        Dim once = found("password reset")
+        Assert.Contains("kbaid=1", once)
+        Assert.Equal(once, found("password  reset "))
+    End Sub
+
+    <Fact>
     Public Sub WebServicesAnswerThePagesScripts()
         Dim browser As New Portal()
         browser.SignIn()
