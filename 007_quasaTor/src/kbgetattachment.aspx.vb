@@ -55,11 +55,14 @@ Public Class kbgetattachment
 
             If (intCurArticleID <> 0 And intCurSeqNum <> 0 And intNextSeqNum <> 0) Then
 
-                Load_FileTypes(objFTDataSet)
+                If Load_FileTypes(objFTDataSet) = False Then
+                    Throw New ApplicationException("Unable to load file types.")
+                End If
                 Try
                     Dim dbObject As SqlDatabase = New SqlDatabase(strConnectionString)
                     strSQL = "Select FileName, FileSize, FileObject From tbl_kbarticlesattach Where ArticleID=" & intCurArticleID.ToString() & " AND SeqNum=" & intCurSeqNum.ToString()
                     Dim objDataReader As SqlDataReader = dbObject.ExecuteReader(CommandType.Text, strSQL)
+                    Try
                     If objDataReader.Read() Then
                         If IsDBNull(objDataReader.Item("FileName")) = False Then
                             strCurFileName = CStr(objDataReader.Item("FileName"))
@@ -91,10 +94,12 @@ Public Class kbgetattachment
 
                     End If
 
+                    Finally
                     objDataReader.Close()
                     objDataReader = Nothing
+                    End Try
                 Catch ex As Exception
-
+                    Throw
                 End Try
 
             End If
@@ -119,6 +124,7 @@ Public Class kbgetattachment
 
         Catch sqlex As Exception
 
+            System.Diagnostics.Trace.TraceError(sqlex.ToString())
             blnSuccess = False
 
         End Try
