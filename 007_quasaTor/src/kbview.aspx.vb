@@ -288,6 +288,10 @@ Partial Public Class kbview
         ' RecordTypeID 9 are used.
         strSQL = "SELECT dbo.tbl_RecordKBArticles.RecordID AS RecordID, dbo.tbl_RecordKBArticles.ArticleID AS ArticleID, dbo.tbl_kbarticles.ArticleTitle, dbo.tbl_kbarticles.ArticleDate FROM dbo.tbl_RecordKBArticles INNER JOIN dbo.tbl_kbarticles ON dbo.tbl_RecordKBArticles.RecordID = dbo.tbl_kbarticles.ArticleID WHERE (dbo.tbl_RecordKBArticles.ArticleID = " & intArticleID.ToString & ") AND (dbo.tbl_RecordKBArticles.RecordTypeID = 9)"
 
+        If intPAOnly = 1 Then
+            strSQL += " AND (dbo.tbl_kbarticles.EnablePublicAccess = 1)"
+        End If
+
         strSQL += " UNION SELECT dbo.tbl_RecordKBArticles.ArticleID AS RecordID, dbo.tbl_RecordKBArticles.RecordID AS ArticleID, dbo.tbl_kbarticles.ArticleTitle, dbo.tbl_kbarticles.ArticleDate FROM dbo.tbl_RecordKBArticles INNER JOIN dbo.tbl_kbarticles ON dbo.tbl_RecordKBArticles.ArticleID = dbo.tbl_kbarticles.ArticleID WHERE (dbo.tbl_RecordKBArticles.RecordID = " & intArticleID.ToString & ") AND (dbo.tbl_RecordKBArticles.RecordTypeID = 9) "
 
         If intPAOnly = 1 Then
