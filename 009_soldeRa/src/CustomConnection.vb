@@ -54,9 +54,9 @@ Public Class CustomConnection
             If radWinNT.Checked = True Then
                 ' Parentheses are stripped from the server name, so the default "(localhost)"
                 ' becomes "localhost".
-                strConnectionString = "Server=" & Replace(Replace(strServerName, ")", ""), "(", "") & "; Database=" & strDatabase & "; Integrated Security=SSPI"
+                strConnectionString = "Server=" & Replace(Replace(strServerName, ")", ""), "(", "") & "; Database=" & QuoteConnValue(strDatabase) & "; Integrated Security=SSPI"
             Else
-                strConnectionString = "Server=" & Replace(Replace(strServerName, ")", ""), "(", "") & "; Database=" & strDatabase & "; uid=" & strUsername & "; pwd=" & strPassword
+                strConnectionString = "Server=" & Replace(Replace(strServerName, ")", ""), "(", "") & "; Database=" & QuoteConnValue(strDatabase) & "; uid=" & QuoteConnValue(strUsername) & "; pwd=" & QuoteConnValue(strPassword)
             End If
             ' Applies to both login modes; the timeout is in seconds.
             strConnectionString = strConnectionString & "; Connection Timeout=120;"
@@ -75,11 +75,20 @@ Public Class CustomConnection
 
     End Sub
 
+    Private Function QuoteConnValue(ByVal strValue As String) As String
+        ' Only a value holding ; = or a quote is quoted, and in single quotes, so that the usual
+        ' string is unchanged and still fits a double-quoted attribute of a patched web.config.
+        If strValue.IndexOfAny(";=""'".ToCharArray) < 0 Then Return strValue
+        Return "'" & Replace(strValue, "'", "''") & "'"
+    End Function
+
     Public Sub TestConnection(ByVal strDatabase As String)
 
+        Dim sqlConn As SqlConnection = Nothing
+        Dim sqlComm As SqlCommand = Nothing
         Try
-            Dim sqlConn As New SqlConnection(strConnectionString)
-            Dim sqlComm As SqlCommand = sqlConn.CreateCommand()
+            sqlConn = New SqlConnection(strConnectionString)
+            sqlComm = sqlConn.CreateCommand()
             Dim sqlReader As SqlDataReader
             Dim strCommand As String
 
@@ -111,6 +120,9 @@ Public Class CustomConnection
             MessageBox.Show("Connection failed to SQL Server", "Connecting to SQL Server...", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
             lblConnectStatus.ForeColor = Color.Red
             lblConnectStatus.Text = "Connection failed to SQL Server: " & ex.Message
+        Finally
+            If sqlComm IsNot Nothing Then sqlComm.Dispose()
+            If sqlConn IsNot Nothing Then sqlConn.Dispose()
         End Try
 
     End Sub
