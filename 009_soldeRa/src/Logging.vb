@@ -110,8 +110,11 @@ Public Class Logging
             If File.Exists(strFilename) Then
                 Dim objStreamWriter As StreamWriter
                 objStreamWriter = New StreamWriter(strFilename, True)
-                objStreamWriter.WriteLine(strLogText)
-                objStreamWriter.Close()
+                Try
+                    objStreamWriter.WriteLine(strLogText)
+                Finally
+                    objStreamWriter.Close()
+                End Try
             End If
         Catch ex As Exception
             WriteToEventLog("Error 'WriteToLogFile' for " & EventSourceName & vbCrLf & _
