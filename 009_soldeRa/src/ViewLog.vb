@@ -110,14 +110,19 @@ Public Class ViewLog
 
         If _blnIsLog Then
             'Debugging logs
-            Dim objReader As StreamReader = File.OpenText(_strDebugLogFileName)
-            ' Peek returns -1 at the end of the stream. ReadLine strips line endings, so vbCrLf is
-            ' added back to keep each line on its own row.
-            While objReader.Peek() >= 0
-                strLogText = objReader.ReadLine() + vbCrLf
-                RaiseEvent eventUpdateLogText(1, strLogText)
-            End While
-            objReader.Close()
+            Dim objReader As StreamReader = Nothing
+            Try
+                objReader = File.OpenText(_strDebugLogFileName)
+                ' Peek returns -1 at the end of the stream. ReadLine strips line endings, so vbCrLf is
+                ' added back to keep each line on its own row.
+                While objReader.Peek() >= 0
+                    strLogText = objReader.ReadLine() + vbCrLf
+                    RaiseEvent eventUpdateLogText(1, strLogText)
+                End While
+            Catch ex As Exception
+            Finally
+                If objReader IsNot Nothing Then objReader.Close()
+            End Try
         Else
             'Notes
             RaiseEvent eventUpdateLogText(1, _strNotes)
