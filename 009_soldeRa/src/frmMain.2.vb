@@ -356,9 +356,10 @@ Partial Public Class frmMain
                     SelectableUpdateZipFile = ""
                     strWarningMessage = ""
 
-                    ' Raising the event does not end this method. With intApplyMode at -1,
-                    ' execution continues into the server check below.
+                    ' With intApplyMode at -1, the method ends here after raising the event
+                    ' and does not continue into the server check below.
                     RaiseEvent eventThreadComplete()
+                    Exit Sub
                 End If
             End If
 
@@ -523,7 +524,8 @@ Partial Public Class frmMain
                                         strVersionWarning = UpdateNode.Item("Warning").InnerText
                                     End If
 
-                                    While strReleaseNotes.IndexOf("Release Date:") > 0
+                                    ' Line feeds ahead of the label are stripped; text before the label ends the loop.
+                                    While strReleaseNotes.IndexOf("Release Date:") > 0 AndAlso strReleaseNotes.IndexOf(Chr(10)) >= 0 AndAlso strReleaseNotes.IndexOf(Chr(10)) < strReleaseNotes.IndexOf("Release Date:")
                                         strReleaseNotes = Replace(Trim(strReleaseNotes), Chr(10), "", 1, 1, vbTextCompare)
                                     End While
 
@@ -546,7 +548,7 @@ Partial Public Class frmMain
                                     End If
 
                                     datarow = datatable.NewRow
-                                    datarow("Date") = If(IsDate(strVersionReleaseDate) = True, CType(strVersionReleaseDate, Date).ToLongDateString(), "")
+                                    datarow("Date") = If(IsDate(strVersionReleaseDate) = True, CObj(CType(strVersionReleaseDate, Date).ToLongDateString()), DBNull.Value)
                                     datarow("Pre-Version") = UpdateNode.Item("Before").InnerText()
                                     datarow("Version") = UpdateNode.Item("After").InnerText()
                                     datarow("PackageName") = strVersionName
@@ -691,6 +693,7 @@ Partial Public Class frmMain
                     patch.NewerVersion = "-1"
                     blnApplyAll = False
                     RaiseEvent eventThreadComplete()
+                    Exit Sub
                 End If
                 txtStatus.SendToBack()
                 lblStatusBar.Text = ""
@@ -702,11 +705,11 @@ Partial Public Class frmMain
                 If intApplyMode = 4 Then
                     txtStatus.BringToFront()
                     txtStatus.Text &= Environment.NewLine
-                    txtStatus.Text = "Click 'Apply Update' to proceed with " & patch.ApplicationName & " version: " & patch.NewerVersion & " updates." & vbCrLf & vbCrLf
+                    txtStatus.Text &= "Click 'Apply Update' to proceed with " & patch.ApplicationName & " version: " & patch.NewerVersion & " updates." & vbCrLf & vbCrLf
                 Else
                     txtStatus.SendToBack()
                     txtStatus.Text &= Environment.NewLine
-                    txtStatus.Text = patch.ApplicationName & " version: " & patch.NewerVersion & " is available for update." & vbCrLf & vbCrLf
+                    txtStatus.Text &= patch.ApplicationName & " version: " & patch.NewerVersion & " is available for update." & vbCrLf & vbCrLf
                     If blnApplyAll = True Then
                         'Navigate to the Apply Update function
                         txtStatus.BringToFront()

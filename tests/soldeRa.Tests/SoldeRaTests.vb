@@ -63,6 +63,8 @@ Public Class SoldeRaTests
         Assert.Equal("1.0.1", app.Cell("gvUpdateList", 0, 4))
         Assert.Equal("1.0.2", app.Cell("gvUpdateList", 1, 4))
         Assert.Equal("ixvadorSRS_1.0.1.zip", app.Cell("gvUpdateList", 0, 5))
+        ' Text ahead of the "Release Date:" label in the notes once hung the check.
+        Assert.EndsWith(vbCrLf & "Reports by team.", app.Cell("gvUpdateList", 1, 6))
 
         app.DoubleClickCell("gvUpdateList", 0, 5)
         Assert.Equal("Release Notes", app.WaitForm("ViewLog"))

@@ -55,7 +55,7 @@ Public Module TestEnvironment
         File.WriteAllText(Path.Combine(InstallDir, "web.config"), "<configuration><appSettings><add key=""BaseURL"" value=""old"" /></appSettings></configuration>")
         Directory.CreateDirectory(Path.Combine(PackageDir, "ixvadorSRS"))
         MakePackage("1.0.0", "1.0.1", "Fixes the portal page.")
-        MakePackage("1.0.1", "1.0.2", "Adds reports.")
+        MakePackage("1.0.1", "1.0.2", "Adds reports." & vbLf & "Release Date: 1 May 2026" & vbLf & "Reports by team.")
 
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
