@@ -85,7 +85,7 @@ Partial Public Class frmMain
             End If
 
             'Read the XML data and loads it in according datatables
-            If Not ReadPatchXMLData(1) Then
+            If intApplyMode = -1 OrElse Not ReadPatchXMLData(1) Then
                 intApplyMode = -1 'patch.NoUpdate
                 blnCheckAgain = False
             End If
@@ -113,7 +113,7 @@ Partial Public Class frmMain
                     txtStatus.SelectionStart = txtStatus.TextLength
                     txtStatus.ScrollToCaret()
 
-                ElseIf Not UpdateFiles() Or Not DeleteFiles() Or Not UpdateConfigFiles() Then
+                ElseIf Not UpdateFiles() OrElse Not DeleteFiles() OrElse Not UpdateConfigFiles() Then
 
                     intApplyMode = -1 'patch.NoUpdate
                     blnCheckAgain = False
@@ -459,36 +459,51 @@ Partial Public Class frmMain
             txtStatus.ScrollToCaret()
             WriteToLogFile(logFile, "Downloading update file '" & ZipFileName & "'")
 
-            'Reading file that was downloaded using Net.WebRequest.Response function.
-            Dim st As Stream = httpResp.GetResponseStream()
-            'Sets the size required for the file that is downloaded
-            'Size given is derived by converting to MB by multiplying 1024^2 bytes
-            'or 1024*1024.
-            Dim responseByte() As Byte = New Byte(MaxSize * 1024 * 1024) {}
-            Dim bytesLeft As Integer = responseByte.Length
+            Dim st As Stream = Nothing
+            Dim stream As FileStream = Nothing
+            Try
+                'Reading file that was downloaded using Net.WebRequest.Response function.
+                st = httpResp.GetResponseStream()
+                'Sets the size required for the file that is downloaded
+                'Size given is derived by converting to MB by multiplying 1024^2 bytes
+                'or 1024*1024.
+                Dim responseByte() As Byte = New Byte(MaxSize * 1024 * 1024) {}
+                Dim bytesLeft As Integer = responseByte.Length
 
-            Dim bytesReceived As Integer = 0
-            'Set a block to read the stream until all bytes are given.
-            Do While bytesLeft > 0
-                Dim n As Integer = st.Read(responseByte, bytesReceived, bytesLeft)
-                If n = 0 Then Exit Do
-                bytesReceived += n
-                bytesLeft -= n
-            Loop
+                Dim bytesReceived As Integer = 0
+                'Set a block to read the stream until all bytes are given.
+                Do While bytesLeft > 0
+                    Dim n As Integer = st.Read(responseByte, bytesReceived, bytesLeft)
+                    If n = 0 Then Exit Do
+                    bytesReceived += n
+                    bytesLeft -= n
+                Loop
 
-            'Defines a stream that stores the downloaded file into
-            'the temp folder of the client.
-            Dim stream As New FileStream(Destination, FileMode.OpenOrCreate, FileAccess.Write)
-            stream.Write(responseByte, 0, bytesReceived)
-
-            'Closing connection to the web to read the file to be downloaded.
-            httpResp.Close()
-            'Closes the response stream.
-            st.Dispose()
-            st.Close()
-            'Closes the stream on the local machine.
-            stream.Dispose()
-            stream.Close()
+                If bytesLeft = 0 AndAlso st.Read(New Byte(0) {}, 0, 1) > 0 Then
+                    'The file is larger than the configured maximum size.
+                    downloadOK = False
+                    txtStatus.Text = txtStatus.Text & "Error downloading update file. The file exceeds the maximum size." & Environment.NewLine
+                    WriteToLogFile(logFile, "Error downloading: the file exceeds the maximum size.")
+                Else
+                    'Defines a stream that stores the downloaded file into
+                    'the temp folder of the client.
+                    stream = New FileStream(Destination, FileMode.Create, FileAccess.Write)
+                    stream.Write(responseByte, 0, bytesReceived)
+                End If
+            Finally
+                'Closing connection to the web to read the file to be downloaded.
+                httpResp.Close()
+                'Closes the response stream.
+                If st IsNot Nothing Then
+                    st.Dispose()
+                    st.Close()
+                End If
+                'Closes the stream on the local machine.
+                If stream IsNot Nothing Then
+                    stream.Dispose()
+                    stream.Close()
+                End If
+            End Try
         End If
         Return downloadOK
     End Function
@@ -507,15 +522,20 @@ Partial Public Class frmMain
             Dim zipper As ZipFile = New ZipFile(patch.UpdateTempDirectory & "\" & ZipFileName)
             'Extracting all file contents of source ZIP file and passing to update temp 
             'directory overwriting any current files.
-            zipper.ExtractAll(patch.UpdateTempDirectory, ExtractExistingFileAction.OverwriteSilently)
-            ' Close the file. Very important as the file is locked.
-            zipper.Dispose()
+            Try
+                zipper.ExtractAll(patch.UpdateTempDirectory, ExtractExistingFileAction.OverwriteSilently)
+            Finally
+                ' Close the file. Very important as the file is locked.
+                zipper.Dispose()
+            End Try
         Catch ex As Exception
             txtStatus.Text = txtStatus.Text & "Error Extracting files ... " & ex.Message & Environment.NewLine
             'Scroll text box to the last line 
             txtStatus.SelectionStart = txtStatus.TextLength
             txtStatus.ScrollToCaret()
             WriteToLogFile(logFile, "Error Extracting files ... " & ex.Message)
+            intApplyMode = -1 'patch.NoUpdate
+            blnCheckAgain = False
         End Try
     End Sub
 
