@@ -44,7 +44,7 @@ Partial Public Class frmMain
         For Each eleXmlNode In updateInformation
             If String.Compare(eleXmlNode.Name, "PreviousVersion", True) = 0 Then
                 strPreviousVersion = eleXmlNode.InnerText
-                If InStr(strPreviousVersion, patch.CurrentVersion, CompareMethod.Text) = 0 Then
+                If Not VersionListContains(strPreviousVersion, patch.CurrentVersion) Then
                     UpdateVersionHistory("Error! The selected update file cannot be used for the existing version", Nothing)
                     txtStatus.Text() += "Error! The selected update file cannot be used for the existing version." & vbCrLf
                     Return False
@@ -282,7 +282,7 @@ Partial Public Class frmMain
                 Dim strTemp As String = WebConfigSetting(i).InnerText()
                 Dim strValue(4) As String
 
-                strValue = strTemp.Split(":"c)
+                strValue = strTemp.Split(New Char() {":"c}, 4)
                 objWebConfigSetting.FileName = strValue(0)
                 objWebConfigSetting.PropertySection = strValue(1)
                 objWebConfigSetting.PropertyName = strValue(2)
@@ -364,6 +364,7 @@ Partial Public Class frmMain
         dbCommand.Connection = dbConnection
 
         dbConnection.Open()
+        Try
 
         dbCommand.CommandText = "SELECT CurrentVersion FROM tbl_CurrentVersion"
         dbReader = dbCommand.ExecuteReader
@@ -373,7 +374,9 @@ Partial Public Class frmMain
         dbReader.Close()
         dbReader = Nothing
 
-        dbConnection.Close()
+        Finally
+            dbConnection.Close()
+        End Try
 
         Return strCurrentVersion
     End Function
@@ -398,6 +401,7 @@ Partial Public Class frmMain
             dbConnection.Close()
         Catch ex As Exception
             blnStatus = False
+            If dbConnection IsNot Nothing Then dbConnection.Close()
             txtStatus.Text() += "Error 'Updating Current Version' to database. Please see log file for more information." & System.Environment.NewLine()
             txtStatus.SelectionStart = txtStatus.TextLength
             txtStatus.ScrollToCaret()
@@ -605,6 +609,20 @@ Partial Public Class frmMain
         Dim baseDir As String = Path.GetFullPath(patch.ApplicationDirectory).TrimEnd("\"c) & "\"
         Dim fullTarget As String = Path.GetFullPath(targetPath)
         Return fullTarget.StartsWith(baseDir, StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    Private Function VersionListContains(ByVal versionList As String, ByVal version As String) As Boolean
+        If String.IsNullOrEmpty(version) Then Return True
+        If versionList Is Nothing Then Return False
+        Dim pos As Integer = versionList.IndexOf(version, StringComparison.OrdinalIgnoreCase)
+        While pos >= 0
+            Dim endPos As Integer = pos + version.Length
+            Dim startOk As Boolean = (pos = 0) OrElse Not (Char.IsDigit(versionList(pos - 1)) OrElse versionList(pos - 1) = "."c)
+            Dim endOk As Boolean = (endPos >= versionList.Length) OrElse Not (Char.IsDigit(versionList(endPos)) OrElse versionList(endPos) = "."c)
+            If startOk AndAlso endOk Then Return True
+            pos = versionList.IndexOf(version, pos + 1, StringComparison.OrdinalIgnoreCase)
+        End While
+        Return False
     End Function
 
 End Class
