@@ -156,9 +156,9 @@ Partial Public Class frmMain
                 filReader.Close()
 
                 ' GO is a batch separator for client tools, not for the server, so each script is
-                ' cut at every line that begins with "GO" and the pieces are sent one by one.
+                ' cut at every line that begins with the word "GO" and the pieces are sent one by one.
                 ' "A\r\nGO\r\nB" yields "A\r\n" and "\r\nB", and the GO text itself is dropped.
-                Dim r As New System.Text.RegularExpressions.Regex("^GO", System.Text.RegularExpressions.RegexOptions.Multiline)
+                Dim r As New System.Text.RegularExpressions.Regex("^GO\b", System.Text.RegularExpressions.RegexOptions.Multiline)
                 Dim commandList As String() = r.Split(strCommands)
 
                 'Open database connection
@@ -247,6 +247,9 @@ Partial Public Class frmMain
                 Me.txtStatus.ScrollToCaret()
 
                 Logging.WriteToLogFile(logFile, "Error executing SQL script file. " & Environment.NewLine & ex.Message)
+                If dbConnection IsNot Nothing Then
+                    dbConnection.Close()
+                End If
             End Try
         Next
 
@@ -306,7 +309,7 @@ ExitFunction:
                                 If textLine.Contains("</appSettings>") Then
                                     replacementText = replacementText & "</appSettings>" & Environment.NewLine
                                     blnStartReplace = False
-                                ElseIf Not textLine.Contains(objAppSetting.Key) Then
+                                ElseIf Not textLine.Contains("key=""" & objAppSetting.Key & """") Then
                                     replacementText = replacementText & textLine & Environment.NewLine
                                 End If
                             Else
@@ -350,7 +353,7 @@ ExitFunction:
 
                                 '------------------------------------------------------------------
                                 'Does the file contain the key we're looking to add?
-                                If textLine.Contains(objAppSetting.Key) Then '<add key="VirtualDirectoryB"      value="vchat_b"/>
+                                If textLine.Contains("key=""" & objAppSetting.Key & """") Then '<add key="VirtualDirectoryB"      value="vchat_b"/>
 
                                     blnExistingKeyFound = True
 
@@ -361,7 +364,9 @@ ExitFunction:
                                     Dim startPlaceHolder As Integer = textLine.IndexOf("=")
                                     Dim endPlaceHolder As Integer = textLine.IndexOf("=", startPlaceHolder + 1)
 
-                                    textLine = textLine.Substring(0, endPlaceHolder + 1) & """" & objAppSetting.Value & """" & " />"
+                                    If endPlaceHolder >= 0 Then
+                                        textLine = textLine.Substring(0, endPlaceHolder + 1) & """" & objAppSetting.Value & """" & " />"
+                                    End If
 
                                 End If
 
@@ -445,11 +450,13 @@ ExitFunction:
 
                             ' blnStartReplace is still False on the "<appSettings>" line itself,
                             ' so only lines after it are edited.
-                            If blnStartReplace AndAlso textLine.Contains(objAppSetting.Key) Then
+                            If blnStartReplace AndAlso textLine.Contains("key=""" & objAppSetting.Key & """") Then
                                 Dim startPlaceHolder As Integer = textLine.IndexOf("=")
                                 Dim endPlaceHolder As Integer = textLine.IndexOf("=", startPlaceHolder + 1)
 
-                                textLine = textLine.Substring(0, endPlaceHolder + 1) & """" & objAppSetting.Value & """" & " />"
+                                If endPlaceHolder >= 0 Then
+                                    textLine = textLine.Substring(0, endPlaceHolder + 1) & """" & objAppSetting.Value & """" & " />"
+                                End If
                             End If
 
                             If blnStartReplace Then
@@ -781,7 +788,7 @@ ExitFunction:
     End Sub
 
     ''' <summary>
-    ''' Not wrapped in Try, so a connection or query error propagates to the caller. The UPDATE has
+    ''' Errors are not caught, so a connection or query error propagates to the caller. The UPDATE has
     ''' no WHERE, so every row of tbl_CurrentVersion gets the value.
     ''' </summary>
     Private Sub RestoreCurrentVersion()
@@ -798,12 +805,14 @@ ExitFunction:
 
         dbConnection.Open()
 
-        objCommand.CommandText = "UPDATE tbl_CurrentVersion SET CurrentVersion = @CurrentVersion"
-        ' A null CurrentVersion is written as an empty string.
-        objCommand.Parameters.AddWithValue("@CurrentVersion", If(patch.CurrentVersion, String.Empty))
-        objCommand.ExecuteNonQuery()
-
-        dbConnection.Close()
+        Try
+            objCommand.CommandText = "UPDATE tbl_CurrentVersion SET CurrentVersion = @CurrentVersion"
+            ' A null CurrentVersion is written as an empty string.
+            objCommand.Parameters.AddWithValue("@CurrentVersion", If(patch.CurrentVersion, String.Empty))
+            objCommand.ExecuteNonQuery()
+        Finally
+            dbConnection.Close()
+        End Try
     End Sub
 
     Private Sub OnlineHelpToolStripMenuItem_Click(sender As Object, e As EventArgs)
