@@ -58,7 +58,7 @@ Partial Public Class frmMain
                         For x = 0 To intIndex - 1
                             gvUpdateList.Rows(x).Cells(0).Value = True
                         Next
-                        patch.LatestVersion = gvUpdateList.Rows(intIndex).Cells(4).Value
+                        patch.LatestVersion = gvUpdateList.Rows(intIndex - 1).Cells(4).Value
                     End If
                 End If
 
@@ -450,6 +450,8 @@ Partial Public Class frmMain
 
                 If IsDBNull(dr.Cells(1).Value) = False Then
                     strValue = CType(dr.Cells(1).Value, String)
+                Else
+                    strValue = String.Empty
                 End If
 
                 If String.IsNullOrEmpty(strName) = False Then
@@ -605,7 +607,7 @@ Partial Public Class frmMain
                 End If
 
                 'Show Log info and update real time with new line
-                If String.IsNullOrEmpty(logFile) = False Then
+                If String.IsNullOrEmpty(logFile) = False AndAlso File.Exists(logFile) Then
                     AddHandler eventUpdateLogText, AddressOf UpdateLogText
 
                     ' The log is read on a worker thread. RaiseEvent runs each eventUpdateLogText
@@ -725,8 +727,10 @@ Partial Public Class frmMain
                                 " UNION  SELECT TOP 1 'CurrentVersion' As Name, CurrentVersion As Value FROM tbl_CurrentVersion "
 
             cmdGetVersion.CommandText = strQuery
+            Dim drVersion As SqlDataReader = Nothing
+            Try
             cnnGetVersion.Open()
-            Dim drVersion As SqlDataReader = cmdGetVersion.ExecuteReader()
+            drVersion = cmdGetVersion.ExecuteReader()
 
             Do While drVersion.Read()
                 Dim strName As String = CStr(drVersion("Name"))
@@ -761,7 +765,8 @@ Partial Public Class frmMain
 
                 End Select
             Loop
-            drVersion.Close()
+            Finally
+            If drVersion IsNot Nothing Then drVersion.Close()
             drVersion = Nothing
 
             cmdGetVersion.Dispose()
@@ -769,6 +774,7 @@ Partial Public Class frmMain
             cnnGetVersion.Close()
             cnnGetVersion.Dispose()
             cnnGetVersion = Nothing
+            End Try
 
             'code to check wheter database version is compatible with soldeRa
             Dim varCurrentVersion() As String = Split(lblCurrentVersion.Text, ".")
