@@ -157,28 +157,25 @@ Partial Public Class frmMain
                 ' hidden, as the click handler left it.
                 If My.Computer.Network.Ping("www.vendor.example") Then
                     'Display success
-                    pboxInternetStatus.Image = My.Resources.tick
-                    pboxVDServer.Visible = True
-                    pboxVDServer.Image = My.Resources.loading
+                    SetStatus(pboxInternetStatus, My.Resources.tick, lblInternetStatusMsg, Nothing)
+                    SetStatus(pboxVDServer, My.Resources.loading, lblVDServerMsg, Nothing)
                     'Call function to establish VDS pages connection
                     CheckVDServers()
                 Else
                     'Display failure
-                    pboxInternetStatus.Image = My.Resources.cross
+                    SetStatus(pboxInternetStatus, My.Resources.cross, lblInternetStatusMsg, Nothing)
                     'Send Internet Event to indicate completion of thread
                     RaiseEvent eventInternetThreadComplete()
                 End If
             Catch ex As Exception
                 'Display failure
-                pboxInternetStatus.Image = My.Resources.cross
-                lblInternetStatusMsg.Text = ex.Source + vbCrLf + ex.Message()
+                SetStatus(pboxInternetStatus, My.Resources.cross, lblInternetStatusMsg, ex.Source + vbCrLf + ex.Message())
                 'Send Internet Event to indicate completion of thread
                 RaiseEvent eventInternetThreadComplete()
             End Try
         Catch ex2 As Exception
             'Display failure
-            pboxInternetStatus.Image = My.Resources.cross
-            lblInternetStatusMsg.Text = ex2.Source + vbCrLf + ex2.Message()
+            SetStatus(pboxInternetStatus, My.Resources.cross, lblInternetStatusMsg, ex2.Source + vbCrLf + ex2.Message())
             'Send Internet Event to indicate completion of thread
             RaiseEvent eventInternetThreadComplete()
         End Try
@@ -201,17 +198,28 @@ Partial Public Class frmMain
             Dim xmlData As XmlElement = webService.NextPatchInfo("belroLor", patch.CurrentVersion)
 
             'Display success
-            pboxVDServer.Image = My.Resources.tick
+            SetStatus(pboxVDServer, My.Resources.tick, lblVDServerMsg, Nothing)
 
         Catch ex As Exception
             'Display failure
-            pboxVDServer.Image = My.Resources.cross
-
-            'Display connection error
-            lblVDServerMsg.Text = ex.Source + vbCrLf + ex.Message()
+            'Display failure and connection error
+            SetStatus(pboxVDServer, My.Resources.cross, lblVDServerMsg, ex.Source + vbCrLf + ex.Message())
         End Try
         'Send Internet Event to indicate completion of thread
         RaiseEvent eventInternetThreadComplete()
+    End Sub
+
+    ''' <summary>
+    ''' Shows a status image and, when msg is not Nothing, its label text, on the form's thread.
+    ''' </summary>
+    Private Sub SetStatus(ByVal pbox As PictureBox, ByVal img As Image, ByVal lbl As Label, ByVal msg As String)
+        If InvokeRequired Then
+            Invoke(New Action(Of PictureBox, Image, Label, String)(AddressOf SetStatus), pbox, img, lbl, msg)
+            Return
+        End If
+        pbox.Visible = True
+        pbox.Image = img
+        If msg IsNot Nothing Then lbl.Text = msg
     End Sub
 #End Region
 
