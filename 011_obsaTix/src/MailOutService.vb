@@ -64,7 +64,7 @@ Public Class MailOutService
         '
         'Timer1
         '
-        Me.Timer1.Enabled = True
+        Me.Timer1.Enabled = False
         Me.Timer1.Interval = 5000
         '
         'versaCRMMailOutService
@@ -90,7 +90,8 @@ Public Class MailOutService
             Me.Timer1.Interval = oMailProperty.ServiceRefreshRate
             Me.Timer1.Enabled = True
         Catch ex As Exception
-            AlreRen.belroLor.Library.Logging.WriteToEventLog(strCustomServiceName + " could not be started. " + vbCrLf + "Source: " + ex.Source + vbCrLf + "Message: " + ex.Message + vbCrLf + "Details: " + ex.StackTrace, strCustomServiceName, System.Diagnostics.EventLogEntryType.Information, "Application")
+            AlreRen.belroLor.Library.Logging.WriteToEventLog(Me.ServiceName + " could not be started. " + vbCrLf + "Source: " + ex.Source + vbCrLf + "Message: " + ex.Message + vbCrLf + "Details: " + ex.StackTrace, Me.ServiceName, System.Diagnostics.EventLogEntryType.Error, "Application")
+            Throw
         End Try
 
     End Sub
@@ -137,6 +138,7 @@ Public Class MailOutService
             Next
             Services = Nothing
         Catch ex As Exception
+            AlreRen.belroLor.Library.Logging.WriteToEventLog(Me.ServiceName + " could not be stopped. " + vbCrLf + "Source: " + ex.Source + vbCrLf + "Message: " + ex.Message + vbCrLf + "Details: " + ex.StackTrace, Me.ServiceName, System.Diagnostics.EventLogEntryType.Error, "Application")
         End Try
     End Sub
 
