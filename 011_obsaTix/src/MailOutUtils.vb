@@ -362,6 +362,7 @@ Public Class MailOutUtils
         ' On connection failure the method returns before any reset, so objMsg comes back
         ' unchanged. SendMailErrorMessage holds the last connect error.
         If Not blnConnected Then
+            objSMTP.Dispose()
             Return blnResult
         Else
             WriteToDebugLog(Now & ">> Connected to Fax SMTP server")
@@ -398,8 +399,8 @@ Public Class MailOutUtils
 
             ' Send message
             Try
-                ' Only the five EasyMail exception types below are caught. Any other exception
-                ' leaves this method, so the reset and disconnect that follow are skipped.
+                ' Only the five EasyMail exception types below are handled. Any other exception
+                ' closes the connection and leaves this method, so the reset that follows is skipped.
                 objSMTP.Send(objMsg)
                 blnResult = True
                 WriteToDebugLog(Now & ">> Mail Queued OK for delivery by host " & strFaxSMTPServer)
@@ -424,6 +425,10 @@ Public Class MailOutUtils
                 strSendMailErrorMessage = "SMTP protocol error: " & exProtocol.Message
                 WriteToDebugLog(Now & ">> " & strSendMailErrorMessage)
                 blnResult = False
+            Catch ex As Exception
+                objSMTP.Disconnect()
+                objSMTP.Dispose()
+                Throw
             End Try
 
             ' The reset happens whether the send succeeded or failed. A caller that needs to
@@ -527,6 +532,7 @@ Public Class MailOutUtils
         Loop
 
         If Not blnConnected Then
+            objSMTP.Dispose()
             Return blnResult
         Else
             WriteToDebugLog(Now & ">> Connected to SMTP server")
@@ -604,6 +610,10 @@ Public Class MailOutUtils
                 strSendMailErrorMessage = "SMTP protocol error: " & exProtocol.Message
                 WriteToDebugLog(Now & ">> " & strSendMailErrorMessage)
                 blnResult = False
+            Catch ex As Exception
+                objSMTP.Disconnect()
+                objSMTP.Dispose()
+                Throw
             End Try
 
             If blnResetMsgObj Then
