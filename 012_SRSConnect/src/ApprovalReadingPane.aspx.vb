@@ -125,6 +125,8 @@ Public Class ApprovalReadingPane
                 oChangeRequestDetails.Description = oUtils.ConvertToSpecialChars(oChangeRequestDetails.Description)
                 'Insert <br> tags in place of CR
                 oChangeRequestDetails.Description = Replace(oChangeRequestDetails.Description, vbCr, "<br>")
+            Else
+                oChangeRequestDetails.Description = HttpUtility.HtmlEncode(oChangeRequestDetails.Description)
             End If
 
             strDateEntered = oDateFormat.DisplayFormat(oChangeRequestDetails.DateEntered, True)
@@ -293,6 +295,7 @@ Public Class ApprovalReadingPane
                 strNotes = Replace(strNotes, vbCr, "<br />")
             Else
                 strEmailType = "HTML"
+                strNotes = HttpUtility.HtmlEncode(strNotes)
             End If
 
             strActionDescription = ""
