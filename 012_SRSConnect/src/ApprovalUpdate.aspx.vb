@@ -54,7 +54,9 @@ Partial Public Class ApprovalUpdate
             strPrimaryAliasEmail = CType(Session("SYSTEM_USER"), ClientDetails).AliasEmail
             ' The token is written with mode 1 here and read back with mode 2 below, both with key
             ' 28; the two calls must keep the same key or the token comparison never matches.
-            authtoken.value = oUtils1.SimpleEncryptDecrypt(CType(Session("SYSTEM_USER"), ClientDetails).AuthToken, 28, 1)
+            If Not Page.IsPostBack Then
+                authtoken.value = oUtils1.SimpleEncryptDecrypt(CType(Session("SYSTEM_USER"), ClientDetails).AuthToken, 28, 1)
+            End If
         End If
         '*************************************
         ' END WEB SECURITY CHECK
