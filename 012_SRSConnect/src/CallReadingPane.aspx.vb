@@ -208,10 +208,14 @@ Public Class CallReadingPane
                 If oUtils.HTMLCheck(oCallDetails.Description) = False Then
                     oCallDetails.Description = oUtils.ConvertToSpecialChars(oCallDetails.Description)
                     oCallDetails.Description = Replace(oCallDetails.Description, Chr(13), "<br>")
+                Else
+                    oCallDetails.Description = HttpUtility.HtmlEncode(oCallDetails.Description)
                 End If
                 If oUtils.HTMLCheck(oCallDetails.Solution) = False Then
                     oCallDetails.Solution = oUtils.ConvertToSpecialChars(oCallDetails.Solution)
                     oCallDetails.Solution = Replace(oCallDetails.Solution, Chr(13), "<br>")
+                Else
+                    oCallDetails.Solution = HttpUtility.HtmlEncode(oCallDetails.Solution)
                 End If
 
                 strDateEntered = oDateFormat.DisplayFormat(oCallDetails.DateEntered, True)
@@ -360,6 +364,7 @@ Public Class CallReadingPane
                 strNotes = Replace(strNotes, Chr(13), "<br>")
             Else
                 strFormat = "HTML"
+                strNotes = HttpUtility.HtmlEncode(strNotes)
             End If
 
             strLogType = ""
