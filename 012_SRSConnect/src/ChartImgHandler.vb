@@ -86,12 +86,13 @@ Public Class ChartImgHandler : Implements System.Web.IHttpHandler
                 g.SmoothingMode = SmoothingMode.HighQuality
                 g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
                 g.DrawImage(loadImage, 0, 0, lngLoadwidth, lngLoadheight)
+                g.Dispose()
 
                 If strContentType = "image/png" Or strContentType = "image/gif" Then
                     ' PNG encoding needs a seekable stream, which the response output stream is
                     ' not, so the image is buffered first.
                     Dim ImageBuffer As New MemoryStream
-                    ModBmp.Save(ImageBuffer, ImageFormat.Png)
+                    ModBmp.Save(ImageBuffer, If(strContentType = "image/gif", ImageFormat.Gif, ImageFormat.Png))
                     ImageBuffer.WriteTo(context.Response.OutputStream)
                 Else
                     ModBmp.Save(context.Response.OutputStream, loadImage.RawFormat)
@@ -103,7 +104,7 @@ Public Class ChartImgHandler : Implements System.Web.IHttpHandler
 
                 If strContentType = "image/png" Or strContentType = "image/gif" Then
                     Dim ImageBuffer As New MemoryStream
-                    ModBmp.Save(ImageBuffer, ImageFormat.Png)
+                    ModBmp.Save(ImageBuffer, If(strContentType = "image/gif", ImageFormat.Gif, ImageFormat.Png))
                     ImageBuffer.WriteTo(context.Response.OutputStream)
                 Else
                     ModBmp.Save(context.Response.OutputStream, loadImage.RawFormat)
@@ -111,6 +112,7 @@ Public Class ChartImgHandler : Implements System.Web.IHttpHandler
 
                 ModBmp.Dispose()
             End If
+            loadImage.Dispose()
         End If
 
         context.Response.End()
