@@ -47,7 +47,7 @@ Public Class ClientMailTools
         Me._strErrorMessage = String.Empty
         Me._intErrorCode = 0
         Try
-            Dim objMailMessage As New MailMessage
+            Using objMailMessage As New MailMessage
             Dim objFromAddress As New MailAddress(strMailFrom)
             Dim astrAddresses(0) As String
 
@@ -87,14 +87,15 @@ Public Class ClientMailTools
             objMailMessage.Subject = strMailSubject
             objMailMessage.Body = strMailBody
 
-            Dim SmtpMail As New SmtpClient
+            Using SmtpMail As New SmtpClient
             SmtpMail.Host = strMailServer
             SmtpMail.Port = intSMTPPort
             SmtpMail.DeliveryMethod = SmtpDeliveryMethod.Network
             SmtpMail.Send(objMailMessage)
-            objMailMessage = Nothing
+            End Using
 
             b_return = True
+            End Using
 
         Catch objException As Exception
             b_return = False
