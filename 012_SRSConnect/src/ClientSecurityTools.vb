@@ -107,7 +107,7 @@ Public Class ClientSecurityTools
                         If .Email.ToLower.Trim = strEmail.ToLower.Trim Then
                             intIsPrimary = 1
                         End If
-                        If .ReqEmail.ToLower.Trim = strEmail.ToLower.Trim Then
+                        If .ReqEmail.ToLower.Trim = strEmail.ToLower.Trim AndAlso intIsPrimary <> 1 Then
                             intIsPrimary = 2
                         End If
                     End If
@@ -467,6 +467,7 @@ Public Class ClientSecurityTools
 
         _intErrorCode = 0
         _strErrorMessage = String.Empty
+        Dim Clientrdr As SqlDataReader = Nothing
 
         Try
             strConnString = strClientValidationConnectionString
@@ -474,7 +475,6 @@ Public Class ClientSecurityTools
             strQuery = Replace(strQuery, "[EMAIL]", Replace(strEmail, "'", "''"))
 
             Dim ClientCheck As Database = New SqlDatabase(strConnString)
-            Dim Clientrdr As SqlDataReader
             Clientrdr = ClientCheck.ExecuteReader(CommandType.Text, strQuery)
             If Clientrdr.Read() Then
                 If Not IsDBNull(Clientrdr("Username")) Then
@@ -513,6 +513,7 @@ Public Class ClientSecurityTools
             Clientrdr = Nothing
             ClientCheck = Nothing
         Catch ex As Exception
+            If Clientrdr IsNot Nothing AndAlso Not Clientrdr.IsClosed Then Clientrdr.Close()
             _intErrorCode = -999
             _strErrorMessage = "Error Accessing Database. " & ex.Message & " " & ex.Source
         End Try
@@ -530,7 +531,7 @@ Public Class ClientSecurityTools
 
                         Dim objClientMailTools As New ClientMailTools
                         If Not objClientMailTools.SendEmail(strMailServer, intSMTPPort, strMailFrom, strEmail, .MailCc, .MailBcc, .Subject, .Body, True) Then
-                            _intErrorCode = _intErrorCode
+                            _intErrorCode = objClientMailTools.ErrorCode
                             _strErrorMessage = objClientMailTools.ErrorMessage
                         Else
                             _intErrorCode = 1001
@@ -555,6 +556,7 @@ Public Class ClientSecurityTools
         Dim strQuery As String = String.Empty
         Dim strConnString As String = String.Empty
         Dim strAliasEmail As String = String.Empty
+        Dim Clientrdr As SqlDataReader = Nothing
 
         Try
             strConnString = strClientValidationConnectionString
@@ -563,7 +565,6 @@ Public Class ClientSecurityTools
             strQuery = strQuery.Trim
 
             Dim ClientCheck As Database = New SqlDatabase(strConnString)
-            Dim Clientrdr As SqlDataReader
             If strQuery <> "" Then
                 Clientrdr = ClientCheck.ExecuteReader(CommandType.Text, strQuery)
                 If Clientrdr.Read() Then
@@ -578,6 +579,7 @@ Public Class ClientSecurityTools
             Clientrdr = Nothing
             ClientCheck = Nothing
         Catch ex As Exception
+            If Clientrdr IsNot Nothing AndAlso Not Clientrdr.IsClosed Then Clientrdr.Close()
             strAliasEmail = ""
         End Try
 
@@ -597,7 +599,7 @@ Public Class ClientSecurityTools
 
         strConnString = strClientValidationConnectionString
         Dim ClientCheck As Database = New SqlDatabase(strConnString)
-        Dim Clientrdr As SqlDataReader
+        Dim Clientrdr As SqlDataReader = Nothing
 
         Try
             strQuery = strClientValidationQuery
@@ -723,6 +725,7 @@ Public Class ClientSecurityTools
                 End If
             End If
         Catch ex As Exception
+            If Clientrdr IsNot Nothing AndAlso Not Clientrdr.IsClosed Then Clientrdr.Close()
             strEmail = ""
             _intErrorCode = -999
             _strErrorMessage = "Error Accessing Database. " & "<br />Message: " & ex.Message & "<br />Source: " & ex.Source
@@ -827,13 +830,13 @@ Public Class ClientSecurityTools
         Dim strConnString As String = String.Empty
         Dim strQuery As String = String.Empty
         Dim strEmail As String = String.Empty
+        Dim Clientrdr As SqlDataReader = Nothing
 
         Try
             strConnString = strClientValidationConnectionString
             strQuery = strClientValidationQuery
             strQuery = Replace(strQuery, "[USERNAME]", Replace(strUsername, "'", "''"))
             Dim ClientCheck As Database = New SqlDatabase(strConnString)
-            Dim Clientrdr As SqlDataReader
             Clientrdr = ClientCheck.ExecuteReader(CommandType.Text, strQuery)
 
             If Clientrdr.Read() Then
@@ -851,6 +854,7 @@ Public Class ClientSecurityTools
                 blnOK = False
             End If
         Catch ex As Exception
+            If Clientrdr IsNot Nothing AndAlso Not Clientrdr.IsClosed Then Clientrdr.Close()
             blnOK = False
             _intErrorCode = -999
             _strErrorMessage = "Error Accessing Database. " & ex.Message & " " & ex.Source
@@ -875,14 +879,16 @@ Public Class ClientSecurityTools
                 intDomainLength = IIf(strUsername <> "", strUsername.Length, 0) - intAtEmailDomain
                 If intAtEmailDomain > 0 Then intAtEmailDomain += 2
                 If intDomainLength > 1 Then intDomainLength -= 1
-                If intDomainLength > intAtEmailDomain Then
+                If intAtEmailDomain > 0 Then
                     strAtEmailDomain = Mid(strUsername, intAtEmailDomain, intDomainLength)
                     If strAtEmailDomain <> strDomainRestriction Then
                         blnDomainCheck = False
                     End If
+                Else
+                    blnDomainCheck = False
                 End If
             Catch ex As Exception
-                blnDomainCheck = True
+                blnDomainCheck = False
                 _intErrorCode = -1010
                 _strErrorMessage = "Invalid Email Address. " & ex.Message & " " & ex.Source
             End Try
