@@ -64,7 +64,8 @@ Public Class [Global]
             ' Portal settings are loaded for the configured instance ID.
             objPortalSettings.LoadGlobalSettings(intInstanceID)
 
-        Catch
+        Catch ex As Exception
+            System.Diagnostics.Trace.TraceError("Session_Start settings load failed: " & ex.ToString())
         End Try
 
         'Clean up
