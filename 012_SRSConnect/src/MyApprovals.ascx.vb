@@ -56,14 +56,17 @@ Public Class MyApprovals
                 divMyApprovals.Visible = False
             End If
         Else
-            ' Load runs before postback event handlers, so page 1 is bound here and then rebound
-            ' by whichever handler follows.
+            ' Load runs before postback event handlers, so the current page is bound here and then
+            ' rebound by whichever handler follows.
             If Not IsNothing(Session("SYSTEM_USER")) Then
                 If IsNumeric(lstStatus.SelectedValue) Then intApprovalStatusID = lstStatus.SelectedValue
                 If IsNumeric(hdnOrderByID.Value) Then intOrderByID = hdnOrderByID.Value
+                If IsNumeric(txtPageNum.Value) Then intPageNum = CInt(txtPageNum.Value)
+                Dim intDir As Integer = 1
+                If IsNumeric(hdnDir.Value) Then intDir = CInt(hdnDir.Value)
 
-                ' Load First Page
-                Show_Approvals_By_Page(intApprovalStatusID, intPageNum, intOrderByID, 1)
+                ' Reload Current Page
+                Show_Approvals_By_Page(intApprovalStatusID, intPageNum, intOrderByID, intDir)
 
             End If
         End If
@@ -109,7 +112,7 @@ Public Class MyApprovals
         If strSearchEmail2 = "" Then
             db.AddInParameter(dbCmd, "AliasEmail", SqlDbType.NVarChar, System.DBNull.Value)
         Else
-            db.AddInParameter(dbCmd, "AliasEmail", SqlDbType.NVarChar, Replace(strSearchEmail2, "'", "''"))
+            db.AddInParameter(dbCmd, "AliasEmail", SqlDbType.NVarChar, strSearchEmail2)
         End If
         If intApprovalStatusID <> 0 Then
             db.AddInParameter(dbCmd, "ReqStatusID", SqlDbType.Int, intApprovalStatusID)
