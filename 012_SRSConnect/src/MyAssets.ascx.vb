@@ -67,7 +67,8 @@ Public Class MyAssets
                 If IsNumeric(hdnOrderByID.Value) Then
                     intOrderByID = CInt(hdnOrderByID.Value)
                 End If
-                ' On a postback this binds page 1 first. The back and forward click handlers run
+                If IsNumeric(txtPageNum.Value) Then intPageNum = CInt(txtPageNum.Value)
+                ' On a postback this binds the current page first. The back and forward click handlers run
                 ' after Load and bind again with their own page.
                 Show_Assets_By_Page(intPageNum, intOrderByID, 1)
 
@@ -262,7 +263,7 @@ Public Class MyAssets
         Else
             intOrderByID = 1
         End If
-        intPageNum = CInt(txtPageNum.Value)
+        If IsNumeric(txtPageNum.Value) Then intPageNum = CInt(txtPageNum.Value)
         intPageNum = intPageNum - 1
         Dim intDir As Integer = 1
         If IsNumeric(hdnDir.Value) Then
@@ -277,7 +278,7 @@ Public Class MyAssets
         Else
             intOrderByID = 1
         End If
-        intPageNum = CInt(txtPageNum.Value)
+        If IsNumeric(txtPageNum.Value) Then intPageNum = CInt(txtPageNum.Value)
         intPageNum = intPageNum + 1
         Dim intDir As Integer = 1
         If IsNumeric(hdnDir.Value) Then
