@@ -523,12 +523,14 @@ Public Class MyCalls
 			intOrderByID = 1
 		End If
 
-		intPageNum = CInt(txtPageNum.Value)
+		If IsNumeric(Request.Form(txtPageNum.UniqueID)) = True Then
+			intPageNum = CInt(Request.Form(txtPageNum.UniqueID))
+		End If
 		' Going back from page 1 yields 0, which Show_Calls_By_Page clamps to 1.
 		intPageNum = intPageNum - 1
 		Dim intDirection As Integer = 1
-		If IsNumeric(hdnDir.Value) = True Then
-			intDirection = CInt(hdnDir.Value)
+		If IsNumeric(Request.Form(hdnDir.UniqueID)) = True Then
+			intDirection = CInt(Request.Form(hdnDir.UniqueID))
 		End If
 		Show_Calls_By_Page(intQueueID, intCallStatusID, intPageNum, intOrderByID, intDirection)
 
@@ -554,12 +556,14 @@ Public Class MyCalls
 			intOrderByID = 1
 		End If
 
-		intPageNum = CInt(txtPageNum.Value)
+		If IsNumeric(Request.Form(txtPageNum.UniqueID)) = True Then
+			intPageNum = CInt(Request.Form(txtPageNum.UniqueID))
+		End If
 		' Going forward past the last page is clamped to hdnMaxPages by Show_Calls_By_Page.
 		intPageNum = intPageNum + 1
 		Dim intDirection As Integer = 1
-		If IsNumeric(hdnDir.Value) = True Then
-			intDirection = CInt(hdnDir.Value)
+		If IsNumeric(Request.Form(hdnDir.UniqueID)) = True Then
+			intDirection = CInt(Request.Form(hdnDir.UniqueID))
 		End If
 		Show_Calls_By_Page(intQueueID, intCallStatusID, intPageNum, intOrderByID, intDirection)
 
@@ -622,7 +626,7 @@ Public Class MyCalls
 		While intStartPos > 0 And intEndPos > 0 And intTotalLen > 0
 			' 8 is the length of "</style>", so the kept text resumes right after the closing tag.
 			' For example, with "<style>" at 1 and "</style>" at 9, the text resumes at 17.
-			strHTML = Mid(strHTML, 1, intStartPos) & Mid(strHTML, intEndPos + 8, strHTML.Length - intEndPos)
+			strHTML = Mid(strHTML, 1, intStartPos - 1) & Mid(strHTML, intEndPos + 8, strHTML.Length - intEndPos)
 			intStartPos = InStr(strHTML, "<style", CompareMethod.Text)
 			intEndPos = InStr(strHTML, "</style>", CompareMethod.Text)
 			intTotalLen = intEndPos - intStartPos + 1
