@@ -168,6 +168,8 @@ Public Class MyProfile
             objContactDetails.LastName = txtLastName.Value
             objContactDetails.KnownAs = txtKnownAs.Value
             objContactDetails.Postnominals = txtPostnominals.Value
+            objContactDetails.Timezone = lstTimezone.SelectedValue
+            objContactDetails.Culture = lstRegion.SelectedValue
 
             If ChangePassword = True Then
                 Dim objSys As New utils1
@@ -677,7 +679,7 @@ Public Class MyProfile
 
             lstTimezone.Items.Add(New ListItem(CType(edr("TimezoneLabel"), String), CType(edr("TimezoneName"), String)))
             If objContactDetails.Timezone = CType(edr("TimezoneName"), String) Then
-                lstTimezone.SelectedItem.Selected = True
+                lstTimezone.Items(lstTimezone.Items.Count - 1).Selected = True
             End If
 
         End While
@@ -701,7 +703,7 @@ Public Class MyProfile
 
             lstRegion.Items.Add(New ListItem(CType(edr("DisplayName"), String), CType(edr("Name"), String)))
             If objContactDetails.Culture = CType(edr("Name"), String) Then
-                lstRegion.SelectedItem.Selected = True
+                lstRegion.Items(lstRegion.Items.Count - 1).Selected = True
             End If
 
         End While

@@ -128,6 +128,26 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub ProfileSavesTheChosenTimezoneAndRegion()
+        Dim browser As New Portal()
+        browser.SignIn()
+        Dim contact = KeepContact()
+        Dim saved = Function(column As String) CStr(Portal.Scalar("SELECT " & column & " FROM tbl_VCRMContact WHERE Username = @p0", Portal.User))
+        Try
+            browser.Open("MyProfile.aspx")
+            browser.Post(New Dictionary(Of String, String) From {{"lstTimezone", "Europe/London"}, {"lstRegion", "en-US"}})
+            Assert.Equal("Europe/London", saved("Timezone"))
+            ' the page shows the saved choice, so saving it unchanged keeps it
+            browser.Open("MyProfile.aspx")
+            browser.Post(New Dictionary(Of String, String))
+            Assert.Equal("Europe/London", saved("Timezone"))
+            Assert.Equal("en-US", saved("Culture"))
+        Finally
+            contact()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TimezoneIsSaved()
         Dim browser As New Portal()
         browser.SignIn()
