@@ -123,6 +123,10 @@ Public Class MyRequests
                     intOrderByID = CInt(Me.hdnOrderByID.Value)
                 End If
 
+                If Not Integer.TryParse(Me.txtPageNum.Value, intPageNum) Then
+                    intPageNum = 1
+                End If
+
                 'Show the Appropriate Calls
                 Show_Calls_By_Page(intCallStatusID, intPageNum, intOrderByID, 1)
             End If
@@ -175,11 +179,11 @@ Public Class MyRequests
 
         cmdCalls = sql.GetStoredProcCommand("sp_Get_Client_Calls_By_Page")
 
-        sql.AddInParameter(cmdCalls, "PrimaryEmail", SqlDbType.NVarChar, Replace(strPEmail, "'", "''"))
+        sql.AddInParameter(cmdCalls, "PrimaryEmail", SqlDbType.NVarChar, strPEmail)
         If strAEmail = "" Then
             sql.AddInParameter(cmdCalls, "AliasEmail", SqlDbType.NVarChar, System.DBNull.Value)
         Else
-            sql.AddInParameter(cmdCalls, "AliasEmail", SqlDbType.NVarChar, Replace(strAEmail, "'", "''"))
+            sql.AddInParameter(cmdCalls, "AliasEmail", SqlDbType.NVarChar, strAEmail)
         End If
 
         If blnAllowSecondaryRequestor = True Then
@@ -392,7 +396,9 @@ Public Class MyRequests
             intOrderByID = 1
         End If
         ' Going back from page 1 gives 0, which Show_Calls_By_Page raises to 1.
-        intPageNum = CInt(txtPageNum.Value)
+        If Not Integer.TryParse(txtPageNum.Value, intPageNum) Then
+            intPageNum = 1
+        End If
         intPageNum = intPageNum - 1
 
         Dim intDir As Integer = 1
@@ -415,7 +421,9 @@ Public Class MyRequests
         Else
             intOrderByID = 1
         End If
-        intPageNum = CInt(txtPageNum.Value)
+        If Not Integer.TryParse(txtPageNum.Value, intPageNum) Then
+            intPageNum = 1
+        End If
         ' Going past the last page is lowered to hdnMaxPages inside Show_Calls_By_Page.
         intPageNum = intPageNum + 1
         Dim intDir As Integer = 1
@@ -484,7 +492,7 @@ Public Class MyRequests
         ' InStr with text compare matches the tags in any case. The loop ends when either tag is
         ' missing, or when the first "</style>" comes before the first "<style".
         While intStylePos > 0 And intEndStylePos > 0 And intDiff > 0
-            strOutString = Mid(strOutString, 1, intStylePos) & Mid(strOutString, intEndStylePos + 8, strOutString.Length - intEndStylePos)
+            strOutString = Mid(strOutString, 1, intStylePos - 1) & Mid(strOutString, intEndStylePos + 8, strOutString.Length - intEndStylePos)
             intStylePos = InStr(strOutString, "<style", CompareMethod.Text)
             intEndStylePos = InStr(strOutString, "</style>", CompareMethod.Text)
             intDiff = intEndStylePos - intStylePos + 1
