@@ -84,8 +84,8 @@ Public Class MyTasks
             End If
         Else
             ' Events such as btnBack.Click and lstStatus.SelectedIndexChanged fire after Load, so
-            ' on those postbacks this page-1 query runs first and the handler's query then
-            ' overwrites the bound results and hidden fields.
+            ' on those postbacks this query for the current page runs first and the handler's query
+            ' then overwrites the bound results and hidden fields.
             If Not IsNothing(Session("SYSTEM_USER")) Then
 
                 If Not IsNumeric(lstStatus.SelectedValue) Then
@@ -97,6 +97,7 @@ Public Class MyTasks
                 Else
                     intOrderByID = CInt(hdnOrderByID.Value)
                 End If
+                If IsNumeric(txtPageNum.Value) Then intPageNum = CInt(txtPageNum.Value)
                 Show_Actions_By_Page(intActionStatusID, intPageNum, intOrderByID, 1)
             End If
         End If
