@@ -201,6 +201,7 @@ Partial Public Class ReportingDashboardChart
             db.AddInParameter(cmdParamText, "@ParamValue", DbType.String, ParamValue)
 
             Dim drParamText As SqlDataReader = db.ExecuteReader(cmdParamText)
+            Try
 
             ' Only the first matching row is used.
             If drParamText.Read Then
@@ -209,8 +210,10 @@ Partial Public Class ReportingDashboardChart
                 End If
             End If
 
+            Finally
             drParamText.Close()
             drParamText = Nothing
+            End Try
 
         End If
 
