@@ -88,6 +88,7 @@ Partial Public Class ReportingDashboardChart
                                 strAttrInnerText = Replace(strAttrInnerText, "[ENDDATE1]", strEndDate1, 1, -1, CompareMethod.Text)
 
                                 For intRow = 1 To intNumRows
+                                    Dim strOwnCellHtml As String = objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml
                                     If InStr(strAttrInnerText, "javascript:", CompareMethod.Text) > 0 Then
                                         objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<a href=""" & strAttrInnerText & """>" & objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml & "</a>"
                                     Else
@@ -95,7 +96,7 @@ Partial Public Class ReportingDashboardChart
                                     End If
 
                                     For intColumnName = 1 To intNumColumns
-                                        objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = Replace(objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml, "[DATA" & intColumnName.ToString & "]", objCustomHTMLTable.Rows(intRow).Cells(intColumnName - 1).InnerHtml, 1, -1, CompareMethod.Text)
+                                        objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = Replace(objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml, "[DATA" & intColumnName.ToString & "]", If(intColumnName - 1 = intColumn, strOwnCellHtml, objCustomHTMLTable.Rows(intRow).Cells(intColumnName - 1).InnerHtml), 1, -1, CompareMethod.Text)
                                     Next
                                 Next
 
@@ -143,11 +144,11 @@ Partial Public Class ReportingDashboardChart
                                                 If blnSetColor Then
                                                     Select Case strNodeChartType.ToUpper()
                                                         Case "BAR"
-                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellBarChart"" style=""width: " & CalcCellText & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "<div>"
+                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellBarChart"" style=""width: " & CalcCellText & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "</div>"
                                                         Case "COLUMN"
-                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellColumnChart"" style=""height: " & CalcCellText & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "<div>"
+                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellColumnChart"" style=""height: " & CalcCellText & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "</div>"
                                                         Case "LINE"
-                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellLineChart"" style=""width: " & CalcCellText & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "<div>"
+                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellLineChart"" style=""width: " & CalcCellText & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "</div>"
                                                         Case Else
                                                             objCustomHTMLTable.Rows(intRow).Cells(intColumn).BgColor = strBaseColor
                                                     End Select
@@ -182,14 +183,14 @@ Partial Public Class ReportingDashboardChart
                                                 End If
                                                 If blnSetColor Then
                                                     strCellWidth = objCustomHTMLTable.Rows(intRow).Cells(intColumn).Width
-                                                    intCellWidth = CInt(strCellWidth)
+                                                    intCellWidth = If(IsNumeric(strCellWidth), CInt(strCellWidth), 0)
                                                     Select Case strNodeChartType.ToUpper()
                                                         Case "BAR"
-                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellBarChart"" style=""width: " & (intCellWidth * (decCellValue / 100)).ToString & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "<div>"
+                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellBarChart"" style=""width: " & (intCellWidth * (decCellValue / 100)).ToString & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "</div>"
                                                         Case "COLUMN"
-                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellColumnChart"" style=""height: " & (50 * (decCellValue / 100)).ToString & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "<div>"
+                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellColumnChart"" style=""height: " & (50 * (decCellValue / 100)).ToString & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "</div>"
                                                         Case "LINE"
-                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellLineChart"" style=""width: " & (intCellWidth * (decCellValue / 100)).ToString & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "<div>"
+                                                            objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = "<div class=""datagridCellLineChart"" style=""width: " & (intCellWidth * (decCellValue / 100)).ToString & "px; background-color: " & strBaseColor & ";"">" & CalcCellText & "</div>"
                                                     End Select
                                                 End If
                                             End If
