@@ -99,7 +99,7 @@ Partial Public Class ReportingDashboardChart
                         ' editing either closing text.
                         For i = 0 To intNumChartData - 1
                             If i = 0 Then
-                                strChartSeriesData = strChartSeriesData & ", ""data"":{""x"":[""" & JsonText(arrChartXData.Item(i)) & Chr(34)
+                                strChartSeriesData = strChartSeriesData & ", ""data"":{""x"":[""" & JsonText(arrChartXData.Item(i)) & Chr(34) & If(intNumChartData = 1, "]", "")
                             ElseIf i = intNumChartData - 1 Then
                                 strChartSeriesData = strChartSeriesData & ", """ & JsonText(arrChartXData.Item(i)) & Chr(34) & "]"
                             Else
@@ -112,7 +112,7 @@ Partial Public Class ReportingDashboardChart
                                 ' arrChartYData holds one ArrayList per series, and intSeriesID
                                 ' counts from 1. Y values are written unquoted, so each value's
                                 ' text must already read as a JSON number.
-                                strChartSeriesData = strChartSeriesData & ", ""y"":[" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i)
+                                strChartSeriesData = strChartSeriesData & ", ""y"":[" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i) & If(intNumChartData = 1, "]}}", "")
                             ElseIf i = intNumChartData - 1 Then
                                 strChartSeriesData = strChartSeriesData & ", " & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i) & "]}}"
                             Else
@@ -143,7 +143,7 @@ Partial Public Class ReportingDashboardChart
 
                         For i = 0 To intNumChartData - 1
                             If i = 0 Then
-                                strChartSeriesData = strChartSeriesData & ", ""data"":[{""label"":""" & JsonText(arrChartXData.Item(i)) & Chr(34) & ", " & Chr(34) & "data" & Chr(34) & ":" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i) & "}"
+                                strChartSeriesData = strChartSeriesData & ", ""data"":[{""label"":""" & JsonText(arrChartXData.Item(i)) & Chr(34) & ", " & Chr(34) & "data" & Chr(34) & ":" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i) & "}" & If(intNumChartData = 1, "]}]}", "")
                             ElseIf i = intNumChartData - 1 Then
                                 ' "]}]}" closes the point array, the header object, the "Series"
                                 ' array and the outer object.
@@ -167,7 +167,7 @@ Partial Public Class ReportingDashboardChart
 
                         For i = 0 To intNumChartData - 1
                             If i = 0 Then
-                                strChartSeriesData = strChartSeriesData & ", ""data"":{""x"":[""" & JsonText(arrChartXData.Item(i)) & Chr(34)
+                                strChartSeriesData = strChartSeriesData & ", ""data"":{""x"":[""" & JsonText(arrChartXData.Item(i)) & Chr(34) & If(intNumChartData = 1, "]", "")
                             ElseIf i = intNumChartData - 1 Then
                                 strChartSeriesData = strChartSeriesData & ", """ & JsonText(arrChartXData.Item(i)) & Chr(34) & "]"
                             Else
@@ -177,7 +177,7 @@ Partial Public Class ReportingDashboardChart
 
                         For i = 0 To intNumChartData - 1
                             If i = 0 Then
-                                strChartSeriesData = strChartSeriesData & ", ""y"":[" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i)
+                                strChartSeriesData = strChartSeriesData & ", ""y"":[" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i) & If(intNumChartData = 1, "]}", "")
                             ElseIf i = intNumChartData - 1 Then
                                 ' Only "data" is closed here. The series object stays open until
                                 ' the markers entry is added below.
@@ -205,7 +205,7 @@ Partial Public Class ReportingDashboardChart
 
                         For i = 0 To intNumChartData - 1
                             If i = 0 Then
-                                strChartSeriesData = strChartSeriesData & ", ""data"":{""x"":[""" & JsonText(arrChartXData.Item(i)) & Chr(34)
+                                strChartSeriesData = strChartSeriesData & ", ""data"":{""x"":[""" & JsonText(arrChartXData.Item(i)) & Chr(34) & If(intNumChartData = 1, "]", "")
                             ElseIf i = intNumChartData - 1 Then
                                 strChartSeriesData = strChartSeriesData & ", """ & JsonText(arrChartXData.Item(i)) & Chr(34) & "]"
                             Else
@@ -215,7 +215,7 @@ Partial Public Class ReportingDashboardChart
 
                         For i = 0 To intNumChartData - 1
                             If i = 0 Then
-                                strChartSeriesData = strChartSeriesData & ", ""y"":[" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i)
+                                strChartSeriesData = strChartSeriesData & ", ""y"":[" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i) & If(intNumChartData = 1, "]}", "")
                             ElseIf i = intNumChartData - 1 Then
                                 strChartSeriesData = strChartSeriesData & ", " & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i) & "]}"
                             Else
@@ -246,7 +246,7 @@ Partial Public Class ReportingDashboardChart
                             If i = 0 Then
                                 ' A sparkline takes y values only, as a flat "data" array. No x
                                 ' labels are written.
-                                strChartSeriesData = strChartSeriesData & ", ""data"":[" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i)
+                                strChartSeriesData = strChartSeriesData & ", ""data"":[" & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i) & If(intNumChartData = 1, "]", "")
                             ElseIf i = intNumChartData - 1 Then
                                 strChartSeriesData = strChartSeriesData & ", " & CType(arrChartYData.Item(intSeriesID - 1), ArrayList).Item(i) & "]"
                             Else
