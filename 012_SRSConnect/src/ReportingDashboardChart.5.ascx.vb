@@ -274,32 +274,34 @@ Partial Public Class ReportingDashboardChart
                     Dim dateEndMonth As Integer = CInt(Split(fiscalEnd, strSplit)(1))
                     Dim dateEndDay As Integer = CInt(Split(fiscalEnd, strSplit)(2))
 
-                    ' Only the month is compared. With a start of 04-01 and an end of 03-31,
+                    ' The month is compared, then the start day within the start month. With a
+                    ' start of 04-01 and an end of 03-31,
                     ' August 2024 gives 2024-04-01 to 2025-03-31, and February 2024 falls to the
                     ' later branch, giving 2023-04-01 to 2024-03-31.
-                    If Now.Month >= dateStartMonth Then
+                    Dim endYearOffset As Integer = If(dateEndMonth > dateStartMonth Or (dateEndMonth = dateStartMonth And dateEndDay >= dateStartDay), 0, 1)
+                    If Now.Month > dateStartMonth Or (Now.Month = dateStartMonth And Now.Day >= dateStartDay) Then
                         If position = 0 Then
                             tDate = CDate(Now.Year.ToString() & strDelimiter & dateStartMonth.ToString() & strDelimiter & dateStartDay.ToString())
                         Else
-                            tDate = CDate((Now.AddYears(1).Year.ToString() & strDelimiter & dateEndMonth.ToString() & strDelimiter & dateEndDay.ToString()))
+                            tDate = CDate((Now.AddYears(endYearOffset).Year.ToString() & strDelimiter & dateEndMonth.ToString() & strDelimiter & dateEndDay.ToString()))
                         End If
-                    ElseIf Now.Month = dateStartMonth And Now.Day <= dateEndDay Then
+                    ElseIf Now.Month = dateStartMonth And Now.Day < dateStartDay Then
                         If position = 0 Then
                             tDate = CDate((Now.AddYears(-1).Year.ToString() & strDelimiter & dateStartMonth.ToString() & strDelimiter & dateStartDay.ToString()))
                         Else
-                            tDate = CDate((Now.Year.ToString() & strDelimiter & dateEndMonth.ToString() & strDelimiter & dateEndDay.ToString()))
+                            tDate = CDate((Now.AddYears(endYearOffset - 1).Year.ToString() & strDelimiter & dateEndMonth.ToString() & strDelimiter & dateEndDay.ToString()))
                         End If
                     ElseIf Now.Month < dateStartMonth Then
                         If position = 0 Then
                             tDate = CDate((Now.AddYears(-1).Year.ToString() & strDelimiter & dateStartMonth.ToString() & strDelimiter & dateStartDay.ToString()))
                         Else
-                            tDate = CDate((Now.Year.ToString() & strDelimiter & dateEndMonth.ToString() & strDelimiter & dateEndDay.ToString()))
+                            tDate = CDate((Now.AddYears(endYearOffset - 1).Year.ToString() & strDelimiter & dateEndMonth.ToString() & strDelimiter & dateEndDay.ToString()))
                         End If
                     End If
 
-                    ' The parsed number is always subtracted, so LASTFISCALYEAR ("THISFISCALYEAR
-                    ' -1") moves both ends back one year.
-                    tDate = tDate.AddYears(-intNumber)
+                    ' The parsed number is subtracted for a minus sign and added for a plus sign,
+                    ' so LASTFISCALYEAR ("THISFISCALYEAR -1") moves both ends back one year.
+                    If strKey.Contains("+") Then tDate = tDate.AddYears(intNumber) Else tDate = tDate.AddYears(-intNumber)
                     resultDate = tDate.Year.ToString() & strDelimiter & Format(tDate.Month, "0#") & strDelimiter & Format(tDate.Day, "0#")
 
                 Else
