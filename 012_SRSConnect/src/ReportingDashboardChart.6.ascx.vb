@@ -168,7 +168,7 @@ Partial Public Class ReportingDashboardChart
                     Case "BOTTOMLEFT"
                         Val = "256"
                     Case "BOTTOMRIGHT"
-                        Val = "1025"
+                        Val = "1024"
                     Case "MIDDLECENTER"
                         Val = "32"
                     Case "MIDDLELEFT"
