@@ -133,6 +133,8 @@ Partial Public Class ReportingDashboardChart
                     strCellData = CType(objResultsDataSet.Tables(0).Rows(intRowCounter - 1)(intColCounter - 1), String)
                     strCellData = RemoveUnwantedTags(strCellData)
                     objRptCell.InnerHtml = strCellData
+                Else
+                    strCellData = ""
                 End If
 
                 'add the cell to the current row
@@ -335,7 +337,7 @@ Partial Public Class ReportingDashboardChart
                             'loop through all columns
                             For intCounter = 1 To intNumColumns
                                 Try
-                                    lstDataValues.Add(objCustomHTMLTable.Rows(intRowsCounter).Cells(intCounter).InnerHtml)
+                                    lstDataValues.Add(objCustomHTMLTable.Rows(intRowsCounter).Cells(intCounter - 1).InnerHtml)
                                 Catch ex As Exception
                                     strWrkQuery = ""
                                 End Try
@@ -459,6 +461,8 @@ Partial Public Class ReportingDashboardChart
         If blnCustomColumns = True Then
             'then get the column attributes
             For Each ColumnNode As XmlNode In ColumnsNodes
+                intTempCol = 0
+                Dim blnTotal As Boolean = False
                 For Each ColumnAttribute As XmlAttribute In ColumnNode.Attributes
                     'check if there is a id
                     If String.Compare(ColumnAttribute.Name, "id") = 0 Then
@@ -469,12 +473,13 @@ Partial Public Class ReportingDashboardChart
                     'check if there is a total
                     If String.Compare(ColumnAttribute.Name, "total") = 0 Then
                         If ColumnAttribute.InnerText.ToUpper = "TRUE" Then
-                            If intTempCol = intColumn Then
-                                blnReturn = True
-                            End If
+                            blnTotal = True
                         End If
                     End If
                 Next
+                If blnTotal And intTempCol = intColumn Then
+                    blnReturn = True
+                End If
             Next
         End If
         Return blnReturn
@@ -607,6 +612,7 @@ Partial Public Class ReportingDashboardChart
                     objCell.Visible = objCustomHTMLTable.Rows(0).Cells(intCol - 1).Visible
 
                     dblTotal = 0.0
+                    blnDecimals = False
                     'loop through table rows
                     For intRow = 1 To intNumRows
                         strCurCellTxt = objCustomHTMLTable.Rows(intRow - 1).Cells(intCol - 1).InnerText
