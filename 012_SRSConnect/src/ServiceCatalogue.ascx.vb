@@ -65,6 +65,7 @@ Partial Public Class ServiceCatalogue
         Dim db As SqlDatabase = New SqlDatabase(strConnect)
         Dim dr As SqlDataReader = db.ExecuteReader(CommandType.Text, strSQL)
 
+        Dim strSelectedQueue As String = lstQueue.Value
         lstQueue.Items.Clear()
         ' The placeholder's value "0" lets a submit with no queue chosen be recognized.
         lstQueue.Items.Add(New ListItem("{ Select Below }", "0"))
@@ -75,6 +76,9 @@ Partial Public Class ServiceCatalogue
 
         dr.Close()
         dr = Nothing
+
+        Dim oSelectedItem As ListItem = lstQueue.Items.FindByValue(strSelectedQueue)
+        If oSelectedItem IsNot Nothing Then oSelectedItem.Selected = True
 
         Return True
 
