@@ -82,7 +82,7 @@ Public Class SignUp
                 oContactDetails.ConnectionString = oPortalGlobalSettings.ConnectionString
                 oContactDetails.ContactID = tContactID
 
-                If oContactDetails.Get_ContactDetails Then
+                If oContactDetails.Get_ContactDetails AndAlso oContactDetails.Password = "" Then
                     tEmailAddress = oContactDetails.Username
                     tUsername = tEmailAddress
                     tFirstName = oContactDetails.FirstName
@@ -304,7 +304,7 @@ Public Class SignUp
 
                         tCurrentPageURL &= "PortalMain.aspx?pagemode=-101&verify=" & tContactID.ToString
 
-                        oCallUpdateTemplateDetails.Body = Replace(oCallUpdateTemplateDetails.Body, "[FIRSTNAME]", oContactDetails.FirstName, 1, -1, CompareMethod.Text)
+                        oCallUpdateTemplateDetails.Body = Replace(oCallUpdateTemplateDetails.Body, "[FIRSTNAME]", Server.HtmlEncode(oContactDetails.FirstName), 1, -1, CompareMethod.Text)
                         oCallUpdateTemplateDetails.Body = Replace(oCallUpdateTemplateDetails.Body, "[SITEURL]", tCurrentPageURL, 1, -1, CompareMethod.Text)
 
                         Dim oClientMailTools As New ClientMailTools

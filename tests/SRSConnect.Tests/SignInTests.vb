@@ -102,6 +102,22 @@ Public Class SignInTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub VerifyLinkOfAnActiveAccountLeavesItsPassword()
+        ' the sign-up link opened again once the account is in use
+        Dim contactID = Portal.Scalar("SELECT ContactID FROM tbl_VCRMContact WHERE Username = @p0", Portal.User)
+        Dim password = Portal.Scalar("SELECT Password FROM tbl_VCRMContact WHERE ContactID = @p0", contactID)
+        Dim contact = KeepContact()
+        Try
+            Dim browser As New Portal()
+            browser.Open("PortalMain.aspx?pagemode=-101&verify=" & contactID.ToString())
+            browser.Post(New Dictionary(Of String, String) From {{"SignUp1$txtAccountPassword", "secret2"}, {"SignUp1$txtConfirmPassword", "secret2"}}, "SignUp1$btnCreateAccount")
+            Assert.Equal(password, Portal.Scalar("SELECT Password FROM tbl_VCRMContact WHERE ContactID = @p0", contactID))
+        Finally
+            contact()
+        End Try
+    End Sub
+
     ' The portal contact's rows that the profile and time zone pages write, put back by the action.
     Private Shared Function KeepContact() As Action
         Dim contactID = Portal.Scalar("SELECT ContactID FROM tbl_VCRMContact WHERE Username = @p0", Portal.User)
