@@ -60,9 +60,7 @@ Public Class SystemServiceTools
 
         intClosureTypeID = oCallUpdate.ClosureTypeID
 
-        ' Strip any special characters
-        oCallUpdate.TemplateName = Replace(oCallUpdate.TemplateName, "&", "&amp;")
-        oCallUpdate.Subject = Replace(oCallUpdate.Subject, "&", "&amp;")
+        ' Special characters are escaped by XMLSafe below
 
         strXMLDOC = "<TemplateData>" & _
                         "<TemplateName>" & Me.XMLSafe(oCallUpdate.TemplateName) & "</TemplateName>" & _
@@ -419,6 +417,7 @@ Public Class SystemServiceTools
         Select Case intKeyLevel
             Case 1
                 Do While dr2.Read
+                    strKey = ""
                     If Not IsDBNull(dr2("PrimaryKey")) Then
                         strKey = dr2("PrimaryKey")
                         strKey = XMLSafe(strKey)
@@ -431,6 +430,7 @@ Public Class SystemServiceTools
                 Loop
             Case 2
                 Do While dr2.Read
+                    strKey = ""
                     If Not IsDBNull(dr2("SecondaryKey")) Then
                         strKey = dr2("SecondaryKey")
                         strKey = XMLSafe(strKey)
@@ -443,6 +443,7 @@ Public Class SystemServiceTools
                 Loop
             Case 3
                 Do While dr2.Read
+                    strKey = ""
                     If Not IsDBNull(dr2("TertiaryKey")) Then
                         strKey = dr2("TertiaryKey")
                         strKey = XMLSafe(strKey)
