@@ -113,8 +113,8 @@ Partial Class TimezoneSetting
 
             'Query to update tbl_VCRMContact
             strQuery = "UPDATE tbl_VCRMContact " & _
-                       "SET Timezone = @Timezone, " & _
-                       "Culture = @Culture " & _
+                       "SET Timezone = COALESCE(NULLIF(@Timezone, ''), Timezone), " & _
+                       "Culture = COALESCE(NULLIF(@Culture, ''), Culture) " & _
                        "WHERE Username = " & _
                        "@Username"
 

@@ -180,6 +180,23 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub TimezoneChangeAloneKeepsTheCulture()
+        Dim browser As New Portal()
+        browser.SignIn()
+        browser.Open("Timezonesetting.aspx")
+        Dim contact = KeepContact()
+        Try
+            Dim culture = Portal.Scalar("SELECT Culture FROM tbl_VCRMContact WHERE Username = @p0", Portal.User)
+            ' the region list left on its first entry
+            browser.Post(New Dictionary(Of String, String) From {{"lstTimezone", "America/New_York"}})
+            Assert.Equal("America/New_York", Portal.Scalar("SELECT Timezone FROM tbl_VCRMContact WHERE Username = @p0", Portal.User))
+            Assert.Equal(culture, Portal.Scalar("SELECT Culture FROM tbl_VCRMContact WHERE Username = @p0", Portal.User))
+        Finally
+            contact()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LanguageChangeSwitchesTheResourceCulture()
         Dim browser As New Portal()
         browser.Open("portalmain.aspx")
