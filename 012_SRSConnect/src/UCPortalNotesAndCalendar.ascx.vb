@@ -64,10 +64,13 @@ Public Class MyDocuments
             If IsNothing(Session.Item("SYSTEM_USER")) = False Then
 
                 ' The sort choice is carried across postbacks in hdnOrderByID. The page number is
-                ' not, so this reload shows page 1 and a Back or Forward handler then rebinds the
-                ' requested page after Load.
+                ' read back from txtPageNum, so this reload shows the current page and a Back or
+                ' Forward handler then rebinds the requested page after Load.
                 If IsNumeric(hdnOrderByID.Value) Then
                     intOrderByID = hdnOrderByID.Value
+                End If
+                If IsNumeric(txtPageNum.Value) Then
+                    intPageNum = CInt(txtPageNum.Value)
                 End If
 
                 Load_FileTypes(dsFileTypes)
@@ -198,15 +201,15 @@ Public Class MyDocuments
 
             'ROW_NUMBER() requires SQL Server 2005 or later, OFFSET is for SQL Server 2012 or later
             If intSQLVersion > -1 And intSQLVersion < 2012 Then
-                ' ROW_NUMBER counts from 1 and both bounds are inclusive. For example, page 3 with
-                ' a page size of 10 gives intStart 20 and keeps RowNum 20 to 30.
+                ' ROW_NUMBER counts from 1, the lower bound is exclusive and the upper inclusive. For
+                ' example, page 3 with a page size of 10 gives intStart 20 and keeps RowNum 21 to 30.
                 strSQL = "WITH CTE AS (SELECT tbl_VCRMDocuments.DocumentID, tbl_VCRMDocuments.Version, tbl_VCRMDocuments.CategoryID, tbl_VCRMDocuments.Title, tbl_VCRMDocuments.Filename, tbl_VCRMDocuments.DateEntered, tbl_VCRMDocuments.LastUpdated, tbl_VCRMDocuments.CreatedBy, tbl_VCRMDocuments.LastUpdatedBy, tbl_VCRMDocumentCategory.CategoryName, tbl_Users_1.FirstName AS CreatedByFirstname, tbl_Users_1.LastName AS CreatedByLastname, tbl_Users.FirstName AS LastUpdatedFirstname, tbl_Users.LastName AS LastUpdatedLastName" _
                          & ", ROW_NUMBER() OVER (ORDER BY tbl_VCRMDocuments.LastUpdated DESC) As RowNum" _
                          & " FROM dbo.tbl_VCRMDocuments LEFT OUTER JOIN tbl_Users ON tbl_VCRMDocuments.LastUpdatedBy = tbl_Users.UserID LEFT OUTER JOIN tbl_Users AS tbl_Users_1 ON tbl_VCRMDocuments.CreatedBy = tbl_Users_1.UserID LEFT OUTER JOIN tbl_VCRMDocumentCategory ON tbl_VCRMDocuments.CategoryID = tbl_VCRMDocumentCategory.CategoryID" _
                          & " WHERE tbl_VCRMDocuments.TypeID = 2 AND tbl_VCRMDocuments.PublishStatus = 1" _
                          & " AND tbl_VCRMDocuments.ContactID = '{" & strProspectContactID & "}')" _
                          & " SELECT * FROM CTE" _
-                         & " WHERE RowNum >= " & intStart.ToString & " AND RowNum <= " & (intStart + intPageSize).ToString
+                         & " WHERE RowNum > " & intStart.ToString & " AND RowNum <= " & (intStart + intPageSize).ToString
 
             Else
                 'Default to SQL 2012 and later syntax
@@ -221,9 +224,13 @@ Public Class MyDocuments
             objListDLDM.DataSource = dsClientDocuments.Tables(0).DefaultView
             objListDLDM.DataBind()
 
-            ' intRecords is the row count of this page only, and / gives a Double before Ceiling.
-            ' For example, 7 rows with a page size of 10 gives 1.
-            intMaxPages = Math.Ceiling(intRecords / intPageSize)
+            ' intTotalRecords counts all matching documents, and / gives a Double before Ceiling.
+            ' For example, 27 documents with a page size of 10 gives 3.
+            Dim objCountCommand As System.Data.Common.DbCommand = objSQLDB.GetSqlStringCommand("SELECT COUNT(*) FROM dbo.tbl_VCRMDocuments WHERE tbl_VCRMDocuments.TypeID = 2 AND tbl_VCRMDocuments.PublishStatus = 1 AND tbl_VCRMDocuments.ContactID = @ContactID")
+            objSQLDB.AddInParameter(objCountCommand, "@ContactID", DbType.Guid, New Guid(strProspectContactID))
+            intTotalRecords = CInt(objSQLDB.ExecuteScalar(objCountCommand))
+            objCountCommand.Dispose()
+            intMaxPages = Math.Ceiling(intTotalRecords / intPageSize)
 
             ' An empty result shows page 0 and disables all paging controls.
             If intRecords = 0 Then
@@ -300,7 +307,7 @@ Public Class MyDocuments
                     End If
 
                     'get the icon for the extension
-                    If strExtension <> "" Then
+                    If strExtension <> "" AndAlso dsFileTypes IsNot Nothing Then
                         'match the extension
                         Dim strExpression As String = ""
                         strExpression = "FileExtension = '" & strExtension & "'"

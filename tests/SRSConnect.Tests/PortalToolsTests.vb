@@ -86,6 +86,27 @@ Public Class PortalToolsTests
     End Sub
 
     <Fact>
+    Public Sub MyDocumentsPagesForwardToTheLastPage()
+        ' three pages of documents published to the contact
+        Dim contact = Portal.Scalar("SELECT ContactID FROM tbl_VCRMContact WHERE Username = @p0", Portal.User)
+        Dim pageSize = CInt(Portal.Scalar("SELECT Value1 FROM tbl_PortalSettings WHERE Name = 'pagesize'"))
+        Dim title = "Sheet " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        For i = 1 To pageSize * 2 + 1
+            Portal.Scalar("INSERT INTO tbl_VCRMDocuments (Title, Filename, DateEntered, LastUpdated, TypeID, PublishStatus, ContactID) VALUES (@p0, 'sheet.pdf', GETDATE(), GETDATE(), 2, 1, @p1)", title, contact)
+        Next
+        Try
+            Dim browser As New Portal()
+            browser.SignIn()
+            browser.Open("portalmain.aspx?pagemode=7")
+            browser.Post(New Dictionary(Of String, String), "MyDocuments1$btnForward")
+            browser.Post(New Dictionary(Of String, String), "MyDocuments1$btnForward")
+            Assert.Contains("MyDocuments1_lblPageNum"">3<", browser.Page)
+        Finally
+            Portal.Scalar("DELETE FROM tbl_VCRMDocuments WHERE Title = @p0", title)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MyAssetsListsTheContactsAssets()
         Dim browser As New Portal()
         browser.SignIn()
