@@ -97,8 +97,8 @@ Public Class calendar
                         h = h - 12
                     End If
 
-                    ' Any value without AM, including one with no marker at all, counts as PM.
-                    If InStr(UCase(strDate), "AM") Then
+                    ' The parsed hour decides: before noon, including midnight, counts as AM.
+                    If Hour(CDate(strDate)) < 12 Then
                         ampm = 0 '-  am
                     Else
                         ampm = 1 '-  pm
