@@ -28,6 +28,7 @@ Partial Public Class call_manage
         Dim intKey2ID As Integer = 0
         Dim intKey3ID As Integer = 0
         Dim intSessionUserID As Integer = -1
+        Dim intUserID As Integer = 0
         Dim strDefaultKeyLabel As String = String.Empty
 
         Dim intUrgencyID As Integer = 0
@@ -48,6 +49,8 @@ Partial Public Class call_manage
             oClientDetails = Session("SYSTEM_USER")
             'get the User ID
             intSessionUserID = oClientDetails.SystemUserID
+            'default the assigned user to the session user
+            intUserID = intSessionUserID
             'create the date formatting object and set the format
             oDateFormatTools = New AlreRen.belroLor.Library.DateFormatTools(strConnect, oClientDetails.ClientID)
 
@@ -95,6 +98,7 @@ Partial Public Class call_manage
                     intKey1ID = oCallDetails1.Key1
                     intKey2ID = oCallDetails1.Key2
                     intKey3ID = oCallDetails1.Key3
+                    intUserID = oCallDetails1.UserID
 
                     txtSubject.Text = oCallDetails1.Problem
                     txtDetails.Value = oCallDetails1.Description
@@ -146,6 +150,16 @@ Partial Public Class call_manage
 
         Else
 
+            'keep the selections posted from the form
+            intQueueID = CInt(Request.Form("lstQueue"))
+            intSkillGroupID = CInt(Request.Form("lstSkillGroup"))
+            intUserID = CInt(Request.Form("lstUser"))
+            intPriorityID = CInt(lstPriority.Value)
+            intUrgencyID = CInt(lstUrgency.Value)
+            intRiskID = CInt(lstRisk.Value)
+            intKey1ID = CInt(Request.Form("lstKey1"))
+            intKey2ID = CInt(Request.Form("lstKey2"))
+            intKey3ID = CInt(Request.Form("lstKey3"))
 
             'get the case ID from the hidden field
 
@@ -206,7 +220,7 @@ Partial Public Class call_manage
         Set_AssignmentList(2, intQueueID, 0, intSkillGroupID, intSessionUserID)
 
         'set the user list
-        Set_AssignmentList(3, intQueueID, intSkillGroupID, intSessionUserID, intSessionUserID)
+        Set_AssignmentList(3, intQueueID, intSkillGroupID, intUserID, intSessionUserID)
 
         'set default keys if the adapted to are not set
         SetFormDefaultKeys(strDefaultKeyLabel)

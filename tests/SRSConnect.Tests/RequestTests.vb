@@ -80,6 +80,24 @@ Public Class RequestTests
     End Sub
 
     <Fact>
+    Public Sub SavedCallKeepsItsQueueAndAssignee()
+        ' a call assigned to another user than the agent who manages it
+        Dim callID = CInt(Portal.Scalar("SELECT MIN(c.CallID) FROM tbl_Calls c INNER JOIN tbl_QueueGroupUsers g ON c.QueueID = g.QueueID AND c.GroupID = g.GroupID INNER JOIN tbl_Users u ON u.UserID = g.UserID WHERE u.Email <> 'agent@example.local'"))
+        Dim assignee = CInt(Portal.Scalar("SELECT MIN(g.UserID) FROM tbl_QueueGroupUsers g INNER JOIN tbl_Calls c ON c.QueueID = g.QueueID AND c.GroupID = g.GroupID INNER JOIN tbl_Users u ON u.UserID = g.UserID WHERE c.CallID = @p0 AND u.Email <> 'agent@example.local'", callID))
+        undo.Add(Portal.KeepRecord("CallID", callID, "tbl_CallAudit", "tbl_Calls", "tbl_CallEscalations"))
+        Portal.Scalar("UPDATE tbl_Calls SET UserID = @p0 WHERE CallID = @p1", assignee, callID)
+        Dim queue = Portal.Scalar("SELECT QueueID FROM tbl_Calls WHERE CallID = @p0", callID)
+        Dim browser As New Portal()
+        browser.SignIn("agent@example.local", "agent")
+        browser.Open("call_manage.aspx?callid=" & callID)
+        ' saved as opened, then again from the page the save returns
+        browser.Post(New Dictionary(Of String, String) From {{"hdnSave", "1"}})
+        browser.Post(New Dictionary(Of String, String) From {{"hdnSave", "1"}})
+        Assert.Equal(assignee, CInt(Portal.Scalar("SELECT UserID FROM tbl_Calls WHERE CallID = @p0", callID)))
+        Assert.Equal(queue, Portal.Scalar("SELECT QueueID FROM tbl_Calls WHERE CallID = @p0", callID))
+    End Sub
+
+    <Fact>
     Public Sub EmailFormRepliesToACallAndUpdatesATask()
         Dim browser As New Portal()
         browser.SignIn()
