@@ -130,10 +130,11 @@ Public Class CallAuditDetails
                     If oUtils1.HTMLCheck(oActionDetails1.Description) = False Then
                         divDescription.InnerHtml = Replace(System.Web.HttpUtility.HtmlEncode(oActionDetails1.Description), vbCr, "<br />")
                     Else
-                        divDescription.InnerHtml = oActionDetails1.Description
+                        ' Markup is reduced to its text, so only text reaches the page
+                        divDescription.InnerHtml = Replace(System.Web.HttpUtility.HtmlEncode(oUtils1.HTMLToPlainText(oActionDetails1.Description)), vbCr, "<br />")
                     End If
                 Else
-                    divDescription.InnerHtml = oActionDetails1.Description
+                    divDescription.InnerHtml = Replace(System.Web.HttpUtility.HtmlEncode(oUtils1.HTMLToPlainText(oActionDetails1.Description)), vbCr, "<br />")
                 End If
 
                 'Display the Message
@@ -371,7 +372,7 @@ Public Class CallAuditDetails
 
         Dim intCount As Integer = 0   'Number of emails
 
-        strSQL = "SELECT ActionCount FROM tbl_CallAudit WHERE ActionID IN (19, 32, 76, 263) AND IsUnread = 1 AND CallID = @CallID"
+        strSQL = "SELECT ActionCount FROM tbl_CallAudit WHERE ActionID IN (19, 32, 76, 263) AND IsUnread = 1 AND CallID = @CallID ORDER BY ActionCount"
 
         db = New SqlDatabase(strConnect)
         dbCommand = db.GetSqlStringCommand(strSQL)
