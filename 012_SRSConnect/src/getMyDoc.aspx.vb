@@ -47,13 +47,14 @@ Public Class getMyDocument
         blnSendAsAttachment = False
 
         'Get IDs of logged user
+        If Session("SYSTEM_USER") Is Nothing Then Exit Sub
         strUsername = CType(Session("SYSTEM_USER"), ClientDetails).Username
 
         If Not Page.IsPostBack Then
 
             ' A missing or non-numeric documentid becomes 0. That value still goes through the
             ' same access check as any other ID.
-            If IsNumeric(Request.QueryString("documentid")) Then
+            If IsNumeric(Request.QueryString("documentid")) AndAlso Math.Round(CDbl(Request.QueryString("documentid"))) >= Integer.MinValue AndAlso Math.Round(CDbl(Request.QueryString("documentid"))) <= Integer.MaxValue Then
                 intDocumentID = CInt(Request.QueryString("documentid"))
             Else
                 intDocumentID = 0
@@ -72,6 +73,7 @@ Public Class getMyDocument
                     strSQL = "Select FileName, FileSize, FileObject FROM tbl_VCRMDocuments WHERE DocumentID =" & intDocumentID.ToString
 
                     dr = db.ExecuteReader(CommandType.Text, strSQL)
+                    Try
                     If dr.Read Then
                         If Not IsDBNull(dr("FileName")) Then strFileName = CStr(dr("FileName"))
                         If Not IsDBNull(dr("FileSize")) Then lngFileSize = CInt(dr("FileSize"))
@@ -103,7 +105,9 @@ Public Class getMyDocument
                         Response.Close()
 
                     End If
+                    Finally
                     dr.Close()
+                    End Try
                     dr = Nothing
 
                 End If
@@ -143,6 +147,7 @@ Public Class getMyDocument
         ' A Nothing user name is sent as an empty string parameter.
         db.AddInParameter(cmdContact, "@Username", DbType.String, If(strUsername, String.Empty))
         dr = db.ExecuteReader(cmdContact)
+        Try
         ' Only the first returned row is used.
         If dr.Read Then
             If Not IsDBNull(dr("ContactID")) Then
@@ -151,13 +156,16 @@ Public Class getMyDocument
                 strClientContactID = ""
             End If
         End If
+        Finally
         dr.Close()
+        End Try
 
         ' An empty contact ID means no matching contact. Access then stays False and the document
         ' row is never read.
         If Not strClientContactID = "" Then
             strSQL = "SELECT dbo.tbl_VCRMDocuments.ContactID, dbo.tbl_VCRMDocuments.PublishStatus FROM dbo.tbl_VCRMDocuments WHERE dbo.tbl_VCRMDocuments.DocumentID = " & intDocumentID.ToString
             dr = db.ExecuteReader(CommandType.Text, strSQL)
+            Try
             If dr.Read Then
                 'Get Contact ID
                 If Not IsDBNull(dr("ContactID")) Then
@@ -174,7 +182,9 @@ Public Class getMyDocument
                 End If
 
             End If
+            Finally
             dr.Close()
+            End Try
 
             'test if the the contact is the owner of the document
             If strClientContactID = strDocContact And blnPublished = True Then
