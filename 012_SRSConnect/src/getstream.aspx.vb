@@ -153,7 +153,7 @@ Public Class getstream
                                         If oQDetails.EnableClientAccess = True Then
 
 
-                                            If Trim(objCDetails.Email.ToUpper) = Trim(strClientEmail.ToUpper) Then
+                                            If Trim(strClientEmail) <> "" AndAlso Trim(objCDetails.Email.ToUpper) = Trim(strClientEmail.ToUpper) Then
                                                 blnAuthAccess = True
                                             End If
                                             ' The checks run in this order, each only if all
@@ -162,7 +162,7 @@ Public Class getstream
                                             ' again against the alias, then call sharing.
                                             If blnAuthAccess = False Then
                                                 If blnAllowSecondaryRequestor = True Then
-                                                    If Trim(objCDetails.ReqEmail.ToUpper) = Trim(strClientEmail.ToUpper) Then
+                                                    If Trim(strClientEmail) <> "" AndAlso Trim(objCDetails.ReqEmail.ToUpper) = Trim(strClientEmail.ToUpper) Then
                                                         blnAuthAccess = True
                                                     End If
                                                 End If
@@ -201,12 +201,12 @@ Public Class getstream
                                 Else
                                     ' Without queue restrictions, the same checks run with no
                                     ' queue-level gate.
-                                    If Trim(objCDetails.Email.ToUpper) = Trim(strClientEmail.ToUpper) Then
+                                    If Trim(strClientEmail) <> "" AndAlso Trim(objCDetails.Email.ToUpper) = Trim(strClientEmail.ToUpper) Then
                                         blnAuthAccess = True
                                     End If
                                     If blnAuthAccess = False Then
                                         If blnAllowSecondaryRequestor = True Then
-                                            If Trim(objCDetails.ReqEmail.ToUpper) = Trim(strClientEmail.ToUpper) Then
+                                            If Trim(strClientEmail) <> "" AndAlso Trim(objCDetails.ReqEmail.ToUpper) = Trim(strClientEmail.ToUpper) Then
                                                 blnAuthAccess = True
                                             End If
                                         End If
@@ -314,6 +314,8 @@ Public Class getstream
 
                             ''Prepare the HTTP Response
                             Response.Clear()
+                            If strContentType <> "" Then Response.ContentType = strContentType
+                            Response.AddHeader("Content-Disposition", "attachment; filename=""" & strFileName & """")
                             ' With buffering off, the bytes go out as they are written.
                             Response.Buffer = False
                             Response.BinaryWrite(objByte)
@@ -326,6 +328,7 @@ Public Class getstream
                     End If
 
                 Catch ex As Exception
+                    Throw
                 End Try
 
             End If

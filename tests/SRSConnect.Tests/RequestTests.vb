@@ -156,4 +156,21 @@ Public Class RequestTests
         Assert.DoesNotContain("notes.txt", browser.Page)
         Assert.Equal(0, CInt(Portal.Scalar("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE UpdateGUID = @p0", updateGuid)))
     End Sub
+
+    <Fact>
+    Public Sub AttachmentOfACallWithoutSecondRequestorGoesToItsOwnerOnly()
+        Dim callID = CInt(Portal.Scalar("SELECT MIN(CallID) FROM tbl_CallAuditAttach WHERE FileName = 'screen.png'"))
+        undo.Add(Portal.Keep("tbl_Calls", "CallID = @p0", callID))
+        Portal.Scalar("UPDATE tbl_Calls SET ReqEmail = '' WHERE CallID = @p0", callID)
+        Dim browser As New Portal()
+        browser.SignIn()
+        browser.Open("CallReadingPane.aspx?callid=" & callID)
+        Dim link = Net.WebUtility.HtmlDecode(Regex.Match(browser.Page, "getattachment\.aspx\?[^'""]+").Value)
+        ' a visitor who is not signed in gets nothing, the owner the file as what it is
+        Dim guest As New Portal()
+        guest.Open(link)
+        Assert.Empty(guest.Bytes)
+        browser.Open(link)
+        Assert.Equal("image/png", browser.ContentType)
+    End Sub
 End Class
