@@ -116,13 +116,15 @@ Public Class ixvadorPortalNavbarMenu
 
         oResultsReader = ExecuteEmailReader(oDatabase, strSQL, strPrimaryEmail)
 
-        If oResultsReader.Read() = True Then
-            If IsDBNull(oResultsReader("NumCalls")) = False Then
-                intMyRequestsCount = CInt(oResultsReader("NumCalls"))
+        Try
+            If oResultsReader.Read() = True Then
+                If IsDBNull(oResultsReader("NumCalls")) = False Then
+                    intMyRequestsCount = CInt(oResultsReader("NumCalls"))
+                End If
             End If
-        End If
-
-        oResultsReader.Close()
+        Finally
+            oResultsReader.Close()
+        End Try
 
 
         ' A task counts if it is assigned to the email or belongs to a distribution group with a
@@ -139,13 +141,15 @@ Public Class ixvadorPortalNavbarMenu
 
         oResultsReader = ExecuteEmailReader(oDatabase, strSQL, strPrimaryEmail)
 
-        If oResultsReader.Read() = True Then
-            If IsDBNull(oResultsReader("NumTasks")) = False Then
-                intMyTasksCount = CInt(oResultsReader("NumTasks"))
+        Try
+            If oResultsReader.Read() = True Then
+                If IsDBNull(oResultsReader("NumTasks")) = False Then
+                    intMyTasksCount = CInt(oResultsReader("NumTasks"))
+                End If
             End If
-        End If
-
-        oResultsReader.Close()
+        Finally
+            oResultsReader.Close()
+        End Try
 
         ' DATEDIFF counts date boundaries, not elapsed time. A due date of 00:01 or 23:59 on the
         ' server's current date both give 0. A NULL DueDate never matches.
@@ -165,13 +169,15 @@ Public Class ixvadorPortalNavbarMenu
 
         oResultsReader = ExecuteEmailReader(oDatabase, strSQL, strPrimaryEmail)
 
-        If oResultsReader.Read() = True Then
-            If IsDBNull(oResultsReader("NumCalls")) = False Then
-                intRequestsDueTodayCount = CInt(oResultsReader("NumCalls"))
+        Try
+            If oResultsReader.Read() = True Then
+                If IsDBNull(oResultsReader("NumCalls")) = False Then
+                    intRequestsDueTodayCount = CInt(oResultsReader("NumCalls"))
+                End If
             End If
-        End If
-
-        oResultsReader.Close()
+        Finally
+            oResultsReader.Close()
+        End Try
 
         ' Pending counts status 4 only, a subset of the open statuses above.
         strSQL = "SELECT COUNT(CallID) AS NumCalls " &
@@ -187,13 +193,15 @@ Public Class ixvadorPortalNavbarMenu
 
         oResultsReader = ExecuteEmailReader(oDatabase, strSQL, strPrimaryEmail)
 
-        If oResultsReader.Read() = True Then
-            If IsDBNull(oResultsReader("NumCalls")) = False Then
-                intPendingRequestsCount = CInt(oResultsReader("NumCalls"))
+        Try
+            If oResultsReader.Read() = True Then
+                If IsDBNull(oResultsReader("NumCalls")) = False Then
+                    intPendingRequestsCount = CInt(oResultsReader("NumCalls"))
+                End If
             End If
-        End If
-
-        oResultsReader.Close()
+        Finally
+            oResultsReader.Close()
+        End Try
 
         ' Overdue means DueDate is at least one second before the server time. A call due later
         ' today counts as due today but not overdue. One due earlier today counts in both.
@@ -211,13 +219,15 @@ Public Class ixvadorPortalNavbarMenu
 
         oResultsReader = ExecuteEmailReader(oDatabase, strSQL, strPrimaryEmail)
 
-        If oResultsReader.Read() = True Then
-            If IsDBNull(oResultsReader("NumCalls")) = False Then
-                intOverdueRequestsCount = CInt(oResultsReader("NumCalls"))
+        Try
+            If oResultsReader.Read() = True Then
+                If IsDBNull(oResultsReader("NumCalls")) = False Then
+                    intOverdueRequestsCount = CInt(oResultsReader("NumCalls"))
+                End If
             End If
-        End If
-
-        oResultsReader.Close()
+        Finally
+            oResultsReader.Close()
+        End Try
 
 
         strSQL = "SELECT COUNT(TaskID) AS NumTasks " &
@@ -235,13 +245,15 @@ Public Class ixvadorPortalNavbarMenu
 
         oResultsReader = ExecuteEmailReader(oDatabase, strSQL, strPrimaryEmail)
 
-        If oResultsReader.Read() = True Then
-            If IsDBNull(oResultsReader("NumTasks")) = False Then
-                intTasksDueTodayCount = CInt(oResultsReader("NumTasks"))
+        Try
+            If oResultsReader.Read() = True Then
+                If IsDBNull(oResultsReader("NumTasks")) = False Then
+                    intTasksDueTodayCount = CInt(oResultsReader("NumTasks"))
+                End If
             End If
-        End If
-
-        oResultsReader.Close()
+        Finally
+            oResultsReader.Close()
+        End Try
 
         strSQL = "SELECT COUNT(TaskID) AS NumTasks " &
                  "FROM tbl_Actions " &
@@ -256,13 +268,15 @@ Public Class ixvadorPortalNavbarMenu
 
         oResultsReader = ExecuteEmailReader(oDatabase, strSQL, strPrimaryEmail)
 
-        If oResultsReader.Read() = True Then
-            If IsDBNull(oResultsReader("NumTasks")) = False Then
-                intOverdueTasksCount = CInt(oResultsReader("NumTasks"))
+        Try
+            If oResultsReader.Read() = True Then
+                If IsDBNull(oResultsReader("NumTasks")) = False Then
+                    intOverdueTasksCount = CInt(oResultsReader("NumTasks"))
+                End If
             End If
-        End If
-
-        oResultsReader.Close()
+        Finally
+            oResultsReader.Close()
+        End Try
 
         oResultsReader = Nothing
         oDatabase = Nothing
