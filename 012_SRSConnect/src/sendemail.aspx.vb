@@ -838,7 +838,7 @@ Public Class sendemail
         End If
 
         blnOpenNotificationOnLog = False
-        If Not (IsDBNull(dsQueueDetails.Tables(0).Rows(intQueueNo).Item("OpenConfirmationOnAutoLog"))) Then
+        If intQueueNo <> -1 AndAlso Not (IsDBNull(dsQueueDetails.Tables(0).Rows(intQueueNo).Item("OpenConfirmationOnAutoLog"))) Then
             blnOpenNotificationOnLog = dsQueueDetails.Tables(0).Rows(intQueueNo).Item("OpenConfirmationOnAutoLog")
         End If
 
@@ -1126,7 +1126,7 @@ Public Class sendemail
         If blnDoSet Then
             '/// So, change the call status to 'Re-open'.
             Call Update_RecordStatus(intRecordID, intRecordTypeID, intSiteID, 7)
-            strNote = oGlobalSettings.SysLabels.Item("SysLabel1") & " Status changed from " & oCallDetails.CallStatus & " to " & Get_RecordStatus(2, intRecordTypeID) & " Due to Email Update Received"
+            strNote = oGlobalSettings.SysLabels.Item("SysLabel1") & " Status changed from " & oCallDetails.CallStatus & " to " & Get_RecordStatus(7, intRecordTypeID) & " Due to Email Update Received"
             intActionID = 17
             '/// Update Call-Audit Status Changed.
             intSysUpdateID = objCallActionDetails.Update_AuditLog(intRecordID, 0, intSiteID, intActionID, 1, strNote, "", "", "", "", "", "", "", 0, 0, 1, 1, strGeoLocation)
@@ -1506,12 +1506,35 @@ Public Class sendemail
         Dim oAssetDetails As New VersaAssetDetails
         oAssetDetails.ConnectionString = strConnect
         oAssetDetails.AssetID = intAssetID
-        If oAssetDetails.GetAssetDetails Then
+        If oAssetDetails.GetAssetDetails AndAlso ClientOwnsAsset(oAssetDetails) Then
             oAssetDetails.AddAssetToRecord(CallID, 1, intAssetID, intSiteID)
         End If
         oAssetDetails = Nothing
 
     End Sub
+
+    Private Function ClientOwnsAsset(ByVal oAssetDetails As VersaAssetDetails) As Boolean
+        Dim strContactID As String = String.Empty
+        Dim strQuery As String = "SELECT dbo.tbl_VCRMContact.ContactID " _
+                    & "FROM dbo.tbl_VCRMContact " _
+                    & "LEFT OUTER JOIN dbo.tbl_VCRMAddresses ON dbo.tbl_VCRMContact.ContactID = dbo.tbl_VCRMAddresses.ParentID " _
+                    & "WHERE (dbo.tbl_VCRMContact.Username = @Username) AND (dbo.tbl_VCRMContact.CanLogon = 1)  AND (dbo.tbl_VCRMAddresses.ParentTypeID = 2) AND (dbo.tbl_VCRMAddresses.AddressNumber = 1) AND (dbo.tbl_VCRMContact.ToBeDeleted = 0 OR dbo.tbl_VCRMContact.ToBeDeleted IS NULL)  AND (dbo.tbl_VCRMContact.IsDisabled = 0 OR dbo.tbl_VCRMContact.IsDisabled IS NULL)"
+        Dim db As Database = New SqlDatabase(strConnect)
+        Dim oCommand As DbCommand = db.GetSqlStringCommand(strQuery)
+        db.AddInParameter(oCommand, "@Username", DbType.String, strUsername)
+        Dim oRst As SqlDataReader = db.ExecuteReader(oCommand)
+        If oRst.Read Then
+            If Not IsDBNull(oRst.Item("ContactID")) Then
+                strContactID = CType(oRst.Item("ContactID"), Guid).ToString()
+            End If
+        End If
+        oRst.Close()
+        oRst = Nothing
+        If strContactID <> "" AndAlso Trim(oAssetDetails.ContactIDGUID.ToUpper()) = Trim(strContactID.ToUpper()) Then Return True
+        If Trim(oAssetDetails.Email.ToUpper()) = Trim(strPrimaryEmail.ToUpper()) Then Return True
+        If strAliasEmail <> "" AndAlso Trim(oAssetDetails.Email.ToUpper()) = Trim(strAliasEmail.ToUpper()) Then Return True
+        Return False
+    End Function
 
     Public Function Get_SystemQueues() As DataSet
         Dim dsQueues As New DataSet
