@@ -82,12 +82,11 @@ Public Class type_ahead_contacts
                         'Support Desk 
                     Case vConnectEnumeratorsAndLists.CRMModules.VCRM
                         ' Both conditions share @Filter, so the text matches either the first name
-                        ' or the surname. CompanyID is always 0 for this module. Under SQL
-                        ' Server's default null concatenation, a NULL Company makes the whole
-                        ' Contact value NULL.
+                        ' or the surname. CompanyID is always 0 for this module. A NULL Company
+                        ' drops the bracketed part, so the contact still gets a name.
                         strSQL = "SELECT TOP 50 0 As CompanyID, tbl_Contacts.RecNum As ContactID, " & _
-                                 "tbl_Contacts.FirstName + ' ' + tbl_Contacts.Surname + ' (' + " & _
-                                 "tbl_Contacts.Company + ')' AS Contact FROM tbl_Contacts WHERE " & _
+                                 "tbl_Contacts.FirstName + ' ' + tbl_Contacts.Surname + ISNULL(' (' + " & _
+                                 "tbl_Contacts.Company + ')', '') AS Contact FROM tbl_Contacts WHERE " & _
                                  "(tbl_Contacts.FirstName LIKE @Filter) OR " & _
                                  "(tbl_Contacts.Surname LIKE @Filter) ORDER BY KnownAs, " & _
                                  "Surname, Company"
@@ -152,8 +151,8 @@ Public Class type_ahead_contacts
                         'Support Desk 
                     Case vConnectEnumeratorsAndLists.CRMModules.VCRM
                         strSQL = "SELECT TOP 50 0 As CompanyID, tbl_Contacts.RecNum As ContactID, " & _
-                                 "tbl_Contacts.FirstName + ' ' + tbl_Contacts.Surname + ' (' + " & _
-                                 "tbl_Contacts.Company + ')' AS Contact " & _
+                                 "tbl_Contacts.FirstName + ' ' + tbl_Contacts.Surname + ISNULL(' (' + " & _
+                                 "tbl_Contacts.Company + ')', '') AS Contact " & _
                                  "FROM tbl_Contacts " & _
                                  "WHERE tbl_Contacts.FirstName LIKE @Filter " & _
                                  "ORDER BY FirstName, Surname, Company"
@@ -182,8 +181,8 @@ Public Class type_ahead_contacts
                     Case vConnectEnumeratorsAndLists.CRMModules.VCRM
                         strSQL = "SELECT TOP 50 0 As CompanyID, tbl_Contacts.RecNum As ContactID, " & _
                                  "tbl_Contacts.Surname + ' ' + " & _
-                                 "tbl_Contacts.FirstName + ' (' + " & _
-                                 "tbl_Contacts.Company + ')' AS Contact " & _
+                                 "tbl_Contacts.FirstName + ISNULL(' (' + " & _
+                                 "tbl_Contacts.Company + ')', '') AS Contact " & _
                                  "FROM tbl_Contacts " & _
                                  "WHERE tbl_Contacts.Surname LIKE @Filter " & _
                                  "ORDER BY Surname, FirstName, Company"
@@ -227,6 +226,11 @@ Public Class type_ahead_contacts
                                  "ORDER BY EmailAddress1"
                 End Select
         End Select
+
+        If strSQL = String.Empty Then
+            oDoc.LoadXml("<ContactData />")
+            Return oDoc
+        End If
 
         Dim db As Database = New SqlDatabase(sCRMDSN)
         Dim cmd As DbCommand = db.GetSqlStringCommand(strSQL)
