@@ -48,7 +48,7 @@ Public Class versaBoardControl
         If Not Page.IsPostBack Then
 
             'retrieve and validate the boardid
-            If IsNumeric(Request.QueryString("boardid")) Then
+            If IsNumeric(Request.QueryString("boardid")) AndAlso Math.Round(CDbl(Request.QueryString("boardid"))) >= Integer.MinValue AndAlso Math.Round(CDbl(Request.QueryString("boardid"))) <= Integer.MaxValue Then
                 ' IsNumeric also accepts decimals, which CInt rounds with ties to even, so "2.5"
                 ' gives board 2.
                 gBoardID = CInt(Request.QueryString("boardid"))
@@ -57,7 +57,7 @@ Public Class versaBoardControl
             End If
 
             'retrieve and validate the pageid
-            If IsNumeric(Request.QueryString("pageid")) Then
+            If IsNumeric(Request.QueryString("pageid")) AndAlso Math.Round(CDbl(Request.QueryString("pageid"))) >= Integer.MinValue AndAlso Math.Round(CDbl(Request.QueryString("pageid"))) <= Integer.MaxValue Then
                 gPageID = CInt(Request.QueryString("pageid"))
             Else
                 gPageID = 1
