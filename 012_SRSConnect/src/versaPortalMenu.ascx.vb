@@ -19,7 +19,7 @@ Public Class versaPortalMenu
         Dim bTabSelected As Boolean = False
 
         ' A pagemode outside 1 to 12 matches no tab and falls back to tab1.
-        If IsNumeric(Request.QueryString("pagemode")) Then PageMode = CInt(Request.QueryString("pagemode"))
+        If IsNumeric(Request.QueryString("pagemode")) AndAlso Math.Abs(CDbl(Request.QueryString("pagemode"))) <= Integer.MaxValue Then PageMode = CInt(Request.QueryString("pagemode"))
 
         Dim tabReference As HtmlGenericControl
         Dim tabTextRef As Literal
