@@ -54,7 +54,7 @@ Public Class versafctcalendar
                 hdnDateMode.Value = Request.QueryString("dmode")
             End If
 
-            If Request.QueryString("cdtime") <> "" Then
+            If IsDate(Request.QueryString("cdtime")) Then
                 Calendar1.SelectedDate = CDate(Request.QueryString("cdtime"))
                 TimeBox1.SetFormTime(CDate(Request.QueryString("cdtime")))
             Else
