@@ -206,6 +206,7 @@ Public Class ViewForm
 
         dr = CType(dbsql.ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
 
+        Try
         If dr.Read Then
             SQLString = "Update tbl_VFCTFormStatus Set " _
                 & "LastUpdated = '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "' " _
@@ -226,7 +227,7 @@ Public Class ViewForm
             dbsql.AddInParameter(dbCmd, "@FormID", SqlDbType.Int, CInt(hdnFormID.Value))
             dbsql.AddInParameter(dbCmd, "@ResponseID", SqlDbType.Int, CInt(hdnResponseID.Value))
 
-            If blnUseGuid = True Then
+            If blnUseGuid = True And hdnResponseGUID.Value <> "" Then
                 dbsql.AddInParameter(dbCmd, "@ResponseGUID", SqlDbType.UniqueIdentifier, hdnResponseGUID.Value)
             Else
                 dbsql.AddInParameter(dbCmd, "@ResponseGUID", SqlDbType.UniqueIdentifier, DBNull.Value)
@@ -243,8 +244,10 @@ Public Class ViewForm
             dbCmd = Nothing
             dbsql = Nothing
         End If
+        Finally
         dr.Close()
         dr = Nothing
+        End Try
         dbsql = Nothing
     End Sub
 
@@ -258,6 +261,7 @@ Public Class ViewForm
         Dim intTypeID As Integer
         Dim intCursyID As Integer
         Dim blnRequiredResponse As Boolean
+        Dim colPending As New System.Collections.ArrayList
         SaveFormResponses = True
 
         Dim dbsql As SqlDatabase
@@ -366,12 +370,17 @@ Public Class ViewForm
                         SaveFormResponses = False
                     End If
                 End If
-                If SaveFormResponses = True And intTypeID <> enumResponseType.Directive Then
-                    If StoreResponseInDB(intQID, strResponse) = False Then
-                        Response.Write("Error Saving - " & ds.Tables(0).Rows(intCount)("Question"))
-                    End If
+                If intTypeID <> enumResponseType.Directive Then
+                    colPending.Add(New Object() {intQID, strResponse, ds.Tables(0).Rows(intCount)("Question")})
                 End If
             Next
+            If SaveFormResponses = True Then
+                For Each objPending As Object() In colPending
+                    If StoreResponseInDB(CInt(objPending(0)), CStr(objPending(1))) = False Then
+                        Response.Write("Error Saving - " & CStr(objPending(2)))
+                    End If
+                Next
+            End If
             ds.Dispose()
             ds = Nothing
             dbCmd.Dispose()
@@ -398,7 +407,9 @@ Public Class ViewForm
 
         If hdnResponseGUID.Value = "" Then
             If blnUseGuid = True Then
-                dbsql.AddInParameter(dbCmd, "ResponseGUID", SqlDbType.UniqueIdentifier, New Guid())
+                Dim gidResponse As Guid = Guid.NewGuid()
+                hdnResponseGUID.Value = gidResponse.ToString()
+                dbsql.AddInParameter(dbCmd, "ResponseGUID", SqlDbType.UniqueIdentifier, gidResponse)
             Else
                 dbsql.AddInParameter(dbCmd, "ResponseGUID", SqlDbType.UniqueIdentifier, DBNull.Value)
             End If
@@ -564,7 +575,10 @@ Public Class ViewForm
                             If CStr(ds.Tables(0).Rows(intCount)("ResponseStyle")) <> "" Then
                                 strStyle = CType(ds.Tables(0).Rows(intCount)("ResponseStyle"), String)
                                 If InStr(strStyle, "width") <> 0 Then
-                                    strWidth = Mid(strStyle, InStr(strStyle, "width"), InStr(InStr(strStyle, "width"), strStyle, ";"))
+                                    Dim intWidthStart As Integer = InStr(strStyle, "width")
+                                    Dim intWidthEnd As Integer = InStr(intWidthStart, strStyle, ";")
+                                    If intWidthEnd = 0 Then intWidthEnd = Len(strStyle) + 1
+                                    strWidth = Mid(strStyle, intWidthStart, intWidthEnd - intWidthStart)
                                 End If
                             Else
                                 strStyle = "width: 350px; height: 70px"
@@ -818,7 +832,7 @@ Public Class ViewForm
                                         chkTitle.ID = "chkResponse_Q" & intQID & "_Choice" & i
                                         chkTitle.Text = Choices(i)
 
-                                        If InStr(strValue, Choices(i)) <> 0 Then
+                                        If Array.IndexOf(Split(strValue, ","), Choices(i)) >= 0 Then
                                             chkTitle.Checked = True
                                         End If
 
@@ -849,7 +863,7 @@ Public Class ViewForm
                                             End If
                                         Next
 
-                                        If AdditionalChoice = "" Then
+                                        If AdditionalChoice = "" And strValue <> "" Then
                                             chkTitle.Checked = True
                                             AdditionalChoice = AdditionalChoices(UBound(AdditionalChoices))
                                         End If
@@ -889,7 +903,7 @@ Public Class ViewForm
                                             End If
                                         Next
 
-                                        If AdditionalChoice = "" Then
+                                        If AdditionalChoice = "" And strValue <> "" Then
                                             selOptions.Items(selOptions.Items.Count - 1).Selected = True
                                             AdditionalChoice = AdditionalChoices(UBound(AdditionalChoices))
                                         End If
@@ -1035,7 +1049,7 @@ Public Class ViewForm
                         End If
 
                         If dblMaxValue > 0 Then
-                            txtText.Attributes("onblur") = "return Check_Min_Max(" & dblMinValue & ", " & dblMaxValue & ");"
+                            txtText.Attributes("onblur") = "Check_Min_Max(" & dblMinValue & ", " & dblMaxValue & "); " & txtText.Attributes("onblur")
                         End If
 
                         tblForm.Rows(tblForm.Rows.Count - 1).Cells(intDecPlaces).Controls.Add(txtText)
@@ -1302,7 +1316,7 @@ Public Class ViewForm
         Dim dbsql As SqlDatabase
         dbsql = New SqlDatabase(strConnect)
 
-        strSQL = "Update tbl_VFCTCounters Set RecordCount = RecordCount + 1 Where CounterID = 1; Select RecordCount From tbl_VFCTCounters Where CounterID = 1"
+        strSQL = "Update tbl_VFCTCounters Set RecordCount = RecordCount + 1 OUTPUT INSERTED.RecordCount Where CounterID = 1"
 
         dr = CType(dbsql.ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
 
