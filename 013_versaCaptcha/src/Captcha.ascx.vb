@@ -116,6 +116,12 @@ Public Class Captcha
                 Me.Controls.Add(cLabel)
             End Try
 
+            If cLabel Is Nothing Then
+                cLabel = New System.Web.UI.WebControls.Label
+                cLabel.ID = "lblCaptchMessage"
+                Me.Controls.Add(cLabel)
+            End If
+
             ' Out-of-range lengths still render an image, with the word "Error" as its text and
             ' cached answer.
             If _intCaptchaLength < 3 Or _intCaptchaLength > 8 Then
@@ -142,12 +148,16 @@ Public Class Captcha
         ' means changing every one.
         Dim cImage As New Bitmap(190, 55)
         Dim cGraphic As Graphics = Graphics.FromImage(cImage)
+        Dim bgBrush As New SolidBrush(ColorTranslator.FromHtml(_strBackgroundColour))
+        Dim randomBrush As New SolidBrush(ColorTranslator.FromHtml(_strRandomTextColour))
+        Dim randomPen As New Pen(ColorTranslator.FromHtml(_strRandomTextColour))
+        Dim foreBrush As New SolidBrush(ColorTranslator.FromHtml(_strForegroundColour))
 
         Dim strCaptcha As String = String.Empty
         Dim strKey As String = ""
 
         ' Fills background
-        cGraphic.FillRectangle(New SolidBrush(ColorTranslator.FromHtml(_strBackgroundColour)), 0, 0, 190, 55)
+        cGraphic.FillRectangle(bgBrush, 0, 0, 190, 55)
 
         ' Use draw normal text over the rectangle
         cGraphic.SmoothingMode = Drawing2D.SmoothingMode.HighSpeed
@@ -174,14 +184,14 @@ Public Class Captcha
                 Do While (j <= 8)
                     If _strDrawBgLines = "Less" Then
                         If j < 5 Then
-                            cGraphic.DrawLine(New Pen(New SolidBrush(ColorTranslator.FromHtml(_strRandomTextColour))), New Point(j, rand.Next(1, 55)), New Point(j * rand.Next(1, 190), rand.Next(1, 55)))
+                            cGraphic.DrawLine(randomPen, New Point(j, rand.Next(1, 55)), New Point(j * rand.Next(1, 190), rand.Next(1, 55)))
                         End If
                     Else
-                        cGraphic.DrawLine(New Pen(New SolidBrush(ColorTranslator.FromHtml(_strRandomTextColour))), New Point(j, rand.Next(1, 55)), New Point(j * rand.Next(1, 190), rand.Next(1, 55)))
+                        cGraphic.DrawLine(randomPen, New Point(j, rand.Next(1, 55)), New Point(j * rand.Next(1, 190), rand.Next(1, 55)))
                     End If
 
                     If _strDrawBgLines = "More" Then
-                        cGraphic.DrawArc(New Pen(New SolidBrush(ColorTranslator.FromHtml(_strRandomTextColour))), rand.Next(0, 190), rand.Next(0, 55), j, j * rand.Next(1, 55), rand.Next(1, 360), rand.Next(1, 180))
+                        cGraphic.DrawArc(randomPen, rand.Next(0, 190), rand.Next(0, 55), j, j * rand.Next(1, 55), rand.Next(1, 360), rand.Next(1, 180))
                     End If
 
                     j = j + 1
@@ -193,11 +203,13 @@ Public Class Captcha
                 ' 20 requested characters give 17 after the GUID hyphens are dropped.
                 strCaptcha = GetRandomText(20)
 
+                j = 0
                 Do While (j < strCaptcha.Length)
                     strTextOne = strCaptcha.Substring(j, 1)
 
                     someFont = New Font(_strRandomFont, 10.0F, FontStyle.Regular)
-                    cGraphic.DrawString(strTextOne, someFont, New SolidBrush(ColorTranslator.FromHtml(_strRandomTextColour)), New Point(j * rand.Next(1, 24), rand.Next(1, 55)))
+                    cGraphic.DrawString(strTextOne, someFont, randomBrush, New Point(j * rand.Next(1, 24), rand.Next(1, 55)))
+                    someFont.Dispose()
 
                     j = j + 1
                 Loop
@@ -249,7 +261,8 @@ Public Class Captcha
             End If
 
             ' Draws the character...
-            cGraphic.DrawString(strCaptcha.Substring(j, 1), someFont, New SolidBrush(ColorTranslator.FromHtml(_strForegroundColour)), New Point(currentCharPos(0), currentCharPos(1)))
+            cGraphic.DrawString(strCaptcha.Substring(j, 1), someFont, foreBrush, New Point(currentCharPos(0), currentCharPos(1)))
+            someFont.Dispose()
 
             lastCharPos(0) = currentCharPos(0)
             lastCharPos(1) = currentCharPos(1)
@@ -271,7 +284,7 @@ Public Class Captcha
             ' The sliding expiration drops the answer after one minute without access.
             Context.Cache.Add(strKey, strCaptcha, Nothing, Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(1), CacheItemPriority.Normal, Nothing)
         Else
-            Context.Cache(strKey) = strCaptcha
+            Context.Cache.Insert(strKey, strCaptcha, Nothing, Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(1))
         End If
 
         ' Store Image as a memory stream and append it to the Image ..
@@ -282,6 +295,10 @@ Public Class Captcha
         imgCaptcha.ImageUrl = "data:image/png;base64," + System.Convert.ToBase64String(mstream.ToArray())
         cGraphic.Dispose()
         cImage.Dispose()
+        bgBrush.Dispose()
+        randomBrush.Dispose()
+        randomPen.Dispose()
+        foreBrush.Dispose()
     End Sub
 
     Public Function GetRandomText(Optional ByVal Length As Integer = 10) As String
