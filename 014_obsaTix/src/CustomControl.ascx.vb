@@ -231,7 +231,7 @@ Partial Class CustomControl
                         ctlSpan = New HtmlGenericControl
                         ctlSpan.TagName = "label"
                         ctlSpan.Attributes("class") = "style1"
-                        ctlSpan.Attributes("for") = ctlRadio.ClientID
+                        ctlSpan.Attributes("for") = Me.ClientID & Me.ClientIDSeparator & ctlRadio.ID
                         ctlSpan.InnerHtml = sdr("FieldName")
                         HtmlControl.Rows(HtmlControl.Rows.Count - 1).Cells(0).Controls.Add(ctlSpan)
 
@@ -259,7 +259,7 @@ Partial Class CustomControl
                         ctlSpan = New HtmlGenericControl
                         ctlSpan.TagName = "label"
                         ctlSpan.Attributes("class") = "style1"
-                        ctlSpan.Attributes("for") = ctlCheck.ClientID
+                        ctlSpan.Attributes("for") = Me.ClientID & Me.ClientIDSeparator & ctlCheck.ID
                         ctlSpan.InnerHtml = sdr("FieldName")
                         HtmlControl.Rows(HtmlControl.Rows.Count - 1).Cells(0).Controls.Add(ctlSpan)
 
@@ -330,7 +330,7 @@ Partial Class CustomControl
             '
             '   Get the Custom Data
             '
-            If Not IsDBNull(sdr("CustomData")) Then strCustomData = sdr("CustomData")
+            If Not IsDBNull(sdr("CustomData")) Then strCustomData = sdr("CustomData") Else strCustomData = ""
 
             ' The header row is built once, from the first record's TabBodyName. With no active
             ' fields nothing is added, not even the header.
@@ -351,6 +351,7 @@ Partial Class CustomControl
 
                 ctlDiv = New HtmlGenericControl
                 ctlDiv.TagName = "HR"
+                tblCustomControl.Rows.Add(New HtmlTableRow)
                 tblCustomControl.Rows(tblCustomControl.Rows.Count - 1).Cells.Add(New HtmlTableCell)
                 tblCustomControl.Rows(tblCustomControl.Rows.Count - 1).Cells(0).Align = "left"
                 tblCustomControl.Rows(tblCustomControl.Rows.Count - 1).Cells(0).VAlign = "middle"
@@ -514,6 +515,7 @@ Partial Class CustomControl
                             ' Spaces in a choice become underscores, so "Full Time" gives the ID
                             ' "radFull_Time".
                             ctlRadio.ID = "rad" & Replace(Trim(arrValues(i)), " ", "_")
+                            ctlRadio.Value = Trim(arrValues(i))
                             If strCustomData <> "" Then
                                 If String.Compare(strCustomData, Trim(arrValues(i)), True) = 0 Then
                                     ctlRadio.Checked = True
@@ -528,7 +530,7 @@ Partial Class CustomControl
                             ctlDiv = New HtmlGenericControl
                             ctlDiv.TagName = "label"
                             ctlDiv.Attributes("class") = "style1"
-                            ctlDiv.Attributes("for") = ctlRadio.ClientID
+                            ctlDiv.Attributes("for") = Me.ClientID & Me.ClientIDSeparator & ctlRadio.ID
                             ctlDiv.InnerHtml = Trim(arrValues(i))
                             ctl.Rows(ctl.Rows.Count - 1).Cells(0).Controls.Add(ctlDiv)
                             i = i + 1
@@ -579,7 +581,7 @@ Partial Class CustomControl
                             ctlDiv = New HtmlGenericControl
                             ctlDiv.TagName = "label"
                             ctlDiv.Attributes("class") = "style1"
-                            ctlDiv.Attributes("for") = ctlCheck.ClientID
+                            ctlDiv.Attributes("for") = Me.ClientID & Me.ClientIDSeparator & ctlCheck.ID
                             ctlDiv.InnerHtml = Trim(arrValues(i))
                             ctl.Rows(ctl.Rows.Count - 1).Cells(0).Controls.Add(ctlDiv)
 
@@ -609,6 +611,9 @@ Partial Class CustomControl
             intRecordCount = intRecordCount + 1
         Loop
 
+        'Close the connection
+        sdr.Close()
+        sdr = Nothing
     End Sub
 
     ''' <summary>
@@ -697,8 +702,11 @@ Partial Class CustomControl
                     ' left selected.
                     strData = Request.Form(strClientPrefix & "lst" & strLabel)
                 Case 4
-                    strData = Request.Form(strClientPrefix & "rad" & strLabel)
+                    strData = Request.Form(strClientPrefix & "rad" & strLookupTable)
+                    ' Mono renders the group name as set, without the container prefix.
+                    If strData Is Nothing Then strData = Request.Form("rad" & strLookupTable)
                 Case 5
+                    strData = ""
                     If boolLookupTable Then
                         Dim sdr As SqlDataReader
                         Dim strSQL As String = "SELECT " & strLookupFieldID & " As FieldValue, " & strLookupFieldName & " As FieldName FROM " & strLookupTable & " ORDER BY " & strLookupTable & "." & strLookupFieldName
@@ -709,7 +717,7 @@ Partial Class CustomControl
                             ctl = Me.FindControl("chk" & strLookupTable & "_" & sdr("FieldValue"))
                             ' Only one value is stored per field. When several boxes are checked,
                             ' the last one in lookup order overwrites the earlier ones.
-                            If ctl.Checked Then
+                            If Request.Form(strClientPrefix & "chk" & strLookupTable & "_" & sdr("FieldValue")) IsNot Nothing Then
                                 strData = Request.Form(strClientPrefix & "chk" & strLookupTable & "_" & sdr("FieldValue"))
                             End If
                         Loop
@@ -722,8 +730,8 @@ Partial Class CustomControl
                             ctl = Me.FindControl("chk" & Replace(Trim(arrValues(intColumn)), " ", "_"))
                             ' As with the lookup case, the last checked choice in FieldChoices
                             ' order is the one kept.
-                            If ctl.Checked Then
-                                strData = Request.Form(strClientPrefix & "chk" & Replace(Trim(arrValues(intColumn)), " ", "_"))
+                            If Request.Form(strClientPrefix & "chk" & Replace(Trim(arrValues(intColumn)), " ", "_")) IsNot Nothing Then
+                                strData = Trim(arrValues(intColumn))
                             End If
                         Next
                     End If

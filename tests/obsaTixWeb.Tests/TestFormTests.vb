@@ -41,6 +41,34 @@ Public Class TestFormTests
     End Sub
 
     <Fact>
+    Public Sub ContactTabSavesRadioAndCheckboxChoices()
+        ' a radio field and a checkbox field of fixed choices, on the seeded tab while the test runs
+        Dim insert = "INSERT INTO tbl_CustomControlFields (CustomTabID, ParentTypeID, FieldStatus, FieldSeqOrder, FieldType, FieldName, FieldLabel, FieldDataType, FieldCssStyle, FieldChoices, TableLookup, LookupTable, LookupFieldID, LookupFieldName) VALUES (1, 2, 1, @p0, @p1, @p2, @p2, 0, '', @p3, 0, @p4, '', ''); SELECT CAST(SCOPE_IDENTITY() AS int)"
+        Dim hours = CInt(Soap.Query(insert, 4, 4, "Hours", "Full Time;Part Time", "WorkType"))
+        Dim news = CInt(Soap.Query(insert, 5, 5, "Newsletter", "Yes", ""))
+        Try
+            Dim browser As New Browser()
+            browser.Open(url)
+            browser.Post(url, New Dictionary(Of String, String) From {{"hdnContactID", contact}})
+            Dim radio = Regex.Match(browser.Page, "<input[^>]*id=""[^""]*radPart_Time""[^>]*>").Value
+            Dim check = Regex.Match(browser.Page, "<input[^>]*id=""[^""]*chkYes""[^>]*>").Value
+            Assert.NotEqual("", radio)
+            Assert.NotEqual("", check)
+            Dim attr = Function(tag As String, name As String) Regex.Match(tag, name & "=""([^""]*)""").Groups(1).Value
+            Dim checkValue = attr(check, "value")
+            browser.Post(url, New Dictionary(Of String, String) From {{attr(radio, "name"), attr(radio, "value")}, {attr(check, "name"), If(checkValue = "", "on", checkValue)}})
+
+            Dim stored = "SELECT CustomData FROM tbl_CustomControlData WHERE ParentID = @p0 AND CustomFieldID = @p1"
+            Assert.Equal("Part Time", Convert.ToString(Soap.Query(stored, New Guid(contact), hours)))
+            Assert.Equal("Yes", Convert.ToString(Soap.Query(stored, New Guid(contact), news)))
+            Assert.Contains("checked", Regex.Match(browser.Page, "<input[^>]*id=""[^""]*radPart_Time""[^>]*>").Value)
+            Assert.Contains("checked", Regex.Match(browser.Page, "<input[^>]*id=""[^""]*chkYes""[^>]*>").Value)
+        Finally
+            Soap.Query("DELETE FROM tbl_CustomControlFields WHERE FieldID IN (@p0, @p1)", hours, news)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ModalFormFramesOnlyWebAddresses()
         Dim browser As New Browser()
         browser.Open(Soap.WebHost & "obsaTix/ModalForm.aspx?FormURL=list.aspx%3Ft%3D1%3A2&PageTitle=A%26B&Width=300")
