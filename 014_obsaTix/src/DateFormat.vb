@@ -86,7 +86,7 @@ Public Class DateFormat
             Case 2
                 strDateContent = strReturnDate(3) & "-" & strReturnDate(2) & "-" & strReturnDate(1)
             Case Else 'US
-                strDateContent = strReturnDate(3) & "-" & strReturnDate(2) & "-" & strReturnDate(1)
+                strDateContent = strReturnDate(3) & "-" & strReturnDate(1) & "-" & strReturnDate(2)
         End Select
 
         strOutDate = Trim(strDateContent & strDateRemains)
