@@ -402,7 +402,7 @@ Public Class utils1
         strResult = ""
         blnEndOfString = False
 
-        intPosOfString = InStr(UCase(strSourceString), UCase(strFieldName))
+        intPosOfString = InStr(UCase("&" & strSourceString), UCase("&" & strFieldName & "="))
 
         If intPosOfString <> 0 Then
             intPosOfString = intPosOfString + Len(strFieldName) + 1
@@ -582,6 +582,7 @@ Public Class utils1
         Dim intLoopCount As Integer
         Dim intAschLength As Integer
         Dim intModOfChars As Integer
+        Dim intChunkLength As Integer
         Dim strTempString As String
         Dim strReturnString As String
         Dim strAscValue As String
@@ -598,18 +599,25 @@ Public Class utils1
 
         strMessage = "strAscKey=" & strAscKey
 
-        intAschLength = Len(strAscKey) / 2
+        intAschLength = Len(strAscKey)
 
         Try
-            For intLoopCount = 1 To intAschLength
-                strTempString = Mid(strAscKey, 2 * intLoopCount - 2 + 1, 2)
+            intLoopCount = 1
+            Do While intLoopCount < intAschLength
+                If Mid(strAscKey, intLoopCount, 1) = "1" Then
+                    intChunkLength = 3
+                Else
+                    intChunkLength = 2
+                End If
+                strTempString = Mid(strAscKey, intLoopCount, intChunkLength)
+                intLoopCount = intLoopCount + intChunkLength
                 If (CInt(strTempString)) > 0 Then
                     strAscValue = Chr(CInt(strTempString))
                 Else
                     strAscValue = " "
                 End If
                 strReturnString = strReturnString & strAscValue
-            Next
+            Loop
         Catch ex As Exception
             strReturnString = ""
         End Try
