@@ -524,6 +524,7 @@ Public Class ActionDetails
 
     Dim dtr As SqlDataReader = dbase.ExecuteReader(CommandType.Text, strSQL)
 
+    Try
     If dtr.Read Then
 
       blnReturnCode = True
@@ -680,8 +681,10 @@ Public Class ActionDetails
 
     End If
 
-    dtr.Close()
-    dtr = Nothing
+    Finally
+      dtr.Close()
+      dtr = Nothing
+    End Try
 
     Return blnReturnCode
 
