@@ -413,6 +413,7 @@ Public Class ActionTemplateDetails
                  "WHERE TemplateID = " & intTemplateID.ToString
 
         Dim dtrResults As SqlDataReader = objdb.ExecuteReader(CommandType.Text, strSQL)
+        Try
 
         ' Only the first row is read. If more than one row had the same TemplateID, the rest are
         ' ignored.
@@ -650,8 +651,10 @@ Public Class ActionTemplateDetails
         End If
 
         ' Always close the reader.
-        dtrResults.Close()
-        dtrResults = Nothing
+        Finally
+            dtrResults.Close()
+            dtrResults = Nothing
+        End Try
 
         Return blnGet
     End Function
@@ -698,13 +701,13 @@ Public Class ActionTemplateDetails
             ' Free text goes in as parameters. Integers, flags and dates are written into the SQL
             ' text as literals. Now is read twice, so DateEntered and LastUpdated can differ by a
             ' second if the clock ticks between the two calls. The format keeps whole seconds and
-            ' a 24-hour clock and drops fractions. In a .NET custom format "/" and ":" become the
-            ' current culture's date and time separators, so the literal SQL Server parses depends
-            ' on the thread culture.
+            ' a 24-hour clock and drops fractions. It is built with the invariant culture in the
+            ' unseparated date form, so the literal SQL Server parses does not depend on the
+            ' thread culture.
             strInsertValues = "(@TemplateName, " & _
                               Me.HDUserID.ToString & ", " & _
-                              "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
-                              "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+                              "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                              "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                               "@ActionTitle, " & _
                               "@ActionDescription, " & _
                               Me.intActionTypeID.ToString & ", " & _
@@ -720,7 +723,7 @@ Public Class ActionTemplateDetails
             If Me.datDueDate = #12:00:00 AM# Then
                 strInsertValues += "NULL, "
             Else
-                strInsertValues += "'" & Format(Me.datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strInsertValues += "'" & Me.datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strInsertValues += Me.intRiskID.ToString & ", "
@@ -789,7 +792,7 @@ Public Class ActionTemplateDetails
             ' at insert time. Only LastUpdated moves to the current time.
             Dim strSQL As String = "UPDATE tbl_ActionTemplates Set " & _
                                    "TemplateName = @TemplateName, " & _
-                                   "LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+                                   "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                                    "ActionTitle = @ActionTitle, " & _
                                    "ActionDescription = @ActionDescription, " & _
                                    "ActionTypeID = " & Me.intActionTypeID.ToString & ", " & _
@@ -806,7 +809,7 @@ Public Class ActionTemplateDetails
             If Me.datDueDate = #12:00:00 AM# Then
                 strSQL += "DueDate = NULL, "
             Else
-                strSQL += "DueDate = '" & Format(Me.datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL += "DueDate = '" & Me.datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If blnActionCheck1 = True Then
