@@ -610,11 +610,13 @@ Public Class AddressDetails
             End If
             If Not IsDBNull(drData.Item("WebSiteURL")) Then
                 If CStr(drData.Item("WebSiteURL")) <> "" Then
-                    If InStr(CStr(drData.Item("WebSiteURL")), "http://") <> 0 Then
+                    If InStr(CStr(drData.Item("WebSiteURL")), "http://") <> 0 Or InStr(CStr(drData.Item("WebSiteURL")), "https://") <> 0 Then
                         _strWebSiteURL = CStr(drData.Item("WebSiteURL"))
                     Else
                         _strWebSiteURL = "http://" & CStr(drData.Item("WebSiteURL"))
                     End If
+                Else
+                    _strWebSiteURL = ""
                 End If
             Else
                 _strWebSiteURL = ""
