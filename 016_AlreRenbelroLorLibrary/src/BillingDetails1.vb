@@ -336,14 +336,14 @@ Public Class BillingDetails1
                         "Charge, ChargeType, ChargeCompany, BilledTo, SLA, Quote, RefNum, " & _
                         "Notes, SysReplication)"
             ' Text values go out as N'...' literals with each single quote doubled, so O'Neil
-            ' is sent as N'O''Neil'. Decimals are written with ToString and passed through
-            ' CONVERT(money, ...).
+            ' is sent as N'O''Neil'. Decimals are written with the invariant culture and passed
+            ' through CONVERT(money, ...).
             strValues = "(" & intCallID.ToString() & ", " & intSiteID.ToString() & ", " & _
                         intNumTransactions.ToString() & ", " & intCumulativeTime.ToString() & ", " & _
-                        intEstimatedTime.ToString() & ", CONVERT(money, " & decCharge.ToString() & "), " & _
+                        intEstimatedTime.ToString() & ", CONVERT(money, " & decCharge.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                         intChargeType.ToString() & ", N'" & Replace(strChargeCompany, "'", "''") & "', " & _
                         intBilledTo.ToString() & ", N'" & Replace(strSLA, "'", "''") & "', " & _
-                        "CONVERT(money, " & decQuote.ToString() & "), " & _
+                        "CONVERT(money, " & decQuote.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                         "N'" & Replace(strRefNum, "'", "''") & "', " & _
                         "N'" & Replace(strNotes, "'", "''") & "', " & _
                         intSysReplication.ToString() & ")"
@@ -356,12 +356,12 @@ Public Class BillingDetails1
                      "NumTransactions = " & intNumTransactions.ToString() & ", " & _
                      "CumulativeTime = " & intCumulativeTime.ToString() & ", " & _
                      "EstimatedTime = " & intEstimatedTime.ToString() & ", " & _
-                     "Charge = CONVERT(money, " & decCharge.ToString() & "), " & _
+                     "Charge = CONVERT(money, " & decCharge.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                      "ChargeType = " & intChargeType.ToString() & ", " & _
                      "ChargeCompany = N'" & Replace(strChargeCompany, "'", "''") & "', " & _
                      "BilledTo = " & intBilledTo.ToString() & ", " & _
                      "SLA = N'" & Replace(strSLA, "'", "''") & "', " & _
-                     "Quote = CONVERT(money, " & decQuote.ToString() & "), " & _
+                     "Quote = CONVERT(money, " & decQuote.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                      "RefNum = N'" & Replace(strRefNum, "'", "''") & "', " & _
                      "Notes = N'" & Replace(strNotes, "'", "''") & "', " & _
                      "SysReplication = " & intSysReplication.ToString() & " " & _
@@ -401,10 +401,10 @@ Public Class BillingDetails1
             strValues = "(" & intActionCount.ToString() & ", " & intSiteID.ToString() & ", " & _
                         intNumTransactions.ToString() & ", " & intBilledTime.ToString() & ", " & _
                         intCumulativeTime.ToString() & ", " & _
-                        intEstimatedTime.ToString() & ", CONVERT(money, " & decCharge.ToString() & "), " & _
+                        intEstimatedTime.ToString() & ", CONVERT(money, " & decCharge.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                         intChargeType.ToString() & ", N'" & Replace(strChargeCompany, "'", "''") & "', " & _
                         intBilledTo.ToString() & ", N'" & Replace(strSLA, "'", "''") & "', " & _
-                        "CONVERT(money, " & decQuote.ToString() & "), " & _
+                        "CONVERT(money, " & decQuote.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                         "N'" & Replace(strRefNum, "'", "''") & "', " & _
                         "N'" & Replace(strNotes, "'", "''") & "', " & _
                         intSysReplication.ToString() & ")"

@@ -96,6 +96,25 @@ Public Class LibraryTests
         Assert.Equal(CInt(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'siteid' AND Status = 1")), settings.SiteID)
     End Sub
 
+    ' amounts go into the SQL text; a culture with a decimal comma must not change them
+    <Fact>
+    Public Sub BillingSavesUnderCommaCulture()
+        Const callID As Integer = 987025
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim billing As New BillingDetails1 With {.ConnectionString = ConnectionString, .CallID = callID, .SiteID = 1, .Charge = 12.5D, .Quote = 99.99D}
+            billing.SetBillingDetails()
+            Dim loaded As New BillingDetails1 With {.ConnectionString = ConnectionString, .CallID = callID}
+            Assert.True(loaded.GetBillingDetails())
+            Assert.Equal(12.5D, loaded.Charge)
+            Assert.Equal(99.99D, loaded.Quote)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+            Scalar("DELETE FROM tbl_Billing WHERE CallID = @p0", callID)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub LicenceRefusesMadeUpKey()
         Dim licence As New ApplicationLicense With {.ConnectionString = ConnectionString}
