@@ -491,6 +491,7 @@ Public Class BusinessDetails
 
         objSql = New SqlDatabase(_strConnectionString)
         objReader = objSql.ExecuteReader(CommandType.Text, strSQL)
+        Try
 
         ' Only the first row is read. When nothing is found, the method returns False and every
         ' field keeps its previous value.
@@ -625,8 +626,10 @@ Public Class BusinessDetails
             End If
         End If
 
+        Finally
         objReader.Close()
         objReader = Nothing
+        End Try
 
         Return blnRecordFound
 
@@ -672,7 +675,11 @@ Public Class BusinessDetails
             End If
             objHandler.AddInParameter(cmdToExecute, "Name1", System.Data.SqlDbType.NVarChar, _strName1)
             objHandler.AddInParameter(cmdToExecute, "Name2", System.Data.SqlDbType.NVarChar, _strName2)
-            objHandler.AddInParameter(cmdToExecute, "AddressID", System.Data.SqlDbType.UniqueIdentifier, _guidAddressID)
+            If _guidAddressID.Equals(Guid.Empty) Then
+                objHandler.AddInParameter(cmdToExecute, "AddressID", System.Data.SqlDbType.UniqueIdentifier, DBNull.Value)
+            Else
+                objHandler.AddInParameter(cmdToExecute, "AddressID", System.Data.SqlDbType.UniqueIdentifier, _guidAddressID)
+            End If
             ' The timestamp comes from the application server's local clock, truncated to whole
             ' seconds.
             objHandler.AddInParameter(cmdToExecute, "LastUpdated", System.Data.SqlDbType.DateTime, Format(Now(), "yyyy/MM/dd HH:mm:ss"))
@@ -792,8 +799,8 @@ Public Class BusinessDetails
         ' If the organization row is missing, Name1 and Name2 keep whatever values they held
         ' before.
         If objReader.Read() Then
-            _strName1 = objReader("Name1")
-            _strName2 = objReader("Name2")
+            _strName1 = objReader("Name1").ToString()
+            _strName2 = objReader("Name2").ToString()
         End If
         objReader.Close()
         objReader = Nothing
