@@ -446,6 +446,7 @@ Public Class CRMSecurityProfile
                     strIDList = strIDList & intID.ToString
                 End If
             Next
+            If strIDList = "" Then Return blnRetVal
 
             strSQL = "SELECT CanViewRecords, " _
             & "CanEditRecords, CanEditRecords, CanViewCorrespondence, CanEditNotes, " _
