@@ -76,6 +76,7 @@ Public Class CRMServiceState
         & "tbl_VCRMServiceState WHERE RecID = 1"
         '  Create Reader for data fill
         Dim dbReader As SqlDataReader = CType(New SqlDatabase(strConnectionString).ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
+        Try
         '  Read data from database
         If dbReader.Read Then
             ' No Error trapping as I cannot see a record with no mailin/out time being valid - we need a restart and a report
@@ -88,9 +89,11 @@ Public Class CRMServiceState
             If Not IsDBNull(dbReader.Item("VersaCRMMailInRestart")) Then Me.blnVersaCRMMailInRestart = CBool(dbReader.Item("VersaCRMMailInRestart")) Else Me.blnVersaCRMMailInRestart = False
             If Not IsDBNull(dbReader.Item("VersaCRMMailOutRestart")) Then Me.blnVersaCRMMailOutRestart = CBool(dbReader.Item("VersaCRMMailOutRestart")) Else Me.blnVersaCRMMailOutRestart = False
         End If
+        Finally
         '  Close reader and retrun status
         dbReader.Close()
         dbReader = Nothing
+        End Try
 
         ' This result carries no information. Success is shown by no exception being raised, not
         ' by this value.
