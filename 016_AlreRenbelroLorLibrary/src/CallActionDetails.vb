@@ -928,26 +928,25 @@ Public Class CallActionDetails
         If bNewRecord = True Then
             strFields = "(CallActionID, CallID, SiteID, HDUserID, ActionTitle, ActionDescription, ActionTypeID, ActionCustom1ID, ActionCustom2ID, ActionCustom3ID, Notes, ActionStatusID, PercentComplete, DateEntered, LastUpdated, DateStarted, DueDate, DateCompleted, RiskID, ActionCheck1, Resolution, AssignedToCompanyID, AssignedToContactID, AssignedToCompanyIDGUID, AssignedToContactIDGUID, AssignedToCompanyName, AssignedToFirstName, AssignedToLastName, AssignedToEmail, AssignedToUsername, AssignedToPhone, AssignedToDivision, AssignedToDepartment, AssignedToLocation, AssignedToComputer, SysReplication)"
             ' On insert, DateEntered and LastUpdated both take the current local time, and the
-            ' matching properties are not read. In the format pattern the slash is the current
-            ' culture's date separator, so slashes appear in the literal only where that culture
-            ' uses them.
-            strValues = "(" & intCallActionID.ToString & ", " & intCallID.ToString & ", " & intSiteID.ToString & ", " & HDUserID.ToString & ", N'" & Replace(strActionTitle, "'", "''") & "', N'" & Replace(strActionDescription, "'", "''") & "', " & intActionTypeID.ToString & ", " & intActionCustom1ID.ToString & ", " & intActionCustom2ID.ToString & ", " & intActionCustom3ID.ToString & ", N'" & Replace(strNotes, "'", "''") & "', " & intActionStatusID.ToString & ", " & intPercentComplete.ToString & ", '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', "
+            ' matching properties are not read. Dates are written in the unseparated yyyyMMdd
+            ' form, which SQL Server reads the same under any culture or date order.
+            strValues = "(" & intCallActionID.ToString & ", " & intCallID.ToString & ", " & intSiteID.ToString & ", " & HDUserID.ToString & ", N'" & Replace(strActionTitle, "'", "''") & "', N'" & Replace(strActionDescription, "'", "''") & "', " & intActionTypeID.ToString & ", " & intActionCustom1ID.ToString & ", " & intActionCustom2ID.ToString & ", " & intActionCustom3ID.ToString & ", N'" & Replace(strNotes, "'", "''") & "', " & intActionStatusID.ToString & ", " & intPercentComplete.ToString & ", '" & SqlDateText(Now) & "', '" & SqlDateText(Now) & "', "
             ' A Date that is Nothing equals DateTime.MinValue, and that value marks "no date". It
             ' is written as NULL, which matches how the load methods read NULL back as Nothing.
             If datDateStarted = Nothing Then
                 strValues += "NULL, "
             Else
-                strValues += "'" & Format(datDateStarted, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "'" & SqlDateText(datDateStarted) & "', "
             End If
             If datDueDate = Nothing Then
                 strValues += "NULL, "
             Else
-                strValues += "'" & Format(datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "'" & SqlDateText(datDueDate) & "', "
             End If
             If datDateCompleted = Nothing Then
                 strValues += "NULL, "
             Else
-                strValues += "'" & Format(datDateCompleted, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "'" & SqlDateText(datDateCompleted) & "', "
             End If
             strValues += intRiskID.ToString & ", "
             If blnActionCheck1 = True Then
@@ -966,21 +965,21 @@ Public Class CallActionDetails
             ' the row held. It also stamps LastUpdated with the current time. CallID, SiteID,
             ' HDUserID and DateEntered are written only on insert and are never changed by this
             ' statement.
-            strValues = "UPDATE tbl_Actions Set SysReplication = " & intCurrentReplication.ToString & ", LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', ActionTitle = N'" & Replace(strActionTitle, "'", "''") & "', ActionDescription = N'" & Replace(strActionDescription, "'", "''") & "', ActionTypeID = " & intActionTypeID.ToString & ", ActionCustom1ID = " & intActionCustom1ID.ToString & ", ActionCustom2ID = " & intActionCustom2ID.ToString & ", ActionCustom3ID = " & intActionCustom3ID.ToString & ", Notes = N'" & Replace(strNotes, "'", "''") & "', Resolution = N'" & Replace(strResolution, "'", "''") & "', ActionStatusID = " & intActionStatusID.ToString & ", PercentComplete = " & intPercentComplete.ToString & ", RiskID = " & intRiskID.ToString & ", "
+            strValues = "UPDATE tbl_Actions Set SysReplication = " & intCurrentReplication.ToString & ", LastUpdated = '" & SqlDateText(Now) & "', ActionTitle = N'" & Replace(strActionTitle, "'", "''") & "', ActionDescription = N'" & Replace(strActionDescription, "'", "''") & "', ActionTypeID = " & intActionTypeID.ToString & ", ActionCustom1ID = " & intActionCustom1ID.ToString & ", ActionCustom2ID = " & intActionCustom2ID.ToString & ", ActionCustom3ID = " & intActionCustom3ID.ToString & ", Notes = N'" & Replace(strNotes, "'", "''") & "', Resolution = N'" & Replace(strResolution, "'", "''") & "', ActionStatusID = " & intActionStatusID.ToString & ", PercentComplete = " & intPercentComplete.ToString & ", RiskID = " & intRiskID.ToString & ", "
             If datDateStarted = Nothing Then
                 strValues += "DateStarted = NULL, "
             Else
-                strValues += "DateStarted = '" & Format(datDateStarted, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "DateStarted = '" & SqlDateText(datDateStarted) & "', "
             End If
             If datDueDate = Nothing Then
                 strValues += "DueDate = NULL, "
             Else
-                strValues += "DueDate = '" & Format(datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "DueDate = '" & SqlDateText(datDueDate) & "', "
             End If
             If datDateCompleted = Nothing Then
                 strValues += "DateCompleted = NULL, "
             Else
-                strValues += "DateCompleted = '" & Format(datDateCompleted, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "DateCompleted = '" & SqlDateText(datDateCompleted) & "', "
             End If
             If blnActionCheck1 = True Then
                 strValues += "ActionCheck1 = 1, "
@@ -1154,31 +1153,31 @@ Public Class CallActionDetails
             If datTrigger1 = Nothing Then
                 strValues += "NULL, "
             Else
-                strValues += "'" & Format(datTrigger1, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "'" & SqlDateText(datTrigger1) & "', "
             End If
             strValues += "N'" & Replace(strRecipients1, "'", "''") & "', " & intTriggerStatus1.ToString & ", "
             If datTrigger2 = Nothing Then
                 strValues += "NULL, "
             Else
-                strValues += "'" & Format(datTrigger2, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "'" & SqlDateText(datTrigger2) & "', "
             End If
             strValues += "N'" & Replace(strRecipients2, "'", "''") & "', " & intTriggerStatus2.ToString & ", "
             If datTrigger3 = Nothing Then
                 strValues += "NULL, "
             Else
-                strValues += "'" & Format(datTrigger3, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "'" & SqlDateText(datTrigger3) & "', "
             End If
             strValues += "N'" & Replace(strRecipients3, "'", "''") & "', " & intTriggerStatus3.ToString & ", "
             If datTrigger4 = Nothing Then
                 strValues += "NULL, "
             Else
-                strValues += "'" & Format(datTrigger4, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "'" & SqlDateText(datTrigger4) & "', "
             End If
             strValues += "N'" & Replace(strRecipients4, "'", "''") & "', " & intTriggerStatus4.ToString & ", "
             If datTrigger5 = Nothing Then
                 strValues += "NULL, "
             Else
-                strValues += "'" & Format(datTrigger5, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues += "'" & SqlDateText(datTrigger5) & "', "
             End If
             strValues += "N'" & Replace(strRecipients5, "'", "''") & "', " & intTriggerStatus5.ToString & ", "
             strValues += intCurrentReplication.ToString & ")"
@@ -1188,31 +1187,31 @@ Public Class CallActionDetails
             If datTrigger1 = Nothing Then
                 strSQL2 += "Trigger1 = NULL, "
             Else
-                strSQL2 += "Trigger1 = '" & Format(datTrigger1, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL2 += "Trigger1 = '" & SqlDateText(datTrigger1) & "', "
             End If
             strSQL2 += "Recipients1 = N'" & Replace(strRecipients1, "'", "''") & "', TriggerStatus1 = " & intTriggerStatus1.ToString & ", "
             If datTrigger2 = Nothing Then
                 strSQL2 += "Trigger2 = NULL, "
             Else
-                strSQL2 += "Trigger2 = '" & Format(datTrigger2, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL2 += "Trigger2 = '" & SqlDateText(datTrigger2) & "', "
             End If
             strSQL2 += "Recipients2 = N'" & Replace(strRecipients2, "'", "''") & "', TriggerStatus2 = " & intTriggerStatus2.ToString & ", "
             If datTrigger3 = Nothing Then
                 strSQL2 += "Trigger3 = NULL, "
             Else
-                strSQL2 += "Trigger3 = '" & Format(datTrigger3, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL2 += "Trigger3 = '" & SqlDateText(datTrigger3) & "', "
             End If
             strSQL2 += "Recipients3 = N'" & Replace(strRecipients3, "'", "''") & "', TriggerStatus3 = " & intTriggerStatus3.ToString & ", "
             If datTrigger4 = Nothing Then
                 strSQL2 += "Trigger4 = NULL, "
             Else
-                strSQL2 += "Trigger4 = '" & Format(datTrigger4, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL2 += "Trigger4 = '" & SqlDateText(datTrigger4) & "', "
             End If
             strSQL2 += "Recipients4 = N'" & Replace(strRecipients4, "'", "''") & "', TriggerStatus4 = " & intTriggerStatus4.ToString & ", "
             If datTrigger5 = Nothing Then
                 strSQL2 += "Trigger5 = NULL, "
             Else
-                strSQL2 += "Trigger5 = '" & Format(datTrigger5, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL2 += "Trigger5 = '" & SqlDateText(datTrigger5) & "', "
             End If
             strSQL2 += "Recipients5 = N'" & Replace(strRecipients5, "'", "''") & "', TriggerStatus5 = " & intTriggerStatus5.ToString & " WHERE CallActionID = " & intCallActionID.ToString
         End If
@@ -1470,7 +1469,9 @@ Public Class CallActionDetails
     ''' Each field has its own action code. The entries carry the SiteID and HDUserID of the
     ''' instance this method is called on, not those of either snapshot. Name lookups run through
     ''' oCallActionDetailsNew, so that object needs its ConnectionString set. The values returned by
-    ''' Update_AuditLog are not examined, and the function always returns True.
+    ''' Update_AuditLog are not examined, and the function always returns True. The title and
+    ''' recipients are plain text and are HTML-encoded; details, notes and resolution hold HTML
+    ''' already and go in as they are.
     ''' </summary>
     Public Function GenerateAuditLogs(ByVal oCallActionDetailsOld As CallActionDetails, ByVal oCallActionDetailsNew As CallActionDetails, ByVal oActionDetails As ActionDetails, ByVal oGlobalSettings As GlobalSettings) As Boolean
         Dim intReturn As Integer
@@ -1479,7 +1480,7 @@ Public Class CallActionDetails
         ' VB string comparison treats Nothing and "" as equal, so a field going from unset to
         ' empty text is not logged.
         If oCallActionDetailsNew.ActionTitle <> oCallActionDetailsOld.ActionTitle Then
-            strAuditLogDetails = "Task Title changed from<br><br>" & oCallActionDetailsOld.ActionTitle & "<br><br>to<br><br>" & oCallActionDetailsNew.ActionTitle
+            strAuditLogDetails = "Task Title changed from<br><br>" & HtmlText(oCallActionDetailsOld.ActionTitle) & "<br><br>to<br><br>" & HtmlText(oCallActionDetailsNew.ActionTitle)
             intReturn = oActionDetails.Update_AuditLog(oCallActionDetailsNew.CallID, oCallActionDetailsNew.CallActionID, intSiteID, 50, intHDUserID, strAuditLogDetails, "", "", "", "", "", "", "", 0, 0, 1, 1)
         End If
         If oCallActionDetailsNew.ActionDescription <> oCallActionDetailsOld.ActionDescription Then
@@ -1579,23 +1580,23 @@ Public Class CallActionDetails
             intReturn = oActionDetails.Update_AuditLog(oCallActionDetailsNew.CallID, oCallActionDetailsNew.CallActionID, intSiteID, 68, intHDUserID, strAuditLogDetails, "", "", "", "", "", "", "", 0, 0, 1, 1)
         End If
         If oCallActionDetailsNew.Recipients1 <> oCallActionDetailsOld.Recipients1 Then
-            strAuditLogDetails = "Task Recipients 1 changed from<br><br>" & oCallActionDetailsOld.Recipients1 & "<br><br>to<br><br>" & oCallActionDetailsNew.Recipients1
+            strAuditLogDetails = "Task Recipients 1 changed from<br><br>" & HtmlText(oCallActionDetailsOld.Recipients1) & "<br><br>to<br><br>" & HtmlText(oCallActionDetailsNew.Recipients1)
             intReturn = oActionDetails.Update_AuditLog(oCallActionDetailsNew.CallID, oCallActionDetailsNew.CallActionID, intSiteID, 69, intHDUserID, strAuditLogDetails, "", "", "", "", "", "", "", 0, 0, 1, 1)
         End If
         If oCallActionDetailsNew.Recipients2 <> oCallActionDetailsOld.Recipients2 Then
-            strAuditLogDetails = "Task Recipients 2 changed from<br><br>" & oCallActionDetailsOld.Recipients2 & "<br><br>to<br><br>" & oCallActionDetailsNew.Recipients2
+            strAuditLogDetails = "Task Recipients 2 changed from<br><br>" & HtmlText(oCallActionDetailsOld.Recipients2) & "<br><br>to<br><br>" & HtmlText(oCallActionDetailsNew.Recipients2)
             intReturn = oActionDetails.Update_AuditLog(oCallActionDetailsNew.CallID, oCallActionDetailsNew.CallActionID, intSiteID, 70, intHDUserID, strAuditLogDetails, "", "", "", "", "", "", "", 0, 0, 1, 1)
         End If
         If oCallActionDetailsNew.Recipients3 <> oCallActionDetailsOld.Recipients3 Then
-            strAuditLogDetails = "Task Recipients 3 changed from<br><br>" & oCallActionDetailsOld.Recipients3 & "<br><br>to<br><br>" & oCallActionDetailsNew.Recipients3
+            strAuditLogDetails = "Task Recipients 3 changed from<br><br>" & HtmlText(oCallActionDetailsOld.Recipients3) & "<br><br>to<br><br>" & HtmlText(oCallActionDetailsNew.Recipients3)
             intReturn = oActionDetails.Update_AuditLog(oCallActionDetailsNew.CallID, oCallActionDetailsNew.CallActionID, intSiteID, 71, intHDUserID, strAuditLogDetails, "", "", "", "", "", "", "", 0, 0, 1, 1)
         End If
         If oCallActionDetailsNew.Recipients4 <> oCallActionDetailsOld.Recipients4 Then
-            strAuditLogDetails = "Task Recipients 4 changed from<br><br>" & oCallActionDetailsOld.Recipients4 & "<br><br>to<br><br>" & oCallActionDetailsNew.Recipients4
+            strAuditLogDetails = "Task Recipients 4 changed from<br><br>" & HtmlText(oCallActionDetailsOld.Recipients4) & "<br><br>to<br><br>" & HtmlText(oCallActionDetailsNew.Recipients4)
             intReturn = oActionDetails.Update_AuditLog(oCallActionDetailsNew.CallID, oCallActionDetailsNew.CallActionID, intSiteID, 72, intHDUserID, strAuditLogDetails, "", "", "", "", "", "", "", 0, 0, 1, 1)
         End If
         If oCallActionDetailsNew.Recipients5 <> oCallActionDetailsOld.Recipients5 Then
-            strAuditLogDetails = "Task Recipients 5 changed from<br><br>" & oCallActionDetailsOld.Recipients5 & "<br><br>to<br><br>" & oCallActionDetailsNew.Recipients5
+            strAuditLogDetails = "Task Recipients 5 changed from<br><br>" & HtmlText(oCallActionDetailsOld.Recipients5) & "<br><br>to<br><br>" & HtmlText(oCallActionDetailsNew.Recipients5)
             intReturn = oActionDetails.Update_AuditLog(oCallActionDetailsNew.CallID, oCallActionDetailsNew.CallActionID, intSiteID, 73, intHDUserID, strAuditLogDetails, "", "", "", "", "", "", "", 0, 0, 1, 1)
         End If
 
@@ -1634,6 +1635,19 @@ Public Class CallActionDetails
 
         dbApp = Nothing
         Return intAuditResults
+    End Function
+    ''' <summary>
+    ''' Formats a date as an unseparated yyyyMMdd literal that SQL Server reads the same under any
+    ''' culture or date order.
+    ''' </summary>
+    Private Function SqlDateText(ByVal datValue As Date) As String
+        Return datValue.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+    End Function
+    ''' <summary>
+    ''' Encodes text so it shows as plain text inside an HTML audit entry.
+    ''' </summary>
+    Private Function HtmlText(ByVal strText As String) As String
+        Return Replace(Replace(Replace(Replace(Replace(strText, "&", "&amp;"), "<", "&lt;"), ">", "&gt;"), """", "&quot;"), "'", "&#39;")
     End Function
 
 #End Region
