@@ -230,7 +230,7 @@ Public Class CallDetails
 
 	''' <summary>
 	''' SetCallDetails replaces this on the call row with 2 ^ SiteID. The escalation row for a
-	''' new call takes this property unchanged.
+	''' new call takes the same 2 ^ SiteID value.
 	''' </summary>
 	Public Property SysReplication() As Integer
 		Get
@@ -1456,8 +1456,8 @@ Public Class CallDetails
 
 			End If
 
-			' When HDUserID is NULL, intHDUserID and the three HD name fields keep whatever
-			' they held before the load. They are not reset here.
+			' When HDUserID is NULL, intHDUserID and the three HD name fields are reset to 0
+			' or empty.
 			If IsDBNull(dtrCallDetails("HDUserID")) = False Then
 
 				intHDUserID = CInt(dtrCallDetails("HDUserID"))
@@ -1485,6 +1485,13 @@ Public Class CallDetails
 				' Joins the names with one space. Alice and Smith give "Alice Smith", and two
 				' empty names give " ", not an empty string.
 				strHDUserFullName = strHDUserFirstName & " " & strHDUserLastName
+
+			Else
+
+				intHDUserID = 0
+				strHDUserFirstName = ""
+				strHDUserLastName = ""
+				strHDUserFullName = ""
 
 			End If
 
@@ -2825,14 +2832,13 @@ Public Class CallDetails
 			& "SysReplication" _
 			& ")"
 
-			' The escalation row takes SysReplication from the SysReplication property as the
-			' caller left it. It does not use the 2 ^ SiteID value written to the call row
-			' just before, so the two rows can carry different values.
+			' The escalation row takes the same 2 ^ SiteID SysReplication value written to
+			' the call row just before, so the two rows carry the same value.
 			strData = "(" _
 			& intCallID.ToString & ", " _
 			& intSiteID.ToString & ", " _
 			& "NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, NULL, " _
-			& intSysReplication.ToString _
+			& intSiteIDValue.ToString _
 			& ")"
 
 			strSQLString = "INSERT INTO tbl_CallEscalations " & strFields & " VALUES " & strData
