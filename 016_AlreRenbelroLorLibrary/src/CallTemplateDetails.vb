@@ -840,7 +840,7 @@ Public Class CallTemplateDetails
                     "CompanyName, JobTitle, CompanyID, ContactID, CompanyIDGUID, ContactIDGUID, FirstName, LastName, Email, Username, Phone, Division, Department, Location, Computer, " & _
                     "ReqCompanyName, ReqJobTitle, ReqCompanyID, ReqContactID, ReqCompanyIDGUID, ReqContactIDGUID, ReqFirstName, ReqLastName, ReqEmail, ReqUsername, ReqPhone, ReqDivision, ReqDepartment, ReqLocation, ReqComputer)"
 
-            strValues = "(N'" & Replace(strTemplateName, "'", "''") & "', 1, " & _
+            strValues = "(N'" & Replace(strTemplateName, "'", "''") & "', " & intHDUserID.ToString & ", " & _
                 "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
                 "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
                 intCallTypeID.ToString & ", " & intReceivedByID.ToString & ", 1, " & _
