@@ -180,8 +180,8 @@ Public Class CallUpdateTemplateDetails
             ' current local time in the yyyy/MM/dd HH:mm:ss pattern. The value order here must
             ' match the column list above exactly.
             strDBValues = "(N'" & Replace(strTemplateName, "'", "''") & "', " & _
-                            "'" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', " & _
-                            "'" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', " & _
+                            "'" & Now().ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                            "'" & Now().ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                              intUpdateTypeID.ToString & ", " & intCallStatusID.ToString & ", " & _
                                 "N'" & Replace(strMailTo, "'", "''") & "', " & _
                                 "N'" & Replace(strMailCc, "'", "''") & "', " & _
@@ -203,7 +203,7 @@ Public Class CallUpdateTemplateDetails
             ' Update template details
             sqlCommand = "UPDATE tbl_CallUpdateTemplates " & _
                              "Set TemplateName = N'" & Replace(strTemplateName, "'", "''") & "', " & _
-                                "LastUpdated = '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', " & _
+                                "LastUpdated = '" & Now().ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                                 "UpdateTypeID = " & intUpdateTypeID.ToString & ", " & _
                                 "CallStatusID = " & intCallStatusID.ToString & ", " & _
                                 "MailTo = N'" & Replace(strMailTo, "'", "''") & "', " & _
