@@ -2351,7 +2351,7 @@ Public Class ChangeRequestDetails
             ' as 1 and EmailNotification as 0, whatever the EmailNotification and Notification
             ' properties hold. They must stay in the same positions as those columns in
             ' strSQLFields.
-            strSQLValues = strSQLValues & Me.intEstimatedTime.ToString & ", " & Me.intActualTime.ToString & ", CONVERT(money, " & Me.decEstimatedCost.ToString & "), CONVERT(money, " & Me.decActualCost.ToString & "), N'" & Replace(Me.strBusinessImpactAnalysis, "'", "''") & "', N'" & Replace(Me.strBusinessProductivityLoss, "'", "''") & "', N'" & Replace(Me.strTechnicalResources, "'", "''") & "', " & Me.intJustificationCodeID.ToString & ", N'" & Replace(Me.strJustification, "'", "''") & "', 1, 0 "
+            strSQLValues = strSQLValues & Me.intEstimatedTime.ToString & ", " & Me.intActualTime.ToString & ", CONVERT(money, " & Me.decEstimatedCost.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), CONVERT(money, " & Me.decActualCost.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), N'" & Replace(Me.strBusinessImpactAnalysis, "'", "''") & "', N'" & Replace(Me.strBusinessProductivityLoss, "'", "''") & "', N'" & Replace(Me.strTechnicalResources, "'", "''") & "', " & Me.intJustificationCodeID.ToString & ", N'" & Replace(Me.strJustification, "'", "''") & "', 1, 0 "
 
             If blnOpenNotificationOnLog = True Then
                 strSQLValues = strSQLValues & ",1 "
