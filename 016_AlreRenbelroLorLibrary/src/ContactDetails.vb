@@ -558,6 +558,7 @@ Public Class ContactDetails
         Dim db As Database = New SqlDatabase(_strConnectionString)
         dr = db.ExecuteReader(CommandType.Text, strSQL)
 
+        Try
         If dr.Read() = True Then
             blnRecord = True
             If Not IsDBNull(dr.Item("DateEntered")) Then
@@ -658,12 +659,12 @@ Public Class ContactDetails
 
             If Not IsDBNull(dr.Item("KnownAs")) Then
                 If CType(dr.Item("KnownAs"), String) = "" Then
-                    _strKnownAs = CType(dr.Item("FirstName"), String)
+                    _strKnownAs = _strFirstName
                 Else
                     _strKnownAs = CType(dr.Item("KnownAs"), String)
                 End If
             Else
-                _strKnownAs = CType(dr.Item("FirstName"), String)
+                _strKnownAs = _strFirstName
             End If
 
             If Not IsDBNull(dr.Item("GenderID")) Then
@@ -782,6 +783,8 @@ Public Class ContactDetails
 
             If Not IsDBNull(dr.Item("ScheduledMaintenance")) Then
                 _datScheduledMaintenance = CType(dr.Item("ScheduledMaintenance"), Date)
+            Else
+                _datScheduledMaintenance = New Date()
             End If
 
             If Not IsDBNull(dr.Item("ScheduledMaintenanceNotes")) Then
@@ -827,8 +830,10 @@ Public Class ContactDetails
             End If
         End If
 
+        Finally
         dr.Close()
         dr = Nothing
+        End Try
 
         Return blnRecord
     End Function

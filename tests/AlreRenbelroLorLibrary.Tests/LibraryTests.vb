@@ -115,6 +115,23 @@ Public Class LibraryTests
         End Try
     End Sub
 
+    ' CRM rows whose name columns were never filled
+    <Fact>
+    Public Sub CrmRecordsWithoutNamesLoad()
+        Dim contactID As Guid = Guid.NewGuid(), organizationID As Guid = Guid.NewGuid()
+        Scalar("INSERT INTO tbl_VCRMContact (ContactID) VALUES (@p0); INSERT INTO tbl_VCRMOrganization (OrganizationID) VALUES (@p1)", contactID, organizationID)
+        Try
+            Dim contact As New ContactDetails With {.ConnectionString = ConnectionString, .ContactID = contactID}
+            Assert.True(contact.Get_ContactDetails())
+            Assert.Equal("", contact.KnownAs)
+            Dim business As New BusinessDetails With {.ConnectionString = ConnectionString, .OrganizationID = organizationID}
+            business.GetManagedOrgInfo()
+            Assert.Equal("", business.Name1)
+        Finally
+            Scalar("DELETE FROM tbl_VCRMContact WHERE ContactID = @p0; DELETE FROM tbl_VCRMOrganization WHERE OrganizationID = @p1", contactID, organizationID)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub LicenceRefusesMadeUpKey()
         Dim licence As New ApplicationLicense With {.ConnectionString = ConnectionString}
