@@ -255,6 +255,7 @@ Public Class ContactLookup
 
             strSQL = _strContactLookupQuery
             myDR = db.ExecuteReader(CommandType.Text, strSQL)
+            Try
 
             While myDR.Read()
                 blnResult = True
@@ -337,7 +338,9 @@ Public Class ContactLookup
 
             End While
 
-            myDR.Close()
+            Finally
+                myDR.Close()
+            End Try
             myDR = Nothing
 
         Catch ex As Exception
@@ -392,6 +395,7 @@ Public Class ContactLookup
 
             strSQL = _strDomainLookupQuery
             myDR = db.ExecuteReader(CommandType.Text, strSQL)
+            Try
 
             While myDR.Read()
                 blnResult = True
@@ -414,7 +418,9 @@ Public Class ContactLookup
 
             End While
 
-            myDR.Close()
+            Finally
+                myDR.Close()
+            End Try
             myDR = Nothing
 
         Catch ex As Exception
