@@ -455,8 +455,8 @@ Public Class ContractDetails
             If Not IsDBNull(dr("ContractNum")) Then
                 _strContractNum = CType(dr("ContractNum"), String)
             End If
-            ' Only the audit dates, the creator and updater IDs, and their names are reset when
-            ' the column is NULL. Every other field below is assigned only for non-NULL columns
+            ' Only the audit dates, the creator, updater, owner and signer IDs, and their names
+            ' are reset when the column is NULL. Every other field below is assigned only for non-NULL columns
             ' and otherwise keeps the value it held before this call.
             If Not IsDBNull(dr("DateEntered")) Then
                 _datDateEntered = CType(dr("DateEntered"), Date)
@@ -530,17 +530,25 @@ Public Class ContractDetails
             End If
             If Not IsDBNull(dr("OwnerID")) Then
                 _intOwnerID = CType(dr("OwnerID"), Integer)
+            Else
+                _intOwnerID = 0
             End If
-            ' A NULL owner or signer name leaves the earlier field value in place, unlike
-            ' CreatedByName and LastUpdatedByName.
+            ' A NULL owner or signer name is reset to empty, like CreatedByName and
+            ' LastUpdatedByName.
             If Not IsDBNull(dr("OwnerName")) Then
                 _strOwnerName = CType(dr("OwnerName"), String)
+            Else
+                _strOwnerName = ""
             End If
             If Not IsDBNull(dr("SignedByID")) Then
                 _intSignedByID = CType(dr("SignedByID"), Integer)
+            Else
+                _intSignedByID = 0
             End If
             If Not IsDBNull(dr("SignedByName")) Then
                 _strSignedByName = CType(dr("SignedByName"), String)
+            Else
+                _strSignedByName = ""
             End If
             If Not IsDBNull(dr("Description")) Then
                 _strDescription = CType(dr("Description"), String)
@@ -836,15 +844,14 @@ Public Class ContractDetails
         Dim intReturn As Integer = 0
         Dim strSQL As String
         Dim db As New SqlDatabase(_strConnectionString)
-        ' Both statements go in one batch. The UPDATE yields no result set, so the reader's first
-        ' result is the SELECT, which reads the value after the increment. Only the row with RecID
-        ' = 1 is used as the counter.
-        strSQL = "Update tbl_VCRMCounters SET ContractID = ContractID + 1 WHERE RecID = 1; " & _
-                 "SELECT ContractID FROM tbl_VCRMCounters WHERE RecID = 1"
+        ' The UPDATE returns the value after the increment through its OUTPUT clause, in the same
+        ' statement. Only the row with RecID = 1 is used as the counter.
+        strSQL = "Update tbl_VCRMCounters SET ContractID = ContractID + 1 " & _
+                 "OUTPUT INSERTED.ContractID WHERE RecID = 1"
 
         Dim dr As SqlClient.SqlDataReader = db.ExecuteReader(CommandType.Text, strSQL)
 
-        ' If there is no counter row with RecID = 1, the UPDATE changes nothing and the SELECT
+        ' If there is no counter row with RecID = 1, the UPDATE changes nothing and
         ' returns no row. The function then returns 0, which is not a usable contract ID.
         If dr.Read Then
             intReturn = CType(dr("ContractID"), Integer)
