@@ -476,10 +476,11 @@ Public Class ContractFinancialDetails
 
     Public Function Get_Next_TransactionID() As Integer
         Dim intID As Integer = 0
-        ' Both statements run in one batch, so the number returned is the one just reserved. For
-        ' example, a counter holding 41 becomes 42 and 42 is returned. If no counter row has RecID
-        ' 1, nothing is read and the function returns 0.
-        Dim strSQL As String = "Update tbl_VCRMCounters SET TransactionID = TransactionID + 1 WHERE RecID = 1; SELECT TransactionID FROM tbl_VCRMCounters WHERE RecID = 1"
+        ' The increment and the capture of the new value happen in one UPDATE statement, so the
+        ' number returned is the one just reserved. For example, a counter holding 41 becomes 42
+        ' and 42 is returned. If no counter row has RecID 1, nothing is read and the function
+        ' returns 0.
+        Dim strSQL As String = "Update tbl_VCRMCounters SET TransactionID = TransactionID + 1 OUTPUT INSERTED.TransactionID WHERE RecID = 1"
 
         'Get Sql Recordset
         Dim db As New SqlDatabase(_strConnectionString)
@@ -487,7 +488,7 @@ Public Class ContractFinancialDetails
 
         'Populate local vars
         If dbDataReader.Read() Then
-            ' The value comes from the counter row after the increment in the same batch.
+            ' The value is the one the increment wrote to the counter row.
             intID = dbDataReader("TransactionID")
         End If
 
