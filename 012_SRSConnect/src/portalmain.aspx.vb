@@ -153,7 +153,7 @@ Public Class PortalMain
 
         End If
 
-        If IsNumeric(Request.QueryString("pagemode")) Then
+        If IsNumeric(Request.QueryString("pagemode")) AndAlso Math.Abs(CDbl(Request.QueryString("pagemode"))) <= Integer.MaxValue Then
             intPageMode = CInt(Request.QueryString("pagemode"))
         Else
             ' -1 shows Home for guests; signed-in users are redirected to mode 10 further down
