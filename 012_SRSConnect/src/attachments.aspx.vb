@@ -64,7 +64,7 @@ Public Class attachments
 
         ' On a first load only the list is shown. Deletes happen only on postback.
         If Page.IsPostBack = False Then  'Page loaded for the first time.
-            If IsNumeric(Request.QueryString("pagemode")) Then
+            If IsNumeric(Request.QueryString("pagemode")) AndAlso Math.Abs(CDbl(Request.QueryString("pagemode"))) <= Integer.MaxValue Then
                 intPageMode = CInt(Request.QueryString("pagemode"))
             End If
 
