@@ -35,8 +35,8 @@ Public Class SystemTools
     Private Function Get_NewCounter(ByVal strCounter As String, ByVal blnUseMasterCounters As Boolean) As Integer
         Dim db As SqlDatabase = New SqlDatabase(ConnectionString)
         Dim strTable As String = If(blnUseMasterCounters, "tbl_CountersMasterSite", "tbl_Counters")
-        Dim strSQL As String = "UPDATE " & strTable & " SET " & strCounter & " = " & strCounter & " + 1 WHERE RecID = 1; " & _
-                               "SELECT " & strCounter & " FROM " & strTable & " WHERE RecID = 1"
+        Dim strSQL As String = "UPDATE " & strTable & " SET " & strCounter & " = " & strCounter & " + 1 " & _
+                               "OUTPUT INSERTED." & strCounter & " WHERE RecID = 1"
         Return CInt(db.ExecuteScalar(db.GetSqlStringCommand(strSQL)))
     End Function
 
