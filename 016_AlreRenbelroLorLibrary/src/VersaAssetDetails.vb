@@ -1145,7 +1145,7 @@ Public Class VersaAssetDetails
             ' Decimal amounts are wrapped in CONVERT(money, ...) so the literal is stored as
             ' money. A zero amount is written as 0, not NULL.
             strSQLValues = strSQLValues & _
-                            "CONVERT(money, " & decPurchasePrice.ToString & "), " & _
+                            "CONVERT(money, " & decPurchasePrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                             "N'" & Replace(strPurchaseInvoice, "'", "''") & "', " & _
                             "N'" & Replace(strSupplier, "'", "''") & "', " & _
                             intSupplierID.ToString & ", "
@@ -1156,13 +1156,13 @@ Public Class VersaAssetDetails
                                 "'" & Format(datSaleDate, "yyyy/MM/dd HH:mm:ss") & "', "
             End If
             strSQLValues = strSQLValues & _
-                            "CONVERT(money, " & decSalePrice.ToString & "), " & _
+                            "CONVERT(money, " & decSalePrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                             "N'" & Replace(strSaleInvoice, "'", "''") & "', " & _
                             "N'" & Replace(strSoldTo, "'", "''") & "', " & _
                             intSoldToID.ToString & ", " & _
-                            "CONVERT(money, " & decCurrentValue.ToString & "), " & _
-                            "CONVERT(money, " & decTotalServiceCost.ToString & "), " & _
-                            "CONVERT(money, " & decTotalDepreciation.ToString & "), "
+                            "CONVERT(money, " & decCurrentValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
+                            "CONVERT(money, " & decTotalServiceCost.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
+                            "CONVERT(money, " & decTotalDepreciation.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), "
             If blnIsUnderWarranty = True Then
                 strSQLValues = strSQLValues & "1, "
             Else
@@ -1264,7 +1264,7 @@ Public Class VersaAssetDetails
                                 "PurchaseDate = '" & Format(datPurchaseDate, "yyyy/MM/dd HH:mm:ss") & "', "
             End If
             strSQLUpdate = strSQLUpdate & _
-                            "PurchasePrice = CONVERT(money, " & decPurchasePrice.ToString & "), " & _
+                            "PurchasePrice = CONVERT(money, " & decPurchasePrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                             "PurchaseInvoice = N'" & Replace(strPurchaseInvoice, "'", "''") & "', " & _
                             "Supplier = N'" & Replace(strSupplier, "'", "''") & "', " & _
                             "SupplierID = " & intSupplierID.ToString & ", "
@@ -1275,13 +1275,13 @@ Public Class VersaAssetDetails
                                 "SaleDate = '" & Format(datSaleDate, "yyyy/MM/dd HH:mm:ss") & "', "
             End If
             strSQLUpdate = strSQLUpdate & _
-                            "SalePrice = CONVERT(money, " & decSalePrice.ToString & "), " & _
+                            "SalePrice = CONVERT(money, " & decSalePrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
                             "SaleInvoice = N'" & Replace(strSaleInvoice, "'", "''") & "', " & _
                             "SoldTo = N'" & Replace(strSoldTo, "'", "''") & "', " & _
                             "SoldToID = " & intSoldToID.ToString & ", " & _
-                            "CurrentValue = CONVERT(money, " & decCurrentValue.ToString & "), " & _
-                            "TotalServiceCost = CONVERT(money, " & decTotalServiceCost.ToString & "), " & _
-                            "TotalDepreciation = CONVERT(money, " & decTotalDepreciation.ToString & "), "
+                            "CurrentValue = CONVERT(money, " & decCurrentValue.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
+                            "TotalServiceCost = CONVERT(money, " & decTotalServiceCost.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
+                            "TotalDepreciation = CONVERT(money, " & decTotalDepreciation.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), "
             If blnIsUnderWarranty = True Then
                 strSQLUpdate = strSQLUpdate & "IsUnderWarranty = 1, "
             Else
