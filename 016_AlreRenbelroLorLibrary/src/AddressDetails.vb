@@ -351,7 +351,7 @@ Public Class AddressDetails
     End Property
 
     ''' <summary>
-    ''' The default Date (year 1) is saved as NULL. A NULL read back leaves this field unchanged.
+    ''' The default Date (year 1) is saved as NULL, and a NULL read back gives the default Date.
     ''' </summary>
     Public Property ScheduledMaintenance() As Date
         Get
@@ -626,10 +626,11 @@ Public Class AddressDetails
             Else
                 _strFTPSiteURL = ""
             End If
-            ' There is no Else here, so a NULL keeps any earlier value instead of resetting to the
-            ' default Date.
+            ' A NULL resets the field to the default Date.
             If Not IsDBNull(drData.Item("ScheduledMaintenance")) Then
                 _datScheduledMaintenance = CDate(drData.Item("ScheduledMaintenance"))
+            Else
+                _datScheduledMaintenance = New Date()
             End If
             ' The column is named ScheduledMaintenanceNotes while the property is
             ' MaintenanceNotes.
