@@ -614,10 +614,11 @@ Public Class BusinessDetails
             Else
                 _strManagerPhone = ""
             End If
-            ' A NULL here also leaves the current value in place. On a fresh instance that is
-            ' DateTime.MinValue, which Set treats as unset.
+            ' A NULL gives DateTime.MinValue, which Set treats as unset.
             If Not IsDBNull(objReader("ScheduledMaintenance")) Then
                 _datScheduledMaintenance = objReader("ScheduledMaintenance")
+            Else
+                _datScheduledMaintenance = DateTime.MinValue
             End If
             If Not IsDBNull(objReader("ScheduledMaintenanceNotes")) Then
                 _strMaintenanceNotes = objReader("ScheduledMaintenanceNotes")
