@@ -1796,7 +1796,7 @@ Public Class TaskDetails
         ' VB string = treats Nothing and "" as equal, so a field going from unset to empty logs
         ' nothing.
         If Not oTaskDetailsNew.ActionTitle = oTaskDetailsOld.ActionTitle Then
-            strAuditDesc = "Task Title changed from" & "<br><br>" & oTaskDetailsOld.ActionTitle & "<br><br>" & "to" & "<br><br>" & oTaskDetailsNew.ActionTitle
+            strAuditDesc = "Task Title changed from" & "<br><br>" & HtmlText(oTaskDetailsOld.ActionTitle) & "<br><br>" & "to" & "<br><br>" & HtmlText(oTaskDetailsNew.ActionTitle)
             Update_TaskAuditLog( _
                 oTaskDetailsNew.TaskID, _
                 oTaskDetailsNew.RecordID, _
@@ -2353,7 +2353,7 @@ Public Class TaskDetails
                 strGeoLocation)
         End If
         If Not oTaskDetailsNew.Recipients1 = oTaskDetailsOld.Recipients1 Then
-            strAuditDesc = "Task Recipients 1 changed from" & "<br><br>" & oTaskDetailsOld.Recipients1 & "<br><br>" & "to" & "<br><br>" & oTaskDetailsNew.Recipients1
+            strAuditDesc = "Task Recipients 1 changed from" & "<br><br>" & HtmlText(oTaskDetailsOld.Recipients1) & "<br><br>" & "to" & "<br><br>" & HtmlText(oTaskDetailsNew.Recipients1)
             Update_TaskAuditLog( _
                 oTaskDetailsNew.TaskID, _
                 oTaskDetailsNew.RecordID, _
@@ -2376,7 +2376,7 @@ Public Class TaskDetails
                 strGeoLocation)
         End If
         If Not oTaskDetailsNew.Recipients2 = oTaskDetailsOld.Recipients2 Then
-            strAuditDesc = "Task Recipients 2 changed from" & "<br><br>" & oTaskDetailsOld.Recipients2 & "<br><br>" & "to" & "<br><br>" & oTaskDetailsNew.Recipients2
+            strAuditDesc = "Task Recipients 2 changed from" & "<br><br>" & HtmlText(oTaskDetailsOld.Recipients2) & "<br><br>" & "to" & "<br><br>" & HtmlText(oTaskDetailsNew.Recipients2)
             Update_TaskAuditLog( _
                 oTaskDetailsNew.TaskID, _
                 oTaskDetailsNew.RecordID, _
@@ -2399,7 +2399,7 @@ Public Class TaskDetails
                 strGeoLocation)
         End If
         If Not oTaskDetailsNew.Recipients3 = oTaskDetailsOld.Recipients3 Then
-            strAuditDesc = "Task Recipients 3 changed from" & "<br><br>" & oTaskDetailsOld.Recipients3 & "<br><br>" & "to" & "<br><br>" & oTaskDetailsNew.Recipients3
+            strAuditDesc = "Task Recipients 3 changed from" & "<br><br>" & HtmlText(oTaskDetailsOld.Recipients3) & "<br><br>" & "to" & "<br><br>" & HtmlText(oTaskDetailsNew.Recipients3)
             Update_TaskAuditLog( _
                 oTaskDetailsNew.TaskID, _
                 oTaskDetailsNew.RecordID, _
@@ -2422,7 +2422,7 @@ Public Class TaskDetails
                 strGeoLocation)
         End If
         If Not oTaskDetailsNew.Recipients4 = oTaskDetailsOld.Recipients4 Then
-            strAuditDesc = "Task Recipients 4 changed from" & "<br><br>" & oTaskDetailsOld.Recipients4 & "<br><br>" & "to" & "<br><br>" & oTaskDetailsNew.Recipients4
+            strAuditDesc = "Task Recipients 4 changed from" & "<br><br>" & HtmlText(oTaskDetailsOld.Recipients4) & "<br><br>" & "to" & "<br><br>" & HtmlText(oTaskDetailsNew.Recipients4)
             Update_TaskAuditLog( _
                 oTaskDetailsNew.TaskID, _
                 oTaskDetailsNew.RecordID, _
@@ -2445,7 +2445,7 @@ Public Class TaskDetails
                 strGeoLocation)
         End If
         If Not oTaskDetailsNew.Recipients5 = oTaskDetailsOld.Recipients5 Then
-            strAuditDesc = "Task Recipients 5 changed from" & "<br><br>" & oTaskDetailsOld.Recipients5 & "<br><br>" & "to" & "<br><br>" & oTaskDetailsNew.Recipients5
+            strAuditDesc = "Task Recipients 5 changed from" & "<br><br>" & HtmlText(oTaskDetailsOld.Recipients5) & "<br><br>" & "to" & "<br><br>" & HtmlText(oTaskDetailsNew.Recipients5)
             Update_TaskAuditLog( _
                 oTaskDetailsNew.TaskID, _
                 oTaskDetailsNew.RecordID, _
@@ -2470,6 +2470,13 @@ Public Class TaskDetails
 
         Return True
 
+    End Function
+
+    ''' <summary>
+    ''' HTML-encodes plain-text values (title, recipients) for the HTML audit entries.
+    ''' </summary>
+    Private Shared Function HtmlText(ByVal value As String) As String
+        Return System.Net.WebUtility.HtmlEncode(value)
     End Function
 
     ''' <summary>
