@@ -2583,8 +2583,8 @@ Public Class CallDetails
 			& intSiteID.ToString & ", " _
 			& intSiteIDValue.ToString & ", " _
 			& HDUserID.ToString & ", '" _
-			& Format(Now, "yyyy/MM/dd HH:mm:ss") & "', '" _
-			& Format(Now, "yyyy/MM/dd HH:mm:ss") & "', "
+			& Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" _
+			& Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
 			' A default DateTime (New DateTime) means "no date" throughout this class and is
 			' written as SQL NULL. GetCallDetails turns NULL back into New DateTime, so an
@@ -2595,7 +2595,7 @@ Public Class CallDetails
 
 			Else
 
-				strData = strData & "'" & Format(datClosed, "yyyy/MM/dd HH:mm:ss") & "', "
+				strData = strData & "'" & datClosed.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
 			End If
 
@@ -2605,7 +2605,7 @@ Public Class CallDetails
 
 			Else
 
-				strData = strData & "'" & Format(datPerformedOn, "yyyy/MM/dd HH:mm:ss") & "', "
+				strData = strData & "'" & datPerformedOn.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
 			End If
 
@@ -2641,7 +2641,7 @@ Public Class CallDetails
 
 			Else
 
-				strData = strData & "'" & Format(datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+				strData = strData & "'" & datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
 			End If
 
@@ -2651,7 +2651,7 @@ Public Class CallDetails
 
 			Else
 
-				strData = strData & "'" & Format(datEstSolDate, "yyyy/MM/dd HH:mm:ss") & "', "
+				strData = strData & "'" & datEstSolDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
 			End If
 
@@ -2729,7 +2729,7 @@ Public Class CallDetails
 			' stored values. Changing those properties on a loaded call has no effect on save.
 			strSQLString = "UPDATE tbl_Calls SET " _
 			& "SysReplication = " & intSiteIDValue.ToString & ", " _
-			& "LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " _
+			& "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " _
 			& "CallType = " & intCallTypeID.ToString & ", " _
 			& "ReceivedBy = " & intReceivedByID.ToString & ", " _
 			& "CallStatusID = " & intCallStatusID.ToString & ", " _
@@ -2755,7 +2755,7 @@ Public Class CallDetails
 
 			Else
 
-				strSQLString = strSQLString & "DueDate = '" & Format(datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+				strSQLString = strSQLString & "DueDate = '" & datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
 			End If
 
@@ -2765,7 +2765,7 @@ Public Class CallDetails
 
 			Else
 
-				strSQLString = strSQLString & "EstSolDate = '" & Format(datEstSolDate, "yyyy/MM/dd HH:mm:ss") & "', "
+				strSQLString = strSQLString & "EstSolDate = '" & datEstSolDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
 			End If
 
