@@ -841,8 +841,8 @@ Public Class CallTemplateDetails
                     "ReqCompanyName, ReqJobTitle, ReqCompanyID, ReqContactID, ReqCompanyIDGUID, ReqContactIDGUID, ReqFirstName, ReqLastName, ReqEmail, ReqUsername, ReqPhone, ReqDivision, ReqDepartment, ReqLocation, ReqComputer)"
 
             strValues = "(N'" & Replace(strTemplateName, "'", "''") & "', " & intHDUserID.ToString & ", " & _
-                "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
-                "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+                "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                 intCallTypeID.ToString & ", " & intReceivedByID.ToString & ", 1, " & _
                 "N'" & Replace(strProblem, "'", "''") & "', " & _
                 "N'" & Replace(strDescription, "'", "''") & "', " & _
@@ -886,7 +886,7 @@ Public Class CallTemplateDetails
         Else
             strSQL = "UPDATE tbl_CallTemplates " & _
                 "Set TemplateName = N'" & Replace(strTemplateName, "'", "''") & "', " & _
-                "LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+                "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                 "CallType = " & intCallTypeID.ToString & ", " & _
                 "ReceivedBy = " & intReceivedByID.ToString & ", " & _
                 "Subject = N'" & Replace(strProblem, "'", "''") & "', " & _
