@@ -2285,7 +2285,7 @@ Public Class ChangeRequestDetails
             ' DateEntered and LastUpdated both get the local server clock at the moment the SQL is
             ' built, formatted as year/month/day with a 24-hour time. DateStarted,
             ' DueDateNotification and EstSolDateNotification are not part of the insert.
-            strSQLValues = "(" & Me.intChangeRequestID.ToString & ", " & Me.intChangeRequestPID.ToString & ", " & Me.intSiteID.ToString & ", " & intSysRepVal.ToString & ", " & Me.HDUserID.ToString & ", '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', "
+            strSQLValues = "(" & Me.intChangeRequestID.ToString & ", " & Me.intChangeRequestPID.ToString & ", " & Me.intSiteID.ToString & ", " & intSysRepVal.ToString & ", " & Me.HDUserID.ToString & ", '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
             ' A DateTime left as Nothing equals DateTime.MinValue. That value is written as SQL
             ' NULL, which is how GetChangeRequestDetails represents a NULL column, so an unset
@@ -2293,13 +2293,13 @@ Public Class ChangeRequestDetails
             If Me.datClosed = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datClosed, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datClosed.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datPerformedOn = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datPerformedOn, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datPerformedOn.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             ' Each text value has its single quotes doubled so it stays inside its N'...' literal.
@@ -2310,13 +2310,13 @@ Public Class ChangeRequestDetails
             If Me.datDueDate = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datEstSolDate = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datEstSolDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datEstSolDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             ' The GUID columns are written as plain '...' literals without the N prefix, unlike
@@ -2326,25 +2326,25 @@ Public Class ChangeRequestDetails
             If Me.datPlanStart = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datPlanStart, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datPlanStart.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datPlanEnd = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datPlanEnd, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datPlanEnd.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datActualStart = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datActualStart, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datActualStart.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datActualEnd = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datActualEnd, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datActualEnd.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             ' After Justification, the values are fixed literals. Notification is always inserted
@@ -2366,13 +2366,13 @@ Public Class ChangeRequestDetails
             If Me.datPolicyDecisionDueDate = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datPolicyDecisionDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datPolicyDecisionDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datPolicyDecisionCompletedDate = Nothing Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
-                strSQLValues = strSQLValues & "'" & Format(Me.datPolicyDecisionCompletedDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQLValues = strSQLValues & "'" & Me.datPolicyDecisionCompletedDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strSQLValues = strSQLValues & Me.intMinNumApprovers.ToString & ")"
@@ -2385,42 +2385,42 @@ Public Class ChangeRequestDetails
             ' ActualTime, EstimatedCost, ActualCost, the notification flags and
             ' ChangeRequestLocked. Those columns are only ever set by the INSERT, or not at all
             ' from this class.
-            strSQL = "UPDATE tbl_ChangeRequests Set SysReplication = " & intSysRepVal.ToString & ", LastUpdated = '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', ChangeRequestTypeID = " & Me.intChangeRequestTypeID.ToString & ", ReceivedByID = " & Me.intReceivedByID.ToString & ", ChangeRequestStatusID = " & Me.intChangeRequestStatusID.ToString & ", Subject = N'" & Replace(Me.strChangeRequest, "'", "''") & "', Description = N'" & Replace(Me.strDescription, "'", "''") & "', PostImplementationReview = N'" & Replace(Me.strPostImplementationReview, "'", "''") & "', PriorityID = " & Me.intPriorityID.ToString & ", Key1 = " & Me.intKey1.ToString & ", Key2 = " & Me.intKey2.ToString & ", Key3 = " & Me.intKey3.ToString & ", StageID = " & Me.intStageID.ToString & ", ApprovalStatusID = " & Me.intApprovalStatusID.ToString & ", RiskID = " & Me.intRiskID.ToString & ", ProductTypeID = " & Me.intProductTypeID.ToString & ", ProductID = " & Me.intProductID.ToString & ", ImpactID = " & Me.intImpactID.ToString & ", UrgencyID = " & Me.intUrgencyID.ToString & ", ServiceAreaID = " & Me.intServiceAreaID.ToString & ", SymptomCodeID = " & Me.intSymptomCodeID.ToString & ", CauseCodeID = " & Me.intCauseCodeID.ToString & ", "
+            strSQL = "UPDATE tbl_ChangeRequests Set SysReplication = " & intSysRepVal.ToString & ", LastUpdated = '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', ChangeRequestTypeID = " & Me.intChangeRequestTypeID.ToString & ", ReceivedByID = " & Me.intReceivedByID.ToString & ", ChangeRequestStatusID = " & Me.intChangeRequestStatusID.ToString & ", Subject = N'" & Replace(Me.strChangeRequest, "'", "''") & "', Description = N'" & Replace(Me.strDescription, "'", "''") & "', PostImplementationReview = N'" & Replace(Me.strPostImplementationReview, "'", "''") & "', PriorityID = " & Me.intPriorityID.ToString & ", Key1 = " & Me.intKey1.ToString & ", Key2 = " & Me.intKey2.ToString & ", Key3 = " & Me.intKey3.ToString & ", StageID = " & Me.intStageID.ToString & ", ApprovalStatusID = " & Me.intApprovalStatusID.ToString & ", RiskID = " & Me.intRiskID.ToString & ", ProductTypeID = " & Me.intProductTypeID.ToString & ", ProductID = " & Me.intProductID.ToString & ", ImpactID = " & Me.intImpactID.ToString & ", UrgencyID = " & Me.intUrgencyID.ToString & ", ServiceAreaID = " & Me.intServiceAreaID.ToString & ", SymptomCodeID = " & Me.intSymptomCodeID.ToString & ", CauseCodeID = " & Me.intCauseCodeID.ToString & ", "
 
             If Me.datDueDate = Nothing Then
                 strSQL = strSQL & "DueDate = NULL, "
             Else
-                strSQL = strSQL & "DueDate = '" & Format(Me.datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "DueDate = '" & Me.datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datEstSolDate = Nothing Then
                 strSQL = strSQL & "EstSolDate = NULL, "
             Else
-                strSQL = strSQL & "EstSolDate = '" & Format(Me.datEstSolDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "EstSolDate = '" & Me.datEstSolDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datPlanStart = Nothing Then
                 strSQL = strSQL & "PlanStart = NULL, "
             Else
-                strSQL = strSQL & "PlanStart = '" & Format(Me.datPlanStart, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "PlanStart = '" & Me.datPlanStart.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datPlanEnd = Nothing Then
                 strSQL = strSQL & "PlanEnd = NULL, "
             Else
-                strSQL = strSQL & "PlanEnd = '" & Format(Me.datPlanEnd, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "PlanEnd = '" & Me.datPlanEnd.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datActualStart = Nothing Then
                 strSQL = strSQL & "ActualStart = NULL, "
             Else
-                strSQL = strSQL & "ActualStart = '" & Format(Me.datActualStart, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "ActualStart = '" & Me.datActualStart.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datActualEnd = Nothing Then
                 strSQL = strSQL & "ActualEnd = NULL, "
             Else
-                strSQL = strSQL & "ActualEnd = '" & Format(Me.datActualEnd, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "ActualEnd = '" & Me.datActualEnd.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strSQL = strSQL & "QueueID = " & Me.intQueueID.ToString & ", GroupID = " & Me.intSkillGroupID.ToString & ", UserID = " & Me.intUserID.ToString & ", CompanyID = " & Me.intCompanyID.ToString & ", ContactID = " & Me.intContactID.ToString & ", CompanyIDGUID = '" & Replace(Me.strCompanyIDGUID, "'", "''") & "', ContactIDGUID = '" & Replace(Me.strContactIDGUID, "'", "''") & "', CompanyName = N'" & Replace(Me.strCompanyName, "'", "''") & "', JobTitle = N'" & Replace(Me.strJobTitle, "'", "''") & "', FirstName = N'" & Replace(Me.strFirstName, "'", "''") & "', LastName = N'" & Replace(Me.strLastName, "'", "''") & "', Email = N'" & Replace(Me.strEmail, "'", "''") & "', Username = N'" & Replace(Me.strUsername, "'", "''") & "', Phone = N'" & Replace(Me.strPhone, "'", "''") & "', Division = N'" & Replace(Me.strDivision, "'", "''") & "', Department = N'" & Replace(Me.strDepartment, "'", "''") & "', Location = N'" & Replace(Me.strLocation, "'", "''") & "', Computer = N'" & Replace(Me.strComputer, "'", "''") & "', ReqCompanyID = " & Me.intReqCompanyID.ToString & ", ReqContactID = " & Me.intReqContactID.ToString & ", ReqCompanyIDGUID = '" & Replace(Me.strReqCompanyIDGUID, "'", "''") & "', ReqContactIDGUID = '" & Replace(Me.strReqContactIDGUID, "'", "''") & "', ReqCompanyName = N'" & Replace(Me.strReqCompanyName, "'", "''") & "', ReqJobTitle = N'" & Replace(Me.strReqJobTitle, "'", "''") & "', ReqFirstName = N'" & Replace(Me.strReqFirstName, "'", "''") & "', ReqLastName = N'" & Replace(Me.strReqLastName, "'", "''") & "', ReqEmail = N'" & Replace(Me.strReqEmail, "'", "''") & "', ReqUsername = N'" & Replace(Me.strReqUsername, "'", "''") & "', ReqPhone = N'" & Replace(Me.strReqPhone, "'", "''") & "', ReqDivision = N'" & Replace(Me.strReqDivision, "'", "''") & "', ReqDepartment = N'" & Replace(Me.strReqDepartment, "'", "''") & "', ReqLocation = N'" & Replace(Me.strReqLocation, "'", "''") & "', ReqComputer = N'" & Replace(Me.strReqComputer, "'", "''") & "', BusinessImpactAnalysis = N'" & Replace(Me.strBusinessImpactAnalysis, "'", "''") & "', BusinessProductivityLoss = N'" & Replace(Me.strBusinessProductivityLoss, "'", "''") & "', TechnicalResources = N'" & Replace(Me.strTechnicalResources, "'", "''") & "', JustificationCodeID = " & Me.intJustificationCodeID.ToString & ", Justification = N'" & Replace(Me.strJustification, "'", "''") & "', PolicyID = " & Me.intPolicyID.ToString & ", PolicyName = N'" & Replace(Me.strPolicyName, "'", "''") & "', PolicyType = " & Me.intPolicyType.ToString & ", "
@@ -2428,13 +2428,13 @@ Public Class ChangeRequestDetails
             If Me.datPolicyDecisionDueDate = Nothing Then
                 strSQL = strSQL & "PolicyDecisionDueDate = NULL, "
             Else
-                strSQL = strSQL & "PolicyDecisionDueDate = '" & Format(Me.datPolicyDecisionDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "PolicyDecisionDueDate = '" & Me.datPolicyDecisionDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If Me.datPolicyDecisionCompletedDate = Nothing Then
                 strSQL = strSQL & "PolicyDecisionCompletedDate = NULL, "
             Else
-                strSQL = strSQL & "PolicyDecisionCompletedDate = '" & Format(Me.datPolicyDecisionCompletedDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "PolicyDecisionCompletedDate = '" & Me.datPolicyDecisionCompletedDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             ' The WHERE clause matches on ChangeRequestID only, so the update touches at most the
