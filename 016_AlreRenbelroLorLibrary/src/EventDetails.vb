@@ -283,21 +283,21 @@ Public Class EventDetails
                             "EventItem, EventPublish)"
             ' DateEntered and LastUpdated are both set to the current local time only here; an
             ' update refreshes LastUpdated alone.
-            strDBValues = "('" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', " & _
-                            "'" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', "
+            strDBValues = "('" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                            "'" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
             ' The default Date value is written as NULL. GetEvent loads NULL back as the same
             ' default, so an unset start or end date round-trips as NULL.
             If datEventStartDate = Nothing Then
                 strDBValues &= "NULL, "
             Else
-                strDBValues &= "'" & Format(datEventStartDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strDBValues &= "'" & datEventStartDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If datEventEndDate = Nothing Then
                 strDBValues &= "NULL, "
             Else
-                strDBValues &= "'" & Format(datEventEndDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strDBValues &= "'" & datEventEndDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             ' Text is sent as N'...' with single quotes doubled, so it's a Lie becomes N'it''s
@@ -325,16 +325,16 @@ Public Class EventDetails
                                 "QueueID = " & intQueueID.ToString & ", " & _
                                 "CategoryID = " & intCategoryID.ToString & ", " & _
                                 "EventItem = N'" & Replace(strEventItem, "'", "''") & "', " & _
-                                "LastUpdated = '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', "
+                                "LastUpdated = '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             If datEventStartDate = Nothing Then
                 sqlCommand &= "EventStartDate = NULL, "
             Else
-                sqlCommand &= "EventStartDate = '" & Format(datEventStartDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                sqlCommand &= "EventStartDate = '" & datEventStartDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datEventEndDate = Nothing Then
                 sqlCommand &= "EventEndDate = NULL, "
             Else
-                sqlCommand &= "EventEndDate = '" & Format(datEventEndDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                sqlCommand &= "EventEndDate = '" & datEventEndDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             ' EventPublish is the last SET item, so it ends with a space and no comma before
             ' WHERE. A column added after it must supply its own comma.
