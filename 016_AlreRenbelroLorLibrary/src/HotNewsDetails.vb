@@ -312,20 +312,20 @@ Public Class HotNewsDetails
             ' DateEntered and LastEdit both take the local clock at save time, to whole
             ' seconds. Now is called twice, so the two can differ by a second if the clock
             ' ticks between the calls.
-            strValues = "('" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', "
+            strValues = "('" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
             ' news start date
             If datNewsStartDate = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datNewsStartDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datNewsStartDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             ' news end date
             If datNewsEndDate = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datNewsEndDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datNewsEndDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             ' news title
@@ -362,18 +362,18 @@ Public Class HotNewsDetails
             "CategoryID = " & intCategoryID.ToString & ", " & _
             "NewsColour = " & intNewsColour.ToString & ", " & _
             "NewsItem = N'" & Replace(strNewsItem, "'", "''") & "', " & _
-             "LastEdit = '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', "
+             "LastEdit = '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             ' news start date
             If datNewsStartDate = Nothing Then
                 strSQL = strSQL & "NewsStartDate = NULL, "
             Else
-                strSQL = strSQL & "NewsStartDate = '" & Format(datNewsStartDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "NewsStartDate = '" & datNewsStartDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             ' news end date
             If datNewsEndDate = Nothing Then
                 strSQL = strSQL & "NewsEndDate = NULL, "
             Else
-                strSQL = strSQL & "NewsEndDate = '" & Format(datNewsEndDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "NewsEndDate = '" & datNewsEndDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             ' enable public access
             If blnEnablePublicAccess Then
