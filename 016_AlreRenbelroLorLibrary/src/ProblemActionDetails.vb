@@ -337,9 +337,9 @@ Public Class ProblemActionDetails
            Dim acmBase As New SqlDatabase(_strConnectionString)
 
            ' An unparseable or empty PerformedOn falls back to the current local time in the same
-           ' yyyy/MM/dd HH:mm:ss form used for ActionDate.
+           ' yyyyMMdd HH:mm:ss form used for ActionDate.
            If IsDate(strPerformedOn) = False Then
-               strPerformedOn = Format(Now, "yyyy/MM/dd HH:mm:ss")
+               strPerformedOn = Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
            End If
 
            strLogValue = "(ActionCount, ProblemID, LinkID, SiteID, ActionID, ActionDate, UserID, Description, MailFrom, MailTo, MailCc, MailBcc, Subject, Notes, PerformedOn, TimeWorked, ResUserID, SendMail, IsUnread, SysReplication, GeoLocation)"
@@ -373,7 +373,7 @@ Public Class ProblemActionDetails
            ' Text values have single quotes doubled so they stay inside their N'...' literals.
            ' ActionDate is always the insert time, independent of strPerformedOn. Column order
            ' here must match strLogValue exactly.
-           strInsSyncValue = "(" & intActionCount.ToString & ", " & intProblemID.ToString & ", " & intLinkID.ToString & ", " & intSiteID.ToString & ", " & intActionID.ToString & ", '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & intHDUserID.ToString & ", N'" & Replace(strActionDesc, "'", "''") & "', N'" & Replace(strMailFrom, "'", "''") & "', N'" & Replace(strMailTo, "'", "''") & "', N'" & Replace(strMailCc, "'", "''") & "', N'" & Replace(strMailBcc, "'", "''") & "', N'" & Replace(strSubject, "'", "''") & "', N'" & Replace(strBodyText, "'", "''") & "', '" & strPerformedOn & "', " & intTotalSecs.ToString & ", " & intResolvedByID.ToString & ", " & intSendMail.ToString & ", " & intIsUnRead.ToString & ", " & intSCReplication.ToString & ", N'" & Replace(strGeoLocation, "'", "''") & "')"
+           strInsSyncValue = "(" & intActionCount.ToString & ", " & intProblemID.ToString & ", " & intLinkID.ToString & ", " & intSiteID.ToString & ", " & intActionID.ToString & ", '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & intHDUserID.ToString & ", N'" & Replace(strActionDesc, "'", "''") & "', N'" & Replace(strMailFrom, "'", "''") & "', N'" & Replace(strMailTo, "'", "''") & "', N'" & Replace(strMailCc, "'", "''") & "', N'" & Replace(strMailBcc, "'", "''") & "', N'" & Replace(strSubject, "'", "''") & "', N'" & Replace(strBodyText, "'", "''") & "', '" & strPerformedOn & "', " & intTotalSecs.ToString & ", " & intResolvedByID.ToString & ", " & intSendMail.ToString & ", " & intIsUnRead.ToString & ", " & intSCReplication.ToString & ", N'" & Replace(strGeoLocation, "'", "''") & "')"
            strSQL = "INSERT INTO tbl_ProblemAudit " & strLogValue & " VALUES " & strInsSyncValue
            acmBase.ExecuteNonQuery(CommandType.Text, strSQL)
            acmBase = Nothing
