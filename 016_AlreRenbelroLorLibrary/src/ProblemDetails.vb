@@ -2030,18 +2030,18 @@ Public Class ProblemDetails
 
             strColumns = "(ProblemID, ProblemPID, SiteID, SysReplication, HDUserID, DateEntered, LastUpdated, Closed, PerformedOn, ResUserID, ClosureTypeID, ElapsedTime, ProblemTypeID, ReceivedByID, ProblemStatusID, Subject, Description, SolutionTypeID, Solution, PriorityID, Key1, Key2, Key3, RiskID, ProductTypeID, ProductID, ImpactID, UrgencyID, ServiceAreaID, SymptomCodeID, CauseCodeID, DueDate, EstSolDate, QueueID, GroupID, UserID, CompanyID, ContactID, CompanyIDGUID, ContactIDGUID, CompanyName, JobTitle, FirstName, LastName, Email, Username, Phone, Division, Department, Location, Computer, ReqCompanyID, ReqContactID, ReqCompanyIDGUID, ReqContactIDGUID, ReqCompanyName, ReqJobTitle, ReqFirstName, ReqLastName, ReqEmail, ReqUsername, ReqPhone, ReqDivision, ReqDepartment, ReqLocation, ReqComputer, BusinessImpactAnalysis, BusinessProductivityLoss, TechnicalResources, RootCauseKnownError, RootCauseDateDetermined, RootCauseDeterminedByID, RootCauseTimeSpent, RootCauseCodeID, RootCauseDetails, WorkaroundDateCreated, WorkaroundCreatedByID, WorkaroundTimeSpent, WorkaroundCategoryID, WorkaroundTitle, WorkaroundDetails, Notification, EmailNotification, ClosedOnCall, OpenNotificationOnLog, CloseNotificationOnLog, ProblemLocked)"
 
-            strValues = "(" & intProblemID.ToString & ", " & intProblemPID.ToString & ", " & intSiteID.ToString & ", " & intXferSite.ToString & ", " & HDUserID.ToString & ", '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', "
+            strValues = "(" & intProblemID.ToString & ", " & intProblemPID.ToString & ", " & intSiteID.ToString & ", " & intXferSite.ToString & ", " & HDUserID.ToString & ", '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
 
             If datClosed = DateTime.MinValue Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datClosed, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datClosed.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If datPerformedOn = DateTime.MinValue Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datPerformedOn, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datPerformedOn.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strValues = strValues & intResUserID.ToString & ", " & intClosureTypeID.ToString & ", " & intElapsedTime.ToString & ", " & intProblemTypeID.ToString & ", " & intReceivedByID.ToString & ", " & intProblemStatusID.ToString & ", " & "N'" & Replace(strProblem, "'", "''") & "', " & "N'" & Replace(strDescription, "'", "''") & "', " & intSolutionTypeID.ToString & ", N'" & Replace(strSolution, "'", "''") & "', " & intPriorityID.ToString & ", " & intKey1.ToString & ", " & intKey2.ToString & ", " & intKey3.ToString & ", " & intRiskID.ToString & ", " & intProductTypeID.ToString & ", " & intProductID.ToString & ", " & intImpactID.ToString & ", " & intUrgencyID.ToString & ", " & intServiceAreaID.ToString & ", " & intSymptomCodeID.ToString & ", " & intCauseCodeID.ToString & ", "
@@ -2049,13 +2049,13 @@ Public Class ProblemDetails
             If datDueDate = DateTime.MinValue Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If datEstSolDate = DateTime.MinValue Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datEstSolDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datEstSolDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strValues = strValues & intQueueID.ToString & ", " & intSkillGroupID.ToString & ", " & intUserID.ToString & ", " & intCompanyID.ToString & ", " & intContactID.ToString & ", '" & Replace(strCompanyIDGUID, "'", "''") & "', '" & Replace(strContactIDGUID, "'", "''") & "', N'" & Replace(strCompanyName, "'", "''") & "', N'" & Replace(strJobTitle, "'", "''") & "', N'" & Replace(strFirstName, "'", "''") & "', N'" & Replace(strLastName, "'", "''") & "', N'" & Replace(strEmail, "'", "''") & "', N'" & Replace(strUsername, "'", "''") & "', N'" & Replace(strPhone, "'", "''") & "', N'" & Replace(strDivision, "'", "''") & "', N'" & Replace(strDepartment, "'", "''") & "', N'" & Replace(strLocation, "'", "''") & "', N'" & Replace(strComputer, "'", "''") & "', " & intReqCompanyID.ToString & ", " & intReqContactID.ToString & ", '" & Replace(strReqCompanyIDGUID, "'", "''") & "', '" & Replace(strReqContactIDGUID, "'", "''") & "', N'" & Replace(strReqCompanyName, "'", "''") & "', N'" & Replace(strReqJobTitle, "'", "''") & "', N'" & Replace(strReqFirstName, "'", "''") & "', N'" & Replace(strReqLastName, "'", "''") & "', N'" & Replace(strReqEmail, "'", "''") & "', N'" & Replace(strReqUsername, "'", "''") & "', N'" & Replace(strReqPhone, "'", "''") & "', N'" & Replace(strReqDivision, "'", "''") & "', N'" & Replace(strReqDepartment, "'", "''") & "', N'" & Replace(strReqLocation, "'", "''") & "', N'" & Replace(strReqComputer, "'", "''") & "', N'" & Replace(strBusinessImpactAnalysis, "'", "''") & "', N'" & Replace(strBusinessProductivityLoss, "'", "''") & "', N'" & Replace(strTechnicalResources, "'", "''") & "', " & DBTools.DBBoolean(blnRootCauseKnownError) & ", "
@@ -2063,7 +2063,7 @@ Public Class ProblemDetails
             If datRootCauseDateDetermined = DateTime.MinValue Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datRootCauseDateDetermined, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datRootCauseDateDetermined.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strValues = strValues & intRootCauseDeterminedByID.ToString & ", " & intRootCauseTimeSpent.ToString & ", " & intRootCauseCodeID.ToString & ", N'" & Replace(strRootCauseDetails, "'", "''") & "', "
@@ -2071,7 +2071,7 @@ Public Class ProblemDetails
             If datWorkaroundDateCreated = DateTime.MinValue Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datWorkaroundDateCreated, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datWorkaroundDateCreated.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strValues = strValues & intWorkaroundCreatedByID.ToString & ", " & intWorkaroundTimeSpent.ToString & ", " & intWorkaroundCategoryID.ToString & ", N'" & Replace(strWorkaroundTitle, "'", "''") & "', N'" & Replace(strWorkaroundDetails, "'", "''") & "', 1, 0"
@@ -2104,7 +2104,7 @@ Public Class ProblemDetails
 
             strCommand = "UPDATE tbl_Problems Set " & _
                          "SysReplication = " & intXferSite.ToString & ", " & _
-                         "LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+                         "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                          "ProblemTypeID = " & intProblemTypeID.ToString & ", " & _
                          "ReceivedByID = " & intReceivedByID.ToString & ", " & _
                          "ProblemStatusID = " & intProblemStatusID.ToString & ", " & _
@@ -2127,13 +2127,13 @@ Public Class ProblemDetails
             If datDueDate = DateTime.MinValue Then
                 strCommand = strCommand & "DueDate = NULL, "
             Else
-                strCommand = strCommand & "DueDate = '" & Format(datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strCommand = strCommand & "DueDate = '" & datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             If datEstSolDate = DateTime.MinValue Then
                 strCommand = strCommand & "EstSolDate = NULL, "
             Else
-                strCommand = strCommand & "EstSolDate = '" & Format(datEstSolDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strCommand = strCommand & "EstSolDate = '" & datEstSolDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strCommand = strCommand & "QueueID = " & intQueueID.ToString & ", " & _
@@ -2177,7 +2177,7 @@ Public Class ProblemDetails
             If datRootCauseDateDetermined = DateTime.MinValue Then
                 strCommand = strCommand & "RootCauseDateDetermined = NULL, "
             Else
-                strCommand = strCommand & "RootCauseDateDetermined = '" & Format(datRootCauseDateDetermined, "yyyy/MM/dd HH:mm:ss") & "', "
+                strCommand = strCommand & "RootCauseDateDetermined = '" & datRootCauseDateDetermined.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strCommand = strCommand & "RootCauseDeterminedByID = " & intRootCauseDeterminedByID.ToString & ", " & _
@@ -2188,7 +2188,7 @@ Public Class ProblemDetails
             If datWorkaroundDateCreated = DateTime.MinValue Then
                 strCommand = strCommand & "WorkaroundDateCreated = NULL, "
             Else
-                strCommand = strCommand & "WorkaroundDateCreated = '" & Format(datWorkaroundDateCreated, "yyyy/MM/dd HH:mm:ss") & "', "
+                strCommand = strCommand & "WorkaroundDateCreated = '" & datWorkaroundDateCreated.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
 
             strCommand = strCommand & "WorkaroundCreatedByID = " & intWorkaroundCreatedByID.ToString & ", " & _
