@@ -1849,13 +1849,13 @@ Public Class ProblemTemplateDetails
 
             ' Integer fields are written into the SQL text as numbers. Text fields go in as @
             ' parameters that AddTextParameters fills. DateEntered and LastUpdated both take
-            ' the local time from Now, formatted as "yyyy/MM/dd HH:mm:ss". Now is read twice,
+            ' the local time from Now, formatted as "yyyyMMdd HH:mm:ss". Now is read twice,
             ' so the two values can differ when the clock ticks between the reads.
             strDBCommandValue = "(" _
             & "@TemplateName, " _
             & HDUserID.ToString() & ", " _
-            & "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " _
-            & "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " _
+            & "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " _
+            & "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " _
             & intProblemTypeID.ToString() & ", " _
             & intReceivedByID.ToString() & ", " _
             & intProblemStatusID.ToString() & ", " _
@@ -1946,7 +1946,7 @@ Public Class ProblemTemplateDetails
             strDBCommand = "UPDATE tbl_ProblemTemplates" _
             & " Set " _
             & "TemplateName = @TemplateName, " _
-            & "LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " _
+            & "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " _
             & "ProblemTypeID = " & intProblemTypeID.ToString() & ", " _
             & "ReceivedByID = " & intReceivedByID.ToString() & ", " _
             & "ProblemStatusID = " & intProblemStatusID.ToString() & ", " _
