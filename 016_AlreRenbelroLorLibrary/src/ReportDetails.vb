@@ -217,10 +217,10 @@ Public Class ReportDetails
         If Not blnReturn Then
             strCol = "(ReportName, ReportTypeID, DateEntered, LastUpdated, Description, Report, Security, Status)"
             ' DateEntered and LastUpdated both come from the client clock. Now is read twice,
-            ' so the two values may differ by a second. In the pattern, "/" stands for the
-            ' current culture's date separator, so the literal SQL Server parses follows that
-            ' culture.
-            strVal = "(@ReportName, " & intTypeID & ", '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', @Description, @Report, " & intSecurity.ToString & ", "
+            ' so the two values may differ by a second. They are written in the unseparated
+            ' yyyyMMdd form with the invariant culture, which SQL Server reads the same under any
+            ' culture or date order.
+            strVal = "(@ReportName, " & intTypeID & ", '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', @Description, @Report, " & intSecurity.ToString & ", "
 
             ' Status is written as the literal 1 for True and 0 for False.
             If blnStatus Then
@@ -234,7 +234,7 @@ Public Class ReportDetails
             strQuery = "INSERT INTO tbl_Reports " & strCol & " VALUES " & strVal
         Else
             ' An update refreshes LastUpdated only, and DateEntered keeps its stored value.
-            strQuery = "UPDATE tbl_Reports Set ReportName = @ReportName, ReportTypeID = " & intTypeID & ", LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', Description = @Description, Report = @Report, Security = " & intSecurity.ToString & ", "
+            strQuery = "UPDATE tbl_Reports Set ReportName = @ReportName, ReportTypeID = " & intTypeID & ", LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', Description = @Description, Report = @Report, Security = " & intSecurity.ToString & ", "
 
             If blnStatus Then
                 strQuery &= "Status = 1"
