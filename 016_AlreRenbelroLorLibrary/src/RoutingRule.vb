@@ -633,12 +633,12 @@ Public Class RoutingRule
                     "OpenConfirmation, " & _
                     "Status)"
 
-            ' Both timestamps call Now separately. In the custom format, "/" and ":" are replaced
-            ' by the current culture's date and time separators, so the literal depends on the
-            ' thread culture.
+            ' Both timestamps call Now separately. They are written in the unseparated yyyyMMdd
+            ' form with the invariant culture, so the literal does not depend on the thread
+            ' culture.
             strValues = "(" & _intRuleID.ToString & ", " & _
-                "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
-                "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+                "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                 _intRuleOrder.ToString & ", " & _
                 "@RuleName, " & _
                 _intTemplateID.ToString & ", " & _
@@ -667,7 +667,7 @@ Public Class RoutingRule
         Else
             ' An update leaves DateEntered and RuleOrder untouched. The RuleOrder held in memory
             ' is not written back.
-            strSQL = "UPDATE tbl_RoutingRules Set LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+            strSQL = "UPDATE tbl_RoutingRules Set LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                 "RuleName = @RuleName, " & _
                 "TemplateID = " & _intTemplateID.ToString & ", " & _
                 "QueueID = " & _intQueueID.ToString & ", " & _
