@@ -946,7 +946,7 @@ Public Class SRSContacts
                 & "', tCustom1 = N'" & Replace(strTCustom1, "'", "''") _
                 & "', tCustom2 = N'" & Replace(strTCustom2, "'", "''") _
                 & "', tCustom3 = N'" & Replace(strTCustom3, "'", "''") _
-                & "', LastUpdated = '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") _
+                & "', LastUpdated = '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) _
                 & "' WHERE RecNum = " & intID.ToString
             myDatabase.ExecuteNonQuery(CommandType.Text, strSQLString)
 
@@ -1020,8 +1020,8 @@ Public Class SRSContacts
                 & "', N'" & Replace(strTCustom1, "'", "''") _
                 & "', N'" & Replace(strTCustom2, "'", "''") _
                 & "', N'" & Replace(strTCustom3, "'", "''") _
-                & "', '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") _
-                & "', '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "')"
+                & "', '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) _
+                & "', '" & Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
 
             strSQLString = "INSERT INTO tbl_Contacts " & strFields & " VALUES " & strValues
             myDatabase.ExecuteNonQuery(CommandType.Text, strSQLString)
