@@ -1058,24 +1058,24 @@ Public Class TaskDetails
                          "N'" & Replace(strNotes, "'", "''") & "', " & _
                          intActionStatusID.ToString & ", " & _
                          intPercentComplete.ToString & ", " & _
-                         "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
-                         "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', "
+                         "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                         "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             ' Nothing for a Date is DateTime.MinValue, the value GetTaskDetails uses for a NULL
             ' column. Mapping it back to NULL keeps unset dates as NULL in the table.
             If datDateStarted = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datDateStarted, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datDateStarted.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datDueDate = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datDateCompleted = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datDateCompleted, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datDateCompleted.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strValues = strValues & _
                          intRiskID.ToString & ", "
@@ -1111,7 +1111,7 @@ Public Class TaskDetails
             ' SysReplication is rewritten from the SiteID mask even though SiteID itself is not.
             strSQL = "UPDATE tbl_Actions Set " & _
                     "SysReplication = " & intSysRep.ToString & ", " & _
-                    "LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+                    "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                     "ActionTitle = N'" & Replace(strActionTitle, "'", "''") & "', " & _
                     "ActionDescription = N'" & Replace(strActionDescription, "'", "''") & "', " & _
                     "ActionTypeID = " & intActionTypeID.ToString & ", " & _
@@ -1126,17 +1126,17 @@ Public Class TaskDetails
             If datDateStarted = Nothing Then
                 strSQL = strSQL & "DateStarted = NULL, "
             Else
-                strSQL = strSQL & "DateStarted = '" & Format(datDateStarted, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "DateStarted = '" & datDateStarted.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datDueDate = Nothing Then
                 strSQL = strSQL & "DueDate = NULL, "
             Else
-                strSQL = strSQL & "DueDate = '" & Format(datDueDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "DueDate = '" & datDueDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datDateCompleted = Nothing Then
                 strSQL = strSQL & "DateCompleted = NULL, "
             Else
-                strSQL = strSQL & "DateCompleted = '" & Format(datDateCompleted, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "DateCompleted = '" & datDateCompleted.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If blnActionCheck1 Then
                 strSQL = strSQL & "ActionCheck1 = 1, "
@@ -1342,7 +1342,7 @@ Public Class TaskDetails
             If datTrigger1 = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datTrigger1, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datTrigger1.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strValues = strValues & _
                         "N'" & Replace(strRecipients1, "'", "''") & "', " & _
@@ -1350,7 +1350,7 @@ Public Class TaskDetails
             If datTrigger2 = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datTrigger2, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datTrigger2.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strValues = strValues & _
                         "N'" & Replace(strRecipients2, "'", "''") & "', " & _
@@ -1358,7 +1358,7 @@ Public Class TaskDetails
             If datTrigger3 = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datTrigger3, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datTrigger3.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strValues = strValues & _
                         "N'" & Replace(strRecipients3, "'", "''") & "', " & _
@@ -1366,7 +1366,7 @@ Public Class TaskDetails
             If datTrigger4 = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datTrigger4, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datTrigger4.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strValues = strValues & _
                         "N'" & Replace(strRecipients4, "'", "''") & "', " & _
@@ -1374,7 +1374,7 @@ Public Class TaskDetails
             If datTrigger5 = Nothing Then
                 strValues = strValues & "NULL, "
             Else
-                strValues = strValues & "'" & Format(datTrigger5, "yyyy/MM/dd HH:mm:ss") & "', "
+                strValues = strValues & "'" & datTrigger5.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strValues = strValues & _
                         "N'" & Replace(strRecipients5, "'", "''") & "', " & _
@@ -1390,7 +1390,7 @@ Public Class TaskDetails
             If datTrigger1 = Nothing Then
                 strSQL = strSQL & "Trigger1 = NULL, "
             Else
-                strSQL = strSQL & "Trigger1 = '" & Format(datTrigger1, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "Trigger1 = '" & datTrigger1.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQL = strSQL & _
                     "Recipients1 = N'" & Replace(strRecipients1, "'", "''") & "', " & _
@@ -1398,7 +1398,7 @@ Public Class TaskDetails
             If datTrigger2 = Nothing Then
                 strSQL = strSQL & "Trigger2 = NULL, "
             Else
-                strSQL = strSQL & "Trigger2 = '" & Format(datTrigger2, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "Trigger2 = '" & datTrigger2.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQL = strSQL & _
                     "Recipients2 = N'" & Replace(strRecipients2, "'", "''") & "', " & _
@@ -1406,7 +1406,7 @@ Public Class TaskDetails
             If datTrigger3 = Nothing Then
                 strSQL = strSQL & "Trigger3 = NULL, "
             Else
-                strSQL = strSQL & "Trigger3 = '" & Format(datTrigger3, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "Trigger3 = '" & datTrigger3.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQL = strSQL & _
                     "Recipients3 = N'" & Replace(strRecipients3, "'", "''") & "', " & _
@@ -1414,7 +1414,7 @@ Public Class TaskDetails
             If datTrigger4 = Nothing Then
                 strSQL = strSQL & "Trigger4 = NULL, "
             Else
-                strSQL = strSQL & "Trigger4 = '" & Format(datTrigger4, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "Trigger4 = '" & datTrigger4.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQL = strSQL & _
                     "Recipients4 = N'" & Replace(strRecipients4, "'", "''") & "', " & _
@@ -1422,7 +1422,7 @@ Public Class TaskDetails
             If datTrigger5 = Nothing Then
                 strSQL = strSQL & "Trigger5 = NULL, "
             Else
-                strSQL = strSQL & "Trigger5 = '" & Format(datTrigger5, "yyyy/MM/dd HH:mm:ss") & "', "
+                strSQL = strSQL & "Trigger5 = '" & datTrigger5.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQL = strSQL & _
                     "Recipients5 = N'" & Replace(strRecipients5, "'", "''") & "', " & _
