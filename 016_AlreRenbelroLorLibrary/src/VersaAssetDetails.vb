@@ -1108,8 +1108,8 @@ Public Class VersaAssetDetails
                             intAssetPID.ToString & ", " & _
                             intSMSID.ToString & ", " & _
                             intSiteID.ToString & ", " & _
-                            "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
-                            "'" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+                            "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
+                            "'" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                             "N'" & Replace(strAssetDisplayID, "'", "''") & "', " & _
                             "N'" & Replace(strAssetTag, "'", "''") & "', " & _
                             intAssetTypeID.ToString & ", " & _
@@ -1140,7 +1140,7 @@ Public Class VersaAssetDetails
                 strSQLValues = strSQLValues & "NULL, "
             Else
                 strSQLValues = strSQLValues & _
-                                "'" & Format(datPurchaseDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "'" & datPurchaseDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             ' Decimal amounts are wrapped in CONVERT(money, ...) so the literal is stored as
             ' money. A zero amount is written as 0, not NULL.
@@ -1153,7 +1153,7 @@ Public Class VersaAssetDetails
                 strSQLValues = strSQLValues & "NULL, "
             Else
                 strSQLValues = strSQLValues & _
-                                "'" & Format(datSaleDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "'" & datSaleDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQLValues = strSQLValues & _
                             "CONVERT(money, " & decSalePrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
@@ -1174,13 +1174,13 @@ Public Class VersaAssetDetails
                 strSQLValues = strSQLValues & "NULL, "
             Else
                 strSQLValues = strSQLValues & _
-                                "'" & Format(datWarrantyStartDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "'" & datWarrantyStartDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datWarrantyExpiryDate = #12:00:00 AM# Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
                 strSQLValues = strSQLValues & _
-                                "'" & Format(datWarrantyExpiryDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "'" & datWarrantyExpiryDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQLValues = strSQLValues & _
                             intWarrantyTypeID.ToString & ", " & _
@@ -1192,13 +1192,13 @@ Public Class VersaAssetDetails
                 strSQLValues = strSQLValues & "NULL, "
             Else
                 strSQLValues = strSQLValues & _
-                                "'" & Format(datLeaseStartDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "'" & datLeaseStartDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datLeaseExpiryDate = #12:00:00 AM# Then
                 strSQLValues = strSQLValues & "NULL, "
             Else
                 strSQLValues = strSQLValues & _
-                                "'" & Format(datLeaseExpiryDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "'" & datLeaseExpiryDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             ' The two GUID values are written as plain quoted strings, not Unicode literals. An
             ' unset GUID is written as an empty string.
@@ -1235,7 +1235,7 @@ Public Class VersaAssetDetails
             ' LastUpdated is always set to now, even if no other value changed.
             strSQLUpdate = "UPDATE tbl_VersaAssets Set AssetPID = " & intAssetPID.ToString & ", " & _
                             "SMSID = " & intSMSID.ToString & ", " & _
-                            "LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " & _
+                            "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & _
                             "AssetDisplayID = N'" & Replace(strAssetDisplayID, "'", "''") & "', " & _
                             "AssetTag = N'" & Replace(strAssetTag, "'", "''") & "', " & _
                             "AssetTypeID = " & intAssetTypeID.ToString & ", " & _
@@ -1261,7 +1261,7 @@ Public Class VersaAssetDetails
                 strSQLUpdate = strSQLUpdate & "PurchaseDate = NULL, "
             Else
                 strSQLUpdate = strSQLUpdate & _
-                                "PurchaseDate = '" & Format(datPurchaseDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "PurchaseDate = '" & datPurchaseDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQLUpdate = strSQLUpdate & _
                             "PurchasePrice = CONVERT(money, " & decPurchasePrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
@@ -1272,7 +1272,7 @@ Public Class VersaAssetDetails
                 strSQLUpdate = strSQLUpdate & "SaleDate = NULL, "
             Else
                 strSQLUpdate = strSQLUpdate & _
-                                "SaleDate = '" & Format(datSaleDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "SaleDate = '" & datSaleDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQLUpdate = strSQLUpdate & _
                             "SalePrice = CONVERT(money, " & decSalePrice.ToString(System.Globalization.CultureInfo.InvariantCulture) & "), " & _
@@ -1291,25 +1291,25 @@ Public Class VersaAssetDetails
                 strSQLUpdate = strSQLUpdate & "WarrantyStartDate = NULL, "
             Else
                 strSQLUpdate = strSQLUpdate & _
-                                "WarrantyStartDate = '" & Format(datWarrantyStartDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "WarrantyStartDate = '" & datWarrantyStartDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datWarrantyExpiryDate = #12:00:00 AM# Then
                 strSQLUpdate = strSQLUpdate & "WarrantyExpiryDate = NULL, "
             Else
                 strSQLUpdate = strSQLUpdate & _
-                                "WarrantyExpiryDate = '" & Format(datWarrantyExpiryDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "WarrantyExpiryDate = '" & datWarrantyExpiryDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datLeaseStartDate = #12:00:00 AM# Then
                 strSQLUpdate = strSQLUpdate & "LeaseStartDate = NULL, "
             Else
                 strSQLUpdate = strSQLUpdate & _
-                                "LeaseStartDate = '" & Format(datLeaseStartDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "LeaseStartDate = '" & datLeaseStartDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             If datLeaseExpiryDate = #12:00:00 AM# Then
                 strSQLUpdate = strSQLUpdate & "LeaseExpiryDate = NULL, "
             Else
                 strSQLUpdate = strSQLUpdate & _
-                                "LeaseExpiryDate = '" & Format(datLeaseExpiryDate, "yyyy/MM/dd HH:mm:ss") & "', "
+                                "LeaseExpiryDate = '" & datLeaseExpiryDate.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', "
             End If
             strSQLUpdate = strSQLUpdate & _
                             "WarrantyTypeID = " & intWarrantyTypeID.ToString & ", " & _
