@@ -953,7 +953,7 @@ Public Class VersaCATContacts
             "HCountry = N'" & Replace(strHomeCountry, "'", "''") & "', " & _
             "Notes = N'" & Replace(strNotes, "'", "''") & "', " & _
             "Status = " & DBBoolean(blnStatus) & ", " & _
-            "LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "' " & _
+            "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' " & _
             "WHERE RecNum = " & intID.ToString
 
             db.ExecuteNonQuery(CommandType.Text, strSQL)
@@ -1016,8 +1016,8 @@ Public Class VersaCATContacts
             "N'" & Replace(strHomeCountry, "'", "''") & "', " & _
             "N'" & Replace(strNotes, "'", "''") & "', " & _
             DBBoolean(blnStatus) & _
-            ", '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & _
-            "', '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "')"
+            ", '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & _
+            "', '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
 
             strSQL = "INSERT INTO tbl_ClientAccess " & _
             strFieldList & " VALUES " & strValueList
