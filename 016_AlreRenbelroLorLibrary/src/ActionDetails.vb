@@ -380,7 +380,7 @@ Public Class ActionDetails
     Dim objDataBase As New SqlDatabase(_strConnectionString)
     ' IsDate parses with the current culture. Anything it rejects, including Nothing or "", is
     ' replaced by the local current time.
-    If Not IsDate(strPerformedOn) Then strPerformedOn = Format(Now(), "yyyy/MM/dd HH:mm:ss")
+    If Not IsDate(strPerformedOn) Then strPerformedOn = Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
 
     strFields = "(ActionCount, CallID, LinkID, SiteID, ActionID, ActionDate, UserID, Description, " &
                   "MailFrom, MailTo, MailCc, MailBcc, Subject, Notes, " &
@@ -432,7 +432,7 @@ Public Class ActionDetails
     objDataBase.AddInParameter(cmd, "@ActionID", DbType.Int32, intActionID)
     ' ActionDate is always the current local time, never the ActionDate property. Like
     ' PerformedOn, it is sent as formatted text rather than DbType.DateTime.
-    objDataBase.AddInParameter(cmd, "@ActionDate", DbType.AnsiString, Format(Now(), "yyyy/MM/dd HH:mm:ss"))
+    objDataBase.AddInParameter(cmd, "@ActionDate", DbType.AnsiString, Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
     objDataBase.AddInParameter(cmd, "@UserID", DbType.Int32, intHDUserID)
     ' If(..., "") turns Nothing into an empty string, so these text columns never receive DBNull
     ' from this insert.
