@@ -388,7 +388,7 @@ Public Class TaskActionDetails
         ' IsDate(Nothing) is False, so a null or unparseable PerformedOn becomes the current local
         ' time in the same text format as ActionDate.
         If IsDate(strPerformedOn) = False Then
-            strPerformedOn = Format(Now, "yyyy/MM/dd HH:mm:ss")
+            strPerformedOn = Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         End If
 
         strFields = "(ActionCount, TaskID, RecordID, RecordTypeID, SiteID, ActionID, ActionDate, UserID, Description, MailFrom, MailTo, " &
@@ -433,7 +433,7 @@ Public Class TaskActionDetails
         db.AddInParameter(cmd, "@ActionID", DbType.Int32, intActionID)
         ' ActionDate is always the current local time sent as text. It is never taken from the
         ' caller.
-        db.AddInParameter(cmd, "@ActionDate", DbType.String, Format(Now, "yyyy/MM/dd HH:mm:ss"))
+        db.AddInParameter(cmd, "@ActionDate", DbType.String, Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
         db.AddInParameter(cmd, "@UserID", DbType.Int32, intHDUserID)
         db.AddInParameter(cmd, "@Description", DbType.String, If(strActionDesc, String.Empty))
         db.AddInParameter(cmd, "@MailFrom", DbType.String, If(strMailFrom, String.Empty))
