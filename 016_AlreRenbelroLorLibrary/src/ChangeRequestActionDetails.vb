@@ -396,7 +396,7 @@ Public Class ChangeRequestActionDetails
         ' uses the current culture, so a value valid in one culture can be replaced in
         ' another.
         If Not IsDate(strPerformedOn) Then
-            strPerformedOn = Format(Now(), "yyyy/MM/dd HH:mm:ss")
+            strPerformedOn = Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         End If
 
         strSQLFields = "(" & _
@@ -481,9 +481,9 @@ Public Class ChangeRequestActionDetails
             objDataObject.AddInParameter(cmdInsert, "@LinkID", DbType.Int32, intLinkID)
             objDataObject.AddInParameter(cmdInsert, "@SiteID", DbType.Int32, intSiteID)
             objDataObject.AddInParameter(cmdInsert, "@ActionID", DbType.Int32, intActionID)
-            ' ActionDate is always the local time at insert, sent as text in yyyy/MM/dd
+            ' ActionDate is always the local time at insert, sent as text in yyyyMMdd
             ' HH:mm:ss form. It ignores any caller-supplied time.
-            objDataObject.AddInParameter(cmdInsert, "@ActionDate", DbType.String, Format(Now(), "yyyy/MM/dd HH:mm:ss"))
+            objDataObject.AddInParameter(cmdInsert, "@ActionDate", DbType.String, Now().ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
             objDataObject.AddInParameter(cmdInsert, "@UserID", DbType.Int32, intHDUserID)
             ' Nothing strings are stored as empty strings, so these columns get "" rather than
             ' NULL from this method.
