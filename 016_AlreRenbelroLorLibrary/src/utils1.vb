@@ -577,7 +577,7 @@ Public Class utils1
 
         bolAMPFound = False
         'Get Position of QueryString Parameter
-        intPos = InStr(UCase(strSourceString), UCase(strFieldName))
+        intPos = InStr(UCase("&" & strSourceString), UCase("&" & strFieldName & "="))
 
         'Action if Found
         If intPos <> 0 Then
@@ -758,10 +758,19 @@ Public Class utils1
         End If
 
         strMessage = "strAscKey=" & strAscKey
-        Dim intLenASCKey As Integer = CInt(Len(strAscKey) / 2)
+        Dim intLenASCKey As Integer = Len(strAscKey)
+        Dim intChunk As Integer
         Try
-            For i = 1 To intLenASCKey
-                strHexaChar = Mid(strAscKey, (2 * i) - 2 + 1, 2)
+            i = 1
+            Do While i < intLenASCKey
+                'Codes 100 and up take three digits
+                If Mid(strAscKey, i, 1) = "1" Then
+                    intChunk = 3
+                Else
+                    intChunk = 2
+                End If
+                strHexaChar = Mid(strAscKey, i, intChunk)
+                i = i + intChunk
 
                 'Convert to string
                 If CInt(strHexaChar) > 0 Then
@@ -771,7 +780,7 @@ Public Class utils1
                 End If
 
                 tmpKey = tmpKey & strCharResult
-            Next i
+            Loop
         Catch ex As Exception
             tmpKey = ""
         End Try
@@ -781,12 +790,12 @@ Public Class utils1
     End Function
 
     ''' <summary>
-    ''' Returns yyMMddhhmmss as 12 digits. hh is the 12-hour clock with no AM/PM marker, so a
-    ''' morning time and an evening time can give the same stamp.
+    ''' Returns yyMMddHHmmss as 12 digits. HH is the 24-hour clock, so a morning time and an
+    ''' evening time give different stamps.
     ''' </summary>
     Public Function GenerateDateTimeStamp() As String
 
-        Return (Replace(Replace(Replace(Format(Now(), "yy/MM/dd hh:mm:ss"), "/", ""), " ", ""), ":", ""))
+        Return (Replace(Replace(Replace(Format(Now(), "yy/MM/dd HH:mm:ss"), "/", ""), " ", ""), ":", ""))
 
     End Function
 
