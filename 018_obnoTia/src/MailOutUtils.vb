@@ -346,6 +346,7 @@ Public Class MailOutUtils
         ' On connect failure the function returns before the message ID change and before the
         ' reset, so objMsg comes back unchanged.
         If blnConnectOK = False Then
+            oSMTP.Dispose()
             Return blnOK
         Else
             WriteToDebugLog(Now() & ">> Connected to Fax SMTP server")
@@ -416,6 +417,10 @@ Public Class MailOutUtils
             strSendMailErrorMessage = "SMTP protocol error: " & mailException.Message
             WriteToDebugLog(Now() & ">> " & strSendMailErrorMessage)
             blnOK = False
+        Catch ex As Exception
+            oSMTP.Disconnect()
+            oSMTP.Dispose()
+            Throw
         End Try
 
         ' The reset runs whether the send succeeded or failed, so a reused message object starts
@@ -551,6 +556,7 @@ Public Class MailOutUtils
         End While
 
         If blnConnectOK = False Then
+            oSMTP.Dispose()
             Return blnOK
         Else
             WriteToDebugLog(Now() & ">> Connected to SMTP server")
