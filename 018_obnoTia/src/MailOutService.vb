@@ -150,7 +150,8 @@ Public Class MailOutService
             Timer1.Interval = oMailProperty.ServiceRefreshRate
             Timer1.Enabled = True
         Catch ex As Exception
-            Logging.WriteToEventLog(strCustomServiceName & " could not be started. " & vbNewLine & "Source: " & ex.Source & vbNewLine & "Message: " & ex.Message & vbNewLine & "Details: " & ex.StackTrace, strCustomServiceName, System.Diagnostics.EventLogEntryType.Information, "Application")
+            Logging.WriteToEventLog(Me.ServiceName & " could not be started. " & vbNewLine & "Source: " & ex.Source & vbNewLine & "Message: " & ex.Message & vbNewLine & "Details: " & ex.StackTrace, Me.ServiceName, System.Diagnostics.EventLogEntryType.Error, "Application")
+            Throw
         End Try
     End Sub
 
@@ -182,14 +183,14 @@ Public Class MailOutService
             Dim i As Integer = 0
             For i = 0 To services.Length - 1
                 ' Every service whose display name matches, ignoring case, is asked to stop.
-                ' Errors are ignored.
+                ' Errors are logged.
                 If services(i).DisplayName.ToUpper = Me.ServiceName.ToUpper Then
                     services(i).Stop()
                 End If
             Next
             services = Nothing
         Catch ex As Exception
-            'Shutdown failed.  Do nothing.
+            Logging.WriteToEventLog(Me.ServiceName & " could not be stopped. " & vbNewLine & "Source: " & ex.Source & vbNewLine & "Message: " & ex.Message & vbNewLine & "Details: " & ex.StackTrace, Me.ServiceName, System.Diagnostics.EventLogEntryType.Error, "Application")
         End Try
     End Sub
 
@@ -223,7 +224,7 @@ Public Class MailOutService
         '
         'Timer1
         '
-        Me.Timer1.Enabled = True
+        Me.Timer1.Enabled = False
         Me.Timer1.Interval = 60000
         '
         'MailOutService
