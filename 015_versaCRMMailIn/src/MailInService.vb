@@ -111,10 +111,11 @@ Public Class MailInService
             Timer1.Interval = oMailProperty.ServiceRefreshRate
             Timer1.Enabled = True
         Catch ex As Exception
-            Logging.WriteToEventLog(strCustomServiceName & " could not be started. " & vbCrLf & _
+            Logging.WriteToEventLog(Me.ServiceName & " could not be started. " & vbCrLf & _
             "Source: " & ex.Source & vbCrLf & _
             "Message: " & ex.Message & vbCrLf & _
-            "Details: " & ex.StackTrace, strCustomServiceName, EventLogEntryType.Information, "Application")
+            "Details: " & ex.StackTrace, Me.ServiceName, EventLogEntryType.Error, "Application")
+            Throw
         End Try
     End Sub
 
@@ -147,6 +148,10 @@ Public Class MailInService
             Next
             arrSvcs = Nothing
         Catch ex As Exception
+            Logging.WriteToEventLog(Me.ServiceName & " could not be stopped. " & vbCrLf & _
+            "Source: " & ex.Source & vbCrLf & _
+            "Message: " & ex.Message & vbCrLf & _
+            "Details: " & ex.StackTrace, Me.ServiceName, EventLogEntryType.Error, "Application")
         End Try
     End Sub
 
@@ -197,7 +202,7 @@ Public Class MailInService
         '
         'Timer1
         '
-        Me.Timer1.Enabled = True
+        Me.Timer1.Enabled = False
         Me.Timer1.Interval = 5000
         '
         'MailInService
