@@ -48,7 +48,7 @@ Public Class Service1
         '
         'Timer1
         '
-        Me.Timer1.Enabled = True
+        Me.Timer1.Enabled = False
         Me.Timer1.Interval = 5000.0R
         '
         'Service1
