@@ -189,7 +189,7 @@ Partial Public Class obnoTia
                     If bAllApproved Then
                         ' update the Change Request approval status to approved
                         Dim db As SqlDatabase = New SqlDatabase(strConnect)
-                        strSQL = "UPDATE tbl_ChangeRequests SET LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', PolicyDecisionCompletedDate = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', ApprovalStatusID = 1 WHERE ChangeRequestID = " & intChangeRequestID.ToString
+                        strSQL = "UPDATE tbl_ChangeRequests SET LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', PolicyDecisionCompletedDate = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', ApprovalStatusID = 1 WHERE ChangeRequestID = " & intChangeRequestID.ToString
                         ' These updates have no Try, so a database error here leaves the method
                         ' and the remaining requests are not processed this pass.
                         db.ExecuteNonQuery(CommandType.Text, strSQL)
@@ -254,7 +254,7 @@ Partial Public Class obnoTia
                     If bAllDeclined Then
                         ' update the Change Request approval status to declined
                         Dim db As SqlDatabase = New SqlDatabase(strConnect)
-                        strSQL = "UPDATE tbl_ChangeRequests SET LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', PolicyDecisionCompletedDate = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', ApprovalStatusID = 3 WHERE ChangeRequestID = " & intChangeRequestID.ToString
+                        strSQL = "UPDATE tbl_ChangeRequests SET LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', PolicyDecisionCompletedDate = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', ApprovalStatusID = 3 WHERE ChangeRequestID = " & intChangeRequestID.ToString
                         db.ExecuteNonQuery(CommandType.Text, strSQL)
                         db = Nothing
                     End If
@@ -424,7 +424,7 @@ Partial Public Class obnoTia
                                 ' test on the next pass, so each approver is notified once.
                                 ' intLastApprovalStatus still gets this row's 4, which holds back
                                 ' the next row under the sequential rule.
-                                strSQL = "UPDATE tbl_ChangeRequestApprovalLog SET LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', ApprovalStatusID = 2 WHERE ApprovalLogID = " & intApprovalLogID.ToString() & " AND ChangeRequestID = " & intChangeRequestID.ToString()
+                                strSQL = "UPDATE tbl_ChangeRequestApprovalLog SET LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', ApprovalStatusID = 2 WHERE ApprovalLogID = " & intApprovalLogID.ToString() & " AND ChangeRequestID = " & intChangeRequestID.ToString()
                                 db.ExecuteNonQuery(CommandType.Text, strSQL)
 
                                 db = Nothing
