@@ -456,7 +456,7 @@ Partial Public Class obnoTia
         End If
 
         strFields = "(RecordID, RecordTypeID, ActionID, ActionCount, ActionDate, MailFrom, MailTo, MailCc, MailBcc, Subject, Body, SendMail, SysReplication)"
-        strValues = "(" & intRecordID.ToString & ", " & intRecordTypeID.ToString & ", " & intActionID.ToString & ", " & intActionCount.ToString & ", '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', @MailFrom, @MailTo, @MailCc, @MailBcc, @Subject, @Body, " & intSendMail.ToString & ", " & intSNDValue.ToString & ")"
+        strValues = "(" & intRecordID.ToString & ", " & intRecordTypeID.ToString & ", " & intActionID.ToString & ", " & intActionCount.ToString & ", '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', @MailFrom, @MailTo, @MailCc, @MailBcc, @Subject, @Body, " & intSendMail.ToString & ", " & intSNDValue.ToString & ")"
         ' The SELECT runs in the same batch, so @@IDENTITY refers to the last identity created on
         ' this connection.
         strSQL = "INSERT INTO tbl_WatcherNotificationsLog " & strFields & " VALUES " & strValues & "; SELECT NotificationID FROM tbl_WatcherNotificationsLog WHERE (NotificationID = @@IDENTITY)"
@@ -521,11 +521,11 @@ Partial Public Class obnoTia
             If intRetries = 0 Then
                 intRetries += 1
                 strFields = "(RecordID, RecordTypeID, ActionCount, DateEntered, LastUpdated, SMTPRetries)"
-                strValues = "(" & intRecordID.ToString & ", " & intRecordTypeID.ToString & ", " & intActionCount.ToString & ", '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', " & intRetries.ToString & ")"
+                strValues = "(" & intRecordID.ToString & ", " & intRecordTypeID.ToString & ", " & intActionCount.ToString & ", '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & intRetries.ToString & ")"
                 strSQL = "INSERT INTO tbl_SMTPRetries " & strFields & " VALUES " & strValues
             Else
                 intRetries += 1
-                strSQL = "UPDATE tbl_SMTPRetries SET LastUpdated = '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "', SMTPRetries = " & intRetries.ToString & " WHERE RecordID = " & intRecordID.ToString & " AND RecordTypeID = " & intRecordTypeID.ToString & " AND ActionCount = " & intActionCount.ToString
+                strSQL = "UPDATE tbl_SMTPRetries SET LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', SMTPRetries = " & intRetries.ToString & " WHERE RecordID = " & intRecordID.ToString & " AND RecordTypeID = " & intRecordTypeID.ToString & " AND ActionCount = " & intActionCount.ToString
             End If
 
             db.ExecuteNonQuery(CommandType.Text, strSQL)
