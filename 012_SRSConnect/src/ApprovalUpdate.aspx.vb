@@ -242,7 +242,7 @@ Partial Public Class ApprovalUpdate
             ' updates no row. The row count is not checked. LastUpdated is server local time, for
             ' example 2024/03/05 14:07:09.
             strSQL = "UPDATE tbl_ChangeRequestApprovalLog " &
-                      "SET LastUpdated = '" & Format(Now, "yyyy/MM/dd HH:mm:ss") & "', " &
+                      "SET LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " &
                       "ApprovalStatusID = " & intApprovalStatusID.ToString &
                     " WHERE ApprovalLogID = " & intApprovalLogID.ToString &
                     " AND ChangeRequestID = " & intChangeRequestID.ToString
