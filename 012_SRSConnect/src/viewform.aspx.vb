@@ -209,7 +209,7 @@ Public Class ViewForm
         Try
         If dr.Read Then
             SQLString = "Update tbl_VFCTFormStatus Set " _
-                & "LastUpdated = '" & Format(Now(), "yyyy/MM/dd HH:mm:ss") & "' " _
+                & "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' " _
                 & "Where FormID = " & CInt(hdnFormID.Value) _
                 & " And ResponseID = " & CInt(hdnResponseID.Value) _
                 & " And InstanceID = " & CInt(hdnInstanceID.Value)
