@@ -39,10 +39,7 @@ Public Class Form2
         ' Start the process
         Dim processInstall As Process = Process.Start(PsiProc)
 
-        ' wait for the process to exit
-        processInstall.WaitForExit()
-
-        ' ...or a set number of milliseconds 
+        ' wait for the process to exit, a set number of milliseconds at most
         If Not processInstall.WaitForExit(120000) Then
             _intErrorCode = -1001
             Exit Sub
