@@ -361,37 +361,7 @@ Public Class sendemail
                     oAssetDetails.ConnectionString = strConnect
                     oAssetDetails.AssetID = intAssetID
                     If oAssetDetails.GetAssetDetails Then
-                        blnCanLogon = False
-                        strContactID = String.Empty
-                        strTitle = String.Empty
-                        strTitle = "SELECT dbo.tbl_VCRMContact.ContactID " _
-                                    & "FROM dbo.tbl_VCRMContact " _
-                                    & "LEFT OUTER JOIN dbo.tbl_VCRMAddresses ON dbo.tbl_VCRMContact.ContactID = dbo.tbl_VCRMAddresses.ParentID " _
-                                    & "WHERE (dbo.tbl_VCRMContact.Username = @Username) AND (dbo.tbl_VCRMContact.CanLogon = 1)  AND (dbo.tbl_VCRMAddresses.ParentTypeID = 2) AND (dbo.tbl_VCRMAddresses.AddressNumber = 1) AND (dbo.tbl_VCRMContact.ToBeDeleted = 0 OR dbo.tbl_VCRMContact.ToBeDeleted IS NULL)  AND (dbo.tbl_VCRMContact.IsDisabled = 0 OR dbo.tbl_VCRMContact.IsDisabled IS NULL)"
-                        Dim db As Database = New SqlDatabase(strConnect)
-                        Dim oCommand As DbCommand = db.GetSqlStringCommand(strTitle)
-                        db.AddInParameter(oCommand, "@Username", DbType.String, strUsername)
-                        oRst = db.ExecuteReader(oCommand)
-                        If oRst.Read Then
-                            If Not IsDBNull(oRst.Item("ContactID")) Then
-                                strContactID = CType(oRst.Item("ContactID"), Guid).ToString()
-                            Else
-                                strContactID = ""
-                            End If
-                        End If
-                        oRst.Close()
-                        oRst = Nothing
-                        If strContactID <> "" Then
-                            If Trim(oAssetDetails.ContactIDGUID.ToUpper()) = Trim(strContactID.ToUpper()) Then
-                                blnCanLogon = True
-                            End If
-                        End If
-                        If Not (blnCanLogon) And Trim(oAssetDetails.Email.ToUpper()) = Trim(strPrimaryEmail.ToUpper()) Then
-                            blnCanLogon = True
-                        End If
-                        If Not (blnCanLogon) And strAliasEmail <> "" AndAlso Trim(oAssetDetails.Email.ToUpper()) = Trim(strAliasEmail.ToUpper()) Then
-                            blnCanLogon = True
-                        End If
+                        blnCanLogon = ClientOwnsAsset(oAssetDetails)
                     End If
                     oAssetDetails = Nothing
                 End If
