@@ -126,7 +126,7 @@ Public Class ApprovalReadingPane
                 'Insert <br> tags in place of CR
                 oChangeRequestDetails.Description = Replace(oChangeRequestDetails.Description, vbCr, "<br>")
             Else
-                oChangeRequestDetails.Description = HttpUtility.HtmlEncode(oChangeRequestDetails.Description)
+                oChangeRequestDetails.Description = Replace(HttpUtility.HtmlEncode(oUtils.HTMLToPlainText(oChangeRequestDetails.Description)), vbCr, "<br>")
             End If
 
             strDateEntered = oDateFormat.DisplayFormat(oChangeRequestDetails.DateEntered, True)
@@ -295,7 +295,7 @@ Public Class ApprovalReadingPane
                 strNotes = Replace(strNotes, vbCr, "<br />")
             Else
                 strEmailType = "HTML"
-                strNotes = HttpUtility.HtmlEncode(strNotes)
+                strNotes = Replace(HttpUtility.HtmlEncode(oUtils.HTMLToPlainText(strNotes)), vbCr, "<br />")
             End If
 
             strActionDescription = ""

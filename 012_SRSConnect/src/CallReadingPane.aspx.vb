@@ -209,13 +209,13 @@ Public Class CallReadingPane
                     oCallDetails.Description = oUtils.ConvertToSpecialChars(oCallDetails.Description)
                     oCallDetails.Description = Replace(oCallDetails.Description, Chr(13), "<br>")
                 Else
-                    oCallDetails.Description = HttpUtility.HtmlEncode(oCallDetails.Description)
+                    oCallDetails.Description = Replace(HttpUtility.HtmlEncode(oUtils.HTMLToPlainText(oCallDetails.Description)), Chr(13), "<br>")
                 End If
                 If oUtils.HTMLCheck(oCallDetails.Solution) = False Then
                     oCallDetails.Solution = oUtils.ConvertToSpecialChars(oCallDetails.Solution)
                     oCallDetails.Solution = Replace(oCallDetails.Solution, Chr(13), "<br>")
                 Else
-                    oCallDetails.Solution = HttpUtility.HtmlEncode(oCallDetails.Solution)
+                    oCallDetails.Solution = Replace(HttpUtility.HtmlEncode(oUtils.HTMLToPlainText(oCallDetails.Solution)), Chr(13), "<br>")
                 End If
 
                 strDateEntered = oDateFormat.DisplayFormat(oCallDetails.DateEntered, True)
@@ -364,7 +364,7 @@ Public Class CallReadingPane
                 strNotes = Replace(strNotes, Chr(13), "<br>")
             Else
                 strFormat = "HTML"
-                strNotes = HttpUtility.HtmlEncode(strNotes)
+                strNotes = Replace(HttpUtility.HtmlEncode(oUtils.HTMLToPlainText(strNotes)), Chr(13), "<br>")
             End If
 
             strLogType = ""
