@@ -125,6 +125,7 @@ Public Class CustomFreeTextDetails
         Dim strSQL As String = "SELECT RecordTypeID, RecordID, CustomData FROM tbl_CustomFreeText WHERE RecordTypeID = " & intRecordTypeID.ToString & " AND RecordID = " & intRecordID.ToString
         Dim objDR As SqlDataReader = CType(objSQL.ExecuteReader(System.Data.CommandType.Text, strSQL), SqlDataReader)
 
+        Try
 
         ' Only the first matching row is read. When no row matches, the properties keep their
         ' current values and False is returned.
@@ -146,6 +147,7 @@ Public Class CustomFreeTextDetails
 
             If Not IsDBNull(objDR.Item("CustomData")) Then
                 strCustomData = CStr(objDR.Item("CustomData"))
+                If xmlCustomData Is Nothing Then xmlCustomData = New XmlDocument
                 ' LoadXml throws if the stored text is not well-formed XML, and by then
                 ' strCustomData already holds that text.
                 xmlCustomData.LoadXml(strCustomData)
@@ -158,7 +160,9 @@ Public Class CustomFreeTextDetails
 
         End If
 
-        objDR.Close()
+        Finally
+            objDR.Close()
+        End Try
 
         Return blnResults
 
@@ -221,7 +225,12 @@ Public Class CustomFreeTextDetails
         ' CustomDataXml keeps the last saved state.
         If objSQL.ExecuteNonQuery(objCommand) <> 0 Then
             blnComplete = True
-            xmlCustomData.LoadXml(strCustomData)
+            If xmlCustomData Is Nothing Then xmlCustomData = New XmlDocument
+            If strCustomData = "" Then
+                xmlCustomData.RemoveAll()
+            Else
+                xmlCustomData.LoadXml(strCustomData)
+            End If
         End If
 
         objSQL = Nothing
