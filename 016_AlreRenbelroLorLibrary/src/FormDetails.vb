@@ -161,7 +161,9 @@ Public Class FormDetails
         strSQL = "Select * From tbl_VFCTForms Where FormID = " & _intFormID
         dr = objSQLDB.ExecuteReader(CommandType.Text, strSQL)
 
-        If dr.Read Then
+        Dim blnFound As Boolean = dr.Read
+
+        If blnFound Then
 
             If IsDBNull(dr("FormName")) = False Then
                 _strFormName = dr("FormName")
@@ -180,7 +182,7 @@ Public Class FormDetails
         dr.Close()
         dr = Nothing
 
-        Return True
+        Return blnFound
 
     End Function
 
@@ -197,6 +199,8 @@ Public Class FormDetails
         End If
 
         dr = objSQLDB.ExecuteReader(CommandType.Text, strSQL)
+
+        _strResponse = ""
 
         If dr.Read Then
             If IsDBNull(dr("Response")) = False Then
@@ -229,6 +233,8 @@ Public Class FormDetails
         objSQLDB.AddInParameter(cmd, "@ResponseGUID", DbType.String, If(ResponseGUID, ""))
 
         dr = objSQLDB.ExecuteReader(cmd)
+
+        _strResponse = ""
 
         If dr.Read Then
             If IsDBNull(dr("Response")) = False Then

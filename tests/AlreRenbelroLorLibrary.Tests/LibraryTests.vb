@@ -151,4 +151,18 @@ Public Class LibraryTests
         Assert.EndsWith(">> new entry", lines(0))
         IO.File.Delete(file)
     End Sub
+
+    ' a question without an answer reads as empty after one with an answer
+    <Fact>
+    Public Sub FormQuestionWithoutAnswerReadsEmpty()
+        Const formID As Integer = 987027
+        Scalar("INSERT INTO tbl_VFCTResponses (FormID, QuestionID, ResponseID, Response) VALUES (@p0, 1, 1, N'Yes')", formID)
+        Try
+            Dim form As New FormDetails With {.ConnectionString = ConnectionString, .FormID = formID}
+            Assert.Equal("Yes", form.GetQuestionResponseByID(1, 1))
+            Assert.Equal("", form.GetQuestionResponseByID(1, 2))
+        Finally
+            Scalar("DELETE FROM tbl_VFCTResponses WHERE FormID = @p0", formID)
+        End Try
+    End Sub
 End Class
