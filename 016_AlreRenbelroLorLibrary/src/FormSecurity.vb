@@ -195,7 +195,7 @@ Public Class FormSecurity
         strRetVal = ""
         blnDone = False
 
-        intStartPos = InStr(UCase(strSourceString), UCase(strFieldName))
+        intStartPos = InStr(UCase("&" & Replace(strSourceString, "?", "&")), UCase("&" & strFieldName & "="))
 
         If intStartPos <> 0 Then
 
