@@ -231,6 +231,7 @@ Public Class FunctionDetails
                 " WHERE tbl_VCRMFunction.FunctionID = '" & _guidFunctionID.ToString & "'"
         Dim drFunction As SqlDataReader = New SqlDatabase(_strConnectionString).ExecuteReader(CommandType.Text, strSQL)
 
+        Try
         ' FunctionID identifies one event, so only the first row is read.
         If drFunction.Read() Then
             blnFound = True
@@ -360,8 +361,10 @@ Public Class FunctionDetails
 
         End If
 
+        Finally
         drFunction.Close()
         drFunction = Nothing
+        End Try
 
         GetFunctionDetails = blnFound
     End Function
