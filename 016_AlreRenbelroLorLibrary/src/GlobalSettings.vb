@@ -1751,7 +1751,7 @@ Public Class GlobalSettings
         ' only what was added before it.
         Dim blnError As Boolean = True
         Dim strSQL As String = ""
-        Dim dtrSysLabels As SqlClient.SqlDataReader
+        Dim dtrSysLabels As SqlClient.SqlDataReader = Nothing
         ' The table is cleared before the query runs. After a failure it is therefore empty or
         ' partly filled, and the previous contents are gone. This is the same object SysLabels
         ' returns, so a caller reading during a reload can find it empty.
@@ -1775,6 +1775,7 @@ Public Class GlobalSettings
             dtrSysLabels = Nothing
         Catch ex As Exception
             blnError = False
+            If dtrSysLabels IsNot Nothing Then dtrSysLabels.Close()
         End Try
         Return blnError
     End Function
