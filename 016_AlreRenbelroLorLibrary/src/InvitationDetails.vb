@@ -259,13 +259,17 @@ Public Class InvitationDetails
                 _strLastUpdatedByName = ""
             End If
 
-            ' Unlike the other fields, GUID fields are not reset when the column is NULL. A reused
-            ' instance keeps the earlier IDs, and the next save writes them back.
+            ' Like the other fields, GUID fields are reset (to Guid.Empty) when the column is NULL,
+            ' so a reused instance does not keep the earlier IDs.
             If Not IsDBNull(dr("InvitationID")) Then
                 _guidInvitationID = CType(dr("InvitationID"), Guid)
+            Else
+                _guidInvitationID = Guid.Empty
             End If
             If Not IsDBNull(dr("FunctionID")) Then
                 _guidFunctionID = CType(dr("FunctionID"), Guid)
+            Else
+                _guidFunctionID = Guid.Empty
             End If
             If Not IsDBNull(dr("FunctionName")) Then
                 _strFunctionName = CStr(dr("FunctionName"))
@@ -274,9 +278,13 @@ Public Class InvitationDetails
             End If
             If Not IsDBNull(dr("AddressID")) Then
                 _guidAddressID = CType(dr("AddressID"), Guid)
+            Else
+                _guidAddressID = Guid.Empty
             End If
             If Not IsDBNull(dr("OrganizationID")) Then
                 _guidOrganizationID = CType(dr("OrganizationID"), Guid)
+            Else
+                _guidOrganizationID = Guid.Empty
             End If
             If Not IsDBNull(dr("UseSalutation")) Then
                 _blnUseSalutation = CBool(dr("UseSalutation"))
@@ -337,7 +345,7 @@ Public Class InvitationDetails
             strSQL = "Update tbl_VCRMInvitation Set AddressID = @AddressID, OrganizationID = @OrganizationID, LastUpdated = @LastUpdated, LastUpdatedBy = @LastUpdatedBy, UseSalutation = @UseSalutation, UsePostnominals = @UsePostnominals, UseTitle = @UseTitle, InvitationSent = @InvitationSent, Replied = @Replied, Attendance = @Attendance, AttendingWith = @AttendingWith, FunctionID = @FunctionID, Present = @Present  Where CorrespondenceID = '" & _guidCorrespondenceID.ToString() & "'"
             cmdInvitation = cdbInvitation.GetSqlStringCommand(strSQL)
             ' Guid.Empty is the marker for "not set" and is written as NULL, matching the loader,
-            ' which leaves the field at Guid.Empty when the column is NULL on a fresh instance.
+            ' which sets the field to Guid.Empty when the column is NULL.
             If _guidAddressID.Equals(Guid.Empty) Then
                 cdbInvitation.AddInParameter(cmdInvitation, "AddressID", SqlDbType.UniqueIdentifier, DBNull.Value)
             Else

@@ -165,4 +165,25 @@ Public Class LibraryTests
             Scalar("DELETE FROM tbl_VFCTResponses WHERE FormID = @p0", formID)
         End Try
     End Sub
+
+    ' one object loads two invitations in turn: the second has no address or organization
+    <Fact>
+    Public Sub InvitationReloadDropsEarlierIDs()
+        Dim first As Guid = Guid.NewGuid(), second As Guid = Guid.NewGuid(), functionID As Guid = Guid.NewGuid()
+        Scalar("INSERT INTO tbl_VCRMFunction (FunctionID, FunctionName) VALUES (@p2, N'Launch'); " &
+               "INSERT INTO tbl_VCRMCorrespondence (CorrespondenceID) VALUES (@p0), (@p1); " &
+               "INSERT INTO tbl_VCRMInvitation (CorrespondenceID, FunctionID, AddressID, OrganizationID) VALUES (@p0, @p2, @p3, @p3), (@p1, @p2, NULL, NULL)",
+               first, second, functionID, Guid.NewGuid())
+        Try
+            Dim invitation As New InvitationDetails With {.ConnectionString = ConnectionString, .CorrespondenceID = first}
+            Assert.True(invitation.GetInvitationDetails())
+            invitation.CorrespondenceID = second
+            Assert.True(invitation.GetInvitationDetails())
+            Assert.Equal(Guid.Empty, invitation.AddressID)
+            Assert.Equal(Guid.Empty, invitation.OrganizationID)
+        Finally
+            Scalar("DELETE FROM tbl_VCRMInvitation WHERE FunctionID = @p0; DELETE FROM tbl_VCRMCorrespondence WHERE CorrespondenceID IN (@p1, @p2); " &
+                   "DELETE FROM tbl_VCRMFunction WHERE FunctionID = @p0", functionID, first, second)
+        End Try
+    End Sub
 End Class
