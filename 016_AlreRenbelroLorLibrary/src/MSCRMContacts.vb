@@ -349,6 +349,7 @@ Public Class MSCRMContacts
         db.AddInParameter(cmd, "@ContactID", DbType.String, "" & strGUIDContactID)
 
         sqlDR = db.ExecuteReader(cmd)
+        Try
         If sqlDR.Read() Then
             blnResult = True
 
@@ -392,9 +393,11 @@ Public Class MSCRMContacts
             strWebSiteURL = "" & sqlDR("WebSiteURL")
         End If
 
+        Finally
         ' Closed after reading one row, so any further matching rows are ignored.
         sqlDR.Close()
         sqlDR = Nothing
+        End Try
 
         Get_ContactDetails = blnResult
     End Function
