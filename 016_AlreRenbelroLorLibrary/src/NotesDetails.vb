@@ -159,6 +159,7 @@ Public Class NotesDetails
         " WHERE tbl_VCRMNotes.NoteID = '" + _guidNoteID.ToString() + "'"
 
         Dim dr As SqlDataReader = CType(New SqlDatabase(_strConnectionString).ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
+        Try
         ' Only the first row is read. If no row matches NoteID, this returns False and leaves
         ' every field unchanged.
         If dr.Read() Then
@@ -222,7 +223,9 @@ Public Class NotesDetails
                 _blnIsDisabled = False
             End If
         End If
-        dr.Close()
+        Finally
+            dr.Close()
+        End Try
         dr = Nothing
 
         Return results
@@ -302,10 +305,13 @@ Public Class NotesDetails
         " Where NoteID = '" + _guidNoteID.ToString() + "'"
 
         Dim dr As SqlDataReader = CType(New SqlDatabase(_strConnectionString).ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
-        If dr.Read() Then
-            results = True
-        End If
-        dr.Close()
+        Try
+            If dr.Read() Then
+                results = True
+            End If
+        Finally
+            dr.Close()
+        End Try
 
         Return results
     End Function
