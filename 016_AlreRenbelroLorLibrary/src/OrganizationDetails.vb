@@ -315,9 +315,9 @@ Public Class OrganizationDetails
         Dim strName As String = ""
 
         Dim strSQLValue As String
-        ' The name is FirstName, MiddleName and LastName joined by single spaces and cut to 300
-        ' characters. If no contact row matches, the method returns "".
-        strSQLValue = "Select Convert(nvarchar(300), FirstName + ' ' + MiddleName + ' ' + LastName) As FullName  From tbl_VCRMContact Where ContactID = '" & _guidPrimaryContactID.ToString & "'"
+        ' The name is FirstName, MiddleName (left out when NULL) and LastName joined by single
+        ' spaces and cut to 300 characters. If no contact row matches, the method returns "".
+        strSQLValue = "Select Convert(nvarchar(300), FirstName + ' ' + ISNULL(MiddleName + ' ', '') + LastName) As FullName  From tbl_VCRMContact Where ContactID = '" & _guidPrimaryContactID.ToString & "'"
         Dim db As Database = New SqlDatabase(_strConnectionString)
         Dim dr As SqlDataReader
         ' The cast holds because SqlDatabase hands back a SqlDataReader; another Database subclass
@@ -347,6 +347,7 @@ Public Class OrganizationDetails
         Dim db As Database = New SqlDatabase(_strConnectionString)
         Dim dr As SqlDataReader
         dr = CType(db.ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
+        Try
         ' Each NULL column resets its field to a default (0, "", False, Nothing or Guid.Empty)
         ' instead of keeping whatever the field held before.
         If dr.Read() Then
@@ -518,9 +519,11 @@ Public Class OrganizationDetails
             End If
 
         End If
+        Finally
         ' Closing the reader also closes the connection the block opened for it.
         dr.Close()
         dr = Nothing
+        End Try
         Return blnFound
     End Function
     ''' <summary>
@@ -542,7 +545,7 @@ Public Class OrganizationDetails
         If OrganizationIsUpdate(_guidOrganizationID) = True Then
             ' The row is matched by OrganizationID, which this path never changes. DateEntered and
             ' CreatedBy are left as inserted; only LastUpdatedBy is taken from this object.
-            strSQL = "UPDATE tbl_VCRMOrganization Set Name1 = @Name1, Name2 = @Name2, LastUpdated = @LastUpdated, LastUpdatedBy = @LastUpdatedBy, Description = @Description, PrimaryContactID = @PrimaryContactID, RelationshipID = @RelationshipID, ContactMethodID = @ContactMethodID, DoNotPhone = @DoNotPhone, DoNotFax = @DoNotFax, DoNotMail = @DoNotMail, DoNotEmail = @DoNotEmail, RatingID = @RatingID, ScheduledMaintenance = @ScheduledMaintenance, ScheduledMaintenanceNotes = @ScheduledMaintenanceNotes, LeadSourceID = @LeadSourceID, OrganizationTypeID = @OrganizationTypeID, IndustryID = @IndustryID, AccountManagerID = @AccountManagerID  Where OrganizationID = '" & _guidOrganizationID.ToString & "'"
+            strSQL = "UPDATE tbl_VCRMOrganization Set Name1 = @Name1, Name2 = @Name2, LastUpdated = @LastUpdated, LastUpdatedBy = @LastUpdatedBy, Description = @Description, PrimaryContactID = @PrimaryContactID, RelationshipID = @RelationshipID, ContactMethodID = @ContactMethodID, DoNotPhone = @DoNotPhone, DoNotFax = @DoNotFax, DoNotMail = @DoNotMail, DoNotEmail = @DoNotEmail, RatingID = @RatingID, ScheduledMaintenance = @ScheduledMaintenance, ScheduledMaintenanceNotes = @ScheduledMaintenanceNotes, IsDisabled = @IsDisabled, LeadSourceID = @LeadSourceID, OrganizationTypeID = @OrganizationTypeID, IndustryID = @IndustryID, AccountManagerID = @AccountManagerID  Where OrganizationID = '" & _guidOrganizationID.ToString & "'"
             dbCommand = db.GetSqlStringCommand(strSQL)
 
             db.AddInParameter(dbCommand, "Name1", SqlDbType.NVarChar, _strName1)

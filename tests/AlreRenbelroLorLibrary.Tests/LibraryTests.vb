@@ -186,4 +186,22 @@ Public Class LibraryTests
                    "DELETE FROM tbl_VCRMFunction WHERE FunctionID = @p0", functionID, first, second)
         End Try
     End Sub
+
+    ' an organization whose primary contact has no middle name loads, and its IsDisabled flag is saved
+    <Fact>
+    Public Sub OrganizationSavesDisabledFlag()
+        Dim contactID As Guid = Guid.NewGuid(), organizationID As Guid = Guid.NewGuid()
+        Scalar("INSERT INTO tbl_VCRMContact (ContactID, FirstName, LastName) VALUES (@p0, N'Ann', N'Lee'); " &
+               "INSERT INTO tbl_VCRMOrganization (OrganizationID, Name1, PrimaryContactID, IsDisabled) VALUES (@p1, N'Lee Ltd', @p0, 0)", contactID, organizationID)
+        Try
+            Dim organization As New OrganizationDetails With {.ConnectionString = ConnectionString, .OrganizationID = organizationID}
+            Assert.True(organization.Get_OrganizationDetails(1))
+            Assert.Equal("Ann Lee", organization.PrimaryContact)
+            organization.IsDisabled = True
+            organization.Set_OrganizationDetails()
+            Assert.True(CBool(Scalar("SELECT IsDisabled FROM tbl_VCRMOrganization WHERE OrganizationID = @p0", organizationID)))
+        Finally
+            Scalar("DELETE FROM tbl_VCRMContact WHERE ContactID = @p0; DELETE FROM tbl_VCRMOrganization WHERE OrganizationID = @p1", contactID, organizationID)
+        End Try
+    End Sub
 End Class
