@@ -1353,6 +1353,11 @@ Public Class ProblemDetails
                     strHDUserLastName = String.Empty
                 End If
                 strHDUserFullName = strHDUserFirstName & " " & strHDUserLastName
+            Else
+                intHDUserID = 0
+                strHDUserFirstName = String.Empty
+                strHDUserLastName = String.Empty
+                strHDUserFullName = String.Empty
             End If
 
             If Not IsDBNull(drProblemDetails("DateEntered")) Then
@@ -2110,6 +2115,7 @@ Public Class ProblemDetails
                          "ProblemStatusID = " & intProblemStatusID.ToString & ", " & _
                          "Subject = N'" & Replace(strProblem, "'", "''") & "', " & _
                          "Description = N'" & Replace(strDescription, "'", "''") & "', " & _
+                         "SolutionTypeID = " & intSolutionTypeID.ToString & ", " & _
                          "Solution = N'" & Replace(strSolution, "'", "''") & "', " & _
                          "PriorityID = " & intPriorityID.ToString & ", " & _
                          "Key1 = " & intKey1.ToString & ", " & _
@@ -2287,7 +2293,7 @@ Public Class ProblemDetails
 
         'Problem
         If oProblemDetailsNew.Problem <> oProblemDetailsOld.Problem Then
-            strTemp = oGlobalSettings.SysLabels.Item("SysLabel33") & " updated from<br><br>" & oProblemDetailsOld.Problem & "<br><br>to<br><br>" & oProblemDetailsNew.Problem
+            strTemp = oGlobalSettings.SysLabels.Item("SysLabel33") & " updated from<br><br>" & System.Net.WebUtility.HtmlEncode(oProblemDetailsOld.Problem) & "<br><br>to<br><br>" & System.Net.WebUtility.HtmlEncode(oProblemDetailsNew.Problem)
             oProblemActionDetails.Update_AuditLog(oProblemDetailsNew.ProblemID, 0, intSiteID, 92, intHDUserID, strTemp, "", "", "", "", oProblemDetailsNew.Problem, "", "", 0, 0, 1, 1, strGeoLocation)
         End If
 
@@ -2501,19 +2507,19 @@ Public Class ProblemDetails
 
         'Business Impact Analysis
         If oProblemDetailsNew.BusinessImpactAnalysis <> oProblemDetailsOld.BusinessImpactAnalysis Then
-            strTemp = oGlobalSettings.SysLabels.Item("SysLabel37") & " updated from<br><br>" & oProblemDetailsOld.BusinessImpactAnalysis & "<br><br>to<br><br>" & oProblemDetailsNew.BusinessImpactAnalysis
+            strTemp = oGlobalSettings.SysLabels.Item("SysLabel37") & " updated from<br><br>" & System.Net.WebUtility.HtmlEncode(oProblemDetailsOld.BusinessImpactAnalysis) & "<br><br>to<br><br>" & System.Net.WebUtility.HtmlEncode(oProblemDetailsNew.BusinessImpactAnalysis)
             oProblemActionDetails.Update_AuditLog(oProblemDetailsNew.ProblemID, 0, intSiteID, 115, intHDUserID, strTemp, "", "", "", "", oProblemDetailsNew.Problem, "", "", 0, 0, 1, 1, strGeoLocation)
         End If
 
         'Business Productivity Loss
         If oProblemDetailsNew.BusinessProductivityLoss <> oProblemDetailsOld.BusinessProductivityLoss Then
-            strTemp = oGlobalSettings.SysLabels.Item("SysLabel38") & " updated from<br><br>" & oProblemDetailsOld.BusinessProductivityLoss & "<br><br>to<br><br>" & oProblemDetailsNew.BusinessProductivityLoss
+            strTemp = oGlobalSettings.SysLabels.Item("SysLabel38") & " updated from<br><br>" & System.Net.WebUtility.HtmlEncode(oProblemDetailsOld.BusinessProductivityLoss) & "<br><br>to<br><br>" & System.Net.WebUtility.HtmlEncode(oProblemDetailsNew.BusinessProductivityLoss)
             oProblemActionDetails.Update_AuditLog(oProblemDetailsNew.ProblemID, 0, intSiteID, 116, intHDUserID, strTemp, "", "", "", "", oProblemDetailsNew.Problem, "", "", 0, 0, 1, 1, strGeoLocation)
         End If
 
         'Technical Resources
         If oProblemDetailsNew.TechnicalResources <> oProblemDetailsOld.TechnicalResources Then
-            strTemp = oGlobalSettings.SysLabels.Item("SysLabel39") & " updated from<br><br>" & oProblemDetailsOld.TechnicalResources & "<br><br>to<br><br>" & oProblemDetailsNew.TechnicalResources
+            strTemp = oGlobalSettings.SysLabels.Item("SysLabel39") & " updated from<br><br>" & System.Net.WebUtility.HtmlEncode(oProblemDetailsOld.TechnicalResources) & "<br><br>to<br><br>" & System.Net.WebUtility.HtmlEncode(oProblemDetailsNew.TechnicalResources)
             oProblemActionDetails.Update_AuditLog(oProblemDetailsNew.ProblemID, 0, intSiteID, 117, intHDUserID, strTemp, "", "", "", "", oProblemDetailsNew.Problem, "", "", 0, 0, 1, 1, strGeoLocation)
         End If
 
