@@ -251,6 +251,7 @@ Public Class RequestorDetails
 
         End Select
         objDataReader = DirectCast(objDatabase.ExecuteReader(CommandType.Text, strQuery), SqlDataReader)
+        Try
         intCount = 0
         ' Only the first matching row is read.
         If objDataReader.Read Then
@@ -369,10 +370,12 @@ Public Class RequestorDetails
                 _strSecComputer = ""
             End If
         End If
-        ' The reader is closed on both the found and the not-found path before returning.
-        objDataReader.Close()
-        objDataReader = Nothing
-        objDatabase = Nothing
+        Finally
+            ' The reader is closed on both the found and the not-found path before returning.
+            objDataReader.Close()
+            objDataReader = Nothing
+            objDatabase = Nothing
+        End Try
 
         Return blnReturn
     End Function
