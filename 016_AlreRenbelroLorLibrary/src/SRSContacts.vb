@@ -634,14 +634,14 @@ Public Class SRSContacts
                 End If
             End If
             If strMiddleName <> "" Then
-                If strMiddleName <> "" Then
+                If strFullName <> "" Then
                     strFullName = strFullName & " " & strMiddleName
                 Else
                     strFullName = strMiddleName
                 End If
             End If
             If strSurname <> "" Then
-                If strSurname <> "" Then
+                If strFullName <> "" Then
                     strFullName = strFullName & " " & strSurname
                 Else
                     strFullName = strSurname
@@ -982,7 +982,9 @@ Public Class SRSContacts
                 strSQLString = "SELECT MAX(RecNum) As RecNum FROM tbl_Contacts"
                 dtrPlainRecords = myDatabase.ExecuteReader(CommandType.Text, strSQLString)
                 If dtrPlainRecords.Read Then
-                    intCount = dtrPlainRecords("RecNum")
+                    If Not IsDBNull(dtrPlainRecords("RecNum")) Then
+                        intCount = dtrPlainRecords("RecNum")
+                    End If
                     intCount = intCount + 1
                 End If
                 intID = intCount
