@@ -15,10 +15,10 @@ Public Class SurveyFormSecurity
 
         Dim intEncryptKey As Integer
 
-        strDate = Format(Now(), "yyyy/MM/dd")
+        strDate = Format(Now(), "yyyyMMdd")
         strDate = Replace(strDate, "/", "")
 
-        strTime = Format(Now(), "HH:mm:ss")
+        strTime = Format(Now(), "HHmmss")
         strTime = Replace(strTime, ":", "")
 
         Dim objSourse As New SurveyFormSecurity
