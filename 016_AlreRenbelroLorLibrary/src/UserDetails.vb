@@ -517,6 +517,13 @@ Public Class UserDetails
                 _strAliasUsername = ""
             End If
 
+            'UserCode
+            If IsDBNull(dataReader.Item("UserCode")) = False Then
+                _strUserCode = CType(dataReader.Item("UserCode"), String)
+            Else
+                _strUserCode = ""
+            End If
+
             'Username
             If IsDBNull(dataReader.Item("Username")) = False Then
                 _strUsername = CType(dataReader.Item("Username"), String)
@@ -915,7 +922,7 @@ Public Class UserDetails
             ' The password is written only on request. Changing it also stamps PasswordLastUpdated
             ' with the server clock (GETDATE()), not the client clock.
             If blnUpdatePassword = True Then
-                strSQL = strSQL & "Password = '" & Replace(strPassword, "'", "''") & "', "
+                strSQL = strSQL & "Password = N'" & Replace(strPassword, "'", "''") & "', "
                 strSQL = strSQL & "PasswordLastUpdated = GETDATE(), "
             End If
             strSQL = strSQL & "Title = N'" & Replace(Me.Title, "'", "''") & "', FirstName = N'" & Replace(Me.UserFirstName, "'", "''") & "', LastName = N'" & Replace(Me.UserLastName, "'", "''") & "', JobTitle = N'" & Replace(Me.JobTitle, "'", "''") & "', Organisation = N'" & Replace(Me.Organisation, "'", "''") & "', Address1 = N'" & Replace(Me.Address, "'", "''") & "', City = N'" & Replace(Me.City, "'", "''") & "', State = N'" & Replace(Me.State, "'", "''") & "', Zip = N'" & Replace(Me.Zip, "'", "''") & "', Country = N'" & Replace(Me.Country, "'", "''") & "', Home = N'" & Replace(Me.Home, "'", "''") & "', Work = N'" & Replace(Me.Work, "'", "''") & "', Mobile = N'" & Replace(Me.Mobile, "'", "''") & "', Page = N'" & Replace(Me.Page, "'", "''") & "', Email = N'" & Replace(Me.Email, "'", "''") & "', Signature = N'" & Replace(Me.Signature, "'", "''") & "', Notes = N'" & Replace(Me.Notes, "'", "''") & "', "
