@@ -236,6 +236,7 @@ Public Class VenueDetails
             If Not IsDBNull(dbReader("AddressID")) Then _guidAddressID = dbReader("AddressID")
             If Not IsDBNull(dbReader("ScheduledMaintenance")) Then _datScheduledMaintenance = dbReader("ScheduledMaintenance") Else _datScheduledMaintenance = Nothing
             If Not IsDBNull(dbReader("ScheduledMaintenanceNotes")) Then _strMaintenanceNotes = dbReader("ScheduledMaintenanceNotes") Else _strMaintenanceNotes = ""
+            If Not IsDBNull(dbReader("ToBeDeleted")) Then _blnToBeDeleted = dbReader("ToBeDeleted") Else _blnToBeDeleted = False
         End If
         dbReader.Close()
         dbReader = Nothing
