@@ -757,6 +757,16 @@ Public Class VersaAssetDetails
             Else
                 intSMSID = 0
             End If
+            If Not IsDBNull(oVersaAssetDetailsDataReader.Item("SiteID")) Then
+                intSiteID = oVersaAssetDetailsDataReader.Item("SiteID")
+            Else
+                intSiteID = 0
+            End If
+            If Not IsDBNull(oVersaAssetDetailsDataReader.Item("SysReplication")) Then
+                intSysReplication = oVersaAssetDetailsDataReader.Item("SysReplication")
+            Else
+                intSysReplication = 0
+            End If
             ' A NULL date column leaves the field untouched. On a fresh instance that is the Date
             ' default, which SetAssetDetails turns back into NULL. On an instance that was loaded
             ' before, the date from the earlier load stays.
@@ -1313,7 +1323,7 @@ Public Class VersaAssetDetails
             End If
             strSQLUpdate = strSQLUpdate & _
                             "WarrantyTypeID = " & intWarrantyTypeID.ToString & ", " & _
-                            "WarrantyDetails = '" & Replace(strWarrantyDetails, "'", "''") & "', " & _
+                            "WarrantyDetails = N'" & Replace(strWarrantyDetails, "'", "''") & "', " & _
                             "LeasedFrom = N'" & Replace(strLeasedFrom, "'", "''") & "', " & _
                             "LeaseSchedule = N'" & Replace(strLeaseSchedule, "'", "''") & "', " & _
                             "CompanyID = " & intCompanyID.ToString & ", " & _
