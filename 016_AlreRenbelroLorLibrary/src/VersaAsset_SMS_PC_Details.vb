@@ -553,6 +553,7 @@ Public Class VersaAsset_SMS_PC_Details
         ' Each reader is closed before the next ExecuteReader, so only one reader is open at a
         ' time.
         Dim db As New SqlDatabase(strConnectionString)
+        Try
 
         ' Only the first row is read. A DBNull column leaves its field unchanged rather than
         ' setting it to "" as the list loops do.
@@ -563,7 +564,7 @@ Public Class VersaAsset_SMS_PC_Details
             If Not IsDBNull(sdr("Name0")) Then strComputerNumber = sdr("Name0")
             If Not IsDBNull(sdr("Model0")) Then strModel = sdr("Model0")
             ' Me. is needed here because the local strManufacturer declared further down is in
-            ' scope for the whole method and hides the field.
+            ' scope for the whole Try block and hides the field.
             If Not IsDBNull(sdr("Manufacturer00")) Then Me.strManufacturer = sdr("Manufacturer00")
             If Not IsDBNull(sdr("UserName0")) Then strLastLoggedOnUsername = sdr("UserName0")
         End If
@@ -773,6 +774,9 @@ Public Class VersaAsset_SMS_PC_Details
         sdr.Close()
         sdr = Nothing
         db = Nothing
+        Finally
+            If sdr IsNot Nothing Then sdr.Close()
+        End Try
         Return blnReturn
     End Function
 
