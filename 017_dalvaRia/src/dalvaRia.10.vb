@@ -6,6 +6,7 @@ Imports System.IO
 Imports Quiksoft.EasyMail.Parse
 Imports System.Security.Cryptography
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports System.Drawing
 Imports System.Drawing.Imaging
 Imports Microsoft.Exchange.WebServices.Data
@@ -299,7 +300,7 @@ Partial Public Class dalvaRia
                         End If
 
                         If strNewImageURL <> "" Then
-                            strBody = Replace(strBody, strImageCID, strNewImageURL)
+                            strBody = Regex.Replace(strBody, Regex.Escape(strImageCID) & "(?![0-9])", strNewImageURL.Replace("$", "$$"))
                         End If
 
                     Next
@@ -456,9 +457,9 @@ Partial Public Class dalvaRia
 
                                 intFileLen = CType(ms.Length, Integer)
 
-                                ' GetBuffer returns the stream's backing array, which can be
-                                ' longer than the data. intFileLen carries the real length.
-                                Add_EmbeddedAttachment(intSiteID, strFileName, intFileLen, ms.GetBuffer(), intRecordID, intRecordTypeID, intActionCount, intEmbeddedImageSeqNum, strUpdateGUID)
+                                ' ToArray copies only the stream's data, and intFileLen carries
+                                ' the same length.
+                                Add_EmbeddedAttachment(intSiteID, strFileName, intFileLen, ms.ToArray(), intRecordID, intRecordTypeID, intActionCount, intEmbeddedImageSeqNum, strUpdateGUID)
 
                                 strImageCID = "cid:" & oAttachment.ContentId.ToString
 
@@ -565,7 +566,7 @@ Partial Public Class dalvaRia
 
             intFileLen = CType(ms.Length, Integer)
 
-            Add_EmbeddedAttachment(intSiteID, strFileName, intFileLen, ms.GetBuffer(), intRecordID, intRecordTypeID, intActionCount, intEmbeddedSeqNum, strUpdateGUID)  'UpdateGUID ties the attachment to its audit log entry
+            Add_EmbeddedAttachment(intSiteID, strFileName, intFileLen, ms.ToArray(), intRecordID, intRecordTypeID, intActionCount, intEmbeddedSeqNum, strUpdateGUID)  'UpdateGUID ties the attachment to its audit log entry
 
         End If
 
@@ -611,6 +612,7 @@ Partial Public Class dalvaRia
                 strSQL = "INSERT INTO tbl_ChangeRequestAuditAttach " + strFieldList + " VALUES " + strValues
             Case 3
                 'Right now there is no filestore for eLearning
+                Return 0
 
         End Select
 

@@ -28,7 +28,7 @@ Public Class DalvaRiaTests
                     "DELETE FROM tbl_ChangeRequestAudit WHERE ChangeRequestID = @p0; DELETE FROM tbl_ChangeRequests WHERE ChangeRequestID = @p0", recordID)
     End Sub
 
-    Private Shared Sub MailToHelpdesk(subject As String, body As String, Optional attachment As String = Nothing, Optional htmlBody As String = Nothing)
+    Private Shared Sub MailToHelpdesk(subject As String, body As String, Optional attachment As String = Nothing, Optional htmlBody As String = Nothing, Optional images As Integer = 1)
         Dim message As New MimeMessage()
         message.From.Add(New MailboxAddress("User One", "user1@example.local"))
         message.To.Add(New MailboxAddress("Service Desk", "helpdesk@example.local"))
@@ -36,9 +36,11 @@ Public Class DalvaRiaTests
         Dim builder As New BodyBuilder With {.TextBody = body}
         If attachment IsNot Nothing Then builder.Attachments.Add(attachment, System.Text.Encoding.ASCII.GetBytes("log line 1"))
         If htmlBody IsNot Nothing Then
-            ' a small PNG shown inline through its Content-ID
-            Dim image = builder.LinkedResources.Add("dot.png", Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg=="))
-            image.ContentId = "dot"
+            ' small PNGs shown inline through their Content-IDs dot, img2, img3, ...
+            For i As Integer = 1 To images
+                Dim name As String = If(i = 1, "dot", "img" & i)
+                builder.LinkedResources.Add(name & ".png", Convert.FromBase64String("iVBORw0KGgoAAAANSUhEUgAAAAEAAAABCAYAAAAfFcSJAAAADUlEQVR42mP8z8BQDwAEhQGAhKmMIQAAAABJRU5ErkJggg==")).ContentId = name
+            Next
             builder.HtmlBody = htmlBody
         End If
         message.Body = builder.ToMessageBody()
@@ -210,6 +212,21 @@ Public Class DalvaRiaTests
         Assert.NotNull(callID)
         Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE CallID = @p0 AND FileSize = 70", callID)))
         Assert.Contains("getstream.aspx?", CStr(Scalar("SELECT Description FROM tbl_Calls WHERE CallID = @p0", callID)))
+    End Sub
+
+    <Fact>
+    Public Sub ElevenEmbeddedImagesKeepTheirOwnLinksAndBytes()
+        Dim subject As String = "Screenshots " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk(subject, "See the screenshots", htmlBody:="<img src=""cid:dot"">" & String.Concat(Enumerable.Range(2, 10).Select(Function(i) "<img src=""cid:img" & i & """>")), images:=11)
+
+        RunOneTick()
+
+        Dim callID As Object = Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject)
+        RemoveRecordAfter(callID)
+        ' image 1's link leaves those of images 10 and 11 whole; each stored file is just its 70 bytes
+        Assert.Contains("&seqnum=10&", CStr(Scalar("SELECT Description FROM tbl_Calls WHERE CallID = @p0", callID)))
+        Assert.Contains("&seqnum=11&", CStr(Scalar("SELECT Description FROM tbl_Calls WHERE CallID = @p0", callID)))
+        Assert.Equal(11, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE CallID = @p0 AND DATALENGTH(FileObject) = 70", callID)))
     End Sub
 
     <Fact>
