@@ -180,8 +180,8 @@ Partial Public Class dalvaRia
 
         Try
             ' This returns one row per condition, and every row repeats the rule-level columns.
-            ' The loop needs all rows of one rule to be adjacent. Ordering by RuleOrder keeps them
-            ' together only when each rule has its own RuleOrder.
+            ' The loop needs all rows of one rule to be adjacent. Ordering by RuleOrder and then
+            ' RuleID keeps them together, also when rules share a RuleOrder.
             strSQL = "SELECT tbl_RoutingRules.RuleID, tbl_RoutingRules.RuleName, tbl_RoutingRules.TemplateID, tbl_RoutingRules.QueueID, tbl_RoutingRules.GroupID, tbl_RoutingRules.UserID, tbl_RoutingRules.Key1, tbl_RoutingRules.Key2, tbl_RoutingRules.Key3, tbl_RoutingRules.CallTypeID, " & _
                     "tbl_RoutingRules.PriorityID, tbl_RoutingRules.UrgencyID, tbl_RoutingRules.RiskID, tbl_RoutingRules.ProductTypeID, tbl_RoutingRules.ProductID, tbl_RoutingRules.ImpactID, tbl_RoutingRules.ServiceAreaID, tbl_RoutingRules.SymptomCodeID, tbl_RoutingRules.CauseCodeID, tbl_RoutingRules.OpenConfirmation, tbl_RoutingRuleTypeData.RuleTypeID, tbl_RoutingRuleTypeData.RuleData " & _
                     "FROM tbl_RoutingRules LEFT OUTER JOIN " & _
@@ -191,7 +191,7 @@ Partial Public Class dalvaRia
                     "tbl_RoutingRuleTypeData ON tbl_RoutingRules.RuleID = tbl_RoutingRuleTypeData.RuleID INNER JOIN " & _
                     "tbl_RoutingRuleTypes ON tbl_RoutingRuleTypeData.RuleTypeID = tbl_RoutingRuleTypes.RuleTypeID " & _
                     "WHERE (tbl_RoutingRules.Status = 1) AND (tbl_RoutingRuleTypes.Status = 1) " & _
-                    "ORDER BY tbl_RoutingRules.RuleOrder, tbl_RoutingRuleTypeData.RuleTypeID"
+                    "ORDER BY tbl_RoutingRules.RuleOrder, tbl_RoutingRules.RuleID, tbl_RoutingRuleTypeData.RuleTypeID"
 
             Dim db As Database = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(strConnect)
             dsRoutingRules = db.ExecuteDataSet(CommandType.Text, strSQL)
@@ -504,18 +504,17 @@ Partial Public Class dalvaRia
                     Dim strFirstChr As String = String.Empty
                     Dim strLastChr As String = String.Empty
                     For intCount = 0 To intMaxIndex
-                        arrWords(intCount) = Replace(arrWords(intCount), "'", "''", 1, -1, CompareMethod.Text)
-                        arrWords(intCount) = Replace(arrWords(intCount), Chr(34), "'", 1, -1, CompareMethod.Text)
+                        arrWords(intCount) = arrWords(intCount).Trim
+                        ' An empty entry, such as one left by a trailing comma or an empty
+                        ' RuleData, is skipped and the remaining entries are still tried.
+                        If arrWords(intCount) = "" Then Continue For
                         strFirstChr = Mid(arrWords(intCount), 1, 1)
-                        ' Mid throws when its start is 0, which happens for an empty entry such as
-                        ' one left by a trailing comma or an empty RuleData. The catch then
-                        ' returns 0 and the remaining entries are not tried.
                         strLastChr = Mid(arrWords(intCount), Len(arrWords(intCount)), 1)
                         ' Every * is removed, not only the outer ones, so "a*b" is tested as "ab".
-                        ' The first and last characters were read before trimming. In "x, *y" the
-                        ' second entry starts with a space, so it is matched as the whole word
-                        ' "y".
-                        arrWords(intCount) = Replace(arrWords(intCount).Trim, "*", "", 1, -1, CompareMethod.Text)
+                        ' The first and last characters are read after trimming, so in "x, *y" the
+                        ' second entry is matched as ending with "y". The remaining text is
+                        ' matched literally.
+                        arrWords(intCount) = Regex.Escape(Replace(arrWords(intCount).Trim, "*", "", 1, -1, CompareMethod.Text))
                         If strFirstChr = "*" Then
                             If strLastChr = "*" Then 'contains
                                 ' A lone * leaves an empty pattern here, and an empty pattern
@@ -537,7 +536,9 @@ Partial Public Class dalvaRia
                                     Exit For
                                 End If
                             Else 'is
-                                If Regex.IsMatch(strSourceData, "\b" & arrWords(intCount).Trim & "\b", RegexOptions.IgnoreCase) Then
+                                ' Whole word; unlike \b this also holds for a word that starts or ends
+                                ' with a symbol, such as "[URGENT]".
+                                If Regex.IsMatch(strSourceData, "(?<!\w)" & arrWords(intCount).Trim & "(?!\w)", RegexOptions.IgnoreCase) Then
                                     intStatus = 1
                                     Exit For
                                 End If

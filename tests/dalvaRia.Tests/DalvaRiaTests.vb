@@ -230,6 +230,28 @@ Public Class DalvaRiaTests
     End Sub
 
     <Fact>
+    Public Sub RoutingRulesWithTheSameOrderAreJudgedOnAllTheirConditions()
+        For ruleType As Integer = 1 To 3
+            If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)) = 0 Then
+                Execute("INSERT INTO tbl_RoutingRuleTypes (RuleTypeID, Status) VALUES (@p0, 1)", ruleType)
+                RemoveAfter("DELETE FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)
+            End If
+        Next
+        ' rule 91 wants the helpdesk address and a subject word the mail lacks; rule 92 another sender
+        Execute("INSERT INTO tbl_RoutingRules (RuleID, RuleName, TemplateID, QueueID, PriorityID, CallTypeID, OpenConfirmation, Status, RuleOrder) VALUES (91, 'Both', 0, 1, 1, 2, 0, 1, 1), (92, 'Other', 0, 1, 1, 2, 0, 1, 1)")
+        Execute("INSERT INTO tbl_RoutingRuleTypeData (RuleID, RuleTypeID, RuleData) VALUES (91, 1, 'helpdesk@example.local'), (91, 3, '*NOSUCHWORD*'), (92, 2, 'nobody@example.local')")
+        RemoveAfter("DELETE FROM tbl_RoutingRuleTypeData WHERE RuleID IN (91, 92); DELETE FROM tbl_RoutingRules WHERE RuleID IN (91, 92)")
+        Dim subject As String = "Keyboard sticks " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk(subject, "The keyboard sticks.")
+
+        RunOneTick()
+
+        RemoveRecordAfter(Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject))
+        ' no rule applies: queue 1's starting priority (3), not the rules' (1)
+        Assert.Equal(3, CInt(Scalar("SELECT PriorityID FROM tbl_Calls WHERE Subject = @p0", subject)))
+    End Sub
+
+    <Fact>
     Public Sub RepliesWithTaskOrChangeRequestTagUpdateThoseRecords()
         Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
         Dim taskID As Integer = tools.Get_NewTask(False)
