@@ -91,7 +91,7 @@ Partial Public Class dalvaRia
 
                             ' Text comparison makes the tag match case-insensitive, anywhere in
                             ' the body.
-                            If InStr(EmailBody, strTag, CompareMethod.Text) > 0 Then
+                            If strTag <> "" AndAlso InStr(EmailBody, strTag, CompareMethod.Text) > 0 Then
                                 check = True
                                 WriteToDebugLog(Now & " >> Call Tag detected")
                             Else

@@ -230,6 +230,20 @@ Public Class DalvaRiaTests
     End Sub
 
     <Fact>
+    Public Sub TagRoutingRuleWithoutATagLeavesOrdinaryMailToTheQueue()
+        Execute("INSERT INTO tbl_TagRoutingRules (TagRoutingName, TagRoutingStatus, TagRoutingOrder, OpenConfirmation, TagRoutingData) VALUES ('No tag', 1, 1, 0, '<TagRoute><CallTag><CallTemplate>4</CallTemplate></CallTag></TagRoute>')")
+        RemoveAfter("DELETE FROM tbl_TagRoutingRules WHERE TagRoutingName = 'No tag'")
+        Dim subject As String = "Monitor flickers " & Guid.NewGuid().ToString("N")
+        MailToHelpdesk(subject, "The monitor flickers.")
+
+        RunOneTick()
+
+        RemoveRecordAfter(Scalar("SELECT CallID FROM tbl_Calls WHERE Subject = @p0", subject))
+        ' queue 1's starting priority (3), not template 4's (1)
+        Assert.Equal(3, CInt(Scalar("SELECT PriorityID FROM tbl_Calls WHERE Subject = @p0", subject)))
+    End Sub
+
+    <Fact>
     Public Sub RoutingRulesWithTheSameOrderAreJudgedOnAllTheirConditions()
         For ruleType As Integer = 1 To 3
             If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)) = 0 Then
