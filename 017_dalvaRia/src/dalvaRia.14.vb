@@ -136,17 +136,28 @@ Partial Public Class dalvaRia
                 "VALUES (" & intRecordID.ToString & ", " & intRecordTypeID.ToString & ", " & intFormID.ToString & ", " & intNextInstanceID.ToString & ")"
 
             Dim db As SqlDatabase = New SqlDatabase(oGlobalSettings.FCTDSN)
-            intReturnCode = db.ExecuteNonQuery(CommandType.Text, strSQL)
+            Using oConnection As DbConnection = db.CreateConnection()
+                oConnection.Open()
+                Dim oTransaction As DbTransaction = oConnection.BeginTransaction()
+                Try
+                    intReturnCode = db.ExecuteNonQuery(oTransaction, CommandType.Text, strSQL)
 
-            strSQL = "INSERT INTO tbl_VFCTFormStatus (FormID, ResponseID, DateEntered, LastUpdated, InstanceID) " & _
-                    "VALUES (" & intFormID.ToString & ", " & intRecordID & ", '" & AlreRen.belroLor.Library.DBTools.DBDateWriteFormat(Now) & "', '" & AlreRen.belroLor.Library.DBTools.DBDateWriteFormat(Now) & "', " & intNextInstanceID.ToString & ")"
-            intReturnCode = intReturnCode + db.ExecuteNonQuery(CommandType.Text, strSQL)
+                    strSQL = "INSERT INTO tbl_VFCTFormStatus (FormID, ResponseID, DateEntered, LastUpdated, InstanceID) " & _
+                            "VALUES (" & intFormID.ToString & ", " & intRecordID & ", '" & AlreRen.belroLor.Library.DBTools.DBDateWriteFormat(Now) & "', '" & AlreRen.belroLor.Library.DBTools.DBDateWriteFormat(Now) & "', " & intNextInstanceID.ToString & ")"
+                    Dim intStatusRows As Integer = db.ExecuteNonQuery(oTransaction, CommandType.Text, strSQL)
 
-            If intReturnCode > 0 Then
-                blnReturnCode = True
-            Else
-                blnReturnCode = False
-            End If
+                    If intReturnCode > 0 AndAlso intStatusRows > 0 Then
+                        oTransaction.Commit()
+                        blnReturnCode = True
+                    Else
+                        oTransaction.Rollback()
+                        blnReturnCode = False
+                    End If
+                Catch
+                    oTransaction.Rollback()
+                    Throw
+                End Try
+            End Using
 
             db = Nothing
 
@@ -175,8 +186,8 @@ Partial Public Class dalvaRia
                 "ORDER BY AssetID"
 
         Try
-            objRecordTemplateAssets.DataSetName = "RecordTemplateAssets"
             objRecordTemplateAssets = db.ExecuteDataSet(CommandType.Text, strSQL)
+            objRecordTemplateAssets.DataSetName = "RecordTemplateAssets"
 
         Catch ex As Exception
             WriteToDebugLog(Now & " >> Failed to load Record Template Assets DataSet: " & ex.Source & " - " & ex.Message)
@@ -204,8 +215,8 @@ Partial Public Class dalvaRia
                 "ORDER BY SheetTemplateID, InstanceID"
 
         Try
-            objRecordTemplateSheets.DataSetName = "RecordTemplateSheets"
             objRecordTemplateSheets = db.ExecuteDataSet(CommandType.Text, strSQL)
+            objRecordTemplateSheets.DataSetName = "RecordTemplateSheets"
 
         Catch ex As Exception
             WriteToDebugLog(Now & " >> Failed to load Record Template Sheets DataSet: " & ex.Source & " - " & ex.Message)
@@ -465,7 +476,7 @@ Partial Public Class dalvaRia
             Dim intCount As Integer = 0
             For intCount = 0 To objFileTypeDataSet.Tables("FileType").Rows.Count - 1
                 If IsDBNull(objFileTypeDataSet.Tables("FileType").Rows(intCount)("FileExtension")) = False Then
-                    If CStr(objFileTypeDataSet.Tables("FileType").Rows(intCount)("MimeType")) = MimeType Then
+                    If IsDBNull(objFileTypeDataSet.Tables("FileType").Rows(intCount)("MimeType")) = False AndAlso CStr(objFileTypeDataSet.Tables("FileType").Rows(intCount)("MimeType")) = MimeType Then
                         intMimeCount = intMimeCount + 1
                         strFileExtension = CStr(objFileTypeDataSet.Tables("FileType").Rows(intCount)("FileExtension"))
                         strFileExtension = strFileExtension.ToLower
@@ -493,37 +504,37 @@ Partial Public Class dalvaRia
         Dim strReplacementText As String = String.Empty
 
         ' Remove Script tags
-        Dim oRegExPattern As New Regex("(<script)")
+        Dim oRegExPattern As New Regex("(<script)", RegexOptions.IgnoreCase)
         For Each oMatch As Match In oRegExPattern.Matches(strTempMessageBody)
             ' Match positions start at 0, string functions start at 1
             intStartIndex = oMatch.Index() + 1
-            intEndIndex = InStr(intStartIndex, strMessageBody, "</script>", CompareMethod.Text)
+            intEndIndex = InStr(intStartIndex, strTempMessageBody, "</script>", CompareMethod.Text)
             If intEndIndex > 0 Then
                 intEndIndex = intEndIndex + 9
                 ' Strip out script inclusive of pointers
-                strReplacementText = Mid(strMessageBody, intStartIndex, intEndIndex - intStartIndex)
+                strReplacementText = Mid(strTempMessageBody, intStartIndex, intEndIndex - intStartIndex)
                 ' Replace the provided text with the empty string
                 strMessageBody = Replace(strMessageBody, strReplacementText, "", 1, 1, CompareMethod.Text)
             End If
         Next
 
         ' Remove base tags
-        oRegExPattern = New Regex("(<base)")
+        oRegExPattern = New Regex("(<base)", RegexOptions.IgnoreCase)
         For Each oMatch As Match In oRegExPattern.Matches(strTempMessageBody)
             ' Match positions start at 0, string functions start at 1
             intStartIndex = oMatch.Index() + 1
             ' must find either </base> or <base ... />
             ' check for the three possible outcomes
-            intEndIndex = InStr(intStartIndex, strMessageBody, "</base>", CompareMethod.Text) + 7
+            intEndIndex = InStr(intStartIndex, strTempMessageBody, "</base>", CompareMethod.Text) + 7
             If intEndIndex = 7 Then
-                intEndIndex = InStr(intStartIndex, strMessageBody, "/>", CompareMethod.Text) + 2
+                intEndIndex = InStr(intStartIndex, strTempMessageBody, "/>", CompareMethod.Text) + 2
             End If
             If intEndIndex = 2 Then
-                intEndIndex = InStr(intStartIndex, strMessageBody, ">", CompareMethod.Text)
+                intEndIndex = InStr(intStartIndex, strTempMessageBody, ">", CompareMethod.Text)
             End If
             If intEndIndex > 0 Then
                 ' Strip out script inclusive of pointers
-                strReplacementText = Mid(strMessageBody, intStartIndex, intEndIndex - intStartIndex)
+                strReplacementText = Mid(strTempMessageBody, intStartIndex, intEndIndex - intStartIndex)
                 ' Replace the provided text with the empty string
                 strMessageBody = Replace(strMessageBody, strReplacementText, "", 1, 1, CompareMethod.Text)
             End If
