@@ -101,7 +101,7 @@ Partial Public Class dalvaRia
         blnLoopThroughMessages = True
 
         ' The loop ends only when a step clears blnLoopThroughMessages, or after a single pass
-        ' in debug mode. A repeated message ID by itself does not end it.
+        ' in debug mode. A repeated message ID also ends it.
         While blnLoopThroughMessages = True
             Select Case intMailProtocol
                 Case MAILINPROTOCOL.POP3
@@ -327,6 +327,7 @@ Partial Public Class dalvaRia
                 '// This would create an infinite loop.
                 If strPreviousMessageID = strCurrentMessageID And blnMessageError = False Then
                     blnSendToProcessing = False
+                    blnLoopThroughMessages = False
                     WriteToDebugLog(Now & " >> Detected previous message id: " & strPreviousMessageID)
                 Else
                     WriteToDebugLog(Now & " >> Detected new message id: " & strCurrentMessageID)
