@@ -419,6 +419,7 @@ Partial Public Class dalvaRia
 
             WriteToDebugLog(Now & " >> Message is a new Call")
             blnAssignQueueID = False
+            Dim lngOriginalCallID As Integer = lngNewCallID
             lngNewCallID = New_CallID()
             lngRecordID = lngNewCallID
             lngRecordTypeID = RECORDTYPE.Call
@@ -711,11 +712,11 @@ Partial Public Class dalvaRia
                     If blnRedirect And Not (intNewCallID = -1) Then
                         'callxx contains a tag - this is a redirect call from the existing callxx, log this call in queuez
                         intUserQueue = intNewCallID
-                        lngParentRecordID = lngNewCallID
+                        lngParentRecordID = lngOriginalCallID
                         strSubject = "Redirect Call"
                     End If
 
-                    If Not intApplyDefaultQueue = 1 AndAlso Not blnRedirect AndAlso intMailboxQueueID <> 0 AndAlso intRedirectCallID > 0 Then
+                    If Not intApplyDefaultQueue = 1 AndAlso Not blnRedirect AndAlso intMailboxQueueID <> 0 AndAlso intRedirectCallID >= 0 Then
                         'new call in the mailbox queue - put this in the queue that owns the mailbox after processing the custom tag  " Redirect to QueueZ"
                         intUserQueue = intRedirectCallID
                         WriteToDebugLog(Now & " >> Multi Mailbox Enabled. New Calls Will Be Mapped To The Default Queue Of The Mailbox.")
@@ -750,7 +751,7 @@ Partial Public Class dalvaRia
 
                 WriteToDebugLog(Now & " >> Determine if an open confirmation email is to be sent to the requestor(s)")
                 blnProcessOpenNotification = False
-                If Not IsDBNull(objQDataSet.Tables(0).Rows(intUserQueue).Item("OpenConfirmationOnAutoLog")) Then
+                If intUserQueue <> -1 AndAlso Not IsDBNull(objQDataSet.Tables(0).Rows(intUserQueue).Item("OpenConfirmationOnAutoLog")) Then
                     blnProcessOpenNotification = CBool(objQDataSet.Tables(0).Rows(intUserQueue).Item("OpenConfirmationOnAutoLog"))
                 End If
                 ' set blnProcessOpenNotification to blnCustomRouteDisableGlobalOpenRequestCheck result if either blnProcessRouteRule 
@@ -1180,7 +1181,12 @@ Partial Public Class dalvaRia
                     WriteToDebugLog(Now & " >> Checking for Task embedded email objects")
 
                     Dim tempString As String = ""
-                    tempString = Process_EmbeddedObjects(intSiteID, lngNewTaskID, 2, objMail)
+                    Select Case intMailProtocol
+                        Case MAILINPROTOCOL.EWS
+                            tempString = Process_EWSEmbeddedObjects(intSiteID, lngNewTaskID, 2, EWSEmailMessage)
+                        Case Else
+                            tempString = Process_EmbeddedObjects(intSiteID, lngNewTaskID, 2, objMail)
+                    End Select
                     If tempString <> "" Then
                         WriteToDebugLog(Now & " >> Embedded Task email objects detected")
                         strNewCallBody = tempString
