@@ -441,10 +441,13 @@ Partial Public Class dalvaRia
                 "" & oGlobalSettings.SysLabels("SysLabel18") & ": " & HtmlText(oNewCallDetails.ReqComputer) & "<br />" & _
                 "" & oGlobalSettings.SysLabels("SysLabel19") & ": " & HtmlText(oNewCallDetails.ReqUsername) & "<br />"
 
+            Dim blnFirstAuditDone As Boolean = False
+
             Try
                 If blnCheckEmailXML = True And blnLogByObject = True Then
 
                     intAudit = oActionDetails.Update_AuditLog(intCallID, 0, intSiteID, 268, 1, strAudit, strFrom, strTo, strCc, strBcc, strSubject, strBody, "", 0, 0, 0, 0, "")
+                    blnFirstAuditDone = True
                     intAudit = oActionDetails.Update_AuditLog(intCallID, 0, intSiteID, 20, 1, strAudit, strFrom, strTo, strCc, strBcc, strSubject, oNewCallDetails.Description, "", 0, 0, 1, 1, "")
 
                 Else
@@ -455,9 +458,13 @@ Partial Public Class dalvaRia
 
             Catch ex As Exception
 
+                WriteToDebugLog(Now() & " >> Audit log write failed, retrying: " & ex.ToString)
+
                 If blnCheckEmailXML = True And blnLogByObject = True Then
 
-                    intAudit = oActionDetails.Update_AuditLog(intCallID, 0, intSiteID, 268, 1, strAudit, strFrom, strTo, strCc, strBcc, strSubject, strBody, "", 0, 0, 0, 0, "")
+                    If Not blnFirstAuditDone Then
+                        intAudit = oActionDetails.Update_AuditLog(intCallID, 0, intSiteID, 268, 1, strAudit, strFrom, strTo, strCc, strBcc, strSubject, strBody, "", 0, 0, 0, 0, "")
+                    End If
                     intAudit = oActionDetails.Update_AuditLog(intCallID, 0, intSiteID, 20, 1, strAudit, strFrom, strTo, strCc, strBcc, strSubject, oNewCallDetails.Description, "", 0, 0, 1, 1, "")
 
                 Else
