@@ -81,10 +81,9 @@ Partial Public Class dalvaRia
         Try
             If intTktStart <> 0 Then
                 For i = (intTktStart + Len(strStart)) To Len(strSubject)
-                    ' Each character is compared with the whole suffix, so the scan can only stop
-                    ' on a one-character suffix. With a longer suffix it never stops and the
-                    ' result stays 0.
-                    If Mid(strSubject, i, 1).ToUpper <> strEnd.ToUpper Then
+                    ' The text at each position is compared with the whole suffix, so the scan
+                    ' stops where the suffix begins, whatever its length.
+                    If Mid(strSubject, i, Len(strEnd)).ToUpper <> strEnd.ToUpper Then
                         ' Non-digit characters between the tags are skipped rather than rejected,
                         ' so "1a2" yields 12.
                         If IsNumeric(Mid(strSubject, i, 1)) Then
@@ -330,8 +329,8 @@ Partial Public Class dalvaRia
         Try
             If intTktStart <> 0 Then
                 For i = (intTktStart + Len(strStart)) To Len(strSubject)
-                    ' Same one-character suffix rule as in Check_Subject_Orig.
-                    If Mid(strSubject, i, 1).ToUpper <> strEnd.ToUpper Then
+                    ' Same suffix rule as in Check_Subject_Orig.
+                    If Mid(strSubject, i, Len(strEnd)).ToUpper <> strEnd.ToUpper Then
                         If IsNumeric(Mid(strSubject, i, 1)) Then
                             strTktID = strTktID & Mid(strSubject, i, 1)
                         End If
