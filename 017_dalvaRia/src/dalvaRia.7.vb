@@ -631,6 +631,7 @@ Partial Public Class dalvaRia
                                 Try
 
                                     IAtt = DirectCast(EWSAtt, Microsoft.Exchange.WebServices.Data.ItemAttachment)
+                                    IAtt.Load()
                                     ' This load changes the message object the caller passed in.
                                     EWSEmailMessage.Load(New Microsoft.Exchange.WebServices.Data.PropertySet _
                                         (Microsoft.Exchange.WebServices.Data.ItemSchema.MimeContent))

@@ -80,7 +80,7 @@ namespace Microsoft.Exchange.WebServices.Data
         };
     }
 
-    public class ItemAttachment : Attachment { public Item Item { get; internal set; } }
+    public class ItemAttachment : Attachment { public Item Item { get; internal set; } public void Load() { } }
 
     public class AttachmentCollection : List<Attachment>
     {
