@@ -320,7 +320,7 @@ Partial Public Class dalvaRia
 			strAppDBDateFormat = ""
 		End Try
 		If strAppDBDateFormat = "" Then
-			strAppDBDateFormat = "yyyy/MM/dd HH: mm:ss"
+			strAppDBDateFormat = "yyyy/MM/dd HH:mm:ss"
 		End If
 		'Setup Database date format
 		AlreRen.belroLor.Library.DBTools.DBDateFormat = strAppDBDateFormat
