@@ -244,7 +244,7 @@ Partial Public Class obnoTia
                                & "WHERE (tbl_Calls.QueueID = " & intQueueID.ToString & ") " _
                                & "AND (tbl_Calls.SiteID = " & intSiteID.ToString & ") " _
                                & "AND (tbl_Calls.CallStatusID = 1 OR tbl_Calls.CallStatusID = 2 Or tbl_Calls.CallStatusID = 4 Or tbl_Calls.CallStatusID = 7) " _
-                               & "AND (DATEDIFF([Minute], '" & Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & "', tbl_Calls.DueDate) < " & intAlertTime.ToString & ") " _
+                               & "AND (DATEDIFF([Minute], '" & DateTime.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', tbl_Calls.DueDate) < " & intAlertTime.ToString & ") " _
                                & "AND (tbl_CallEscalations.Trigger" & intEscalationLevel.ToString & " = 0 OR tbl_CallEscalations.Trigger" & intEscalationLevel.ToString & " IS NULL)"
 
                         Dim db As Database = New SqlDatabase(strConnect)
