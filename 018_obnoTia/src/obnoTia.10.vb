@@ -29,6 +29,7 @@ Partial Public Class obnoTia
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(strConnect)
         Dim sdrImg As SqlDataReader = db.ExecuteReader(System.Data.CommandType.Text, SQL)
+        Try
 
         Dim numBytes As Integer = 0
         Dim strFilename As String = String.Empty
@@ -42,7 +43,7 @@ Partial Public Class obnoTia
                 ' bytes.
                 If InStr(strFilename, ".", CompareMethod.Text) > 0 Then
                     Extension = Mid(strFilename, InStr(strFilename, ".", CompareMethod.Text), Len(strFilename))
-                Else
+                ElseIf Not IsDBNull(sdrImg("Extension")) Then
                     Extension = CStr(sdrImg("Extension"))
                 End If
             End If
@@ -56,8 +57,10 @@ Partial Public Class obnoTia
             End If
         End If
 
+        Finally
         sdrImg.Close()
         sdrImg = Nothing
+        End Try
 
         Return objImgBytes
 
@@ -126,6 +129,7 @@ Partial Public Class obnoTia
         ' keys are put straight into the SQL text.
         db.AddInParameter(cmd, "@UpdateGUID", DbType.String, If(UpdateGUID, String.Empty))
         Dim sdrImg As SqlDataReader = db.ExecuteReader(cmd)
+        Try
 
         Dim numBytes As Integer = 0
         Dim strFilename As String = String.Empty
@@ -135,8 +139,8 @@ Partial Public Class obnoTia
                 strFilename = CStr(sdrImg("Filename"))
 
                 If InStr(strFilename, ".", CompareMethod.Text) > 0 Then
-                    Extension = Mid(strFilename, InStr(strFilename, ".", CompareMethod.Text), Len(strFilename))
-                Else
+                    Extension = Mid(strFilename, InStrRev(strFilename, ".", -1, CompareMethod.Text), Len(strFilename))
+                ElseIf Not IsDBNull(sdrImg("Extension")) Then
                     Extension = CStr(sdrImg("Extension"))
                 End If
             End If
@@ -149,8 +153,10 @@ Partial Public Class obnoTia
             End If
         End If
 
+        Finally
         sdrImg.Close()
         sdrImg = Nothing
+        End Try
 
         Return objImgBytes
 
