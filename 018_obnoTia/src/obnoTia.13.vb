@@ -50,7 +50,7 @@ Partial Public Class obnoTia
         Catch ex As Exception
             ' A failed log write counts as critical. It is reported to the Application event log,
             ' and the service is flagged to stop.
-            Logging.WriteToEventLog("Unable to write to log file... " & vbNewLine & "Source: " & ex.Source & vbNewLine & "Error: " & ex.Message, "VB.NET Application", System.Diagnostics.EventLogEntryType.Information, "Application")
+            Logging.WriteToEventLog("Unable to write to log file... " & vbNewLine & "Source: " & ex.Source & vbNewLine & "Error: " & ex.Message, "VB.NET Application", System.Diagnostics.EventLogEntryType.Error, "Application")
             Me.blnCriticalError = True
             Me.blnShutDown = True
             Shutdown()
