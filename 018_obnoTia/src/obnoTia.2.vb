@@ -65,16 +65,16 @@ Partial Public Class obnoTia
                 strSecondaryAddress = oQueueDataSet.Tables(0).Rows(intQueueLoopCount).Item("SecondaryAddress").ToString
             End If
 
-            Dim oQueueDetails As New AlreRen.belroLor.Library.QueueDetails
-            oQueueDetails.ConnectionString = strConnect
-            oQueueDetails.QueueID = intQueueId
-            oQueueDetails.GetQueueDetails()
-            strMailSubject = oQueueDetails.DDSubject
-            strMailBody = oQueueDetails.DDMessage
-
             ' The Try covers one queue only, so a failure is logged and the next queue is still
-            ' processed. Errors from GetQueueDetails above are outside it.
+            ' processed. Errors from GetQueueDetails are inside it.
             Try
+                Dim oQueueDetails As New AlreRen.belroLor.Library.QueueDetails
+                oQueueDetails.ConnectionString = strConnect
+                oQueueDetails.QueueID = intQueueId
+                oQueueDetails.GetQueueDetails()
+                strMailSubject = oQueueDetails.DDSubject
+                strMailBody = oQueueDetails.DDMessage
+
                 'get all calls that have overdue support and have not yet been actioned
                 oCallDataSet.Clear()
                 ' DATEDIFF counts minutes from now to DueDate, so a call matches once fewer than
@@ -102,11 +102,13 @@ Partial Public Class obnoTia
                     'parse the notification templates
                     Dim strPrimaryRecipient As String = ""
                     Dim strSecondaryRecipient As String = ""
-                    ' If GetCallDetails returns False, the subject and body stay empty, but the
-                    ' call is still flagged and audited.
+                    ' If GetCallDetails returns False, the call is skipped without being flagged
+                    ' or audited.
                     If oMailUtil.GetCallDetails(intCallCount) Then
                         strPrimaryRecipient = oMailUtil.ParseMailText(strMailSubject, intRegionID, True)
                         strSecondaryRecipient = oMailUtil.ParseMailText(strMailBody, intRegionID, True)
+                    Else
+                        Continue For
                     End If
                     strSecondaryRecipient = ReplaceBaseURL(strSecondaryRecipient)
                     'update the call table so we flag that the notification has been handled
@@ -147,14 +149,14 @@ Partial Public Class obnoTia
                 strSecondaryAddress = oQueueDataSet.Tables(0).Rows(intQueueLoopCount).Item("SecondaryAddress").ToString
             End If
 
-            Dim oQueueDetails As New AlreRen.belroLor.Library.QueueDetails
-            oQueueDetails.ConnectionString = strConnect
-            oQueueDetails.QueueID = intQueueId
-            oQueueDetails.GetQueueDetails()
-            strMailSubject = oQueueDetails.ESDSubject
-            strMailBody = oQueueDetails.ESDMessage
-
             Try
+                Dim oQueueDetails As New AlreRen.belroLor.Library.QueueDetails
+                oQueueDetails.ConnectionString = strConnect
+                oQueueDetails.QueueID = intQueueId
+                oQueueDetails.GetQueueDetails()
+                strMailSubject = oQueueDetails.ESDSubject
+                strMailBody = oQueueDetails.ESDMessage
+
                 'get all calls that have overdue support and have not yet been actioned
                 oCallDataSet.Clear()
                 strSQL = "SELECT CallID, EstSolDate, EstSolDateNotification " & _
@@ -181,6 +183,8 @@ Partial Public Class obnoTia
                     If oMailUtil.GetCallDetails(intCallCount) Then
                         strPrimaryRecipient = oMailUtil.ParseMailText(strMailSubject, intRegionID, True)
                         strSecondaryRecipient = oMailUtil.ParseMailText(strMailBody, intRegionID, True)
+                    Else
+                        Continue For
                     End If
                     strSecondaryRecipient = ReplaceBaseURL(strSecondaryRecipient)
                     'update the call table so we flag that the notification has been handled
