@@ -212,7 +212,7 @@ Partial Public Class obnoTia
                                     oEmailMessage.Attachments.Add(filepath, attach)
                                 Else
                                     'EWS
-                                    oEWSEmailMessage.Attachments.AddFileAttachment(filepath, attach)
+                                    oEWSEmailMessage.Attachments.AddFileAttachment(attach, filepath)
                                 End If
 
                             Else
@@ -671,11 +671,11 @@ Partial Public Class obnoTia
                         ' The fax text is written to a file and attached as "Fax.htm". Existing
                         ' attachments are set aside, removed, and re-added after it so the fax
                         ' file is always the first attachment.
+                        Dim strTempDir As String = ""
+
                         If blnFaxSendAsAttachment = True Then
 
                             WriteToDebugLog(Now & ">> Sending Fax As Attachment")
-
-                            Dim strTempDir As String = ""
 
                             strTempDir = strTempFolder & GUIDGen()
 
@@ -786,6 +786,14 @@ Partial Public Class obnoTia
                             blnSendOK = Me.LogMailDeliveryFailure(CStr(intAuditLogID), intProblemID, 4, intLinkID, strTo, strCC, strBCC, strSubject, strBody, oMailOutUtils.SendMailErrorMessage)
                         End If
 
+                        If strTempDir <> "" Then
+                            Try
+                                System.IO.Directory.Delete(strTempDir, True)
+                            Catch ex As System.Exception
+                                WriteToDebugLog(Now & ">> Failed to remove temporary folder for Fax: " & ex.Source & " - " & ex.Message)
+                            End Try
+                        End If
+
                     End If
 
                 Case Else
@@ -803,17 +811,17 @@ Partial Public Class obnoTia
                             strFrom = ""
                         End If
 
+                        If Not IsDBNull(objDataSet.Tables("AuditLog").Rows(rowCount)("Subject")) Then
+                            strSubject = CStr(objDataSet.Tables("AuditLog").Rows(rowCount)("Subject"))
+                        Else
+                            strSubject = ""
+                        End If
+
                         If IsDBNull(objDataSet.Tables("AuditLog").Rows(rowCount)("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(rowCount)("MailTo") = "" Then
                             strTo = strErrorEmail
                             strSubject = "No To: Address Specified - " & strSubject
                         Else
                             strTo = CStr(objDataSet.Tables("AuditLog").Rows(rowCount)("MailTo"))
-                        End If
-
-                        If Not IsDBNull(objDataSet.Tables("AuditLog").Rows(rowCount)("Subject")) Then
-                            strSubject = CStr(objDataSet.Tables("AuditLog").Rows(rowCount)("Subject"))
-                        Else
-                            strSubject = ""
                         End If
 
                         If Not IsDBNull(objDataSet.Tables("AuditLog").Rows(rowCount)("Notes")) Then
@@ -1082,6 +1090,9 @@ Partial Public Class obnoTia
 
                     For rowCount2 = 0 To objWDataSet.Tables("Watchers").Rows.Count - 1
                         strEmail = CStr(objWDataSet.Tables("Watchers").Rows(rowCount2)("Email"))
+                        If blnOwnerIsCallWatcher And strEmail = oProblemDetails.UserEmail Then
+                            strEmail = ""
+                        End If
                         If oQueueDetails.PrimaryAddress <> "" And strEmail <> "" And strSubject <> "" And strBody <> "" Then
                             If blnCheckBodyForHTML = True Then
                                 If oUtils1.HTMLCheck(strBody) = False Then
