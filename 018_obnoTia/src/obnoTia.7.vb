@@ -73,6 +73,7 @@ Partial Public Class obnoTia
                 ' Reset per request so that one request's result cannot close the next.
                 bAllApproved = False
                 bAllDeclined = False
+                bError = False
 
                 ' Request ID
                 If Not IsDBNull(dsResults.Tables(0).Rows(intCurrApproval)("ChangeRequestID")) Then
@@ -181,7 +182,7 @@ Partial Public Class obnoTia
                     Else
                         ' if we have enough approved responses
                         ' end the process
-                        If intNumApproved = intMinNumApprovers Then
+                        If intNumApproved >= intMinNumApprovers Then
                             bAllApproved = True
                         End If
                     End If
@@ -330,10 +331,12 @@ Partial Public Class obnoTia
                                 Dim changeReqDetails As New ChangeRequestDetails
                                 changeReqDetails.ConnectionString = strConnect
                                 changeReqDetails.ChangeRequestID = intChangeRequestID
-                                ' A failed lookup only writes a log line. The notification is
-                                ' still built and logged from whatever the object holds.
+                                ' A failed lookup writes a log line and the notification is
+                                ' skipped, so the approver stays at status 4 for the next pass.
+                                Dim bDetailsOK As Boolean = False
                                 If changeReqDetails.GetChangeRequestDetails Then
                                     WriteToDebugLog(Now() & ">> Successfully determined Change Request details")
+                                    bDetailsOK = True
                                 Else
                                     WriteToDebugLog(Now() & ">> Failed to request Change Request details")
                                 End If
@@ -348,8 +351,10 @@ Partial Public Class obnoTia
                                     WriteToDebugLog(Now() & ">> Successfully determined Queue details for Change Request")
                                 Else
                                     WriteToDebugLog(Now() & ">> Failed to request Queue details for Change Request")
+                                    bDetailsOK = False
                                 End If
 
+                                If bDetailsOK Then
                                 Dim strMailSubj As String = String.Empty
                                 Dim strMailMsg As String = String.Empty
                                 Dim oMailUtil As New AlreRen.belroLor.Library.MailUtil
@@ -437,6 +442,7 @@ Partial Public Class obnoTia
 
                                 strMailSubj = Nothing
                                 strMailMsg = Nothing
+                                End If
 
                                 oQueue = Nothing
                                 changeReqDetails = Nothing

@@ -335,4 +335,14 @@ Public Class ObnoTiaTests
         Assert.Null(FindMail("user1", subject, 0))
     End Sub
 
+    <Fact>
+    Public Sub ChangeRequestApprovedByMoreThanItsMinimumIsApproved()
+        Dim rfcID As Integer = ChangeRequestWithApprover(1, "Approved twice RFC")
+        Execute("INSERT INTO tbl_ChangeRequestApprovalLog (ChangeRequestID, SeqNum, FirstName, LastName, Email, IsMandatory, ApprovalStatusID) VALUES (@p0, 2, 'User', 'Two', 'user1@example.local', 0, 1)", rfcID)
+
+        RunOneTick()
+
+        Assert.Equal(1, CInt(Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequests WHERE ChangeRequestID = @p0", rfcID)))
+    End Sub
+
 End Class
