@@ -47,6 +47,8 @@ Partial Public Class obnoTia
                 strSQL = "SELECT Email FROM tbl_ChangeRequestWatchers WHERE ChangeRequestID = " & intRecordID.ToString
             Case 3
                 'Divisions don't have Watchers
+                dsWatchers.Tables.Add("Watchers").Columns.Add("Email", GetType(String))
+                Return dsWatchers
         End Select
 
         Dim Database As Microsoft.Practices.EnterpriseLibrary.Data.Database
@@ -192,13 +194,14 @@ Partial Public Class obnoTia
                 strSQL = "Select FileName, FileObject, FileSize From tbl_ChangeRequestAuditAttach Where ActionCount=" & intActionCount.ToString & " AND SeqNum=" & intSeqNum.ToString
 
             Case 3 'Divisions don't have Audit Logs
+                Exit Sub
 
         End Select
 
         Dim Database As Microsoft.Practices.EnterpriseLibrary.Data.Database
         Database = New SqlDatabase(strConnect)
 
-        Dim drAtt As SqlDataReader
+        Dim drAtt As SqlDataReader = Nothing
 
         Try
             drAtt = DirectCast(Database.ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
@@ -215,7 +218,7 @@ Partial Public Class obnoTia
                 strSafeFilename = strTempAttachFolder & "\" & strSafeFilename
 
                 If strTempAttachFolder <> "" Then
-                    oFileStream = New FileStream(strSafeFilename, FileMode.OpenOrCreate, FileAccess.Write)
+                    oFileStream = New FileStream(strSafeFilename, FileMode.Create, FileAccess.Write)
                     oBinaryWriter = New BinaryWriter(oFileStream)
                 Else
                     ' With no temp folder the bytes go to memory only, and strFileName is cleared.
@@ -262,6 +265,10 @@ Partial Public Class obnoTia
             strFileName = ""
             strSafeFilename = ""
             WriteToDebugLog(Now.ToString & ">> Failed to retrieve attachment from database: " & excError.Source & " - " & excError.Message)
+        Finally
+            If drAtt IsNot Nothing Then drAtt.Close()
+            If oBinaryWriter IsNot Nothing Then oBinaryWriter.Close()
+            If oFileStream IsNot Nothing Then oFileStream.Close()
         End Try
     End Sub
 
@@ -433,6 +440,7 @@ Partial Public Class obnoTia
                 strSQL = "UPDATE tbl_ChangeRequestAudit SET SendMail = 0 WHERE ActionCount=" & intActionCount.ToString
 
             Case 3 'Divisions don't have Audit Logs
+                Return blnSuccess
 
         End Select
 
@@ -481,7 +489,7 @@ Partial Public Class obnoTia
 
     Public Function Load_WatcherActions(ByVal intQueueID As Integer) As Boolean
         Dim blnSuccess As Boolean = False
-        Dim drWatcherActions As SqlDataReader
+        Dim drWatcherActions As SqlDataReader = Nothing
 
         ' Cleared first so actions from an earlier queue never remain. colWatcherActions must
         ' already exist.
@@ -489,7 +497,7 @@ Partial Public Class obnoTia
 
         strSQL = "SELECT tbl_SystemActions.ActionID, tbl_SystemActions.Watchers, " & _
                         "tbl_SystemActionTemplates.TemplateID, tbl_SystemActionTemplates.Watchers AS QueueWatchers, tbl_SystemActionTemplates.PrimaryIsWatcher AS QueuePrimaryIsWatcher, tbl_SystemActionTemplates.SecondaryIsWatcher AS QueueSecondaryIsWatcher, tbl_SystemActionTemplates.QueueID " & _
-                        "FROM tbl_SystemActions LEFT OUTER JOIN tbl_SystemActionTemplates ON tbl_SystemActions.ActionID = tbl_SystemActionTemplates.ActionID AND (tbl_SystemActionTemplates.QueueID = " & intQueueID.ToString & ") OR (tbl_SystemActionTemplates.QueueID IS NULL) " & _
+                        "FROM tbl_SystemActions LEFT OUTER JOIN tbl_SystemActionTemplates ON tbl_SystemActions.ActionID = tbl_SystemActionTemplates.ActionID AND (tbl_SystemActionTemplates.QueueID = " & intQueueID.ToString & " OR tbl_SystemActionTemplates.QueueID IS NULL) " & _
                         "ORDER BY tbl_SystemActions.ActionID"
 
         WriteToDebugLog(Now.ToString & ">> Loading Watcher Actions For Queue ID: " & intQueueID.ToString)
@@ -555,6 +563,8 @@ Partial Public Class obnoTia
         Catch excError As Exception
             WriteToDebugLog(Now.ToString & ">> Failed to load Watcher Actions: " & excError.Source & " - " & excError.Message)
 
+        Finally
+            If drWatcherActions IsNot Nothing Then drWatcherActions.Close()
         End Try
 
         Return blnSuccess
