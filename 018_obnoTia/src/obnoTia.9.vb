@@ -202,7 +202,7 @@ Partial Public Class obnoTia
 
         Try
 
-            Dim proc As Process() = Nothing
+            Dim proc As Process() = System.Diagnostics.Process.GetProcessesByName(ProcessName)
 
             If proc Is Nothing OrElse proc.Length = 0 Then
                 WriteToDebugLog(Now & ">> ERROR: " & ProcessName & " is not running")
@@ -265,10 +265,10 @@ Partial Public Class obnoTia
                 For Each objXMLAttribute In objColXMLAttributes
                     ' Attribute names must match exactly, including case.
                     If String.Compare(objXMLAttribute.Name, "name") = 0 Then
-                        strCSItemType = objXMLAttribute.InnerXml.ToString
+                        strCSItemType = objXMLAttribute.Value
                     End If
                     If String.Compare(objXMLAttribute.Name, "connectionString") = 0 Then
-                        strCSItemValue = objXMLAttribute.InnerXml.ToString
+                        strCSItemValue = objXMLAttribute.Value
                     End If
                 Next
                 ' The entry name is matched without regard to case. If several entries match, the
