@@ -247,6 +247,7 @@ Partial Public Class obnoTia
 
         Try
             strCustomServiceName = ConfigurationManager.AppSettings("CustomServiceName")
+            If String.IsNullOrEmpty(strCustomServiceName) Then strCustomServiceName = "obnoTia"
 
         Catch ex As Exception
             strCustomServiceName = "obnoTia"
@@ -296,7 +297,7 @@ Partial Public Class obnoTia
                 If Mid(strTempFolder, Len(strTempFolder), 1) <> "\" Then strTempFolder = strTempFolder & "\"
             End If
             'Check to see if the folder exists
-            If Not Directory.Exists(strTempFolder) Then
+            If strTempFolder <> "" AndAlso Not Directory.Exists(strTempFolder) Then
                 'Create the folder
                 Directory.CreateDirectory(strTempFolder)
                 Logging.WriteToEventLog("Create log folder """ & strTempFolder & """", strCustomServiceName, EventLogEntryType.Information, "Application")

@@ -345,4 +345,16 @@ Public Class ObnoTiaTests
         Assert.Equal(1, CInt(Scalar("SELECT ApprovalStatusID FROM tbl_ChangeRequests WHERE ChangeRequestID = @p0", rfcID)))
     End Sub
 
+    <Fact>
+    Public Sub WorkerRunsWithNoTempFolder()
+        Dim tempFolder = CStr(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'tempfolder'"))
+        SetSetting("TempFolder", "")
+        Try
+            RunOneTick()
+        Finally
+            SetSetting("TempFolder", tempFolder)
+            IO.File.Delete("obnoTiaLog.txt")
+        End Try
+    End Sub
+
 End Class
