@@ -87,6 +87,8 @@ Public Partial Class caldaLor
             intScheduleID = 0
             intRepeat = 0
             intRepeatCount = 0
+            intEndDateStatus = 0
+            dteNextCallDate = Nothing
 
             If Not IsDBNull(t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("ScheduleID")) Then
                 intScheduleID = CInt(t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("ScheduleID"))
@@ -230,6 +232,9 @@ Public Partial Class caldaLor
                         ' Repeat 3 with a stored RepeatCount of 2 gives 3, so the schedule is
                         ' deactivated. blnScheduleStatus stays True, so this last call is still
                         ' logged.
+                        If Not IsDBNull(t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("RepeatCount")) Then
+                            intRepeatCount = CInt(t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("RepeatCount"))
+                        End If
                         If blnCanCallLog = True Then
                             If Not IsDBNull(t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("RepeatCount")) Then
                                 intRepeatCount = CInt(t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("RepeatCount"))
@@ -272,7 +277,7 @@ Public Partial Class caldaLor
             ' and be saved inactive in the same pass.
             t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("ScheduleStatus") = blnProcessCall
             t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("RepeatCount") = intRepeatCount
-            If Not IsNothing(dteNextCallDate) Then
+            If dteNextCallDate <> Date.MinValue Then
                 t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("NextDate") = dteNextCallDate
                 If blnScheduleStatus = True Then
                     If Not IsDBNull(t_dsScheduledCalls.Tables("ScheduledCalls").Rows(intCounter)("TemplateID")) Then

@@ -96,6 +96,26 @@ Public Class SchedulerTests
         Assert.False(CBool(Scalar("SELECT ScheduleStatus FROM tbl_CallSchedules WHERE ScheduleID = @p0", intScheduleID)))
     End Sub
 
+    <Fact>
+    Public Sub ScheduleWithoutFrequencyLogsNothingAndMonthlyOffDayKeepsItsCount()
+        Dim intScheduleID As Integer = Added("tbl_CallSchedules", "ScheduleID", NewID("tbl_CallSchedules", "ScheduleID"))
+        Added("tbl_CallSchedules", "ScheduleID", intScheduleID + 1)
+        Dim intTemplateID As Integer = CInt(Scalar("SELECT MIN(TemplateID) FROM tbl_CallTemplates WHERE Subject NOT IN ('', '[IGNORE]')"))
+        Dim datDue As Date = Now.AddMinutes(-2)
+        datDue = datDue.AddTicks(-(datDue.Ticks Mod TimeSpan.TicksPerSecond))
+        ' monthly on another day than the due one, 1 of 3 runs done; then a schedule without a frequency
+        Scalar("INSERT INTO tbl_CallSchedules (ScheduleID, ScheduleName, TemplateID, ScheduleStatus, EndDateStatus, NextDate, Repeat, RepeatCount, Frequency, Every, DayNum) VALUES (@p0, 'monthly', @p1, 1, 2, @p2, 3, 1, 3, 1, @p3)", intScheduleID, intTemplateID, datDue, If(datDue.Day = 1, 2, 1))
+        Scalar("INSERT INTO tbl_CallSchedules (ScheduleID, ScheduleName, TemplateID, ScheduleStatus, NextDate) VALUES (@p0, 'no frequency', @p1, 1, @p2)", intScheduleID + 1, intTemplateID, datDue)
+        Dim strSubject As String = CStr(Scalar("SELECT Subject FROM tbl_CallTemplates WHERE TemplateID = @p0", intTemplateID))
+        Dim intCalls As Integer = CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE Subject = @p0", strSubject))
+
+        RunOnce()
+
+        Assert.Equal(intCalls + 1, CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE Subject = @p0", strSubject)))
+        Assert.Equal(1, CInt(Scalar("SELECT RepeatCount FROM tbl_CallSchedules WHERE ScheduleID = @p0", intScheduleID)))
+        Assert.Equal(datDue, CDate(Scalar("SELECT NextDate FROM tbl_CallSchedules WHERE ScheduleID = @p0", intScheduleID + 1)))
+    End Sub
+
     <Theory>
     <InlineData("2026-12-14 09:00", "2026-12-16 09:00", True)>   ' Monday -> Wednesday, same week
     <InlineData("2026-12-18 09:00", "2026-12-28 09:00", False)>  ' Friday (not ticked) -> Monday two weeks on
