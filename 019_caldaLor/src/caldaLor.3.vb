@@ -133,6 +133,9 @@ Partial Public Class caldaLor
             strMailCc = ""
             strMailBcc = ""
             strReportParameters = ""
+            intEndDateStatus = 0
+            intReportOutput = 0
+            datCalcNextDate = Nothing
 
             ' ======================================================
             '   Get Schedule ID
@@ -308,10 +311,10 @@ Partial Public Class caldaLor
                             ' difference is 0. This run is sent, and NextDate is stored as 10:00.
                             If DateDiff(DateInterval.Minute, datCalcNextDate, datEndDate) <= 0 Then
                                 blnNextRun = False
-                                ' Example: with a calculated next run of 10:05 and an end of
-                                ' 10:00, the difference is -5. The due run is not sent, and
+                                ' Example: with a due run of 10:05 and an end of 10:00, the
+                                ' difference is -5. The due run is not sent, and
                                 ' NextDate is kept at its current value.
-                                If DateDiff(DateInterval.Minute, datCalcNextDate, datEndDate) < 0 Then
+                                If DateDiff(DateInterval.Minute, datNextDate, datEndDate) < 0 Then
                                     datCalcNextDate = datNextDate
                                     blnTriggerUpdate = False
                                 End If
@@ -331,7 +334,7 @@ Partial Public Class caldaLor
             ' ======================================================
             '   Update Next Report Run Date
             ' ======================================================
-            If Not IsNothing(datCalcNextDate) Then
+            If datCalcNextDate <> Date.MinValue Then
                 ' NextDate is advanced before the send. A failed download or email therefore does
                 ' not cause the run to be retried on the next pass.
                 dsScheduledReports.Tables("ScheduledReports").Rows(i).Item("NextDate") = datCalcNextDate
@@ -344,7 +347,7 @@ Partial Public Class caldaLor
                         intReportID = CInt(dsScheduledReports.Tables("ScheduledReports").Rows(i).Item("ReportID"))
                         WriteToDebugLog(Now & ">> Sending Report ID: " & intReportID.ToString)
 
-                        strReportName = CStr(dsScheduledReports.Tables("ScheduledReports").Rows(i).Item("ReportName"))
+                        strReportName = dsScheduledReports.Tables("ScheduledReports").Rows(i).Item("ReportName").ToString
                         ' Every character that is not an ASCII letter or digit becomes an
                         ' underscore. For example, "Sales Q1/2" becomes "Sales_Q1_2". The cleaned
                         ' name is used for the attachment file name and in the email subject and

@@ -182,6 +182,25 @@ Public Class SchedulerTests
     End Sub
 
     <Fact>
+    Public Sub ReportWithoutNameOrEndingBeforeItsNextRunIsStillSent()
+        ' the first report has no name; the second ends by a date between this run and its next, so this run is its last
+        Dim intReportID As Integer = NewID("tbl_Reports", "ReportID")
+        Dim intScheduleID As Integer = NewID("tbl_ReportSchedules", "ScheduleID")
+        For i As Integer = 0 To 1
+            Scalar("INSERT INTO tbl_Reports (ReportID, ReportName, Frequency, Every, Weekdays, EndDateStatus, EndDate, MailTo, ExportReportAs) VALUES (@p0, @p1, 1, 1, 0, @p2, @p3, @p4, '0')", Added("tbl_Reports", "ReportID", intReportID + i), If(i = 0, DBNull.Value, CObj("Ending")), 1 + 2 * i, Now.AddHours(1), "report" & (intReportID + i) & "@example.local")
+            Scalar("INSERT INTO tbl_ReportSchedules (ScheduleID, ReportID, ScheduleStatus, NextDate, RepeatCount) VALUES (@p0, @p1, 1, @p2, 0)", Added("tbl_ReportSchedules", "ScheduleID", intScheduleID + i), intReportID + i, Now.AddMinutes(-2))
+        Next
+
+        RunOnce()
+
+        For i As Integer = 0 To 1
+            Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAudit WHERE ActionID = -54 AND MailTo = @p0", "report" & (intReportID + i) & "@example.local")))
+            Assert.True(CDate(Scalar("SELECT NextDate FROM tbl_ReportSchedules WHERE ScheduleID = @p0", intScheduleID + i)) > Now.AddHours(20))
+        Next
+        Assert.False(CBool(Scalar("SELECT ScheduleStatus FROM tbl_ReportSchedules WHERE ScheduleID = @p0", intScheduleID + 1)))
+    End Sub
+
+    <Fact>
     Public Sub ReportThatCannotBeFetchedIsStillMailedWithNotice()
         Dim intReportID As Integer = Added("tbl_Reports", "ReportID", NewID("tbl_Reports", "ReportID"))
         Scalar("INSERT INTO tbl_Reports (ReportID, ReportName, Frequency, Every, Weekdays, EndDateStatus, MailTo, ExportReportAs) VALUES (@p0, 'Unreachable', 1, 1, 0, 1, 'user1@example.local', '4')", intReportID)
