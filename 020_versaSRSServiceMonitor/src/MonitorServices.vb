@@ -518,6 +518,7 @@ Public Class MonitorServices
             ' gathered in the pass that sends it.
             strStatisticsMessage = ""
             blnServiceProcessState = True
+            Try
             Logging.WriteToLogFile(strDebugLogFileName, "" & Now() & ">> Checking size of log file")
 
             Logging.Check_LogFile(strDebugLogFileName, intMaxFileSize, intLogRetentionDays)
@@ -544,7 +545,9 @@ Public Class MonitorServices
                 End If
             End If
 
+            Finally
             blnServiceProcessState = False
+            End Try
         End If
 
     End Sub
@@ -642,7 +645,7 @@ Public Class MonitorServices
                                         blnDalvaRiaFailed = False
                                     End If
                                 End If
-                            End If
+                            Else
                             ' Date Time Stamp Is Inside Threshold and Service is running So Reset Flags
                             ' Send a notification that the service has auto recovered
                             If intServiceErrors(1) > 0 Then
@@ -663,6 +666,7 @@ Public Class MonitorServices
                                 intServiceErrorsThresholdReset(1) = 0
                                 intServiceErrors(1) = 0
                                 intFinalRestartStatus(1) = 0
+                            End If
                             End If
 
                             ' Show the service memory usage
@@ -758,7 +762,7 @@ Public Class MonitorServices
                                         blnObnoTiaFailed = False
                                     End If
                                 End If
-                            End If
+                            Else
                             ' Date Time Stamp Is Inside Threshold and Service is running So Reset Flags
                             ' Send a notification that the service has auto recovered
                             If intServiceErrors(2) > 0 Then
@@ -773,6 +777,7 @@ Public Class MonitorServices
                                 intServiceErrorsThresholdReset(2) = 0
                                 intServiceErrors(2) = 0
                                 intFinalRestartStatus(2) = 0
+                            End If
                             End If
 
                             ' Show the service memory usage
@@ -858,7 +863,7 @@ Public Class MonitorServices
                                         blnCaldaLorFailed = False
                                     End If
                                 End If
-                            End If
+                            Else
                             ' Date Time Stamp Is Inside Threshold and Service is running So Reset Flags
                             ' Send a notification that the service has auto recovered
                             If intServiceErrors(3) > 0 Then
@@ -873,6 +878,7 @@ Public Class MonitorServices
                                 intServiceErrorsThresholdReset(3) = 0
                                 intServiceErrors(3) = 0
                                 intFinalRestartStatus(3) = 0
+                            End If
                             End If
 
                             ' Show the service memory usage
@@ -973,7 +979,7 @@ Public Class MonitorServices
                                             blnVersaCRMMailInFailed = False
                                         End If
                                     End If
-                                End If
+                                Else
                                 ' Date Time Stamp Is Inside Threshold and Service is running So Reset Flags
                                 ' Send a notification that the service has auto recovered
                                 If intServiceErrors(5) > 0 Then
@@ -988,6 +994,7 @@ Public Class MonitorServices
                                     intServiceErrorsThresholdReset(5) = 0
                                     intServiceErrors(5) = 0
                                     intFinalRestartStatus(5) = 0
+                                End If
                                 End If
 
                                 ' Show the service memory usage
@@ -1072,7 +1079,7 @@ Public Class MonitorServices
                                             blnVersaCRMMailOutFailed = False
                                         End If
                                     End If
-                                End If
+                                Else
                                 ' Date Time Stamp Is Inside Threshold and Service is running So Reset Flags
                                 ' Send a notification that the service has auto recovered
                                 If intServiceErrors(6) > 0 Then
@@ -1087,6 +1094,7 @@ Public Class MonitorServices
                                     intServiceErrorsThresholdReset(6) = 0
                                     intServiceErrors(6) = 0
                                     intFinalRestartStatus(6) = 0
+                                End If
                                 End If
 
                                 ' Show the service memory usage
@@ -1199,9 +1207,8 @@ Public Class MonitorServices
                         datTime = fi.LastWriteTime
                     End If
                 Next
-                ' With an empty name, the tail read below opens the folder path itself and throws;
-                ' the outer handler logs it and no alert is sent. When the folder does not exist,
-                ' the bare prefix is used as the file name.
+                ' With an empty name, the tail read below is skipped and the alert goes out without
+                ' log lines. When the folder does not exist, the bare prefix is used as the file name.
                 strCustomLogName = strFilename
             End If
 
@@ -1262,6 +1269,7 @@ Public Class MonitorServices
                         If intNumLinesMessage > 0 Then
 
                             Dim strMessage1 As String = String.Empty
+                            If File.Exists(strServicesLogFolder & strCustomLogName) Then
                             Using sr As StreamReader = New StreamReader((strServicesLogFolder & strCustomLogName))
                                 Dim intLine As Integer = 0
                                 Dim intChar As Integer
@@ -1272,10 +1280,8 @@ Public Class MonitorServices
                                 ' Walks back from the end one byte at a time and stops after
                                 ' NumLinesMessage + 1 line feeds, counting the one that ends the
                                 ' last line. With 5, it stops at the sixth LF from the end. A file
-                                ' with fewer line feeds makes Seek go before the start and throw
-                                ' an IOException, which the outer handler logs, and the alert is
-                                ' not sent.
-                                Do While intLine < (intNumLinesMessage + 1)
+                                ' with fewer line feeds is read from its start.
+                                Do While intLine < (intNumLinesMessage + 1) AndAlso -intPosition <= sr.BaseStream.Length
                                     sr.BaseStream.Seek(intPosition, SeekOrigin.End)
                                     intChar = sr.Read()
                                     ' Needed after each Read. Without it, the next Read returns
@@ -1287,12 +1293,13 @@ Public Class MonitorServices
                                 Loop
                                 ' Positioned one byte before the last line feed counted, then read
                                 ' to the end.
-                                sr.BaseStream.Seek(intPosition, SeekOrigin.End)
+                                sr.BaseStream.Seek(Math.Max(intPosition, -sr.BaseStream.Length), SeekOrigin.End)
                                 strMessage1 = sr.ReadToEnd
                                 ' The body is sent as HTML, so CRLF breaks become <br /> to stay
                                 ' visible.
                                 strMessage1 = Replace(strMessage1, vbCrLf, "<br />", 1, -1, CompareMethod.Text)
                             End Using
+                            End If
                             strMessage = Replace(strMessage, "[ERRORMESSAGE]", strMessage1, 1, -1, CompareMethod.Text)
                             objMessage.BodyParts.Add(strMessage, BodyPartFormat.HTML)
                         Else
@@ -1348,8 +1355,9 @@ Public Class MonitorServices
         Dim serviceName As String = String.Empty
         Dim serviceRealName As String = String.Empty
         Dim blnReturn As Boolean = False
-        ' Clears the shared error code on entry. On return it holds 0, 1002 or 1003, whatever code
-        ' the caller had set before the call.
+        ' Clears the shared error code on entry. On return it holds 1002 or 1003 on failure, and
+        ' otherwise the code the caller had set before the call.
+        Dim intCallerErrorCode As Integer = _intErrorCode
         _intErrorCode = 0
         ' With RestartFailedService not set to 1, nothing is counted or restarted and the result
         ' is always False, so no restart alerts go out either.
@@ -1520,6 +1528,7 @@ Public Class MonitorServices
             End Try
 
         End If
+        If _intErrorCode = 0 Then _intErrorCode = intCallerErrorCode
         Return blnReturn
     End Function
 
@@ -1657,14 +1666,16 @@ Public Class MonitorServices
             ' Backslash and quote are escaped so a display name containing them still forms one
             ' WQL string literal.
             strQ = "SELECT StartMode FROM Win32_Service WHERE DisplayName = '" & serviceName.Replace("\", "\\").Replace("'", "\'") & "'"
-            Dim getServiceStartupType As New ManagementObjectSearcher(strQ)
-            Dim services As ManagementObjectCollection = getServiceStartupType.Get()
+            Using getServiceStartupType As New ManagementObjectSearcher(strQ)
+            Using services As ManagementObjectCollection = getServiceStartupType.Get()
 
             For Each service As ManagementObject In services
                 If CStr(service.Item("StartMode")).ToUpper = "DISABLED" Then
                     intReturn = 1
                 End If
             Next
+            End Using
+            End Using
             Logging.WriteToLogFile(strDebugLogFileName, "" & Now() & ">> " & vbTab & If(intReturn = 1, "YES - Skip Service", "NO"))
         Catch ex As Exception
             Logging.WriteToLogFile(strDebugLogFileName, "" & Now() & ">> Method IsServiceDisabled Failed: " & ex.Source & " - " & ex.Message)
@@ -2250,7 +2261,7 @@ Public Class MonitorServices
                 strStatisticsMessage = strStatisticsMessage & "" & Now() & ">> Application Pool Usage: " & vbCrLf
             End If
 
-            Dim manager As Microsoft.Web.Administration.ServerManager = New Microsoft.Web.Administration.ServerManager
+            Using manager As Microsoft.Web.Administration.ServerManager = New Microsoft.Web.Administration.ServerManager
             Dim collection As Microsoft.Web.Administration.ApplicationPoolCollection = manager.ApplicationPools
             Dim objAppPool As Microsoft.Web.Administration.ApplicationPool
             ' The setting that turns this report on is split on commas into the pool names to
@@ -2270,7 +2281,7 @@ Public Class MonitorServices
                 If blnAppPool = True Then
                     strMessage = strMessage & ">> Application Pool: " & objAppPool.Name & vbCrLf & _
                                  ">> Framework Version: " & objAppPool.ManagedRuntimeVersion & vbCrLf & _
-                                 ">> State: " & IIf(objAppPool.State = "1", "Running", IIf(objAppPool.State = "2", "Stopping", IIf(objAppPool.State = "3", "Starting", "Stop"))) & vbCrLf & _
+                                 ">> State: " & IIf(objAppPool.State = "1", "Running", IIf(objAppPool.State = "2", "Stopping", IIf(objAppPool.State = "3", "Stop", IIf(objAppPool.State = "0", "Starting", "Unknown")))) & vbCrLf & _
                                  ">> Restart Time (Mins.): " & objAppPool.Recycling.PeriodicRestart.Time.ToString & vbCrLf & _
                                  ">> Restart Duration (Mins.): " & objAppPool.Recycling.PeriodicRestart.Time.Duration.TotalMinutes & vbCrLf
 
@@ -2294,6 +2305,7 @@ Public Class MonitorServices
             If intEmailStatistics > 0 Then
                 strStatisticsMessage = strStatisticsMessage & strMessage & vbCrLf
             End If
+            End Using
 
         Catch ex As Exception
             Logging.WriteToLogFile(strDebugLogFileName, "" & Now() & ">> ShowApplicationPoolUsage Error: " & ex.Source & " - " & ex.Message)

@@ -116,6 +116,34 @@ Public Class MonitorTests
     End Sub
 
     <Fact>
+    Public Sub AlertMailCarriesAShortServiceLogWhole()
+        Dim oMonitor = NewMonitor()
+        File.WriteAllText(Path.Combine(LogFolder, "caldaLorLog_test.bak"), "caldaLor line 1" & vbCrLf & "caldaLor line 2" & vbCrLf)
+        Dim datSent As DateTimeOffset = DateTimeOffset.Now
+
+        Assert.True(oMonitor.SendEmailAlert(3, 1009))
+
+        Assert.Contains("caldaLor line 1", FindMail("Service alert: caldaLor", datSent).HtmlBody)
+    End Sub
+
+    <Fact>
+    Public Sub PassAfterAFailedPassStillRuns()
+        Dim oMonitor = NewMonitor()
+        ' a malformed mail template makes the due statistics mail throw
+        Dim strTemplate As String = Path.GetTempFileName()
+        File.WriteAllText(strTemplate, "<broken")
+        GetType(Global.versaSRSServiceMonitor.MonitorServices).GetField("strMailTemplate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(oMonitor, strTemplate)
+        Threading.Thread.Sleep(2500) ' EmailStatistics is 1 second
+
+        Dim exFirst As Exception = Record.Exception(AddressOf oMonitor.Process)
+        Dim exSecond As Exception = Record.Exception(AddressOf oMonitor.Process)
+        File.Delete(strTemplate)
+
+        Assert.NotNull(exFirst)
+        Assert.NotNull(exSecond) ' the second pass ran too
+    End Sub
+
+    <Fact>
     Public Sub StatisticsMailIsSentWhenDue()
         Dim oMonitor = NewMonitor()
         Threading.Thread.Sleep(2500) ' EmailStatistics is 1 second
