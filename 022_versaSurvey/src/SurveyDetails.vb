@@ -580,7 +580,7 @@ Public Class SurveyDetails
     ''' </summary>
     Public Function GetNextInstanceID(ByVal FormID As Integer, ByVal ResponseID As String, Optional ByVal blnUseGUID As Boolean = False) As Integer
         ' Stays 1 when the respondent has no rows for this form, because MAX returns NULL then.
-        ' Otherwise this is the highest stored InstanceID, not that value plus one.
+        ' Otherwise this is one more than the highest stored InstanceID.
         Dim NextInstanceID As Integer = 1
 
         Dim objversaSurveyDB As New SqlDatabase(strConnect)
@@ -598,7 +598,7 @@ Public Class SurveyDetails
 
         Dim srdReader As SqlDataReader = objversaSurveyDB.ExecuteReader(objversaSurveyDBCommand)
         If srdReader.Read AndAlso Not IsDBNull(srdReader.Item("NumRec")) Then
-            NextInstanceID = srdReader.Item("NumRec")
+            NextInstanceID = CInt(srdReader.Item("NumRec")) + 1
         End If
         srdReader.Close()
         srdReader = Nothing

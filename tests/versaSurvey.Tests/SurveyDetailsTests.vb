@@ -48,6 +48,14 @@ Public Class SurveyDetailsTests
     End Sub
 
     <Fact>
+    Public Sub SecondSubmissionIsANewInstance()
+        Dim survey As New SurveyDetails With {.ConnectionString = ConnectionString}
+        survey.XMLResponseCreation(Response(1, number.ToString(), False, "First"))
+        survey.XMLResponseCreation(Response(1, number.ToString(), False, "Second"))
+        Assert.Equal(3, survey.GetNextInstanceID(1, number.ToString()))
+    End Sub
+
+    <Fact>
     Public Sub ReportQueryHasAColumnPerQuestionAndRuns()
         Dim survey As New SurveyDetails With {.ConnectionString = ConnectionString}
         Dim query = survey.GenerateReport(1)
