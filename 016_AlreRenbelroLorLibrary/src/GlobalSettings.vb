@@ -1784,7 +1784,7 @@ Public Class GlobalSettings
         ' only what was added before it.
         Dim blnError As Boolean = True
         Dim strSQL As String = ""
-        Dim dtrSysTags As SqlClient.SqlDataReader
+        Dim dtrSysTags As SqlClient.SqlDataReader = Nothing
         Me.hshSysTags.Clear()
         ' The Hashtable does not keep this ORDER BY; its enumeration order is unspecified. Callers
         ' that need tags sorted by name must sort them themselves.
@@ -1805,13 +1805,14 @@ Public Class GlobalSettings
             dtrSysTags = Nothing
         Catch ex As Exception
             blnError = False
+            If dtrSysTags IsNot Nothing Then dtrSysTags.Close()
         End Try
         Return blnError
     End Function
     Public Function LoadSysCallStatus() As Boolean
         Dim blnError As Boolean = True
         Dim strSQL As String = String.Empty
-        Dim dtrSysCallStatus As SqlClient.SqlDataReader
+        Dim dtrSysCallStatus As SqlClient.SqlDataReader = Nothing
         ' Cleared before the query, so after a failure the table is empty or partial, and callers
         ' holding it see that.
         Me.hshSysCallStatus.Clear()
@@ -1833,13 +1834,14 @@ Public Class GlobalSettings
             dtrSysCallStatus = Nothing
         Catch ex As Exception
             blnError = False
+            If dtrSysCallStatus IsNot Nothing Then dtrSysCallStatus.Close()
         End Try
         Return blnError
     End Function
     Public Function LoadSysProblemStatus() As Boolean
         Dim blnError As Boolean = True
         Dim strSQL As String = String.Empty
-        Dim dtrSysProblemStatus As SqlClient.SqlDataReader
+        Dim dtrSysProblemStatus As SqlClient.SqlDataReader = Nothing
         ' Cleared before the query, so after a failure the table is empty or partial, and callers
         ' holding it see that.
         Me.hshSysProblemStatus.Clear()
@@ -1859,13 +1861,14 @@ Public Class GlobalSettings
             dtrSysProblemStatus = Nothing
         Catch ex As Exception
             blnError = False
+            If dtrSysProblemStatus IsNot Nothing Then dtrSysProblemStatus.Close()
         End Try
         Return blnError
     End Function
     Public Function LoadSysChangeRequestStatus() As Boolean
         Dim blnError As Boolean = True
         Dim strSQL As String = String.Empty
-        Dim dtrSysChangeRequestStatus As SqlClient.SqlDataReader
+        Dim dtrSysChangeRequestStatus As SqlClient.SqlDataReader = Nothing
         ' Cleared before the query, so after a failure the table is empty or partial, and callers
         ' holding it see that.
         Me.hshSysChangeRequestStatus.Clear()
@@ -1885,6 +1888,7 @@ Public Class GlobalSettings
             dtrSysChangeRequestStatus = Nothing
         Catch ex As Exception
             blnError = False
+            If dtrSysChangeRequestStatus IsNot Nothing Then dtrSysChangeRequestStatus.Close()
         End Try
         Return blnError
     End Function
