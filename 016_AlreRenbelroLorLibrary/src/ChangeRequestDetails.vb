@@ -2658,7 +2658,7 @@ Public Class ChangeRequestDetails
         If oChangeRequestDetailsNew.ChangeRequest <> oChangeRequestDetailsOld.ChangeRequest Then
             ' The multi-line text fields are logged with <br /> line breaks. The requestor blocks
             ' further down use vbCrLf, so the two kinds of entry render differently.
-            strLogEntry = CStr(oGlobalSettings.SysLabels("SysLabel41")) & " updated from<br /><br />" & oChangeRequestDetailsOld.ChangeRequest & "<br /><br />to<br /><br />" & oChangeRequestDetailsNew.ChangeRequest
+            strLogEntry = CStr(oGlobalSettings.SysLabels("SysLabel41")) & " updated from<br /><br />" & System.Net.WebUtility.HtmlEncode(oChangeRequestDetailsOld.ChangeRequest) & "<br /><br />to<br /><br />" & System.Net.WebUtility.HtmlEncode(oChangeRequestDetailsNew.ChangeRequest)
 
             oChangeRequestActionDetails.Update_AuditLog(oChangeRequestDetailsNew.ChangeRequestID, 0, Me.intSiteID, 200, intHDUserID, strLogEntry, "", "", "", "", oChangeRequestDetailsNew.ChangeRequest, "", "", 0, 0, 1, 1, strGeoLocation)
         End If
@@ -2894,19 +2894,19 @@ Public Class ChangeRequestDetails
         End If
 
         If oChangeRequestDetailsNew.BusinessImpactAnalysis <> oChangeRequestDetailsOld.BusinessImpactAnalysis Then
-            strLogEntry = CStr(oGlobalSettings.SysLabels("SysLabel37")) & " updated from<br /><br />" & oChangeRequestDetailsOld.BusinessImpactAnalysis & "<br /><br />to<br /><br />" & oChangeRequestDetailsNew.BusinessImpactAnalysis
+            strLogEntry = CStr(oGlobalSettings.SysLabels("SysLabel37")) & " updated from<br /><br />" & System.Net.WebUtility.HtmlEncode(oChangeRequestDetailsOld.BusinessImpactAnalysis) & "<br /><br />to<br /><br />" & System.Net.WebUtility.HtmlEncode(oChangeRequestDetailsNew.BusinessImpactAnalysis)
 
             oChangeRequestActionDetails.Update_AuditLog(oChangeRequestDetailsNew.ChangeRequestID, 0, Me.intSiteID, 229, intHDUserID, strLogEntry, "", "", "", "", oChangeRequestDetailsNew.ChangeRequest, "", "", 0, 0, 1, 1, strGeoLocation)
         End If
 
         If oChangeRequestDetailsNew.BusinessProductivityLoss <> oChangeRequestDetailsOld.BusinessProductivityLoss Then
-            strLogEntry = CStr(oGlobalSettings.SysLabels("SysLabel38")) & " updated from<br /><br />" & oChangeRequestDetailsOld.BusinessProductivityLoss & "<br /><br />to<br /><br />" & oChangeRequestDetailsNew.BusinessProductivityLoss
+            strLogEntry = CStr(oGlobalSettings.SysLabels("SysLabel38")) & " updated from<br /><br />" & System.Net.WebUtility.HtmlEncode(oChangeRequestDetailsOld.BusinessProductivityLoss) & "<br /><br />to<br /><br />" & System.Net.WebUtility.HtmlEncode(oChangeRequestDetailsNew.BusinessProductivityLoss)
 
             oChangeRequestActionDetails.Update_AuditLog(oChangeRequestDetailsNew.ChangeRequestID, 0, Me.intSiteID, 230, intHDUserID, strLogEntry, "", "", "", "", oChangeRequestDetailsNew.ChangeRequest, "", "", 0, 0, 1, 1, strGeoLocation)
         End If
 
         If oChangeRequestDetailsNew.TechnicalResources <> oChangeRequestDetailsOld.TechnicalResources Then
-            strLogEntry = CStr(oGlobalSettings.SysLabels("SysLabel39")) & " updated from<br /><br />" & oChangeRequestDetailsOld.TechnicalResources & "<br /><br />to<br /><br />" & oChangeRequestDetailsNew.TechnicalResources
+            strLogEntry = CStr(oGlobalSettings.SysLabels("SysLabel39")) & " updated from<br /><br />" & System.Net.WebUtility.HtmlEncode(oChangeRequestDetailsOld.TechnicalResources) & "<br /><br />to<br /><br />" & System.Net.WebUtility.HtmlEncode(oChangeRequestDetailsNew.TechnicalResources)
 
             oChangeRequestActionDetails.Update_AuditLog(oChangeRequestDetailsNew.ChangeRequestID, 0, Me.intSiteID, 231, intHDUserID, strLogEntry, "", "", "", "", oChangeRequestDetailsNew.ChangeRequest, "", "", 0, 0, 1, 1, strGeoLocation)
         End If
