@@ -1188,8 +1188,6 @@ Public Class ProblemTemplateDetails
 
             ' HD User
             If (Not IsDBNull(objDataReader("HDUserID"))) Then
-                ' If HDUserID is NULL, this block is skipped and the HD user fields are not
-                ' reassigned here.
                 intHDUserID = CType(objDataReader("HDUserID"), Integer)
 
                 If (Not IsDBNull(objDataReader("HDFirstName"))) Then
@@ -1209,6 +1207,11 @@ Public Class ProblemTemplateDetails
                 ' "Ann ", and two NULL names give a single space.
                 strHDUserFullName = strHDUserFirstName & " " & strHDUserLastName
 
+            Else
+                intHDUserID = 0
+                strHDUserFirstName = String.Empty
+                strHDUserLastName = String.Empty
+                strHDUserFullName = String.Empty
             End If
 
             ' DateEntered
