@@ -713,9 +713,6 @@ Public Class CallActionDetails
             Else
                 strResolution = ""
             End If
-            ' When HDUserID is NULL, the user ID and the three name fields are not assigned and
-            ' keep whatever they held before this call. Call Clear first to start from empty
-            ' values.
             If IsDBNull(drTemp("HDUserID")) = False Then
                 intHDUserID = drTemp("HDUserID")
 
@@ -733,6 +730,11 @@ Public Class CallActionDetails
                 ' The full name is first and last name joined by one space. A first name alone
                 ' leaves a trailing space, and two empty names give a single space.
                 strHDUserFullName = strHDUserFirstName & " " & strHDUserLastName
+            Else
+                intHDUserID = 0
+                strHDUserFirstName = ""
+                strHDUserLastName = ""
+                strHDUserFullName = ""
             End If
             If IsDBNull(drTemp("DateEntered")) = False Then
                 datDateEntered = drTemp("DateEntered")

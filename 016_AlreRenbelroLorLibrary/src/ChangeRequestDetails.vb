@@ -1512,9 +1512,6 @@ Public Class ChangeRequestDetails
                 Me.strPostImplementationReview = ""
             End If
 
-            ' There is no Else branch here. When HDUserID is NULL, intHDUserID and the HD user
-            ' name fields keep whatever they held before this call, so call Clear first if the
-            ' object is being reused.
             If Not IsDBNull(oDR("HDUserID")) Then
                 Me.intHDUserID = oDR("HDUserID")
 
@@ -1533,6 +1530,11 @@ Public Class ChangeRequestDetails
                 ' The full name is always first + space + last. For example, "Ann" with an empty
                 ' last name gives "Ann " with a trailing space.
                 Me.strHDUserFullName = Me.strHDUserFirstName + " " + Me.strHDUserLastName
+            Else
+                Me.intHDUserID = 0
+                Me.strHDUserFirstName = String.Empty
+                Me.strHDUserLastName = String.Empty
+                Me.strHDUserFullName = String.Empty
             End If
 
             If Not IsDBNull(oDR("DateEntered")) Then

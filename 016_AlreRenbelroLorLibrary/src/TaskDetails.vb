@@ -775,8 +775,6 @@ Public Class TaskDetails
             Else
                 strResolution = ""
             End If
-            ' With a NULL HDUserID, the user ID, both name fields and the full name all keep
-            ' whatever they held before this call.
             If Not IsDBNull(drReader.Item("HDUserID")) Then
                 intHDUserID = CInt(drReader.Item("HDUserID"))
                 If Not IsDBNull(drReader.Item("HDFirstName")) Then
@@ -792,6 +790,11 @@ Public Class TaskDetails
                 ' First and last name are joined by one space. "Ann" and "Lee" give "Ann Lee"; two
                 ' empty names give a single space.
                 strHDUserFullName = strHDUserFirstName + " " + strHDUserLastName
+            Else
+                intHDUserID = 0
+                strHDUserFirstName = ""
+                strHDUserLastName = ""
+                strHDUserFullName = ""
             End If
             ' A NULL date becomes Nothing, that is DateTime.MinValue. The save methods write
             ' MinValue back as NULL, so a NULL read in is stored again as NULL.
