@@ -1151,7 +1151,7 @@ Public Class ProblemTemplateDetails
         ' The template ID is an Integer written straight into the text, so the WHERE clause
         ' only ever holds digits.
         objDataReader = objDatabase.ExecuteReader(CommandType.Text, strDBCommand)
-
+        Try
         ' Only the first row is read. TemplateID is expected to identify at most one template.
         If (objDataReader.Read()) Then
 
@@ -1757,8 +1757,9 @@ Public Class ProblemTemplateDetails
 
         End If
 
-        ' The reader is closed on the path that returns normally.
-        objDataReader.Close()
+        Finally
+            objDataReader.Close()
+        End Try
         objDataReader = Nothing
 
         ' True only when the SELECT returned a row.
@@ -2122,12 +2123,14 @@ Public Class ProblemTemplateDetails
 
             objDatabase = New SqlDatabase(strConnectionString)
             objDataReader = objDatabase.ExecuteReader(CommandType.Text, strDBCommand)
-
+            Try
             If (objDataReader.Read()) Then
                 ' strField names the column selected by the query built in the matching Case.
                 strKey = CType(objDataReader.Item(strField), String)
             End If
-            objDataReader.Close()
+            Finally
+                objDataReader.Close()
+            End Try
             objDataReader = Nothing
 
         End If
