@@ -953,6 +953,8 @@ Public Class VersaCATContacts
             "HCountry = N'" & Replace(strHomeCountry, "'", "''") & "', " & _
             "Notes = N'" & Replace(strNotes, "'", "''") & "', " & _
             "Status = " & DBBoolean(blnStatus) & ", " & _
+            "bCustom1 = " & DBBoolean(blnBCustom1) & ", bCustom2 = " & DBBoolean(blnBCustom2) & ", bCustom3 = " & DBBoolean(blnBCustom3) & ", " & _
+            "tCustom1 = N'" & Replace(strTCustom1, "'", "''") & "', tCustom2 = N'" & Replace(strTCustom2, "'", "''") & "', tCustom3 = N'" & Replace(strTCustom3, "'", "''") & "', " & _
             "LastUpdated = '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' " & _
             "WHERE RecNum = " & intID.ToString
 
@@ -961,19 +963,16 @@ Public Class VersaCATContacts
             'End UPDATE
         Else
             'ADD NEW
-            strSQL = "SELECT UnmanagedContacts From tbl_Counters WHERE RecID=1"
+            strSQL = "UPDATE tbl_Counters SET UnmanagedContacts = UnmanagedContacts - 1 OUTPUT INSERTED.UnmanagedContacts WHERE RecID=1"
 
             objDataRdr = DirectCast(db.ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
             If objDataRdr.Read Then
                 intCounter = CInt(objDataRdr("UnmanagedContacts"))
-                intCounter -= 1
             End If
             intID = intCounter
             objDataRdr.Close()
-            strSQL = "UPDATE tbl_Counters SET UnmanagedContacts = " & intCounter.ToString & " Where RecID=1"
-            db.ExecuteNonQuery(CommandType.Text, strSQL)
 
-            strFieldList = "(RecNum, CID, Title, FirstName, MiddleName, Surname, KnownAs, JobTitle, Company, Site, CostCentre, EmployeeNumber, BOrg1, BOrg2, BOrg3, BOrg4, BComputerNum, Username, Password, BPhone, BFax, BMobile, BEmail, BWeb, BStreet, BCity, BState, BZip, BCountry, HPhone, HFax, HMobile, HEmail, HWeb, HStreet, HCity, HState, HZip, HCountry, Notes, Status, DateEntered, LastUpdated)"
+            strFieldList = "(RecNum, CID, Title, FirstName, MiddleName, Surname, KnownAs, JobTitle, Company, Site, CostCentre, EmployeeNumber, BOrg1, BOrg2, BOrg3, BOrg4, BComputerNum, Username, Password, BPhone, BFax, BMobile, BEmail, BWeb, BStreet, BCity, BState, BZip, BCountry, HPhone, HFax, HMobile, HEmail, HWeb, HStreet, HCity, HState, HZip, HCountry, Notes, Status, bCustom1, bCustom2, bCustom3, tCustom1, tCustom2, tCustom3, DateEntered, LastUpdated)"
 
             strValueList = "(" & (intID).ToString & _
             ", " & intCID.ToString & _
@@ -1015,7 +1014,9 @@ Public Class VersaCATContacts
             "N'" & Replace(strHomeZip, "'", "''") & "', " & _
             "N'" & Replace(strHomeCountry, "'", "''") & "', " & _
             "N'" & Replace(strNotes, "'", "''") & "', " & _
-            DBBoolean(blnStatus) & _
+            DBBoolean(blnStatus) & ", " & _
+            DBBoolean(blnBCustom1) & ", " & DBBoolean(blnBCustom2) & ", " & DBBoolean(blnBCustom3) & ", " & _
+            "N'" & Replace(strTCustom1, "'", "''") & "', N'" & Replace(strTCustom2, "'", "''") & "', N'" & Replace(strTCustom3, "'", "''") & "'" & _
             ", '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & _
             "', '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "')"
 
