@@ -956,25 +956,22 @@ Public Class SRSContacts
             ' are numbered from the contents of tbl_Contacts.
             If IsManagedContacts = False Then
                 If objGlobalSettings.UseMasterCounters Then
-                    strSQLString = "SELECT UnmanagedContacts From tbl_CountersMasterSite Where RecID=1"
+                    strSQLString = "UPDATE tbl_Counters SET UnmanagedContacts = (SELECT UnmanagedContacts From tbl_CountersMasterSite Where RecID=1) - 1 OUTPUT INSERTED.UnmanagedContacts Where RecID=1"
                 Else
-                    strSQLString = "SELECT UnmanagedContacts From tbl_Counters Where RecID=1"
+                    strSQLString = "UPDATE tbl_Counters SET UnmanagedContacts = UnmanagedContacts - 1 OUTPUT INSERTED.UnmanagedContacts Where RecID=1"
                 End If
                 dtrPlainRecords = myDatabase.ExecuteReader(CommandType.Text, strSQLString)
                 If dtrPlainRecords.Read Then
                     intCount = dtrPlainRecords("UnmanagedContacts")
-                    intCount = intCount - 1
                 End If
                 ' The new number is stored in the ID field before the insert is built, so the ID
                 ' property and the return value both carry the number of the row just written.
                 intID = intCount
-                ' The decremented counter is written back to tbl_Counters whichever table it was
-                ' read from, so the next unmanaged contact starts from this new value. Each
-                ' unmanaged insert takes the stored value minus one, so successive unmanaged
+                ' The decremented counter is written to tbl_Counters whichever table it was read
+                ' from, in one statement with the read. Each unmanaged insert takes the stored value
+                ' minus one, so successive unmanaged
                 ' contacts get descending record numbers; if the counter row is missing, intCount
                 ' stays 0 and the new contact is numbered 0.
-                strSQLString = "UPDATE tbl_Counters SET UnmanagedContacts = " & intCount.ToString & " Where RecID=1"
-                myDatabase.ExecuteNonQuery(CommandType.Text, strSQLString)
             Else
                 ' Managed contacts are numbered one above the highest existing RecNum. For
                 ' example, with a highest RecNum of 57 the new row gets 58; no counter table is
