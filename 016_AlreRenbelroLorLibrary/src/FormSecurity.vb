@@ -16,10 +16,10 @@ Public Class FormSecurity
 
         Dim intEncryptKey As Integer
 
-        strDate = Format(Now(), "yyyy/MM/dd")
+        strDate = Format(Now(), "yyyyMMdd")
         strDate = Replace(strDate, "/", "")
 
-        strTime = Format(Now(), "HH:mm:ss")
+        strTime = Format(Now(), "HHmmss")
         strTime = Replace(strTime, ":", "")
 
         Dim objSourse As New FormSecurity
