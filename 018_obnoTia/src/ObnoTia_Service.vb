@@ -377,7 +377,7 @@ Partial Public Class obnoTia
                 ' escalation rows that have no matching action.
                 strSQL = "SELECT tbl_ActionEscalations.TaskID, tbl_ActionEscalations.Recipients" & intEscalationLevel.ToString & ", tbl_Actions.RecordID, tbl_Actions.RecordTypeID, tbl_Actions.ActionStatusID " _
                 & "FROM tbl_ActionEscalations LEFT OUTER JOIN tbl_Actions ON tbl_ActionEscalations.TaskID = tbl_Actions.TaskID " _
-                & "WHERE (tbl_Actions.SiteID = " & intSiteID.ToString & ") AND (tbl_Actions.ActionStatusID IN (2, 3, 4, 5, 6)) AND (DATEDIFF([Minute], '" & Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & "', tbl_ActionEscalations.Trigger" & intEscalationLevel.ToString & ") <= 0) AND (tbl_ActionEscalations.TriggerStatus" & intEscalationLevel.ToString & " = 0 OR tbl_ActionEscalations.TriggerStatus" & intEscalationLevel.ToString & " IS NULL) "
+                & "WHERE (tbl_Actions.SiteID = " & intSiteID.ToString & ") AND (tbl_Actions.ActionStatusID IN (2, 3, 4, 5, 6)) AND (DATEDIFF([Minute], '" & DateTime.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', tbl_ActionEscalations.Trigger" & intEscalationLevel.ToString & ") <= 0) AND (tbl_ActionEscalations.TriggerStatus" & intEscalationLevel.ToString & " = 0 OR tbl_ActionEscalations.TriggerStatus" & intEscalationLevel.ToString & " IS NULL) "
 
                 Dim db As Database = New SqlDatabase(strConnect)
                 dsSet = db.ExecuteDataSet(CommandType.Text, strSQL)

@@ -86,7 +86,7 @@ Partial Public Class obnoTia
                            "FROM tbl_Calls " & _
                            "WHERE (QueueID = " & intQueueId.ToString & ") AND (SiteID = " & intSiteID.ToString & ") AND " & _
                             "(CallStatusID = 1 OR CallStatusID = 2 Or CallStatusID = 4 Or CallStatusID = 7) AND " & _
-                           "(DATEDIFF([Minute], '" & Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & "', DueDate) < " & intDDAlertTime.ToString & ") AND " & _
+                           "(DATEDIFF([Minute], '" & DateTime.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', DueDate) < " & intDDAlertTime.ToString & ") AND " & _
                            "(DueDateNotification = 0 OR DueDateNotification IS NULL)"
                 Dim oDB As Database = New SqlDatabase(strConnect)
                 oCallDataSet = oDB.ExecuteDataSet(CommandType.Text, strSQL)
@@ -163,7 +163,7 @@ Partial Public Class obnoTia
                            "FROM tbl_Calls " & _
                            "WHERE (QueueID = " & intQueueId.ToString & ") AND (SiteID = " & intSiteID.ToString & ") AND " & _
                            "(CallStatusID = 1 OR CallStatusID = 2 Or CallStatusID = 4 Or CallStatusID = 7) AND " & _
-                           "(DATEDIFF([Minute], '" & Format(DateTime.Now, "yyyy-MM-dd HH:mm:ss") & "', EstSolDate) < " & intESDAlertTime.ToString & ") AND " & _
+                           "(DATEDIFF([Minute], '" & DateTime.Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', EstSolDate) < " & intESDAlertTime.ToString & ") AND " & _
                            "(EstSolDateNotification = 0 OR EstSolDateNotification IS NULL)"
 
                 Dim oDB As Database = New SqlDatabase(strConnect)
