@@ -185,6 +185,9 @@ Partial Public Class obnoTia
             If IsDBNull(dsQueue.Tables(0).Rows(intQueue)("PrimaryAddress")) = False Then strPrimaryAddress = dsQueue.Tables(0).Rows(intQueue)("PrimaryAddress")
             If IsDBNull(dsQueue.Tables(0).Rows(intQueue)("SecondaryAddress")) = False Then strSecondaryAddress = dsQueue.Tables(0).Rows(intQueue)("SecondaryAddress")
 
+            ' Errors here are logged but not rethrown. They skip the remaining escalation rules of
+            ' this queue and never set the critical-error flag.
+            Try
             Dim Q = New QueueDetails With {.ConnectionString = strConnect,
                                            .QueueID = intQueueID}
             Q.GetQueueDetails()
@@ -194,9 +197,6 @@ Partial Public Class obnoTia
             'Get a list of Queue Escalation Details
             dsEscalation.Clear()
             dsEscalation = GetQueueEscalations(intQueueID)
-            ' Errors here are logged but not rethrown. They skip the remaining escalation rules of
-            ' this queue and never set the critical-error flag.
-            Try
                 For intEscalation = 0 To dsEscalation.Tables("QueueEscalations").Rows.Count - 1
 
                     ' A rule is used only if its level is from 1 to 10, AlertTime is not NULL and
@@ -262,12 +262,13 @@ Partial Public Class obnoTia
                             'Parse the call / task details and insert as required
                             strSubject = ""
                             strMessage = ""
-                            ' If the call details cannot be loaded, the subject and message stay
-                            ' empty. The call is still marked, audited and can still have its
-                            ' priority raised.
+                            ' If the call details cannot be loaded, the call is skipped without
+                            ' being marked, so the next pass tries it again.
                             If oMailUtil.GetCallDetails(intRecordID) Then
                                 strSubject = oMailUtil.ParseMailText(strESubject, intRegionID, True)
                                 strMessage = oMailUtil.ParseMailText(strEMessage, intRegionID, True)
+                            Else
+                                Continue For
                             End If
 
                             ' Text compare makes the placeholder match in any letter case. A count
