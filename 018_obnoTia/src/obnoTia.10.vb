@@ -38,11 +38,11 @@ Partial Public Class obnoTia
             If Not IsDBNull(sdrImg("Filename")) Then
                 strFilename = CStr(sdrImg("Filename"))
 
-                ' Takes everything from the first dot onward, with the dot, so "logo.png" gives
+                ' Takes everything from the last dot onward, with the dot, so "logo.png" gives
                 ' ".png". Names without a dot fall back to the extension guessed from the leading
                 ' bytes.
                 If InStr(strFilename, ".", CompareMethod.Text) > 0 Then
-                    Extension = Mid(strFilename, InStr(strFilename, ".", CompareMethod.Text), Len(strFilename))
+                    Extension = Mid(strFilename, InStrRev(strFilename, ".", -1, CompareMethod.Text), Len(strFilename))
                 ElseIf Not IsDBNull(sdrImg("Extension")) Then
                     Extension = CStr(sdrImg("Extension"))
                 End If
