@@ -170,7 +170,7 @@ Partial Public Class obnoTia
                             GetAttachmentFromDB(strAttachmentFolder, intActionCount, 1, intSeqNum, objMSAttachment, strAttachmentPath, strAttachmentName)
                             If (strAttachmentPath <> "" And strAttachmentName <> "") Then
                                 If Not IsNothing(objEWSEmail) Then
-                                    objEWSEmail.Attachments.AddFileAttachment(strAttachmentPath, strAttachmentName)
+                                    objEWSEmail.Attachments.AddFileAttachment(strAttachmentName, strAttachmentPath)
                                 Else
                                     objSMTPEmail.Attachments.Add(strAttachmentPath, strAttachmentName)
                                 End If

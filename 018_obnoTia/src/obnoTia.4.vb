@@ -216,7 +216,7 @@ Partial Public Class obnoTia
                             ' written file; otherwise it is taken from the msOutput stream.
                             If strAttachFilename <> "" And strOutputAttachFilename <> "" Then
                                 If Not IsNothing(objEWSMessage) Then
-                                    objEWSMessage.Attachments.AddFileAttachment(strAttachFilename, strOutputAttachFilename)
+                                    objEWSMessage.Attachments.AddFileAttachment(strOutputAttachFilename, strAttachFilename)
                                 Else
                                     objMessage1.Attachments.Add(strAttachFilename, strOutputAttachFilename)
                                 End If

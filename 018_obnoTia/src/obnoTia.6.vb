@@ -194,7 +194,7 @@ Partial Public Class obnoTia
                             If strAttachmentFilename <> "" And strAttachmentPath <> "" Then
                                 If Not IsNothing(objMessageEWS) Then
                                     'Add as file attachment
-                                    objMessageEWS.Attachments.AddFileAttachment(strAttachmentFilename, strAttachmentPath)
+                                    objMessageEWS.Attachments.AddFileAttachment(strAttachmentPath, strAttachmentFilename)
                                 Else
                                     objMessage.Attachments.Add(strAttachmentFilename, strAttachmentPath)
                                 End If

@@ -357,4 +357,20 @@ Public Class ObnoTiaTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub CallUpdateAttachmentIsMailedThroughEWS()
+        ' a queue that sends through EWS (its stand-in works on the local mail servers)
+        CopyQueue(92, "QueueName", "EWS queue", "SMTPStatus", True, "SMTPProtocol", 2, "SMTPServers", "http://127.0.0.1/EWS/Exchange.asmx")
+        Dim callID As Integer = NewCall("user1@example.local", queueID:=92)
+        Dim subject As String = "EWS update " & Guid.NewGuid().ToString("N")
+        Dim actionCount As Integer = QueueAudit(callID, 21, "", subject, "<p>Your call has been logged.</p>")
+        Execute("INSERT INTO tbl_CallAuditAttach (CallID, SiteID, ActionCount, SeqNum, FileName, FileSize, FileObject) VALUES (@p0, 1, @p1, 1, 'report.txt', 6, @p2)", callID, actionCount, System.Text.Encoding.ASCII.GetBytes("report"))
+
+        RunOneTick()
+
+        Dim mail = FindMail("user1", subject)
+        Assert.NotNull(mail)
+        Assert.Equal("report.txt", mail.Attachments.OfType(Of MimeKit.MimePart)().Single().FileName)
+    End Sub
+
 End Class
