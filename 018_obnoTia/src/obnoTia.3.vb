@@ -555,6 +555,7 @@ Partial Public Class obnoTia
                             End If
                     End Select
 
+                    Dim objAttachmentFolder As String = ""
                     ' The row's attachments are set aside and the fax body is written to a file,
                     ' which is attached first. The original attachments are then added back behind
                     ' it, and the message body is left empty.
@@ -562,7 +563,6 @@ Partial Public Class obnoTia
 
                         WriteToDebugLog(Now() & ">> Sending Fax As Attachment")
 
-                        Dim objAttachmentFolder As String = ""
                         objAttachmentFolder = strTempFolder & GUIDGen()
                         Try
                             Directory.CreateDirectory(objAttachmentFolder)
@@ -652,6 +652,13 @@ Partial Public Class obnoTia
                         ' Fax sends keep no per-entry retry count. A failed fax goes straight to
                         ' the failure log, and the row is flagged if logging succeeds.
                         blnSendMessage = LogMailDeliveryFailure(intActionCount, intCallID, 1, intLinkID, strTo, strCc, strBcc, strSubject, strBody, oMailOutUtils.SendMailErrorMessage)
+                    End If
+                    If objAttachmentFolder <> "" Then
+                        Try
+                            Directory.Delete(objAttachmentFolder, True)
+                        Catch ex2 As Exception
+                            WriteToDebugLog(Now() & ">> Failed to remove temporary folder for Fax: " & ex2.Source & " - " & ex2.Message)
+                        End Try
                     End If
                 End If
 

@@ -412,11 +412,11 @@ Partial Public Class obnoTia
                     '-- END FORMAT FAX
 
                     '-- Fax Send As Attachment
+                    Dim strFaxAttachPath As String = ""
                     If blnFaxSendAsAttachment Then
                         WriteToDebugLog(Now() & ">> Sending Task Fax As Attachment")
 
                         '-- create temporary attachment folder for fax
-                        Dim strFaxAttachPath As String = ""
                         strFaxAttachPath = strTempFolder & GUIDGen()
                         Try
                             System.IO.Directory.CreateDirectory(strFaxAttachPath)
@@ -521,6 +521,13 @@ Partial Public Class obnoTia
                     If blnEmailSent = False Then
                         '-- Email Failed - update SendMail Flag to 0
                         blnEmailSent = LogMailDeliveryFailure(CStr(intActionCount), intTaskID, 2, intRecordID, strEmailTo, strEmailCc, strEmailBcc, strSubject, strNotes, oMailOutUtils.SendMailErrorMessage)
+                    End If
+                    If strFaxAttachPath <> "" Then
+                        Try
+                            System.IO.Directory.Delete(strFaxAttachPath, True)
+                        Catch ex As Exception
+                            WriteToDebugLog(Now() & ">> Failed to remove temporary folder for Task Fax: " & ex.Source & " - " & ex.Message)
+                        End Try
                     End If
                 End If
             End If

@@ -662,11 +662,11 @@ Partial Public Class obnoTia
                     ' FaxToFile renders the fax body to Fax.htm. The existing attachments are set
                     ' aside and re-added after it, so Fax.htm always comes first. The body is then
                     ' emptied and the content travels only as attachments.
+                    Dim strFaxTempFolder As String = ""
                     If blnFaxSendAsAttachment = True Then
                         WriteToDebugLog(Now & ">> Sending Fax As Attachment")
 
                         'Body of email is an attachment
-                        Dim strFaxTempFolder As String = ""
 
                         strFaxTempFolder = strTempFolder & GUIDGen()
                         Try
@@ -767,6 +767,13 @@ Partial Public Class obnoTia
                         ' Fax failures are logged at once with no retry counter. A failed fax
                         ' whose failure log succeeds is marked sent and not tried again.
                         blnSendResults = LogMailDeliveryFailure(lngActionCount, lngChangeRequestID, 8, lngLinkID, strTo, strCc, strBcc, strSubject, strBody, oMailOutUtils.SendMailErrorMessage)
+                    End If
+                    If strFaxTempFolder <> "" Then
+                        Try
+                            Directory.Delete(strFaxTempFolder, True)
+                        Catch myException As Exception
+                            WriteToDebugLog(Now & ">> Failed to remove temporary folder for Fax: " & myException.Source & " - " & myException.Message)
+                        End Try
                     End If
                 End If
             End If
