@@ -797,6 +797,11 @@ Partial Public Class obnoTia
                     strOriginalEmailAddress = ""
                 End If
 
+                If Not IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("Subject")) Then
+                    strSubject = objDataSet.Tables("AuditLog").Rows(intCounter).Item("Subject")
+                Else
+                    strSubject = ""
+                End If
                 If IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")) OrElse objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo") = "" Then
                     'No To: Address Specified
                     strTo = strErrorEmail
@@ -804,12 +809,6 @@ Partial Public Class obnoTia
                 Else
                     'To: Address Specified on the Audit Log entry
                     strTo = objDataSet.Tables("AuditLog").Rows(intCounter).Item("MailTo")
-                End If
-
-                If Not IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("Subject")) Then
-                    strSubject = objDataSet.Tables("AuditLog").Rows(intCounter).Item("Subject")
-                Else
-                    strSubject = ""
                 End If
                 If Not IsDBNull(objDataSet.Tables("AuditLog").Rows(intCounter).Item("Notes")) Then
                     strBody = objDataSet.Tables("AuditLog").Rows(intCounter).Item("Notes")
