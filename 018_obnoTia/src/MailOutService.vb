@@ -187,6 +187,7 @@ Public Class MailOutService
                 If services(i).DisplayName.ToUpper = Me.ServiceName.ToUpper Then
                     services(i).Stop()
                 End If
+                services(i).Dispose()
             Next
             services = Nothing
         Catch ex As Exception
