@@ -135,6 +135,7 @@ Public Class MailOutService
                 If CType(Services(I), System.ServiceProcess.ServiceController).DisplayName.ToUpper() = Me.ServiceName.ToUpper Then
                     CType(Services(I), ServiceProcess.ServiceController).Stop()
                 End If
+                CType(Services(I), ServiceProcess.ServiceController).Dispose()
             Next
             Services = Nothing
         Catch ex As Exception

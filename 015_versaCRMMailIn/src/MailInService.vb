@@ -145,6 +145,7 @@ Public Class MailInService
                 If arrSvcs(ctr).DisplayName.ToUpper = Me.ServiceName.ToUpper Then
                     arrSvcs(ctr).Stop()
                 End If
+                arrSvcs(ctr).Dispose()
             Next
             arrSvcs = Nothing
         Catch ex As Exception
