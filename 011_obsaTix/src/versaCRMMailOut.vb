@@ -94,6 +94,7 @@ Public Class versaCRMMailOut
         strDebugLogFileName = "versaCRMMailOutLog.txt"
         Try
             strCustomServiceName = ConfigurationManager.AppSettings("CustomServiceName")
+            If String.IsNullOrEmpty(strCustomServiceName) Then strCustomServiceName = "versaCRMMailOut"
         Catch ex As Exception
             strCustomServiceName = "versaCRMMailOut"
         End Try

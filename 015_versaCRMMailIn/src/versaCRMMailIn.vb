@@ -204,6 +204,7 @@ Public Class versaCRMMailIn
         strLogTable = "versaCRMMailInLog"
         Try
             strCustomServiceName = ConfigurationManager.AppSettings("CustomServiceName")
+            If String.IsNullOrEmpty(strCustomServiceName) Then strCustomServiceName = "versaCRMMailIn"
         Catch ex As Exception
             strCustomServiceName = "versaCRMMailIn"
         End Try
