@@ -122,7 +122,7 @@ Public Class versaCRMMailOut
         If oGlobalSettings.AzureStorageConnectionString = "" Then
             strTempFolder = oGlobalSettings.TempFolder
             If strTempFolder <> "" AndAlso Not strTempFolder.EndsWith("\") Then strTempFolder = strTempFolder & "\"
-            If Not Directory.Exists(strTempFolder) Then
+            If strTempFolder <> "" AndAlso Not Directory.Exists(strTempFolder) Then
                 Directory.CreateDirectory(strTempFolder)
                 Logging.WriteToEventLog("Create log folder """ & strTempFolder & """", strCustomServiceName, EventLogEntryType.Information, "Application")
             End If

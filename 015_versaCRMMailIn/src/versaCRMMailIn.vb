@@ -247,7 +247,7 @@ Public Class versaCRMMailIn
                 End If
             End If
 
-            If Not System.IO.Directory.Exists(strTempFolder) Then
+            If strTempFolder <> "" AndAlso Not System.IO.Directory.Exists(strTempFolder) Then
                 Directory.CreateDirectory(strTempFolder)
                 Logging.WriteToEventLog("Create log folder """ & strTempFolder & """", strCustomServiceName, EventLogEntryType.Information, "Application")
             End If
