@@ -2034,10 +2034,10 @@ Public Class versaCRMMailIn
                 objAttributes = objCS.Attributes
                 For Each objAttribute In objAttributes
                     If String.Compare(objAttribute.Name, "name") = 0 Then
-                        strCSName = objAttribute.InnerXml.ToString
+                        strCSName = objAttribute.Value
                     End If
                     If String.Compare(objAttribute.Name, "connectionString") = 0 Then
-                        strCS = objAttribute.InnerXml.ToString
+                        strCS = objAttribute.Value
                     End If
                 Next
                 If strCSName.ToLower = "sqlserverconnectionstring" Then
