@@ -2146,7 +2146,7 @@ Public Class versaCRMMailIn
 
             End If
         Catch ex As Exception
-            Logging.WriteToEventLog("Unable to write to log file... " & vbCrLf & "Source: " & ex.Source & vbCrLf & "Error: " & ex.Message, "VB.NET Application", Diagnostics.EventLogEntryType.Information, "Application")
+            Logging.WriteToEventLog("Unable to write to log file... " & vbCrLf & "Source: " & ex.Source & vbCrLf & "Error: " & ex.Message, "VB.NET Application", Diagnostics.EventLogEntryType.Error, "Application")
             blnCriticalError = True
             Shutdown()
         End Try
