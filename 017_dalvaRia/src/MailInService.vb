@@ -50,6 +50,7 @@ Public Class MailInService
         Try
             For Each oService As ServiceController In ServiceController.GetServices
                 If oService.DisplayName.ToUpper = Me.ServiceName.ToUpper Then oService.Stop()
+                oService.Dispose()
             Next
         Catch ex As Exception
         End Try
