@@ -67,10 +67,10 @@ Partial Public Class dalvaRia
                 oSectionAttributes = oNode.Attributes
                 For Each oSectionAttribute In oSectionAttributes
                     If String.Compare(oSectionAttribute.Name, "name") = 0 Then
-                        strcsName = oSectionAttribute.InnerXml.ToString
+                        strcsName = oSectionAttribute.Value
                     End If
                     If String.Compare(oSectionAttribute.Name, "connectionString") = 0 Then
-                        strcsValue = oSectionAttribute.InnerXml.ToString
+                        strcsValue = oSectionAttribute.Value
                     End If
                 Next 'oSectionAttribute
                 If strcsName.ToLower = "sqlserverconnectionstring" Then
