@@ -560,7 +560,7 @@ Partial Public Class dalvaRia
         Catch ex As Exception
             AlreRen.belroLor.Library.Logging.WriteToEventLog("Unable to write to log file... " & vbCrLf & _
             "Source: " & ex.Source & vbCrLf & "Error: " & ex.Message, _
-            "VB.NET Application", EventLogEntryType.Information, "Application")
+            "VB.NET Application", EventLogEntryType.Error, "Application")
             blnCriticalError = True
             blnShutDown = True
             Shutdown()
