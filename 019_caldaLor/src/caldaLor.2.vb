@@ -261,9 +261,9 @@ Public Partial Class caldaLor
                             ' but this call is still logged and NextDate advances.
                             If DateDiff(Microsoft.VisualBasic.DateInterval.Minute, dteNextCallDate, dteEndDate) <= 0 Then
                                 blnProcessCall = False
-                                ' When the next date is past the end date, NextDate keeps the
+                                ' When the due call date is past the end date, NextDate keeps the
                                 ' current call date and no call is logged.
-                                If DateDiff(Microsoft.VisualBasic.DateInterval.Minute, dteNextCallDate, dteEndDate) < 0 Then
+                                If DateDiff(Microsoft.VisualBasic.DateInterval.Minute, dteCallDate, dteEndDate) < 0 Then
                                     dteNextCallDate = dteCallDate
                                     blnScheduleStatus = False
                                 End If

@@ -70,14 +70,14 @@ Public Class SchedulerTests
 
         RunOnce()
 
-        ' one call from the template (the ended schedule logs none)
-        Assert.Equal(intCalls + 1, CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE Subject = @p0", strSubject)))
+        ' one call from each schedule (the due run of the ending one is inside its end date)
+        Assert.Equal(intCalls + 2, CInt(Scalar("SELECT COUNT(*) FROM tbl_Calls WHERE Subject = @p0", strSubject)))
         Assert.Equal(datDue.AddDays(1), CDate(Scalar("SELECT NextDate FROM tbl_CallSchedules WHERE ScheduleID = @p0", intScheduleID)))
         Assert.Equal(1, CInt(Scalar("SELECT RepeatCount FROM tbl_CallSchedules WHERE ScheduleID = @p0", intScheduleID)))
         Assert.True(CBool(Scalar("SELECT ScheduleStatus FROM tbl_CallSchedules WHERE ScheduleID = @p0", intScheduleID)))
-        ' the ended schedule logged nothing, kept its date and was switched off
+        ' the ending schedule logged its last run, advanced and was switched off
         Assert.False(CBool(Scalar("SELECT ScheduleStatus FROM tbl_CallSchedules WHERE ScheduleID = @p0", intScheduleID + 1)))
-        Assert.Equal(datDue, CDate(Scalar("SELECT NextDate FROM tbl_CallSchedules WHERE ScheduleID = @p0", intScheduleID + 1)))
+        Assert.Equal(datDue.AddDays(1), CDate(Scalar("SELECT NextDate FROM tbl_CallSchedules WHERE ScheduleID = @p0", intScheduleID + 1)))
         ' heartbeat
         Assert.True(Math.Abs(DateDiff(DateInterval.Second, Now, CDate(Scalar("SELECT CaldaLor FROM tbl_ServiceState WHERE RecID = 1")))) < 60)
     End Sub
