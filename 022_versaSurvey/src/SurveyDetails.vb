@@ -308,8 +308,8 @@ Public Class SurveyDetails
 
         Dim srdReader As SqlDataReader
         srdReader = objversaSurveyDB.ExecuteReader(CommandType.Text, strSQL)
-        ' _strResponse is not reset here. When no row matches or Response is NULL, the value left
-        ' from an earlier call is returned.
+        ' Reset first, so no matching row or a NULL Response returns an empty string.
+        _strResponse = ""
         If srdReader.Read Then
             If Not IsDBNull(srdReader.Item("Response")) Then
                 _strResponse = srdReader.Item("Response")
