@@ -57,6 +57,7 @@ Public Class SchedulerService
                 If services(i).DisplayName.ToUpper = Me.ServiceName.ToUpper Then
                     services(i).Stop()
                 End If
+                services(i).Dispose()
             Next
         Catch ex As Exception
             'Shutdown failed.  Do nothing.
