@@ -176,6 +176,7 @@ Partial Public Class caldaLor
 
         Try
             strCustomServiceName = System.Configuration.ConfigurationManager.AppSettings("CustomServiceName")
+            If String.IsNullOrEmpty(strCustomServiceName) Then strCustomServiceName = "caldaLor"
         Catch ex As Exception
             strCustomServiceName = "caldaLor"
         End Try
