@@ -221,7 +221,7 @@ Partial Public Class caldaLor
                 End If
             End If
 
-            If Not IO.Directory.Exists(strTempFolder) Then
+            If strTempFolder <> "" AndAlso Not IO.Directory.Exists(strTempFolder) Then
                 WriteToEventLog("Create log folder """ & strTempFolder & """", strCustomServiceName, EventLogEntryType.Information, "Application")
                 IO.Directory.CreateDirectory(strTempFolder)
             End If
