@@ -307,7 +307,7 @@ Partial Public Class caldaLor
                 Logging.WriteToLogFile(strDebugLogFilename, strMessage)
             End If
         Catch ex As Exception
-            Logging.WriteToEventLog("Unable to write to log file... " & vbNewLine & "Source: " & ex.Source & vbNewLine & "Error: " & ex.Message, "VB.NET Application", EventLogEntryType.Information, "Application")
+            Logging.WriteToEventLog("Unable to write to log file... " & vbNewLine & "Source: " & ex.Source & vbNewLine & "Error: " & ex.Message, "VB.NET Application", EventLogEntryType.Error, "Application")
             blnCriticalError = True
             blnShutDown = True
             Shutdown()
