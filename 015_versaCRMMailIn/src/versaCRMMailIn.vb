@@ -820,6 +820,7 @@ Public Class versaCRMMailIn
 
                 If strPreviousMessageID = strCurrentMessageID And blnError = False Then
                     blnReadyForNext = False
+                    blnContinue = False
                     WriteToDebugLog(Now() & " >> Detected previous message id: " & strPreviousMessageID)
                 Else
                     WriteToDebugLog(Now() & " >> Detected new message id: " & strCurrentMessageID)
