@@ -1865,7 +1865,7 @@ Public Class versaCRMMailIn
                                 WriteToDebugLog(Now() & " >> Embedded Attachment Content ID:" & oFileAttachment.ContentId.ToString)
                                 strEmbeddedAttachmentName = strEmbeddedAttachmentName & "." & strExtensionName
                                 intAttachmentLen = mstreamAtt.Length
-                                Call Add_EmbeddedAttachment(strEmbeddedAttachmentName, intAttachmentLen, mstreamAtt.GetBuffer, strCorrespondenceID, strUpdateGuid, intImgNo)
+                                Call Add_EmbeddedAttachment(strEmbeddedAttachmentName, intAttachmentLen, mstreamAtt.ToArray, strCorrespondenceID, strUpdateGuid, intImgNo)
 
                                 strEmbeddedBefore = "cid:" & oFileAttachment.ContentId.ToString
                                 strEmbeddedAfter = strAppBasePath & "getcrmstream.aspx?correspondenceid=" + strCorrespondenceID + "&seqnum=" & intImgNo.ToString + "&updateguid=" + strUpdateGuid
@@ -1938,7 +1938,7 @@ Public Class versaCRMMailIn
             End If
             lngEmbeddedImageFileSize = ms.Length
 
-            Call Add_EmbeddedAttachment(strEmbeddedImageName, lngEmbeddedImageFileSize, ms.GetBuffer, strCorrespondenceID, strUpdateGUID, intEmbeddedSeqNum)
+            Call Add_EmbeddedAttachment(strEmbeddedImageName, lngEmbeddedImageFileSize, ms.ToArray, strCorrespondenceID, strUpdateGUID, intEmbeddedSeqNum)
         End If
         Return True
     End Function

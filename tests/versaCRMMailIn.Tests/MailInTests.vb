@@ -83,6 +83,8 @@ Public Class MailInTests
         Assert.Equal(attachmentRows, CInt(Scalar("SELECT COUNT(*) FROM tbl_VCRMCorrespondenceAttachments WHERE CorrespondenceID = @p0", correspondenceID)))
         ' each stored file has its own sequence number, which the body's link names
         Assert.Equal(attachmentRows, CInt(Scalar("SELECT COUNT(DISTINCT SeqNum) FROM tbl_VCRMCorrespondenceAttachments WHERE CorrespondenceID = @p0", correspondenceID)))
+        ' each stored image is just its 70 bytes
+        Assert.Equal(attachmentRows - 1, CInt(Scalar("SELECT COUNT(*) FROM tbl_VCRMCorrespondenceAttachments WHERE CorrespondenceID = @p0 AND DATALENGTH(FileObject) = 70", correspondenceID)))
         ' heartbeat
         Assert.True(Math.Abs(DateDiff(DateInterval.Second, Now, CDate(Scalar("SELECT versaCRMMailIn FROM tbl_VCRMServiceState WHERE RecID = 1")))) < 60)
     End Sub
