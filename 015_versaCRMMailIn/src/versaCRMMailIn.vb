@@ -2103,35 +2103,35 @@ Public Class versaCRMMailIn
         Dim strSubString As String = String.Empty
 
         'Find all the <script> tags
-        Dim regEx As Regex = New Regex("(<script)")
+        Dim regEx As Regex = New Regex("(<script)", RegexOptions.IgnoreCase)
         For Each mat As Match In regEx.Matches(strValue)
-            intIndex = mat.Index
-            intEndIndex = InStr(intIndex, strMessageBody, "</script>", CompareMethod.Text)
+            intIndex = mat.Index + 1
+            intEndIndex = InStr(intIndex, strValue, "</script>", CompareMethod.Text)
             If intEndIndex > 0 Then
                 intEndIndex = intEndIndex + 9
-                strSubString = Mid(strMessageBody, intIndex, intEndIndex - intIndex)
+                strSubString = Mid(strValue, intIndex, intEndIndex - intIndex)
                 strMessageBody = Replace(strMessageBody, strSubString, "", 1, 1, CompareMethod.Text)
             End If
         Next
 
         'Base Tags
-        regEx = New Regex("(<base)")
+        regEx = New Regex("(<base)", RegexOptions.IgnoreCase)
         For Each mat As Match In regEx.Matches(strValue)
-            intIndex = mat.Index
-            intEndIndex = InStr(intIndex, strMessageBody, "</base>", CompareMethod.Text) + 7
+            intIndex = mat.Index + 1
+            intEndIndex = InStr(intIndex, strValue, "</base>", CompareMethod.Text) + 7
             If intEndIndex = 7 Then
                 'Base Tag is a self closing base tag, find next ">"
-                intEndIndex = InStr(intIndex, strMessageBody, "/>", CompareMethod.Text) + 2
+                intEndIndex = InStr(intIndex, strValue, "/>", CompareMethod.Text) + 2
             End If
 
 
             If intEndIndex = 2 Then
-                intEndIndex = InStr(intIndex, strMessageBody, ">", CompareMethod.Text)
+                intEndIndex = InStr(intIndex, strValue, ">", CompareMethod.Text)
             End If
 
 
             If intEndIndex > 0 Then
-                strSubString = Mid(strMessageBody, intIndex, intEndIndex - intIndex)
+                strSubString = Mid(strValue, intIndex, intEndIndex - intIndex)
                 strMessageBody = Replace(strMessageBody, strSubString, "", 1, 1, CompareMethod.Text)
             End If
         Next
