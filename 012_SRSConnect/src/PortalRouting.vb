@@ -70,12 +70,12 @@ Public Class PortalRouting
         Try
             ' There is one row per condition of each active rule whose rule type is also active.
             ' Ordering by RuleOrder makes the first matching rule in that order win. The loop
-            ' needs all rows of one rule to be adjacent, which holds when each rule has its own
-            ' RuleOrder.
+            ' needs all rows of one rule to be adjacent; ordering next by RuleID keeps them
+            ' together, also when rules share a RuleOrder.
             strSQL = "SELECT dbo.tbl_RoutingRules.RuleID, dbo.tbl_RoutingRules.RuleName, dbo.tbl_RoutingRules.TemplateID, dbo.tbl_RoutingRules.QueueID, dbo.tbl_RoutingRules.GroupID, dbo.tbl_RoutingRules.UserID, dbo.tbl_RoutingRules.Key1, dbo.tbl_RoutingRules.Key2, dbo.tbl_RoutingRules.Key3, dbo.tbl_RoutingRules.CallTypeID, dbo.tbl_RoutingRules.PriorityID, dbo.tbl_RoutingRules.UrgencyID, dbo.tbl_RoutingRules.RiskID, dbo.tbl_RoutingRules.ProductTypeID, dbo.tbl_RoutingRules.ProductID, dbo.tbl_RoutingRules.ImpactID, dbo.tbl_RoutingRules.ServiceAreaID, dbo.tbl_RoutingRules.SymptomCodeID, dbo.tbl_RoutingRules.CauseCodeID, dbo.tbl_RoutingRules.OpenConfirmation, dbo.tbl_RoutingRuleTypeData.RuleTypeID, dbo.tbl_RoutingRuleTypeData.RuleData " & _
                    "FROM dbo.tbl_RoutingRules INNER JOIN dbo.tbl_RoutingRuleTypeData ON dbo.tbl_RoutingRules.RuleID = dbo.tbl_RoutingRuleTypeData.RuleID INNER JOIN dbo.tbl_RoutingRuleTypes ON dbo.tbl_RoutingRuleTypeData.RuleTypeID = dbo.tbl_RoutingRuleTypes.RuleTypeID " & _
                    "WHERE (dbo.tbl_RoutingRules.Status = 1) AND (dbo.tbl_RoutingRuleTypes.Status = 1) " & _
-                   "ORDER BY dbo.tbl_RoutingRules.RuleOrder, dbo.tbl_RoutingRuleTypeData.RuleTypeID"
+                   "ORDER BY dbo.tbl_RoutingRules.RuleOrder, dbo.tbl_RoutingRules.RuleID, dbo.tbl_RoutingRuleTypeData.RuleTypeID"
             Dim db As New SqlDatabase(strConnectionString)
             dsRoutingRules = db.ExecuteDataSet(CommandType.Text, strSQL)
             dsRoutingRules.Tables(0).TableName = "RoutingRules"
