@@ -334,18 +334,16 @@ Public Class PortalRouting
                 Case 3  'subject (CONTAINS)
                     iCtr = 0
                     ' The rule data is a comma-separated list, and a match on any one item is
-                    ' enough. Each trimmed item is wrapped in word boundaries and matched
+                    ' enough. Each trimmed item is matched as a whole word and
                     ' case-sensitively, so "printer, VPN" matches "My printer jammed" but not
                     ' "printers" or "vpn".
                     strItems = Split(strRuleData, ",")
                     iUBound = UBound(strItems)
                     For iCtr = 0 To iUBound
-                        ' Items are used as regular expressions without escaping, so characters
-                        ' such as "." or "(" keep their pattern meaning. An item that fails to
-                        ' parse throws and leaves the condition unmatched, and so does a null
-                        ' subject. An empty item, as from "a,,b", becomes "\b\b" and matches any
-                        ' subject containing a word character.
-                        If System.Text.RegularExpressions.Regex.IsMatch(strSourceData, "\b" & CStr(strItems(iCtr)).Trim() & "\b") Then
+                        ' Items are matched literally, and as whole words also when they start or
+                        ' end with a symbol, such as "[URGENT]". An empty item, as from "a,,b", is
+                        ' skipped. A null subject throws and leaves the condition unmatched.
+                        If CStr(strItems(iCtr)).Trim() <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(strSourceData, "(?<!\w)" & System.Text.RegularExpressions.Regex.Escape(CStr(strItems(iCtr)).Trim()) & "(?!\w)") Then
                             intResult = 1
                             Exit For
                         End If
