@@ -155,11 +155,14 @@ namespace Quiksoft.EasyMail.Parse
         static string ReplaceIgnoreCase(string text, string find, string with)
         {
             var sb = new StringBuilder();
-            int at = 0, i;
-            while ((i = text.IndexOf(find, at, StringComparison.OrdinalIgnoreCase)) >= 0)
+            int at = 0, from = 0, i;
+            while ((i = text.IndexOf(find, from, StringComparison.OrdinalIgnoreCase)) >= 0)
             {
+                from = i + find.Length;
+                // a longer content ID that starts with this one is another reference
+                if (from < text.Length && "\"' \t\r\n>)".IndexOf(text[from]) < 0) continue;
                 sb.Append(text, at, i - at).Append(with);
-                at = i + find.Length;
+                at = from;
             }
             return sb.Append(text, at, text.Length - at).ToString();
         }
