@@ -204,4 +204,70 @@ Public Class LibraryTests
             Scalar("DELETE FROM tbl_VCRMContact WHERE ContactID = @p0; DELETE FROM tbl_VCRMOrganization WHERE OrganizationID = @p1", contactID, organizationID)
         End Try
     End Sub
+
+    ' a changed solution type of an existing problem is saved, not only logged
+    <Fact>
+    Public Sub ProblemSolutionTypeChangeIsSaved()
+        Const problemID As Integer = 987127
+        Try
+            Dim problem As New ProblemDetails With {.ConnectionString = ConnectionString, .ProblemID = problemID, .SiteID = 1, .Problem = "Disk full", .SolutionTypeID = 1}
+            Assert.True(problem.SetProblemDetails())
+            problem.SolutionTypeID = 2
+            Assert.True(problem.SetProblemDetails())
+            Dim loaded As New ProblemDetails With {.ConnectionString = ConnectionString, .ProblemID = problemID}
+            Assert.True(loaded.GetProblemDetails())
+            Assert.Equal(2, loaded.SolutionTypeID)
+        Finally
+            Scalar("DELETE FROM tbl_ProblemEscalations WHERE ProblemID = @p0; DELETE FROM tbl_Problems WHERE ProblemID = @p0", problemID)
+        End Try
+    End Sub
+
+    ' a user loaded and saved again keeps the user code stored for them
+    <Fact>
+    Public Sub UserSaveKeepsUserCode()
+        Dim userID As Integer = CInt(Scalar("INSERT INTO tbl_Users (UserType, Username, UserCode, FirstName) VALUES (1, N'usercodetest', N'AB12', N'Ann'); SELECT CAST(SCOPE_IDENTITY() AS int)"))
+        Try
+            Dim user As New UserDetails With {.ConnectionString = ConnectionString, .UserID = userID}
+            Assert.True(user.GetUserDetails())
+            Assert.True(user.SetUserDetails(userID))
+            Assert.Equal("AB12", Scalar("SELECT UserCode FROM tbl_Users WHERE UserID = @p0", userID))
+        Finally
+            Scalar("DELETE FROM tbl_Users WHERE UserID = @p0", userID)
+        End Try
+    End Sub
+
+    ' the survey checksum GUID decodes to its digits under a culture that writes dates with dots
+    <Fact>
+    Public Sub SurveyChecksumGuidUnderDotCulture()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim security As New SurveyFormSecurity
+            Dim decoded As String = security.SimpleEncryptDecrypt(security.GenerateCheckSumGUID(12, 345), 16, 2)
+            Assert.Matches("^VSCT\d{6}00012000003450000\d{12}$", decoded)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    ' a new client-access contact takes the next unmanaged number and keeps its custom flags and texts through saves
+    <Fact>
+    Public Sub ClientAccessContactKeepsCustomFields()
+        Dim counter As Integer = CInt(Scalar("SELECT UnmanagedContacts FROM tbl_Counters WHERE RecID = 1"))
+        Dim contact As New VersaCATContacts With {.ConnectionString = ConnectionString, .FirstName = "Ann", .BCustom2 = True, .TCustom1 = "Floor 3"}
+        Dim id As Integer = contact.Set_ContactDetails()
+        Try
+            Assert.Equal(counter - 1, id)
+            Dim loaded As New VersaCATContacts With {.ConnectionString = ConnectionString, .ID = id}
+            Assert.True(loaded.Get_ContactDetails())
+            Assert.True(loaded.BCustom2)
+            loaded.TCustom1 = "Floor 4"
+            loaded.Set_ContactDetails()
+            Dim again As New VersaCATContacts With {.ConnectionString = ConnectionString, .ID = id}
+            Assert.True(again.Get_ContactDetails())
+            Assert.Equal("Floor 4", again.TCustom1)
+        Finally
+            Scalar("DELETE FROM tbl_ClientAccess WHERE RecNum = @p0; UPDATE tbl_Counters SET UnmanagedContacts = @p1 WHERE RecID = 1", id, counter)
+        End Try
+    End Sub
 End Class

@@ -176,14 +176,19 @@ Public Class DalvaRiaTests
         Assert.Equal("New starter", CStr(Scalar("SELECT Subject FROM tbl_Calls WHERE CallID = @p0", callID)))
     End Sub
 
-    <Fact>
-    Public Sub CustomRoutingRuleOnTheSubjectSetsTheCallsRoute()
+    ' the three routing rule types that the rules below use
+    Private Sub EnsureRoutingRuleTypes()
         For ruleType As Integer = 1 To 3
             If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)) = 0 Then
                 Execute("INSERT INTO tbl_RoutingRuleTypes (RuleTypeID, Status) VALUES (@p0, 1)", ruleType)
                 RemoveAfter("DELETE FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)
             End If
         Next
+    End Sub
+
+    <Fact>
+    Public Sub CustomRoutingRuleOnTheSubjectSetsTheCallsRoute()
+        EnsureRoutingRuleTypes()
         If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRules WHERE RuleID = 90")) = 0 Then
             Execute("INSERT INTO tbl_RoutingRules (RuleID, RuleName, TemplateID, QueueID, PriorityID, CallTypeID, OpenConfirmation, Status, RuleOrder) VALUES (90, 'Printers', 0, 1, 1, 2, 0, 1, 1)")
             Execute("INSERT INTO tbl_RoutingRuleTypeData (RuleID, RuleTypeID, RuleData) VALUES (90, 3, '*PRINTROUTE*')")
@@ -245,12 +250,7 @@ Public Class DalvaRiaTests
 
     <Fact>
     Public Sub RoutingRulesWithTheSameOrderAreJudgedOnAllTheirConditions()
-        For ruleType As Integer = 1 To 3
-            If CInt(Scalar("SELECT COUNT(*) FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)) = 0 Then
-                Execute("INSERT INTO tbl_RoutingRuleTypes (RuleTypeID, Status) VALUES (@p0, 1)", ruleType)
-                RemoveAfter("DELETE FROM tbl_RoutingRuleTypes WHERE RuleTypeID = @p0", ruleType)
-            End If
-        Next
+        EnsureRoutingRuleTypes()
         ' rule 91 wants the helpdesk address and a subject word the mail lacks; rule 92 another sender
         Execute("INSERT INTO tbl_RoutingRules (RuleID, RuleName, TemplateID, QueueID, PriorityID, CallTypeID, OpenConfirmation, Status, RuleOrder) VALUES (91, 'Both', 0, 1, 1, 2, 0, 1, 1), (92, 'Other', 0, 1, 1, 2, 0, 1, 1)")
         Execute("INSERT INTO tbl_RoutingRuleTypeData (RuleID, RuleTypeID, RuleData) VALUES (91, 1, 'helpdesk@example.local'), (91, 3, '*NOSUCHWORD*'), (92, 2, 'nobody@example.local')")
