@@ -639,7 +639,7 @@ Partial Public Class dalvaRia
                     Select Case intMailProtocol
                         Case MAILINPROTOCOL.POP3, MAILINPROTOCOL.IMAP4
                             For intCount2 = 0 To objMail.To.Count - 1
-                                CallAddress = CStr(objMail.To(intCount2).EmailAddress)
+                                CallAddress = objMail.To(intCount2).EmailAddress
                                 intUserQueue = Get_QueueIDByAddress(objQDataSet, CallAddress)
                                 If intUserQueue <> -1 Then
                                     Exit For
@@ -647,7 +647,7 @@ Partial Public Class dalvaRia
                             Next intCount2
                         Case MAILINPROTOCOL.EWS
                             For intCount2 = 0 To EWSEmailMessage.ToRecipients.Count - 1
-                                CallAddress = CStr(EWSEmailMessage.ToRecipients(intCount2).Address)
+                                CallAddress = EWSEmailMessage.ToRecipients(intCount2).Address
                                 intUserQueue = Get_QueueIDByAddress(objQDataSet, CallAddress)
                                 If intUserQueue <> -1 Then
                                     Exit For
@@ -659,7 +659,7 @@ Partial Public Class dalvaRia
                         Select Case intMailProtocol
                             Case MAILINPROTOCOL.POP3, MAILINPROTOCOL.IMAP4
                                 For intCount2 = 0 To objMail.CC.Count - 1
-                                    CallAddress = CStr(objMail.CC(intCount2).EmailAddress)
+                                    CallAddress = objMail.CC(intCount2).EmailAddress
                                     intUserQueue = Get_QueueIDByAddress(objQDataSet, CallAddress)
                                     If intUserQueue <> -1 Then
                                         Exit For
@@ -667,7 +667,7 @@ Partial Public Class dalvaRia
                                 Next intCount2
                             Case MAILINPROTOCOL.EWS
                                 For intCount2 = 0 To EWSEmailMessage.CcRecipients.Count - 1
-                                    CallAddress = CStr(EWSEmailMessage.CcRecipients(intCount2).Address)
+                                    CallAddress = EWSEmailMessage.CcRecipients(intCount2).Address
                                     intUserQueue = Get_QueueIDByAddress(objQDataSet, CallAddress)
                                     If intUserQueue <> -1 Then
                                         Exit For
@@ -680,7 +680,7 @@ Partial Public Class dalvaRia
                         Select Case intMailProtocol
                             Case MAILINPROTOCOL.POP3, MAILINPROTOCOL.IMAP4
                                 For intCount2 = 0 To objMail.BCC.Count - 1
-                                    CallAddress = CStr(objMail.BCC(intCount2).EmailAddress)
+                                    CallAddress = objMail.BCC(intCount2).EmailAddress
                                     intUserQueue = Get_QueueIDByAddress(objQDataSet, CallAddress)
                                     If intUserQueue <> -1 Then
                                         Exit For
@@ -688,7 +688,7 @@ Partial Public Class dalvaRia
                                 Next intCount2
                             Case MAILINPROTOCOL.EWS
                                 For intCount2 = 0 To EWSEmailMessage.BccRecipients.Count - 1
-                                    CallAddress = CStr(EWSEmailMessage.BccRecipients(intCount2).Address)
+                                    CallAddress = EWSEmailMessage.BccRecipients(intCount2).Address
                                     intUserQueue = Get_QueueIDByAddress(objQDataSet, CallAddress)
                                     If intUserQueue <> -1 Then
                                         Exit For

@@ -453,13 +453,13 @@ Partial Public Class dalvaRia
 
 		' A non-numeric site or region ID defaults to 1.
 		If IsNumeric(oGlobalSettings.SiteID) Then
-			intSiteID = CInt(oGlobalSettings.SiteID)
+			intSiteID = oGlobalSettings.SiteID
 		Else
 			intSiteID = 1
 		End If
 
 		If IsNumeric(oGlobalSettings.Region) Then
-			intRegionID = CInt(oGlobalSettings.Region)
+			intRegionID = oGlobalSettings.Region
 		Else
 			intRegionID = 1
 		End If
@@ -482,7 +482,7 @@ Partial Public Class dalvaRia
 		End If
 
            If IsNumeric(oGlobalSettings.SysServiceTimeout) Then
-               intSysServiceTimeout = CInt(oGlobalSettings.SysServiceTimeout)
+               intSysServiceTimeout = oGlobalSettings.SysServiceTimeout
            Else
                intSysServiceTimeout = 5000
            End If
@@ -491,13 +491,13 @@ Partial Public Class dalvaRia
 
            ' A non-numeric default queue becomes 0.
            If IsNumeric(oGlobalSettings.DefaultQueue) Then
-               intDefaultQueueID = CInt(oGlobalSettings.DefaultQueue)
+               intDefaultQueueID = oGlobalSettings.DefaultQueue
            Else
                intDefaultQueueID = 0
            End If
 
            If IsNumeric(oGlobalSettings.ProcessMailBody) Then
-               intProcessMailBody = CInt(oGlobalSettings.ProcessMailBody)
+               intProcessMailBody = oGlobalSettings.ProcessMailBody
            Else
                intProcessMailBody = 0
            End If
@@ -522,7 +522,7 @@ Partial Public Class dalvaRia
 
            ' A size that is zero, negative or non-numeric falls back to 4096.
            If IsNumeric(oGlobalSettings.MaxLogFileSize) Then
-               intMaxFileSize = CInt(oGlobalSettings.MaxLogFileSize)
+               intMaxFileSize = oGlobalSettings.MaxLogFileSize
                If intMaxFileSize <= 0 Then
                    intMaxFileSize = 4096
                End If
@@ -539,7 +539,7 @@ Partial Public Class dalvaRia
 
            ' A non-numeric RedirectQueue becomes -1, which keeps "not set" apart from queue 0.
            If IsNumeric(oGlobalSettings.RedirectQueue) Then
-               intRedirectQueue = CInt(oGlobalSettings.RedirectQueue)
+               intRedirectQueue = oGlobalSettings.RedirectQueue
            Else
                intRedirectQueue = -1
            End If
