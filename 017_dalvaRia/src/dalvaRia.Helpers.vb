@@ -304,12 +304,12 @@ Partial Public Class dalvaRia
         ' This triggers the Action Exchange between the Client and the Call Center.
         Dim oTaskActionDetails As New AlreRen.belroLor.Library.TaskActionDetails
         oTaskActionDetails.ConnectionString = strConnect
-        intReturnCode = oTaskActionDetails.Update_AuditLog(oTaskDetails1.TaskID, oTaskDetails1.RecordID, 1, intSiteID, 74, intHDUserID, strEventLogDescription, "", strTo, "", "", strSubject, strMessage, "", 0, 0, 1, 0, "")
+        intReturnCode = oTaskActionDetails.Update_AuditLog(oTaskDetails1.TaskID, oTaskDetails1.RecordID, RECORDTYPE.Call, intSiteID, 74, intHDUserID, strEventLogDescription, "", strTo, "", "", strSubject, strMessage, "", 0, 0, 1, 0, "")
 
         'Copy the task's attachments to the notification
         If blnIncludeAttachments = True Then
 
-            intActiveAttachmentsCount = oTaskDetails1.IsActionAttachmentsLog(oTaskDetails1.TaskID, oTaskDetails1.RecordID, 1)
+            intActiveAttachmentsCount = oTaskDetails1.IsActionAttachmentsLog(oTaskDetails1.TaskID, oTaskDetails1.RecordID, RECORDTYPE.CallLog)
 
             strTargetGUID = oUtils.GUIDGen()
 

@@ -1183,9 +1183,9 @@ Partial Public Class dalvaRia
                     Dim tempString As String = ""
                     Select Case intMailProtocol
                         Case MAILINPROTOCOL.EWS
-                            tempString = Process_EWSEmbeddedObjects(intSiteID, lngNewTaskID, 2, EWSEmailMessage)
+                            tempString = Process_EWSEmbeddedObjects(intSiteID, lngNewTaskID, RECORDTYPE.Task, EWSEmailMessage)
                         Case Else
-                            tempString = Process_EmbeddedObjects(intSiteID, lngNewTaskID, 2, objMail)
+                            tempString = Process_EmbeddedObjects(intSiteID, lngNewTaskID, RECORDTYPE.Task, objMail)
                     End Select
                     If tempString <> "" Then
                         WriteToDebugLog(Now & " >> Embedded Task email objects detected")
