@@ -407,8 +407,8 @@ Partial Public Class dalvaRia
         End Select
 
         Dim blnRedirect As Boolean = False
-        Dim intNewCallID As Integer = -1
-        Dim intRedirectCallID As Integer = -1
+        Dim intRedirectQueueIndex As Integer = -1
+        Dim intMailboxQueueIndex As Integer = -1
         ' Note. Will not apply redirect Tag if email is for an existing Task (because a Task email can include the Call tag for the Call that was created by that Task)
         If lngNewTaskID = 0 AndAlso intRedirectQueue <> -1 AndAlso Check_SubjectForRedirectTag(strSubject, strRedirectTag) Then
             blnDoNewCall = True
@@ -623,11 +623,11 @@ Partial Public Class dalvaRia
                             End If
 
                             If CInt(objQDataSet.Tables(0).Rows(q).Item("QueueID")) = intRedirectQueue Then
-                                intNewCallID = q
+                                intRedirectQueueIndex = q
                             End If
 
                             If CInt(objQDataSet.Tables(0).Rows(q).Item("QueueID")) = intMailboxQueueID Then
-                                intRedirectCallID = q
+                                intMailboxQueueIndex = q
                             End If
 
                         End If
@@ -709,16 +709,16 @@ Partial Public Class dalvaRia
                         WriteToDebugLog(Now & " >> New Calls Will Be Mapped To Default Queue.")
                     End If
 
-                    If blnRedirect And Not (intNewCallID = -1) Then
+                    If blnRedirect And Not (intRedirectQueueIndex = -1) Then
                         'callxx contains a tag - this is a redirect call from the existing callxx, log this call in queuez
-                        intUserQueue = intNewCallID
+                        intUserQueue = intRedirectQueueIndex
                         lngParentRecordID = lngOriginalCallID
                         strSubject = "Redirect Call"
                     End If
 
-                    If Not intApplyDefaultQueue = 1 AndAlso Not blnRedirect AndAlso intMailboxQueueID <> 0 AndAlso intRedirectCallID >= 0 Then
+                    If Not intApplyDefaultQueue = 1 AndAlso Not blnRedirect AndAlso intMailboxQueueID <> 0 AndAlso intMailboxQueueIndex >= 0 Then
                         'new call in the mailbox queue - put this in the queue that owns the mailbox after processing the custom tag  " Redirect to QueueZ"
-                        intUserQueue = intRedirectCallID
+                        intUserQueue = intMailboxQueueIndex
                         WriteToDebugLog(Now & " >> Multi Mailbox Enabled. New Calls Will Be Mapped To The Default Queue Of The Mailbox.")
                     End If
 
