@@ -35,7 +35,7 @@ Partial Public Class dalvaRia
         Dim blnMessageDownloaded As Boolean = False
         Dim blnSendToProcessing As Boolean = False
         Dim blnMessageError As Boolean = False
-        Dim blnProblemMail As Boolean = False
+        Dim blnUndeliverable As Boolean = False
         Dim strCurrentMessageID As String = String.Empty
         Dim strPreviousMessageID As String = String.Empty
         Dim strLocalMailServer As String = String.Empty
@@ -46,7 +46,7 @@ Partial Public Class dalvaRia
         Dim strLocalTempFolder As String = String.Empty
         Dim strLocalErrorEmail As String = String.Empty
         Dim strMailSubject As String = String.Empty
-        Dim strProblemEmailSender As String = String.Empty
+        Dim strAlternativeSubject As String = String.Empty
         Dim strSubjectStart As String = String.Empty
 
         strLocalMailServer = strMailServer
@@ -338,7 +338,7 @@ Partial Public Class dalvaRia
                 If blnSendToProcessing Then
                     blnMessageDownloaded = True
                     strMailSubject = ""
-                    strProblemEmailSender = ""
+                    strAlternativeSubject = ""
 
                     WriteToDebugLog(Now & " >> Start processing mail " & strCurrentMessageID)
 
@@ -370,7 +370,7 @@ Partial Public Class dalvaRia
                                 ' This holds the MailBee subject. It is preferred below, and
                                 ' the EasyMail subject is used only when MailBee threw or
                                 ' returned an empty subject.
-                                strProblemEmailSender = objMailBee.Subject
+                                strAlternativeSubject = objMailBee.Subject
                             Catch oEx As Exception
                                 WriteToDebugLog(Now & " >> Error determining alternative subject: " & oEx.Source & " - " & oEx.Message)
                             End Try
@@ -422,8 +422,8 @@ Partial Public Class dalvaRia
                             Case MAILINPROTOCOL.POP3, MAILINPROTOCOL.IMAP4
                                 ' Applies to POP3 and IMAP only. EWS takes its subject
                                 ' straight from the loaded item.
-                                If strProblemEmailSender <> "" Then
-                                    strMailSubject = strProblemEmailSender
+                                If strAlternativeSubject <> "" Then
+                                    strMailSubject = strAlternativeSubject
                                     WriteToDebugLog(Now & " >> Using alternative subject")
                                 Else
                                     strMailSubject = objParseEmailMessage.Subject
@@ -442,7 +442,7 @@ Partial Public Class dalvaRia
                             WriteToDebugLog(Now & " >> Mail Subject: " & strMailSubject)
                         End If
 
-                        blnProblemMail = False
+                        blnUndeliverable = False
                         strSubjectStart = ""
 
                         Try
@@ -459,7 +459,7 @@ Partial Public Class dalvaRia
                         ' oGlobalSettings.CallTagPrefix, matched case-sensitively. Otherwise
                         ' it is skipped but still deleted.
                         If strSubjectStart = "Undeliverable:" Then
-                            blnProblemMail = True
+                            blnUndeliverable = True
                             intCallTagSubjectLoc = InStr(strMailSubject, oGlobalSettings.CallTagPrefix, CompareMethod.Binary)
 
                             If intCallTagSubjectLoc = 0 Then
@@ -467,12 +467,12 @@ Partial Public Class dalvaRia
                             End If
 
                             If intCallTagSubjectLoc <> 0 Then
-                                Call Process_StandardMail(intMailProtocol, objParseEmailMessage, objEWSEmailMessage, strLocalTempFolder, strMailSubject, blnProblemMail)
+                                Call Process_StandardMail(intMailProtocol, objParseEmailMessage, objEWSEmailMessage, strLocalTempFolder, strMailSubject, blnUndeliverable)
                             Else
                                 WriteToDebugLog(Now & " >> This is junk mail and does not need processing!")
                             End If
                         Else
-                            Call Process_StandardMail(intMailProtocol, objParseEmailMessage, objEWSEmailMessage, strLocalTempFolder, strMailSubject, blnProblemMail)
+                            Call Process_StandardMail(intMailProtocol, objParseEmailMessage, objEWSEmailMessage, strLocalTempFolder, strMailSubject, blnUndeliverable)
                         End If
 
                         ' Deletion runs for every downloaded message, including bounces
