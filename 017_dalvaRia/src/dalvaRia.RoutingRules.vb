@@ -73,7 +73,7 @@ Partial Public Class dalvaRia
     ''' </summary>
     Public Function Get_QueueIDByAddress(ByVal dsQueueDetails As DataSet, ByVal strRecipientEmail As String) As Integer
         Dim intCount As Integer
-        Dim intQueueID As Integer = -1
+        Dim intQueueIndex As Integer = -1
         Dim intStartPos As Integer
         Dim intLength As Integer
         Dim strPrimaryAddress As String
@@ -93,13 +93,13 @@ Partial Public Class dalvaRia
                 ' Comparison ignores case. strRecipientEmail must already be the bare address,
                 ' because no brackets are stripped from it.
                 If strPrimaryAddress.ToLower = strRecipientEmail.ToLower Then
-                    intQueueID = intCount
+                    intQueueIndex = intCount
                     Exit For
                 End If
             End If
         Next
 
-        Return intQueueID
+        Return intQueueIndex
 
     End Function
 
@@ -469,10 +469,10 @@ Partial Public Class dalvaRia
     ''' True only when every condition was met and there was at least one. For example, 3 conditions
     ''' with 2 met gives False, and 0 with 0 also gives False.
     ''' </summary>
-    Public Function RoutingRuleConditionStatus(ByVal intNumberOfConditions As Integer, ByVal intCheckRule As Integer) As Boolean
+    Public Function RoutingRuleConditionStatus(ByVal intNumberOfConditions As Integer, ByVal intNumberOfMetConditions As Integer) As Boolean
         Dim blnCheckStatus As Boolean = False
 
-        If intNumberOfConditions = intCheckRule And intNumberOfConditions > 0 Then
+        If intNumberOfConditions = intNumberOfMetConditions And intNumberOfConditions > 0 Then
             blnCheckStatus = True
         End If
 
