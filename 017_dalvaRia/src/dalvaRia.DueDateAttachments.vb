@@ -127,7 +127,7 @@ Partial Public Class dalvaRia
         Dim intNumMins As Integer = 0
         Dim intCallTimeInMins As Integer = 0
         Dim intDueDateInMins As Integer = 0
-        Dim intSecondsLeftInBuss As Integer = 0
+        Dim intResponseMinsLeft As Integer = 0
         Dim intDaysLate As Integer = 0
 
         Dim strDue As String = ""
@@ -294,11 +294,11 @@ Partial Public Class dalvaRia
                         WriteToDebugLog(Now & " >> Calculate adjusted response time")
                         ' Holds minutes: the response time still owed after what is left of the
                         ' call day. Zero or less means the due time falls on the call day itself.
-                        intSecondsLeftInBuss = intNumMins - intMinsLeftInBuss
+                        intResponseMinsLeft = intNumMins - intMinsLeftInBuss
 
                         ' If the response time is <= minutes left then add on to the call time
                         WriteToDebugLog(Now & " >> Calculate the due date and time")
-                        If intSecondsLeftInBuss <= 0 Then
+                        If intResponseMinsLeft <= 0 Then
 
                             ' This stays within the day's window, because NumMins is no more than
                             ' the minutes left before closing.
@@ -312,7 +312,7 @@ Partial Public Class dalvaRia
                         End If
 
                         ' Extend into the next buss day until the response time has elapsed...
-                        If intSecondsLeftInBuss > 0 Then
+                        If intResponseMinsLeft > 0 Then
 
                             blnBuss = False
                             intDaysLate = 0
@@ -333,18 +333,18 @@ Partial Public Class dalvaRia
                                 If intCurrentWeekDay >= 2 And intCurrentWeekDay <= 6 Then
 
                                     ' Subtract the days worth of time
-                                    intSecondsLeftInBuss = intSecondsLeftInBuss - intBussTimeWindowInMins
+                                    intResponseMinsLeft = intResponseMinsLeft - intBussTimeWindowInMins
 
                                     ' Do we go over
-                                    If intSecondsLeftInBuss <= 0 Then
-                                        intSecondsLeftInBuss = intSecondsLeftInBuss + intBussTimeWindowInMins
+                                    If intResponseMinsLeft <= 0 Then
+                                        intResponseMinsLeft = intResponseMinsLeft + intBussTimeWindowInMins
                                         blnBuss = True
                                     End If
                                 End If
                             Loop Until blnBuss = True
 
                             ' Calc the due time
-                            intDueDateInMins = intStartTimeInMins + intSecondsLeftInBuss
+                            intDueDateInMins = intStartTimeInMins + intResponseMinsLeft
                             ' Whole days are added to the call date. The time of day comes from
                             ' intDueDateInMins, not from the call time.
                             objNewDate = DateAdd("d", intDaysLate, datCallDate)
