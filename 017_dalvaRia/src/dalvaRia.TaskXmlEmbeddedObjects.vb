@@ -115,7 +115,6 @@ Partial Public Class dalvaRia
         Catch ex As Exception
             blnOK = False
 
-            ' 1426 - Error Catching
             WriteToDebugLog(Now() & " >> Error Processing Task XML: " & ex.Source & " - " & ex.Message)
         End Try
 
