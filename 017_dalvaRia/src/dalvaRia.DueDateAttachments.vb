@@ -480,13 +480,11 @@ Partial Public Class dalvaRia
         Dim Att As Quiksoft.EasyMail.Parse.Attachment
         Dim counter As Integer = 0
         Dim strTempExt As String = String.Empty
-        Dim newGuid As System.Guid
         Dim strAttGUID As String
 
         ' One GUID is made per call, so every attachment of this message is stored with the same
         ' strAttGUID.
-        newGuid = System.Guid.NewGuid()
-        strAttGUID = newGuid.ToString()
+        strAttGUID = System.Guid.NewGuid().ToString()
         counter = 0
 
         Select Case intMailProtocol
