@@ -16,11 +16,11 @@ Partial Public Class dalvaRia
         Dim blnExistingTaskUpdate As Boolean = False
         Dim strNewCallFromAddress As String = String.Empty
         Dim strNewCallFromName As String = String.Empty
-        Dim strNewCallFromTitle As String = String.Empty
+        Dim strNewCallFromLastName As String = String.Empty
         Dim strNewCallToAddress As String = String.Empty
         Dim strNewCallCcAddress As String = String.Empty
         Dim strNewCallBccAddress As String = String.Empty
-        Dim strTempSubject As String = String.Empty
+        Dim strPlainTextBody As String = String.Empty
         Dim strNewCallBody1 As String = String.Empty
         Dim strNewCallBody2 As String = String.Empty
         Dim strEnrichedText As String = String.Empty
@@ -30,7 +30,7 @@ Partial Public Class dalvaRia
         Dim strBodyError As String = String.Empty
 
         Dim strActionDetails As String = String.Empty
-        Dim intActionCount As Integer = 0
+        Dim intReceivedByID As Integer = 0
         Dim blnAssignQueueID As Boolean = False
         Dim lngNewCallID As Integer = 0
         Dim lngParentRecordID As Integer = 0
@@ -48,7 +48,7 @@ Partial Public Class dalvaRia
         Dim lngPriorityID As Integer = 0
         Dim lngQueueID As Integer = 0
         Dim lngActionID As Integer = 0
-        Dim lngTemp As Integer = 0
+        Dim lngAuditActionCount As Integer = 0
         Dim blnProcessRouteRule As Boolean = False
         Dim blnProcessTagRoute As Boolean = False
         Dim intUserQueue As Integer = 0
@@ -149,7 +149,7 @@ Partial Public Class dalvaRia
         End Select
         strNewCallBccAddress = ""
         strNewCallBody = ""
-        strTempSubject = ""
+        strPlainTextBody = ""
         strNewCallBody1 = ""
         strNewCallBody2 = ""
         strEnrichedText = ""
@@ -170,7 +170,7 @@ Partial Public Class dalvaRia
                         Case Quiksoft.EasyMail.Parse.BodyPartFormat.Text
                             WriteToDebugLog(Now & " >>>> Message part " & (intCount2 + 1).ToString & " is TEXT - Converting to HTML")
                             strNewCallBody2 = Replace(oUtils.ConvertToSpecialChars(objMail.BodyParts.GetBodyPart(Quiksoft.EasyMail.Parse.BodyPartFormat.Text).BodyText), vbCr, "<br />")
-                            strTempSubject = objMail.BodyParts.GetBodyPart(Quiksoft.EasyMail.Parse.BodyPartFormat.Text).BodyText
+                            strPlainTextBody = objMail.BodyParts.GetBodyPart(Quiksoft.EasyMail.Parse.BodyPartFormat.Text).BodyText
                         Case Quiksoft.EasyMail.Parse.BodyPartFormat.Enriched
                             WriteToDebugLog(Now & " >>>> Message part " & (intCount2 + 1).ToString & " is ENRICHED")
                             strEnrichedText = "<br /><b>Enriched Email Body Format Not Supported:</b><br />Set your mail server to deliver HTML or Plain Text<br />" & _
@@ -197,13 +197,13 @@ Partial Public Class dalvaRia
                 If EWSEmailMessage.Body.BodyType = Microsoft.Exchange.WebServices.Data.BodyType.Text Then
                     strNewCallBody2 = oUtils.ConvertToSpecialChars(EWSEmailMessage.Body.Text)
                     strNewCallBody2 = Replace(strNewCallBody2, vbCr, "<br />")
-                    strTempSubject = EWSEmailMessage.Body.Text
+                    strPlainTextBody = EWSEmailMessage.Body.Text
                 End If
                 Try
                     If intEWSExchangeVersion >= 5 Then
                         strNewCallBody2 = oUtils.ConvertToSpecialChars(EWSEmailMessage.TextBody.Text)
                         strNewCallBody2 = Replace(strNewCallBody2, vbCr, "<br />")
-                        strTempSubject = EWSEmailMessage.TextBody.Text
+                        strPlainTextBody = EWSEmailMessage.TextBody.Text
                     End If
                 Catch
                 End Try
@@ -256,19 +256,19 @@ Partial Public Class dalvaRia
             Select Case intMailProtocol
                 Case MAILINPROTOCOL.POP3, MAILINPROTOCOL.IMAP4
                     strNewCallFromName = objMail.From(0).Name
-                    strNewCallFromTitle = ""
+                    strNewCallFromLastName = ""
                     If strNewCallFromName = "" Then
                         strNewCallFromName = strNewCallFromAddress
                     Else
-                        ProcessReqName(strNewCallFromName, strNewCallFromTitle)
+                        ProcessReqName(strNewCallFromName, strNewCallFromLastName)
                     End If
                 Case MAILINPROTOCOL.EWS
                     strNewCallFromName = EWSEmailMessage.Sender.Name
-                    strNewCallFromTitle = ""
+                    strNewCallFromLastName = ""
                     If strNewCallFromName = "" Then
                         strNewCallFromName = strNewCallFromAddress
                     Else
-                        ProcessReqName(strNewCallFromName, strNewCallFromTitle)
+                        ProcessReqName(strNewCallFromName, strNewCallFromLastName)
                     End If
             End Select
         Catch ex As Exception
@@ -432,7 +432,7 @@ Partial Public Class dalvaRia
                 blnProcessTagRoute = False
                 WriteToDebugLog(Now & " >> Email Tag Routing Rules Processing:")
 
-                If ApplyTagRoutingRules(strNewCallBody, strNewCallFromName, strNewCallFromTitle, strNewCallFromAddress, strTagRoutingRuleName, strTagRoutingRuleActionName, blnProcessOpenNotification, newCall) Then
+                If ApplyTagRoutingRules(strNewCallBody, strNewCallFromName, strNewCallFromLastName, strNewCallFromAddress, strTagRoutingRuleName, strTagRoutingRuleActionName, blnProcessOpenNotification, newCall) Then
                     blnProcessTagRoute = True
                     WriteToDebugLog(Now & " >> Custom Email Tag Route, " & strTagRoutingRuleName & ", has passed all checks")
                     newCall.CallID = lngNewCallID
@@ -452,11 +452,11 @@ Partial Public Class dalvaRia
                         newCall.DueDate = dtmCallDueDate
                     End If
 
-                    lngTemp = Log_NewCall(lngNewCallID, lngParentRecordID, intSiteID, lngQueueID, lngGroupID, lngUserID, lngKey1, lngKey2, lngKey3, lngCallTypeID, lngPriorityID, dtmCallDueDate, _
-                                          strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, strNewCallBody, strNewCallFromName, strNewCallFromTitle, _
-                                          blnProcessOpenNotification, intActionCount, False, newCall)
+                    lngAuditActionCount = Log_NewCall(lngNewCallID, lngParentRecordID, intSiteID, lngQueueID, lngGroupID, lngUserID, lngKey1, lngKey2, lngKey3, lngCallTypeID, lngPriorityID, dtmCallDueDate, _
+                                          strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, strNewCallBody, strNewCallFromName, strNewCallFromLastName, _
+                                          blnProcessOpenNotification, intReceivedByID, False, newCall)
 
-                    If lngTemp = -99 Then
+                    If lngAuditActionCount = -99 Then
                         blnProcessTagRoute = False
                         WriteToDebugLog(Now & " >> Failed to log new call based on Tag Route XML")
                     Else
@@ -473,7 +473,7 @@ Partial Public Class dalvaRia
             blnReceivedCallTag = False
             If blnCheckEmailXML And Not blnProcessTagRoute Then
                 WriteToDebugLog(Now & " >> Checking message body for Call XML")
-                If Process_CallXML(strNewCallBody, strTempSubject, newCall) Then
+                If Process_CallXML(strNewCallBody, strPlainTextBody, newCall) Then
 
                     WriteToDebugLog(Now & " >> Call XML detected")
 
@@ -517,11 +517,11 @@ Partial Public Class dalvaRia
 
                     If blnReceivedCallTag Then
                         blnProcessOpenNotification = newCall.OpenNotificationOnLog
-                        lngTemp = Log_NewCall(lngNewCallID, lngParentRecordID, intSiteID, lngQueueID, lngGroupID, lngUserID, lngKey1, lngKey2, lngKey3, lngCallTypeID, lngPriorityID, dtmCallDueDate, _
-                                              strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, strNewCallBody, strNewCallFromName, strNewCallFromTitle, _
-                                              blnProcessOpenNotification, intActionCount, True, newCall)
+                        lngAuditActionCount = Log_NewCall(lngNewCallID, lngParentRecordID, intSiteID, lngQueueID, lngGroupID, lngUserID, lngKey1, lngKey2, lngKey3, lngCallTypeID, lngPriorityID, dtmCallDueDate, _
+                                              strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, strNewCallBody, strNewCallFromName, strNewCallFromLastName, _
+                                              blnProcessOpenNotification, intReceivedByID, True, newCall)
 
-                        If lngTemp = -99 Then
+                        If lngAuditActionCount = -99 Then
                             WriteToDebugLog(Now & " >> Failed to log new call based on XML - call will be logged as email")
                             blnReceivedCallTag = False
                         Else
@@ -841,14 +841,14 @@ Partial Public Class dalvaRia
 
                     If Not blnProcessTagRoute Then
                         WriteToDebugLog(Now & " >> Log the call - Determine The Action Count")
-                        intActionCount = 2
+                        intReceivedByID = 2
 
-                        lngTemp = Log_NewCall(lngNewCallID, lngParentRecordID, intSiteID, lngQueueID, lngGroupID, lngUserID, lngKey1, lngKey2, lngKey3, lngCallTypeID, lngPriorityID, dtmCallDueDate, _
-                                              strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, strNewCallBody, strNewCallFromName, strNewCallFromTitle, _
-                                              blnProcessOpenNotification, intActionCount, False, newCall)
+                        lngAuditActionCount = Log_NewCall(lngNewCallID, lngParentRecordID, intSiteID, lngQueueID, lngGroupID, lngUserID, lngKey1, lngKey2, lngKey3, lngCallTypeID, lngPriorityID, dtmCallDueDate, _
+                                              strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, strNewCallBody, strNewCallFromName, strNewCallFromLastName, _
+                                              blnProcessOpenNotification, intReceivedByID, False, newCall)
 
                         If blnProcessRouteRule Then
-                            lngTemp = oActionDetails.Update_AuditLog(lngNewCallID, lngParentRecordID, intSiteID, 271, 1, "Logged via system routing rule """ & strXMRouteRuleName & """", _
+                            lngAuditActionCount = oActionDetails.Update_AuditLog(lngNewCallID, lngParentRecordID, intSiteID, 271, 1, "Logged via system routing rule """ & strXMRouteRuleName & """", _
                                                                  strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, strNewCallBody, "", 0, 0, 0, 0, "")
                         End If
 
@@ -864,7 +864,7 @@ Partial Public Class dalvaRia
                 End If
 
                 ' Process the Attachments
-                Process_Attachments(objMail, EWSEmailMessage, intSiteID, lngNewCallID, RECORDTYPE.Call, lngTemp, strTempAttFolder)
+                Process_Attachments(objMail, EWSEmailMessage, intSiteID, lngNewCallID, RECORDTYPE.Call, lngAuditActionCount, strTempAttFolder)
 
                 WriteToDebugLog(Now & " >> Determine the open confirmation template for the queue, provide the requestor with email confirmation")
                 Dim queue As New QueueDetails
@@ -1024,7 +1024,7 @@ Partial Public Class dalvaRia
                         lngRecordID = lngNewCallID
                         lngActionID = 19
                         strActionDetails = "Email update"
-                        lngTemp = oActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, _
+                        lngAuditActionCount = oActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, _
                                                                      strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, _
                                                                      strNewCallBody, "", 0, 0, UndeliverableNotificationInt, 1, "")
 
@@ -1033,7 +1033,7 @@ Partial Public Class dalvaRia
                         lngRecordID = lngNewProblemID
                         lngActionID = 132
                         strActionDetails = "Email update"
-                        lngTemp = oProblemActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, _
+                        lngAuditActionCount = oProblemActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, _
                                                                strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, _
                                                                strNewCallBody, "", 0, 0, UndeliverableNotificationInt, 1, "")
 
@@ -1042,13 +1042,13 @@ Partial Public Class dalvaRia
                         lngRecordID = lngNewChangeRequestID
                         lngActionID = 241
                         strActionDetails = "Email update"
-                        lngTemp = oChangeRequestActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, _
+                        lngAuditActionCount = oChangeRequestActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, _
                                                                        strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, _
                                                                        strNewCallBody, "", 0, 0, UndeliverableNotificationInt, 1, "")
                 End Select
 
                 ' Process any attachments
-                Process_Attachments(objMail, EWSEmailMessage, intSiteID, lngRecordID, lngRecordTypeID, lngTemp, strTempAttFolder)
+                Process_Attachments(objMail, EWSEmailMessage, intSiteID, lngRecordID, lngRecordTypeID, lngAuditActionCount, strTempAttFolder)
 
                 ' Check on the update as to next Due Date
 
@@ -1156,15 +1156,15 @@ Partial Public Class dalvaRia
                         Case RECORDTYPE.Call
                             strActionDetails = oGlobalSettings.SysLabels("SysLabel1") & " Status changed from " & oCallDetails.CallStatus & " to " & Get_RecordStatus(7, lngRecordTypeID) & " Due to Email Update Received"
                             lngActionID = 17
-                            lngTemp = oActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, "", "", "", "", "", "", "", 0, 0, 1, 1, "")
+                            lngAuditActionCount = oActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, "", "", "", "", "", "", "", 0, 0, 1, 1, "")
                         Case RECORDTYPE.Problem
                             strActionDetails = oGlobalSettings.SysLabels("SysLabel33") & " Status changed from " & oProblemDetails.ProblemStatus & " to " & Get_RecordStatus(7, lngRecordTypeID) & " Due to Email Update Received"
                             lngActionID = 130
-                            lngTemp = oProblemActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, "", "", "", "", "", "", "", 0, 0, 1, 1, "")
+                            lngAuditActionCount = oProblemActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, "", "", "", "", "", "", "", 0, 0, 1, 1, "")
                         Case RECORDTYPE.ChangeRequest
                             strActionDetails = oGlobalSettings.SysLabels("SysLabel41") & " Status changed from " & oChangeRequestDetails.ChangeRequestStatus & " to " & Get_RecordStatus(7, lngRecordTypeID) & " Due to Email Update Received"
                             lngActionID = 239
-                            lngTemp = oChangeRequestActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, "", "", "", "", "", "", "", 0, 0, 1, 1, "")
+                            lngAuditActionCount = oChangeRequestActionDetails.Update_AuditLog(lngRecordID, 0, intSiteID, lngActionID, 1, strActionDetails, "", "", "", "", "", "", "", 0, 0, 1, 1, "")
                     End Select
                 End If
 
@@ -1195,7 +1195,7 @@ Partial Public Class dalvaRia
 
                 lngActionID = 76
                 strActionDetails = "Task Email Update"
-                lngTemp = oTaskDetails1.Update_TaskAuditLog(lngNewTaskID, oTaskDetails1.RecordID, oTaskDetails1.RecordTypeID, intSiteID, lngActionID, 1, strActionDetails, _
+                lngAuditActionCount = oTaskDetails1.Update_TaskAuditLog(lngNewTaskID, oTaskDetails1.RecordID, oTaskDetails1.RecordTypeID, intSiteID, lngActionID, 1, strActionDetails, _
                                                              strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, _
                                                              strNewCallBody, "", 0, 0, UndeliverableNotificationInt, 1, "")
 
@@ -1215,7 +1215,7 @@ Partial Public Class dalvaRia
 
                     lngActionID = 262
                     strActionDetails = "Task Update Parent"
-                    lngTemp = oTaskDetails1.Update_TaskAuditLog(lngNewTaskID, oTaskDetails1.RecordID, oTaskDetails1.RecordTypeID, intSiteID, lngActionID, 1, strActionDetails, _
+                    lngAuditActionCount = oTaskDetails1.Update_TaskAuditLog(lngNewTaskID, oTaskDetails1.RecordID, oTaskDetails1.RecordTypeID, intSiteID, lngActionID, 1, strActionDetails, _
                                                                  strNewCallFromAddress, strNewCallToAddress, strNewCallCcAddress, strNewCallBccAddress, strSubject, _
                                                                  strNewCallBody, "", 0, 0, UndeliverableNotificationInt, 1, "")
 
