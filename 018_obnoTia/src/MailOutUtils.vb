@@ -491,7 +491,7 @@ Public Class MailOutUtils
                 ' The timeout, the SMTP log file and the date header settings always come from the
                 ' arguments, even when the queue override applies.
                 intSMTPPort = oQueueDetails.SMTPPort
-                intSMTPAuthenticationMode = CInt(oQueueDetails.SMTPAuthentication)
+                intSMTPAuthenticationMode = oQueueDetails.SMTPAuthentication
                 intSMTPSSLTLS = oQueueDetails.SMTPSSLTLS
                 blnSMTPStartTLS = oQueueDetails.SMTPStartTLS
             End If

@@ -515,7 +515,7 @@ Partial Public Class obnoTia
         End If
 
         If IsNumeric(oGlobalSettings.MaxLogFileSize) Then
-            intMaxFileSize = CInt(oGlobalSettings.MaxLogFileSize)
+            intMaxFileSize = oGlobalSettings.MaxLogFileSize
             ' Zero, negative or non-numeric sizes all become 4096 bytes. Positive values, however
             ' small, are kept.
             If intMaxFileSize <= 0 Then intMaxFileSize = 4096 ' force minimum setting of 4096 bytes
