@@ -663,10 +663,9 @@ Partial Public Class obnoTia
                     objWDataSet = GetRecordWatchers(intTaskID, 2)
                     strSubject = oQueue.WNSubject
                     strNotes = oQueue.WNMessage
-                    Dim strWatcherNotificationMessage As String = strNotes
 
                     '-- check if a logo is attached
-                    strNotes = ReplaceImageTag(strWatcherNotificationMessage, objMessage1, Nothing)
+                    strNotes = ReplaceImageTag(strNotes, objMessage1, Nothing)
 
                     '-- Replace Audit Tags
                     strSubject = ReplaceAuditTags(strSubject, intCounter, 2)
