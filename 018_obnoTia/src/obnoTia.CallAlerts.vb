@@ -22,7 +22,7 @@ Partial Public Class obnoTia
         Dim intQueueLoopCount As Integer = 0
         Dim intCallLoopCount As Integer = 0
         Dim intQueueCount As Integer = 0
-        Dim intCallCount As Integer = 0
+        Dim intCallID As Integer = 0
         Dim intActionSubType As Integer = 0
         Dim intQueueId As Integer = 0
         Dim strMailSubject As String = String.Empty
@@ -31,7 +31,7 @@ Partial Public Class obnoTia
         Dim oMailUtil As New AlreRen.belroLor.Library.MailUtil
         Dim oAuditLog As New AlreRen.belroLor.Library.ActionDetails
         Dim intAuditActionTypeId As Integer = 0
-        Dim strAduitAciotnDesc As String = String.Empty
+        Dim strAuditActionDesc As String = String.Empty
 
         'set connection strings
         oCallDetails.ConnectionString = strConnect
@@ -93,37 +93,37 @@ Partial Public Class obnoTia
                 'rename the calls table
                 oCallDataSet.Tables(0).TableName = "Calls"
                 For intCallLoopCount = 0 To oCallDataSet.Tables("Calls").Rows.Count - 1
-                    intCallCount = oCallDataSet.Tables("Calls").Rows(intCallLoopCount).Item("CallID")
-                    oCallDetails.CallID = intCallCount
+                    intCallID = oCallDataSet.Tables("Calls").Rows(intCallLoopCount).Item("CallID")
+                    oCallDetails.CallID = intCallID
                     ' oCallDetails is reused for every call, so CallID must be set before each
                     ' GetCallDetails.
                     oCallDetails.GetCallDetails()
 
                     'parse the notification templates
-                    Dim strPrimaryRecipient As String = ""
-                    Dim strSecondaryRecipient As String = ""
+                    Dim strSubject As String = ""
+                    Dim strBody As String = ""
                     ' If GetCallDetails returns False, the call is skipped without being flagged
                     ' or audited.
-                    If oMailUtil.GetCallDetails(intCallCount) Then
-                        strPrimaryRecipient = oMailUtil.ParseMailText(strMailSubject, intRegionID, True)
-                        strSecondaryRecipient = oMailUtil.ParseMailText(strMailBody, intRegionID, True)
+                    If oMailUtil.GetCallDetails(intCallID) Then
+                        strSubject = oMailUtil.ParseMailText(strMailSubject, intRegionID, True)
+                        strBody = oMailUtil.ParseMailText(strMailBody, intRegionID, True)
                     Else
                         Continue For
                     End If
-                    strSecondaryRecipient = ReplaceBaseURL(strSecondaryRecipient)
+                    strBody = ReplaceBaseURL(strBody)
                     'update the call table so we flag that the notification has been handled
-                    UpdateCallFlag(intCallCount, 1)
+                    UpdateCallFlag(intCallID, 1)
 
                     'update the system audit with the action
                     intAuditActionTypeId = 23
                     ' oGlobalSettings is shared and must be loaded before CheckCalls runs.
                     ' Otherwise this line throws after the call has already been flagged.
-                    strAduitAciotnDesc = oGlobalSettings.SysLabels("SysLabel1") & " due date notification"
+                    strAuditActionDesc = oGlobalSettings.SysLabels("SysLabel1") & " due date notification"
                     intActionSubType = 1
                     ' The parsed subject and body go into the audit entry. The base URL has only
                     ' been replaced in the body.
-                    oAuditLog.Update_AuditLog(intCallCount, 0, intSiteID, intAuditActionTypeId, intActionSubType, strAduitAciotnDesc, "", "", "", "", strPrimaryRecipient, _
-                    strSecondaryRecipient, "", 0, 0, 1, 1, "")
+                    oAuditLog.Update_AuditLog(intCallID, 0, intSiteID, intAuditActionTypeId, intActionSubType, strAuditActionDesc, "", "", "", "", strSubject, _
+                    strBody, "", 0, 0, 1, 1, "")
                 Next
             Catch ex As Exception
                 WriteToDebugLog(Now() & ">> Error Determining Calls Requiring Due Date Alert: " & ex.Source & " - " & ex.Message)
@@ -171,31 +171,31 @@ Partial Public Class obnoTia
                 'rename the calls table
                 oCallDataSet.Tables(0).TableName = "Calls"
                 For intCallLoopCount = 0 To oCallDataSet.Tables("Calls").Rows.Count - 1
-                    intCallCount = oCallDataSet.Tables("Calls").Rows(intCallLoopCount).Item("CallID")
-                    oCallDetails.CallID = intCallCount
+                    intCallID = oCallDataSet.Tables("Calls").Rows(intCallLoopCount).Item("CallID")
+                    oCallDetails.CallID = intCallID
                     oCallDetails.GetCallDetails()
 
                     'parse the notification templates
-                    Dim strPrimaryRecipient As String = ""
+                    Dim strSubject As String = ""
 
-                    Dim strSecondaryRecipient As String = ""
+                    Dim strBody As String = ""
 
-                    If oMailUtil.GetCallDetails(intCallCount) Then
-                        strPrimaryRecipient = oMailUtil.ParseMailText(strMailSubject, intRegionID, True)
-                        strSecondaryRecipient = oMailUtil.ParseMailText(strMailBody, intRegionID, True)
+                    If oMailUtil.GetCallDetails(intCallID) Then
+                        strSubject = oMailUtil.ParseMailText(strMailSubject, intRegionID, True)
+                        strBody = oMailUtil.ParseMailText(strMailBody, intRegionID, True)
                     Else
                         Continue For
                     End If
-                    strSecondaryRecipient = ReplaceBaseURL(strSecondaryRecipient)
+                    strBody = ReplaceBaseURL(strBody)
                     'update the call table so we flag that the notification has been handled
-                    UpdateCallFlag(intCallCount, 2)
+                    UpdateCallFlag(intCallID, 2)
 
                     'update the system audit with the action
                     intAuditActionTypeId = 24
-                    strAduitAciotnDesc = oGlobalSettings.SysLabels("SysLabel1") & " estimated solution date notification"
+                    strAuditActionDesc = oGlobalSettings.SysLabels("SysLabel1") & " estimated solution date notification"
                     intActionSubType = 1
-                    oAuditLog.Update_AuditLog(intCallCount, 0, intSiteID, intAuditActionTypeId, intActionSubType, strAduitAciotnDesc, "", "", "", "", strPrimaryRecipient, _
-                    strSecondaryRecipient, "", 0, 0, 1, 1, "")
+                    oAuditLog.Update_AuditLog(intCallID, 0, intSiteID, intAuditActionTypeId, intActionSubType, strAuditActionDesc, "", "", "", "", strSubject, _
+                    strBody, "", 0, 0, 1, 1, "")
                 Next
             Catch ex As Exception
                 WriteToDebugLog(Now() & ">> Error Determining Calls Requiring Estimated Solution Date Alert: " & ex.Source & " - " & ex.Message)
