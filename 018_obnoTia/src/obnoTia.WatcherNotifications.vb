@@ -32,28 +32,28 @@ Partial Public Class obnoTia
         WriteToDebugLog(Now() & ">> Update the Record Status")
 
         Dim blnSuccess As Boolean = False
-        Dim intSNDValue As Integer = 0
+        Dim intSysReplication As Integer = 0
         Dim strSQL As String = String.Empty
         Dim intRecordsAffected As Integer = 0
 
         ' Each site owns one bit of SysReplication, so site 3 gives 2^3 = 8. A site ID of 31 or
         ' more does not fit in Integer, and CInt throws before the Try below is reached.
-        intSNDValue = CInt(2 ^ intSiteID)
+        intSysReplication = CInt(2 ^ intSiteID)
 
         Select Case intRecordTypeID
             Case 1
                 strSQL = "UPDATE tbl_Calls SET CallStatusID = " & intCallStatusID.ToString
-                strSQL &= ", SysReplication = " & intSNDValue.ToString
+                strSQL &= ", SysReplication = " & intSysReplication.ToString
                 strSQL &= ", LastUpdated = '" & DBTools.DBDateWriteFormat(Now()) & "'"
                 strSQL &= " WHERE CallID = " & intRecordID.ToString
             Case 4
                 strSQL = "UPDATE tbl_Problems SET ProblemStatusID = " & intCallStatusID.ToString
-                strSQL &= ", SysReplication = " & intSNDValue.ToString
+                strSQL &= ", SysReplication = " & intSysReplication.ToString
                 strSQL &= ", LastUpdated = '" & DBTools.DBDateWriteFormat(Now()) & "'"
                 strSQL &= " WHERE ProblemID = " & intRecordID.ToString
             Case 8
                 strSQL = "UPDATE tbl_ChangeRequests SET ChangeRequestStatusID = " & intCallStatusID.ToString
-                strSQL &= ", SysReplication = " & intSNDValue.ToString
+                strSQL &= ", SysReplication = " & intSysReplication.ToString
                 strSQL &= ", LastUpdated = '" & DBTools.DBDateWriteFormat(Now()) & "'"
                 strSQL &= " WHERE ChangeRequestID = " & intRecordID.ToString
         End Select
@@ -157,7 +157,7 @@ Partial Public Class obnoTia
         Quiksoft.EasyMail.SSL.License.Key = "YOUR-SSL-LICENSE-KEY"
 
         Dim oEmail As New Quiksoft.EasyMail.SMTP.EmailMessage
-        Dim oExchValidationFilter As ExchangeService = Nothing
+        Dim oExchangeService As ExchangeService = Nothing
         Dim oEWSEmailMsg As Microsoft.Exchange.WebServices.Data.EmailMessage = Nothing
         Dim oRecipient As New Quiksoft.EasyMail.SMTP.Recipient
         Dim blnStatus As Boolean = True
@@ -292,7 +292,7 @@ Partial Public Class obnoTia
                 oEmail.BodyParts.Clear()
                 oEmail.Attachments.Clear()
             Else
-                oExchValidationFilter = Nothing
+                oExchangeService = Nothing
                 oEWSEmailMsg = Nothing
 
                 ' This makes intNumSMTPRetries + 1 attempts and sleeps 3 seconds after every
@@ -302,7 +302,7 @@ Partial Public Class obnoTia
                 For intRetries As Integer = 0 To intNumSMTPRetries
                     ' The server, account and password passed here are the global ones; the queue
                     ' may replace them inside.
-                    If InitEWSEmailMsg(oExchValidationFilter, oEWSEmailMsg, strSMTPServers(0), strSMTPAccount, strSMTPPassword, intRetries, oQueueDetails) Then
+                    If InitEWSEmailMsg(oExchangeService, oEWSEmailMsg, strSMTPServers(0), strSMTPAccount, strSMTPPassword, intRetries, oQueueDetails) Then
                         Exit For
                     End If
                     Thread.Sleep(3000)
@@ -444,10 +444,10 @@ Partial Public Class obnoTia
         Dim strValues As String = String.Empty
         Dim strSQL As String = String.Empty
         Dim intSendMail As Integer = 0
-        Dim intSNDValue As Integer = 0
+        Dim intSysReplication As Integer = 0
 
         ' This is the same site bit as in Update_RecordStatus, for example site 2 gives 4.
-        intSNDValue = CInt(2 ^ intSiteID)
+        intSysReplication = CInt(2 ^ intSiteID)
 
         If blnSendMail Then
             intSendMail = 1
@@ -456,7 +456,7 @@ Partial Public Class obnoTia
         End If
 
         strFields = "(RecordID, RecordTypeID, ActionID, ActionCount, ActionDate, MailFrom, MailTo, MailCc, MailBcc, Subject, Body, SendMail, SysReplication)"
-        strValues = "(" & intRecordID.ToString & ", " & intRecordTypeID.ToString & ", " & intActionID.ToString & ", " & intActionCount.ToString & ", '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', @MailFrom, @MailTo, @MailCc, @MailBcc, @Subject, @Body, " & intSendMail.ToString & ", " & intSNDValue.ToString & ")"
+        strValues = "(" & intRecordID.ToString & ", " & intRecordTypeID.ToString & ", " & intActionID.ToString & ", " & intActionCount.ToString & ", '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', @MailFrom, @MailTo, @MailCc, @MailBcc, @Subject, @Body, " & intSendMail.ToString & ", " & intSysReplication.ToString & ")"
         ' The SELECT runs in the same batch, so @@IDENTITY refers to the last identity created on
         ' this connection.
         strSQL = "INSERT INTO tbl_WatcherNotificationsLog " & strFields & " VALUES " & strValues & "; SELECT NotificationID FROM tbl_WatcherNotificationsLog WHERE (NotificationID = @@IDENTITY)"
