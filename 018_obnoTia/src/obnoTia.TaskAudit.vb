@@ -641,9 +641,9 @@ Partial Public Class obnoTia
             '-- We do not create a notification log entry for the user actioning the action
 
             If blnEmailSent Then
-                Dim oGetTaskDetails As New AlreRen.belroLor.Library.MailUtil
-                oGetTaskDetails.ConnectionString = strConnect
-                oGetTaskDetails.GetTaskDetails(intTaskID)
+                Dim oMailUtil As New AlreRen.belroLor.Library.MailUtil
+                oMailUtil.ConnectionString = strConnect
+                oMailUtil.GetTaskDetails(intTaskID)
 
                 ' Watcher settings are reloaded per queue and looked up by the action ID as a
                 ' string. Actions with no entry notify nobody.
@@ -672,8 +672,8 @@ Partial Public Class obnoTia
                     strNotes = ReplaceAuditTags(strNotes, intCounter, 2)
 
                     '-- Parse Task Mail Text
-                    strSubject = oGetTaskDetails.ParseTaskMailText(strSubject, intRegionID, True)
-                    strNotes = oGetTaskDetails.ParseTaskMailText(strNotes, intRegionID, True)
+                    strSubject = oMailUtil.ParseTaskMailText(strSubject, intRegionID, True)
+                    strNotes = oMailUtil.ParseTaskMailText(strNotes, intRegionID, True)
 
                     '-- Loop Watchers
                     For intWatcher = 0 To objWDataSet.Tables("Watchers").Rows.Count - 1
@@ -700,7 +700,7 @@ Partial Public Class obnoTia
                     Next intWatcher
                 End If
 
-                oGetTaskDetails = Nothing
+                oMailUtil = Nothing
             End If
 
             '-- delete attachment directory containing each detailed attachment from db
