@@ -79,8 +79,8 @@ Public Class MailOutUtils
         'This sub also handles changing email destinations if testmode is enabled
         'With multiple recipients using a semi-colon separator, add them each time...
         Dim strAddresses As String = ""
-        Dim intAtPos As Integer = -1
-        Dim intStartAddredd As Integer = 1
+        Dim intSemicolonPos As Integer = -1
+        Dim intAddressCount As Integer = 1
 
         'modify addresses if testmode is enabled
         If blnTestMode = True Then
@@ -99,9 +99,9 @@ Public Class MailOutUtils
             ' InStr is 1-based and returns 0 when no semicolon is left, which both adds the
             ' remainder and ends the loop. Example: "a;b;" adds "a", leaves "b;", then finds the
             ' semicolon at the last position and adds "b".
-            Do Until intAtPos = 0
-                intAtPos = InStr(strAddresses, ";", CompareMethod.Text)
-                If intAtPos = 0 Then
+            Do Until intSemicolonPos = 0
+                intSemicolonPos = InStr(strAddresses, ";", CompareMethod.Text)
+                If intSemicolonPos = 0 Then
                     ' Only one email specified, no semi-colon
                     If Not IsNothing(objEWSEmailMsg) Then
                         ' The Exchange collection takes the display name first and then the
@@ -111,28 +111,28 @@ Public Class MailOutUtils
                     Else
                         objMsg.Recipients.Add(DecodeEmailAddress(strAddresses, False), DecodeEmailAddress(strAddresses, True), RecipientType.Primary)
                     End If
-                ElseIf intAtPos = Len(strAddresses) Then
+                ElseIf intSemicolonPos = Len(strAddresses) Then
                     'Last item in the list...remove add to collection and exit Do statement
                     If Not IsNothing(objEWSEmailMsg) Then
-                        objEWSEmailMsg.ToRecipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False))
+                        objEWSEmailMsg.ToRecipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False))
                     Else
-                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), RecipientType.Primary)
+                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), RecipientType.Primary)
                     End If
                     ' Forcing 0 ends the Do Until, because a trailing semicolon leaves nothing
                     ' after it.
-                    intAtPos = 0
+                    intSemicolonPos = 0
                 Else
                     'somewhere in the middle of the list
                     If Not IsNothing(objEWSEmailMsg) Then
-                        objEWSEmailMsg.ToRecipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False))
+                        objEWSEmailMsg.ToRecipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False))
                     Else
-                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), RecipientType.Primary)
+                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), RecipientType.Primary)
                     End If
                     ' A length of Len(strAddresses) is enough to take everything after the
                     ' semicolon, since Mid stops at the end of the string.
-                    strAddresses = Mid(strAddresses, intAtPos + 1, Len(strAddresses))
+                    strAddresses = Mid(strAddresses, intSemicolonPos + 1, Len(strAddresses))
                 End If
-                intStartAddredd = intStartAddredd + 1
+                intAddressCount = intAddressCount + 1
             Loop
         End If
 
@@ -140,71 +140,71 @@ Public Class MailOutUtils
         strAddresses = strCCList
         ' The position is reset to -1 so the Do Until runs at least once for this list, after the
         ' previous list ended it at 0.
-        intAtPos = -1
-        intStartAddredd = 1
+        intSemicolonPos = -1
+        intAddressCount = 1
         If Not IsDBNull(strAddresses) And strAddresses <> "" Then
-            Do Until intAtPos = 0
-                intAtPos = InStr(strAddresses, ";", CompareMethod.Text)
-                If intAtPos = 0 Then
+            Do Until intSemicolonPos = 0
+                intSemicolonPos = InStr(strAddresses, ";", CompareMethod.Text)
+                If intSemicolonPos = 0 Then
                     ' Only one email specified, no semi-colon
                     If Not IsNothing(objEWSEmailMsg) Then
                         objEWSEmailMsg.CcRecipients.Add(DecodeEmailAddress(strAddresses, True), DecodeEmailAddress(strAddresses, False))
                     Else
                         objMsg.Recipients.Add(DecodeEmailAddress(strAddresses, False), DecodeEmailAddress(strAddresses, True), RecipientType.CarbonCopy)
                     End If
-                ElseIf intAtPos = Len(strAddresses) Then
+                ElseIf intSemicolonPos = Len(strAddresses) Then
                     'Last item in the list...remove add to collection and exit Do statement
                     If Not IsNothing(objEWSEmailMsg) Then
-                        objEWSEmailMsg.CcRecipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False))
+                        objEWSEmailMsg.CcRecipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False))
                     Else
-                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), RecipientType.CarbonCopy)
+                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), RecipientType.CarbonCopy)
                     End If
-                    intAtPos = 0
+                    intSemicolonPos = 0
                 Else
                     'somewhere in the middle of the list
                     If Not IsNothing(objEWSEmailMsg) Then
-                        objEWSEmailMsg.CcRecipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False))
+                        objEWSEmailMsg.CcRecipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False))
                     Else
-                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), RecipientType.CarbonCopy)
+                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), RecipientType.CarbonCopy)
                     End If
-                    strAddresses = Mid(strAddresses, intAtPos + 1, Len(strAddresses))
+                    strAddresses = Mid(strAddresses, intSemicolonPos + 1, Len(strAddresses))
                 End If
-                intStartAddredd = intStartAddredd + 1
+                intAddressCount = intAddressCount + 1
             Loop
         End If
 
         'BCC Recipients
         strAddresses = strBCCList
-        intAtPos = -1
-        intStartAddredd = 1
+        intSemicolonPos = -1
+        intAddressCount = 1
         If Not IsDBNull(strAddresses) And strAddresses <> "" Then
-            Do Until intAtPos = 0
-                intAtPos = InStr(strAddresses, ";", CompareMethod.Text)
-                If intAtPos = 0 Then
+            Do Until intSemicolonPos = 0
+                intSemicolonPos = InStr(strAddresses, ";", CompareMethod.Text)
+                If intSemicolonPos = 0 Then
                     ' Only one email specified, no semi-colon
                     If Not IsNothing(objEWSEmailMsg) Then
                         objEWSEmailMsg.BccRecipients.Add(DecodeEmailAddress(strAddresses, True), DecodeEmailAddress(strAddresses, False))
                     Else
                         objMsg.Recipients.Add(DecodeEmailAddress(strAddresses, False), DecodeEmailAddress(strAddresses, True), RecipientType.BlindCarbonCopy)
                     End If
-                ElseIf intAtPos = Len(strAddresses) Then
+                ElseIf intSemicolonPos = Len(strAddresses) Then
                     'Last item in the list...remove add to collection and exit Do statement
                     If Not IsNothing(objEWSEmailMsg) Then
-                        objEWSEmailMsg.BccRecipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False))
+                        objEWSEmailMsg.BccRecipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False))
                     Else
-                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), RecipientType.BlindCarbonCopy)
+                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), RecipientType.BlindCarbonCopy)
                     End If
-                    intAtPos = 0
+                    intSemicolonPos = 0
                 Else
                     'somewhere in the middle of the list
                     If Not IsNothing(objEWSEmailMsg) Then
-                        objEWSEmailMsg.BccRecipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False))
+                        objEWSEmailMsg.BccRecipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False))
                     Else
-                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intAtPos - 1), False), DecodeEmailAddress(Left(strAddresses, intAtPos - 1), True), RecipientType.BlindCarbonCopy)
+                        objMsg.Recipients.Add(DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), False), DecodeEmailAddress(Left(strAddresses, intSemicolonPos - 1), True), RecipientType.BlindCarbonCopy)
                     End If
-                    strAddresses = Mid(strAddresses, intAtPos + 1, Len(strAddresses))
+                    strAddresses = Mid(strAddresses, intSemicolonPos + 1, Len(strAddresses))
                 End If
-                intStartAddredd = intStartAddredd + 1
+                intAddressCount = intAddressCount + 1
             Loop
         End If
     End Sub
@@ -465,11 +465,11 @@ Public Class MailOutUtils
         Dim oSSL As New Quiksoft.EasyMail.SSL.SSL
 
         If Not IsNothing(oQueueDetails) Then
-            Dim oFuncs As New utils1
-            Dim oCore As New GlobalSettings
+            Dim oUtils1 As New utils1
+            Dim oGlobalSettings As New GlobalSettings
             ' The system settings are loaded on every call with queue details, even when the queue
             ' override below is not used, because they decide password decryption.
-            oCore.LoadSysSettings()
+            oGlobalSettings.LoadSysSettings()
 
             ' The override needs all four conditions: SMTP status on, protocol 1, and both the
             ' server list and the account not empty. Otherwise the arguments are used unchanged.
@@ -481,10 +481,10 @@ Public Class MailOutUtils
                 strSMTPAccount = oQueueDetails.SMTPAccount
                 'use our decryption method if the SMTP password option is selected, otherwise, use inbuilt functionality here
                 'so we dont break any customer VB.Net code.
-                If oCore.UNPWDEncryption = 1 Or oCore.UNPWDEncryption = 2 Then
+                If oGlobalSettings.UNPWDEncryption = 1 Or oGlobalSettings.UNPWDEncryption = 2 Then
                     ' The stored queue password is decrypted only when the encryption setting is 1
                     ' or 2, and is used as stored otherwise.
-                    strSMTPPassword = oFuncs.DecryptString(oQueueDetails.SMTPPassword, "")
+                    strSMTPPassword = oUtils1.DecryptString(oQueueDetails.SMTPPassword, "")
                 Else
                     strSMTPPassword = oQueueDetails.SMTPPassword
                 End If
