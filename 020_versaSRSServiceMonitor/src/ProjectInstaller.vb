@@ -103,7 +103,7 @@ Imports System.Xml
         For Each childnode In csElement
             Dim thiskey As String = ""
             Dim thisattribute As XmlAttribute
-            Dim ThisNCkey As XmlAttribute = Nothing
+            Dim thisValueAttribute As XmlAttribute = Nothing
             Dim thisAttr As XmlAttributeCollection
             ' Get the collection of attributes
             thisAttr = childnode.Attributes
@@ -120,7 +120,7 @@ Imports System.Xml
                             thiskey = thisattribute.InnerXml.ToString
                         End If
                         If String.Compare(thisattribute.Name, "connectionString") = 0 Then
-                            ThisNCkey = thisattribute
+                            thisValueAttribute = thisattribute
                         End If
                     Next
                     ' Only the entry the monitor reads is rewritten, and other connection strings
@@ -128,9 +128,9 @@ Imports System.Xml
                     If thiskey = "SqlServerConnectionString" Then
                         ' An empty or missing SQL user selects Windows integrated security.
                         If Context.Parameters("SQLUser") = String.Empty Then
-                            ThisNCkey.Value = "Server=" & Context.Parameters("SQLServer") & "; Database=" & Context.Parameters("SQLDB") & "; Integrated Security=SSPI;"
+                            thisValueAttribute.Value = "Server=" & Context.Parameters("SQLServer") & "; Database=" & Context.Parameters("SQLDB") & "; Integrated Security=SSPI;"
                         Else
-                            ThisNCkey.Value = "Server=" & Context.Parameters("SQLServer") & "; Database=" & Context.Parameters("SQLDB") & "; uid=" & Context.Parameters("SQLUser") & "; pwd=" & Context.Parameters("SQLPwd") & ";"
+                            thisValueAttribute.Value = "Server=" & Context.Parameters("SQLServer") & "; Database=" & Context.Parameters("SQLDB") & "; uid=" & Context.Parameters("SQLUser") & "; pwd=" & Context.Parameters("SQLPwd") & ";"
                         End If
                     End If
                 End If
@@ -146,7 +146,7 @@ Imports System.Xml
         For Each cnode In asElement
             Dim thiskey As String = ""
             Dim thisattribute As XmlAttribute
-            Dim ThisNCkey As XmlAttribute = Nothing
+            Dim thisValueAttribute As XmlAttribute = Nothing
             Dim thisAttr As XmlAttributeCollection
             ' Get the collection of attributes
             thisAttr = cnode.Attributes
@@ -160,20 +160,20 @@ Imports System.Xml
                             thiskey = thisattribute.InnerXml.ToString
                         End If
                         If String.Compare(thisattribute.Name, "value") = 0 Then
-                            ThisNCkey = thisattribute
+                            thisValueAttribute = thisattribute
                         End If
                     Next
                     ' Only these four keys take setup values, and every other key is left
                     ' unchanged.
                     Select Case thiskey
                         Case "CustomServiceName"
-                            ThisNCkey.Value = Context.Parameters("CustomServiceName")
+                            thisValueAttribute.Value = Context.Parameters("CustomServiceName")
                         Case "ErrorThreshold"
-                            ThisNCkey.Value = Context.Parameters("ErrorThreshold")
+                            thisValueAttribute.Value = Context.Parameters("ErrorThreshold")
                         Case "ErrorThresholdReset"
-                            ThisNCkey.Value = Context.Parameters("ErrorThresholdReset")
+                            thisValueAttribute.Value = Context.Parameters("ErrorThresholdReset")
                         Case "MailFrom"
-                            ThisNCkey.Value = Context.Parameters("MailFrom")
+                            thisValueAttribute.Value = Context.Parameters("MailFrom")
 
                     End Select
 
