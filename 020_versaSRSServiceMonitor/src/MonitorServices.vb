@@ -2375,8 +2375,8 @@ Public Class MonitorServices
     ''' Null or empty WMI values become a single space, so a disk with no volume label still prints
     ''' a value after its label.
     ''' </summary>
-    Private Function Clean(i As String) As String
-        Return IIf(String.IsNullOrEmpty(i), " ", i)
+    Private Function Clean(strValue As String) As String
+        Return IIf(String.IsNullOrEmpty(strValue), " ", strValue)
     End Function
 
 End Class
