@@ -44,11 +44,11 @@ Partial Public Class obnoTia
     ''' change requests past status 2 are also moved to status 7. Always returns True, even when
     ''' logging throws; callers can't tell failure from success.
     ''' </summary>
-    Public Function LogMailDeliveryFailure(ByVal intActionCount As String, ByVal intRecordID As Integer, ByVal intRecordTypeID As Integer, ByVal intLinkID As Integer, ByVal strEmailTo As String, ByVal strEmailCC As String, ByVal strEmailBCC As String, ByVal strSubject As String, ByVal strBodyText As String, ByVal strMailError As String) As Boolean
+    Public Function LogMailDeliveryFailure(ByVal strActionCount As String, ByVal intRecordID As Integer, ByVal intRecordTypeID As Integer, ByVal intLinkID As Integer, ByVal strEmailTo As String, ByVal strEmailCC As String, ByVal strEmailBCC As String, ByVal strSubject As String, ByVal strBodyText As String, ByVal strMailError As String) As Boolean
 
         Dim intAudID As Integer = 0
 
-        WriteToDebugLog(Now & ">> About To Log Mail Delivery Failure For Action Count: " & intActionCount.ToString & " Record Type: " & intRecordTypeID.ToString)
+        WriteToDebugLog(Now & ">> About To Log Mail Delivery Failure For Action Count: " & strActionCount.ToString & " Record Type: " & intRecordTypeID.ToString)
 
         Try
 
