@@ -377,7 +377,7 @@ Public Class versamenu
             ' An item's submenu is the next MenuGroup opened, and intGroupID is the latest
             ' group number, so the submenu is numbered intGroupID+1. Example: with groups 1
             ' to 3 already opened, the item's submenu becomes Group4.
-            strChildGroupCheck = "'" & strBaseID & "Group" & CInt((intGroupID) + 1).ToString & "'"
+            strChildGroupCheck = "'" & strBaseID & "Group" & (intGroupID + 1).ToString & "'"
 
             If oMenuProperties.ExpandIcon <> "" Then
                 strChildDiv = "<img class=""ExpandIcon"" src=""" & oMenuProperties.ImageBaseURL & oMenuProperties.ExpandIcon & """ />"
