@@ -100,7 +100,7 @@ Public Class CallReadingPane
         If Me.Page.IsPostBack = False Then
             'store edit mode in a hidden form field
             If IsNumeric(Request.QueryString("amode")) = True Then
-                hdnAMode.Value = CType(Request.QueryString("amode"), String)
+                hdnAMode.Value = Request.QueryString("amode")
             End If
             If IsNumeric(Request.QueryString("callid")) = True Then
                 intCallID = CType(Request.QueryString("callid"), Integer)

@@ -182,7 +182,7 @@ Public Class MyTasks
         dlTasks.DataBind()
 
         ' Compute the max number of pages to display
-        intMaxPages = CInt(Math.Ceiling(CDbl(intTotalRecords / intPageSize)))
+        intMaxPages = CInt(Math.Ceiling(intTotalRecords / intPageSize))
 
         'If there are no records to display then show message on page
         If intTotalRecords = 0 Then

@@ -343,7 +343,7 @@ Public Class PortalRouting
                         ' Items are matched literally, and as whole words also when they start or
                         ' end with a symbol, such as "[URGENT]". An empty item, as from "a,,b", is
                         ' skipped. A null subject throws and leaves the condition unmatched.
-                        If CStr(strItems(iCtr)).Trim() <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(strSourceData, "(?<!\w)" & System.Text.RegularExpressions.Regex.Escape(CStr(strItems(iCtr)).Trim()) & "(?!\w)") Then
+                        If strItems(iCtr).Trim() <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(strSourceData, "(?<!\w)" & System.Text.RegularExpressions.Regex.Escape(strItems(iCtr).Trim()) & "(?!\w)") Then
                             intResult = 1
                             Exit For
                         End If

@@ -120,7 +120,7 @@ Partial Public Class ReportingDashboardChart
                                 Dim CalcCellText As String = String.Empty
                                 Dim objSplit As Array
 
-                                CalcCellText = oUtils1.HTMLToPlainText(CStr(objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerText))
+                                CalcCellText = oUtils1.HTMLToPlainText(objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerText)
 
                                 GroupAttributes2 = ColumnNode.Attributes
                                 For Each ColumnAttribute2 In GroupAttributes2
@@ -213,8 +213,8 @@ Partial Public Class ReportingDashboardChart
                         If ColumnAttribute.InnerXml.ToUpper() <> "" Then
                             If intNumRows > 0 Then
                                 For intRow = 1 To intNumRows
-                                    If InStr(CStr(objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml), "target=""_blank""", CompareMethod.Text) > 0 Then
-                                        objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = Replace(CStr(objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml), "_blank", ColumnAttribute.InnerXml.ToString(), 1, -1, CompareMethod.Text)
+                                    If InStr(objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml, "target=""_blank""", CompareMethod.Text) > 0 Then
+                                        objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml = Replace(objCustomHTMLTable.Rows(intRow).Cells(intColumn).InnerHtml, "_blank", ColumnAttribute.InnerXml.ToString(), 1, -1, CompareMethod.Text)
                                     End If
                                 Next
                             End If

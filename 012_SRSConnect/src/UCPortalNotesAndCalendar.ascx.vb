@@ -216,7 +216,7 @@ Public Class MyDocuments
                 strSQL = strSQL & " OFFSET " & intStart.ToString & " ROWS FETCH NEXT " & intPageSize.ToString & " ROWS ONLY "
             End If
 
-            objSqlCommand = CType(objSQLDB, Database).GetSqlStringCommand(strSQL)
+            objSqlCommand = objSQLDB.GetSqlStringCommand(strSQL)
             dsClientDocuments = objSQLDB.ExecuteDataSet(objSqlCommand)
             intRecords = dsClientDocuments.Tables(0).Rows.Count
 

@@ -134,7 +134,7 @@ Public Class PortalMain
             ' A True RunCheck is taken to mean SYSTEM_USER holds a ClientDetails in session.
             oClientDetails = CType(Session("SYSTEM_USER"), ClientDetails)
 
-            If CStr(oClientDetails.UserFirstName & " " & oClientDetails.UserLastName).Trim = "" Then
+            If (oClientDetails.UserFirstName & " " & oClientDetails.UserLastName).Trim = "" Then
                 Dim strUserEmail As String = oClientDetails.Email
 
             End If
