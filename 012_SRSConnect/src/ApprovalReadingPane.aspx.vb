@@ -331,13 +331,10 @@ Public Class ApprovalReadingPane
 
     Public Function GetAttachmentList(ByVal intActionCount As Integer) As DataSet
         Dim strSQL As String = String.Empty
-        Dim result As New DataSet
         Dim myDatabase As New SqlDatabase(strConnect)
         strSQL = "SELECT SeqNum, FileName, FileSize, SiteID FROM tbl_ChangeRequestAuditAttach WHERE ActionCount = " & intActionCount.ToString & " ORDER BY SeqNum"
         'Initialize the data set
-        result = myDatabase.ExecuteDataSet(CommandType.Text, strSQL)
-
-        Return result
+        Return myDatabase.ExecuteDataSet(CommandType.Text, strSQL)
     End Function
 
     Public Function BuildAttachmentLinks(ByVal intActionCount As Integer) As String

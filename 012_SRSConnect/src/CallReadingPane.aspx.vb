@@ -480,13 +480,11 @@ Public Class CallReadingPane
 
     Public Function GetAttachmentList(ByVal intActionCount As Integer) As DataSet
         Dim strSQL As String = String.Empty
-        Dim objDataSet As New DataSet
         Dim db As Database = New SqlDatabase(strConnect)
         strSQL = "SELECT SeqNum, FileName, FileSize, SiteID FROM tbl_CallAuditAttach WHERE ActionCount = @ActionCount ORDER BY SeqNum"
         Dim cmd As DbCommand = db.GetSqlStringCommand(strSQL)
         db.AddInParameter(cmd, "@ActionCount", DbType.Int32, intActionCount)
-        objDataSet = db.ExecuteDataSet(cmd)
-        Return objDataSet
+        Return db.ExecuteDataSet(cmd)
     End Function
 
     Public Function BuildAttachmentLinks(ByVal intActionCount As Integer) As String

@@ -42,12 +42,9 @@ Partial Public Class ReportingDashboardChart
 
     Public Function GetQueryParameters(ByVal strParametersQuery As String) As DataSet
         Dim db As SqlDatabase = New SqlDatabase(strConnect)
-        Dim ds As New DataSet
 
         ' The text runs as given; QueryCheck is not applied here.
-        ds = db.ExecuteDataSet(CommandType.Text, strParametersQuery)
-
-        Return ds
+        Return db.ExecuteDataSet(CommandType.Text, strParametersQuery)
 
     End Function
 

@@ -211,9 +211,7 @@ Public Class SystemWebTools
         ' Purpose:  This function checks for HTML script code in a field and neutralises it 
         '           Use this is your programming to check for script once the fields have been submitted
         ' ***********************************************************************************************************************
-        Dim RetVal As String = String.Empty
-        RetVal = Replace(Replace(InString, "<script", "&lt;script", 1, -1, CompareMethod.Text), "</script", "&lt;/script", 1, -1, CompareMethod.Text)
-        Return RetVal
+        Return Replace(Replace(InString, "<script", "&lt;script", 1, -1, CompareMethod.Text), "</script", "&lt;/script", 1, -1, CompareMethod.Text)
     End Function
 
     ''' <summary>
