@@ -483,7 +483,7 @@ Public Class SystemServiceTools
     <WebMethod(EnableSession:=True)>
     Public Function Priority(ByVal intReqPriority As Integer, ByVal intQueueID As Integer, ByVal intKey1 As Integer, ByVal intKey2 As Integer, ByVal intKey3 As Integer, ByVal strCallLogDate As String) As XmlDocument
         Dim strSQLStatement As String = String.Empty
-        Dim xprdPriority As Integer = 0
+        Dim intPriority As Integer = 0
         Dim intTemplateID As Integer = 0
         Dim xmlCallLoggedDueDate As String = String.Empty
         Dim strMessage As String = String.Empty
@@ -495,7 +495,7 @@ Public Class SystemServiceTools
         oSystemTools.ConnectionString = Me.strConnect
 
         'Initialize variables
-        xprdPriority = 0
+        intPriority = 0
         intTemplateID = 0
         xmlCallLoggedDueDate = String.Empty
         strMessage = String.Empty
@@ -524,9 +524,9 @@ Public Class SystemServiceTools
             Dim drPriority As SqlDataReader = dbPriority.ExecuteReader(CommandType.Text, strSQLStatement)
             If drPriority.Read Then
                 If Not IsDBNull(drPriority("Priority")) Then
-                    xprdPriority = drPriority("Priority")
+                    intPriority = drPriority("Priority")
                 Else
-                    xprdPriority = 0
+                    intPriority = 0
                 End If
                 If Not IsDBNull(drPriority("Message")) Then
                     strMessage = CType(drPriority("Message"), String).Trim
@@ -546,14 +546,14 @@ Public Class SystemServiceTools
             'Calc due date based on call logged date in case we need user data fields from the
             ' call logged date at this stage in case user data fields located in different tables
             ' contain different information
-            If xprdPriority <> 0 Then
+            If intPriority <> 0 Then
                 dtmOutput = strCallLogDate
-                xmlCallLoggedDueDate = oSystemTools.CalcDueDate(intQueueID, xprdPriority, dtmOutput, oGlobalSettings.Region, intSystemUserID)
+                xmlCallLoggedDueDate = oSystemTools.CalcDueDate(intQueueID, intPriority, dtmOutput, oGlobalSettings.Region, intSystemUserID)
             End If
         Else
-            xprdPriority = intReqPriority
+            intPriority = intReqPriority
             dtmOutput = strCallLogDate
-            xmlCallLoggedDueDate = oSystemTools.CalcDueDate(intQueueID, xprdPriority, dtmOutput, oGlobalSettings.Region, intSystemUserID)
+            xmlCallLoggedDueDate = oSystemTools.CalcDueDate(intQueueID, intPriority, dtmOutput, oGlobalSettings.Region, intSystemUserID)
         End If
 
         oSystemTools = Nothing
@@ -562,7 +562,7 @@ Public Class SystemServiceTools
         strMessage = XMLSafe(strMessage)
 
         strXML = "<prioritydata>" & _
-                        "<priority>" & xprdPriority.ToString & "</priority>" & _
+                        "<priority>" & intPriority.ToString & "</priority>" & _
                         "<message>" & strMessage & "</message>" & _
                         "<templateid>" & intTemplateID.ToString & "</templateid>" & _
                         "<tzcalldate>" & dtmOutput & "</tzcalldate>" & _

@@ -259,7 +259,7 @@ Public Class ViewForm
         Dim intCount As Integer
         Dim intQID As Integer
         Dim intTypeID As Integer
-        Dim intCursyID As Integer
+        Dim intCurrencyFormatID As Integer
         Dim blnRequiredResponse As Boolean
         Dim colPending As New System.Collections.ArrayList
         SaveFormResponses = True
@@ -346,9 +346,9 @@ Public Class ViewForm
                         strResponse = Replace(strResponse, "%", "")
                         strResponse = Replace(strResponse, ",", "")
                     Case enumResponseType.Decimal
-                        intCursyID = CType(ds.Tables(0).Rows(intCount)("CurrencyFormat"), Integer)
+                        intCurrencyFormatID = CType(ds.Tables(0).Rows(intCount)("CurrencyFormat"), Integer)
                         strResponse = Request.Form("txtResponse_Q" & intQID)
-                        strResponse = RemoveCurrency(strResponse, intCursyID)
+                        strResponse = RemoveCurrency(strResponse, intCurrencyFormatID)
                     Case enumResponseType.DateTime
                         strResponse = Request.Form("txtResponse_Q" & intQID)
 
