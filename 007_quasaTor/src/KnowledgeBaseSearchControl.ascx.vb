@@ -492,7 +492,7 @@ Public Class KnowledgeBaseSearchControl
            'Loop Counters
            Dim arrSearchTerms() As String         'Keywords to search
            Dim strSearch As String = String.Empty      'Search query string
-           Dim intCstNumMaxCount As Integer = 0        'Loop counter to limit operations based on a globally declared constant
+           Dim intSearchField As Integer = 0           'Loop counter over the data fields used in search operation
            Dim intKeywordsMaxCount As Integer = 0      'Total Number of Keywords
            Dim intSearchFieldsCount As Integer = 0     'Total Number of Data Fields used in search operation
            Dim j As Integer = 0                        'General loop counter
@@ -622,9 +622,9 @@ Public Class KnowledgeBaseSearchControl
 
                    ''Build search criteria string from uniqueidentifiers
                    strSearch = "("
-                       For intCstNumMaxCount = 1 To intSearchFieldsCount
+                       For intSearchField = 1 To intSearchFieldsCount
                            For j = 0 To intKeywordsMaxCount
-                               strSearch = strSearch & "tbl_kbarticles." & arrSearchFields(intCstNumMaxCount) & " Like '%" & arrSearchTerms(j) & "%'"
+                               strSearch = strSearch & "tbl_kbarticles." & arrSearchFields(intSearchField) & " Like '%" & arrSearchTerms(j) & "%'"
 
                                If j <> intKeywordsMaxCount And intKeywordsMaxCount <> 0 Then
                                    strSearch = strSearch & " Or "
@@ -632,7 +632,7 @@ Public Class KnowledgeBaseSearchControl
 
                            Next
                            'Add Or Condition
-                           If intCstNumMaxCount <> intSearchFieldsCount Then strSearch = strSearch & " Or "
+                           If intSearchField <> intSearchFieldsCount Then strSearch = strSearch & " Or "
                        Next
                        strSearch = strSearch & ")"
 
@@ -646,11 +646,11 @@ Public Class KnowledgeBaseSearchControl
                        strSearch = strSearch & "("
 
                        'Setup search criteria string from uniqueidentifiers
-                       For intCstNumMaxCount = 1 To intSearchFieldsCount
+                       For intSearchField = 1 To intSearchFieldsCount
                            'Add where and criteria to Sql statement
-                           strSearch = strSearch & "tbl_kbarticles." & arrSearchFields(intCstNumMaxCount) & " Like '%" & strKeywords & "%'"
+                           strSearch = strSearch & "tbl_kbarticles." & arrSearchFields(intSearchField) & " Like '%" & strKeywords & "%'"
                            'Add Or Condition
-                           If intCstNumMaxCount <> intSearchFieldsCount Then strSearch = strSearch & " Or "
+                           If intSearchField <> intSearchFieldsCount Then strSearch = strSearch & " Or "
                        Next
 
                        strSearch = strSearch & ")"
