@@ -205,7 +205,7 @@ Partial Public Class SystemMonitor
         pboxRefresh.BackgroundImage = Nothing
     End Sub
 
-    Private Sub btnConfig_Click(sender As Object, e As EventArgs) Handles pboxConfig.Click
+    Private Sub pboxConfig_Click(sender As Object, e As EventArgs) Handles pboxConfig.Click
         ' The current connection string is handed over before the dialog opens, so the dialog
         ' starts from the settings in use.
         SystemConfig.ConnectionString = strConnect

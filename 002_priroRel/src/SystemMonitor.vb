@@ -309,7 +309,7 @@ Partial Public Class SystemMonitor
             intRefreshRate = 5
         End If
         ' The refresh rate is read in seconds and stored from here on in milliseconds, so 60
-        ' becomes 60000, which Form1_Load passes straight to Timer1.Interval. Settings above
+        ' becomes 60000, which SystemMonitor_Load passes straight to Timer1.Interval. Settings above
         ' 2147483 seconds overflow Integer here and throw.
         intRefreshRate = intRefreshRate * 1000
 
@@ -360,7 +360,7 @@ Partial Public Class SystemMonitor
         End If
 
     End Sub
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub SystemMonitor_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         'load initial settings
 
         Initialise()

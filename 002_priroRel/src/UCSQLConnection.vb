@@ -66,7 +66,7 @@ Public Class UCSQLConnection
         InitializeComponent()
     End Sub
 
-    Private Sub UsrCtrlConnection_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub UCSQLConnection_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim strIxvadorSRSServerName As String = System.Configuration.ConfigurationManager.AppSettings.Item("DBServerName")
         Dim strIxvadorSRSDatabaseName As String = System.Configuration.ConfigurationManager.AppSettings.Item("DatabaseName")
         Dim strIxvadorSRSUsername As String = System.Configuration.ConfigurationManager.AppSettings.Item("DBUsername")
