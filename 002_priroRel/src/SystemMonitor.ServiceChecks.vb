@@ -104,7 +104,7 @@ Partial Public Class SystemMonitor
     '****************************************************************************************************************************
     ' Main routine to check state of system and services
     '****************************************************************************************************************************
-    Dim i, intNumOfService As Integer
+    Dim i As Integer
     ' The error flag is reset each pass. Any later check may set it back to True.
     blnSystemError = False
 
@@ -116,10 +116,9 @@ Partial Public Class SystemMonitor
       dsSRSTimestamp = GetSRSServicesDateTimeStamp()
       dsCRMTimestamp = GetCRMServicesDateTimeStamp()
 
-      intNumOfService = intNumOfWinServices
       ' IDs run from 1 to intNumOfWinServices. Each ID maps to a fixed service through the Select
       ' Case blocks below. An ID with no matching case, such as 4, leaves every panel untouched.
-      For i = 1 To intNumOfService
+      For i = 1 To intNumOfWinServices
 
         ' The panels' controls belong to the form's thread: their updates run there.
         Me.Invoke(New Func(Of Integer, Boolean)(AddressOf CheckServicesState), i)
