@@ -77,7 +77,7 @@ Public Class About
         End Get
     End Property
 
-    Private Sub Form3_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub About_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         btnOK.Focus()
         ' Select makes OK the active control, so Enter or Space closes the window.
         btnOK.Select()

@@ -6,7 +6,7 @@ Public Class CustomConnection
 
     Dim strConnectionString As String = ""
 
-    Private Sub UsrCtrlConnection_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub CustomConnection_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         Dim strServerName As String = ConfigurationManager.AppSettings("DBServerName")
         Dim strDatabaseName As String = ConfigurationManager.AppSettings("DatabaseName")

@@ -90,7 +90,7 @@ Public Class ViewLog
 
     Private strLogText As String = String.Empty
 
-    Private Sub Form2_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
+    Private Sub ViewLog_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
         If _strTitle <> "" Then Text = _strTitle
         Try
             TextBox1.Visible = False

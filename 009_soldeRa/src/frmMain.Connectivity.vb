@@ -40,7 +40,7 @@ Partial Public Class frmMain
     ''' MouseHover fires only after the pointer rests on the control, so the highlight appears with
     ''' a short delay. MouseLeave clears it.
     ''' </summary>
-    Private Sub pboxMinimise_MouseHoever(ByVal sender As Object, ByVal e As EventArgs) Handles pboxMinimise.MouseHover
+    Private Sub pboxMinimise_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles pboxMinimise.MouseHover
         pboxMinimise.BackColor = Color.SteelBlue
     End Sub
 
@@ -67,7 +67,7 @@ Partial Public Class frmMain
         End If
     End Sub
 
-    Private Sub pboxMinMax_MouseHoever(ByVal sender As Object, ByVal e As EventArgs) Handles pboxMinMax.MouseHover
+    Private Sub pboxMinMax_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles pboxMinMax.MouseHover
         pboxMinMax.BackColor = Color.SteelBlue
     End Sub
 
@@ -83,7 +83,7 @@ Partial Public Class frmMain
         Application.Exit()
     End Sub
 
-    Private Sub pboxClose_MouseHoever(ByVal sender As Object, ByVal e As EventArgs) Handles pboxClose.MouseHover
+    Private Sub pboxClose_MouseHover(ByVal sender As Object, ByVal e As EventArgs) Handles pboxClose.MouseHover
         pboxClose.BackColor = Color.Red
     End Sub
 
