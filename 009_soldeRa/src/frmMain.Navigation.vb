@@ -630,13 +630,13 @@ Partial Public Class frmMain
         Dim objReader As StreamReader
 
         objReader = File.OpenText(logFile)
-        Dim arrText As String = String.Empty
+        Dim strLine As String = String.Empty
 
         While objReader.Peek() >= 0
-            arrText = objReader.ReadLine & vbCrLf
+            strLine = objReader.ReadLine & vbCrLf
             ' Event code 1 carries one line of the log and code 2 marks the end of the file.
             ' ReadLine strips the line ending, which is why vbCrLf is appended again.
-            RaiseEvent eventUpdateLogText(1, arrText)
+            RaiseEvent eventUpdateLogText(1, strLine)
 
         End While
         objReader.Close()

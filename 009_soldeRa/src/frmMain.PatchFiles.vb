@@ -71,9 +71,9 @@ Partial Public Class frmMain
         'If read settings, new version, list of files, and sql scripts need not be read.
         If ReadMode = 1 Then
             WriteToLogFile(logFile, "Reading list of update files.")
-            Dim FuleNodes As XmlNodeList = XmlDoc.GetElementsByTagName("File")
-            For i = 0 To FuleNodes.Count - 1
-                FileName = FuleNodes(i).InnerText()
+            Dim FileNodes As XmlNodeList = XmlDoc.GetElementsByTagName("File")
+            For i = 0 To FileNodes.Count - 1
+                FileName = FileNodes(i).InnerText()
                 FullFileNames.Add(FileName)
                 LastBackSlash = FileName.LastIndexOf("\")
                 If LastBackSlash <> -1 Then

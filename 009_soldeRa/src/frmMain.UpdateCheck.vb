@@ -462,7 +462,7 @@ Partial Public Class frmMain
                             Dim UpdateAttributeCollection As XmlAttributeCollection
                             Dim UpdateAttribute As XmlAttribute
                             Dim strVersionName As String = String.Empty
-                            Dim intVersionSize As Double = 0.0
+                            Dim dblVersionSize As Double = 0.0
                             Dim strVersionSize As String = String.Empty
                             Dim strVersionReleaseDate As String = String.Empty
                             Dim strReleaseNotes As String = String.Empty
@@ -481,7 +481,7 @@ Partial Public Class frmMain
                                 strVersionReleaseDate = ""
                                 strReleaseNotes = ""
                                 strVersionWarning = ""
-                                intVersionSize = 0
+                                dblVersionSize = 0
                                 strVersionSize = ""
 
                                 For Each UpdateAttribute In UpdateAttributeCollection
@@ -501,15 +501,15 @@ Partial Public Class frmMain
                                         ' number; a non-numeric value throws here and the outer
                                         ' Catch reports it as a connection error. For example,
                                         ' 3145728 bytes becomes 3072 KB.
-                                        intVersionSize = CType(UpdateAttribute.Value, Long)
-                                        intVersionSize = intVersionSize / 1024
+                                        dblVersionSize = CType(UpdateAttribute.Value, Long)
+                                        dblVersionSize = dblVersionSize / 1024
                                     End If
 
                                 Next
 
                                 ' An update with no size attribute, or a size of 0, is skipped
                                 ' entirely: it is neither shown in the grid nor logged.
-                                If intVersionSize > 0 Then
+                                If dblVersionSize > 0 Then
 
                                     ' A blank or whitespace-only package name is shown as
                                     ' "Update".
@@ -540,10 +540,10 @@ Partial Public Class frmMain
                                     ' Values of 1024 KB or more are divided again and shown in MB.
                                     ' For example, 3072 KB becomes 3 MB and 2500 KB becomes about
                                     ' 2.44 MB; anything under 1024 KB stays in KB.
-                                    If intVersionSize < 1024 Then
+                                    If dblVersionSize < 1024 Then
                                         strVersionSize = " KB"
                                     Else
-                                        intVersionSize = intVersionSize / 1024
+                                        dblVersionSize = dblVersionSize / 1024
                                         strVersionSize = " MB"
                                     End If
 
@@ -557,7 +557,7 @@ Partial Public Class frmMain
                                     ' Shows at most two decimals with group separators taken from
                                     ' the current culture. Because the pattern has no leading
                                     ' zero, 2.44140625 prints as "2.44" and 0.5 prints as ".5".
-                                    datarow("FileSize") = Format(intVersionSize, "###,###,###.##") & strVersionSize
+                                    datarow("FileSize") = Format(dblVersionSize, "###,###,###.##") & strVersionSize
                                     datatable.Rows.Add(datarow)
 
                                     Logging.WriteToLogFile(logFile, "Date: " & datarow("Date"))
