@@ -435,7 +435,7 @@ Partial Public Class frmMain
 
             'Use the Proxy server if present.
             If ProxyPresent Then
-                httpReq.Proxy = CType(MyProxy, System.Net.IWebProxy)
+                httpReq.Proxy = MyProxy
             End If
 
             'Fetching the zip file to be downloaded from the web server.
