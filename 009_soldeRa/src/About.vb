@@ -5,8 +5,7 @@ Public Class About
     Public Sub New()
 
         InitializeComponent()
-        Dim appName As String = Me.ProductName
-        Me.Text = "About " & appName
+        Me.Text = "About " & Me.ProductName
 
     End Sub
 

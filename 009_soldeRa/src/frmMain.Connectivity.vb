@@ -195,7 +195,7 @@ Partial Public Class frmMain
             End If
 
             ' Success means only that this call returns without an exception.
-            Dim xmlData As XmlElement = webService.NextPatchInfo("belroLor", patch.CurrentVersion)
+            webService.NextPatchInfo("belroLor", patch.CurrentVersion)
 
             'Display success
             SetStatus(pboxVDServer, My.Resources.tick, lblVDServerMsg, Nothing)

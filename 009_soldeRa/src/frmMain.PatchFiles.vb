@@ -438,15 +438,13 @@ Partial Public Class frmMain
     End Sub
 
     Private Function BackupFiles() As Boolean
-        Dim CurrentDirectory As String
         Dim i As Integer
 
         Dim blnStatus As Boolean = True
         Try
             ClearAttributes(patch.BackupDirectory)
 
-            CurrentDirectory = patch.ApplicationDirectory
-            Directory.SetCurrentDirectory(CurrentDirectory)
+            Directory.SetCurrentDirectory(patch.ApplicationDirectory)
 
             Dim strFileName As String
             For i = 0 To FullFileNames.Count - 1
@@ -504,8 +502,6 @@ Partial Public Class frmMain
     End Function
 
     Private Function UpdateFiles() As Boolean
-        Dim CurrentDirectory As String
-
         Dim blnStatus As Boolean = True
         Dim di As DirectoryInfo
         Dim DirSec As System.Security.AccessControl.DirectorySecurity
@@ -533,8 +529,7 @@ Partial Public Class frmMain
             ClearAttributes(patch.ApplicationDirectory)
             ClearAttributes(patch.BackupDirectory)
 
-            CurrentDirectory = patch.ApplicationDirectory
-            Directory.SetCurrentDirectory(CurrentDirectory)
+            Directory.SetCurrentDirectory(patch.ApplicationDirectory)
 
             For i = 0 To FullFileNames.Count - 1
                 If Not IsWithinApplicationDirectory(patch.ApplicationDirectory & "\" & FullFileNames(i)) Then

@@ -121,8 +121,7 @@ Partial Public Class frmMain
     Private Sub OnThreadComplete()
         ' Invoke is synchronous, so the worker waits here until ThreadComplete has run on the UI
         ' thread.
-        Dim evtthreadcomplete As ThreadCompleteDelegate = New ThreadCompleteDelegate(AddressOf ThreadComplete)
-        Me.Invoke(evtthreadcomplete)
+        Me.Invoke(New ThreadCompleteDelegate(AddressOf ThreadComplete))
     End Sub
 
     'This function gets called when the thread has completed
@@ -206,10 +205,8 @@ Partial Public Class frmMain
     ''' Invoke blocks the connection-check thread until the button is enabled again.
     ''' </summary>
     Private Sub OnInternetThreadComplete()
-        'create the event
-        Dim evtinternetthreadcomplete As InternetThreadCompleteDelegate = New InternetThreadCompleteDelegate(AddressOf InternetThreadComplete)
         'call event
-        Me.Invoke(evtinternetthreadcomplete)
+        Me.Invoke(New InternetThreadCompleteDelegate(AddressOf InternetThreadComplete))
     End Sub
 
     ''' <summary>
