@@ -52,9 +52,9 @@ Public Class Form1
         If File.Exists(My.Application.Info.DirectoryPath & "\uninstall.ini") = True Then
 
             '***Get parameters from uninstall.ini
-            Dim what As String = String.Empty
+            Dim strFileText As String = String.Empty
             Using sr As StreamReader = File.OpenText(My.Application.Info.DirectoryPath & "\uninstall.ini")
-                what = sr.ReadToEnd()
+                strFileText = sr.ReadToEnd()
             End Using
 
             Dim arrLine() As String
@@ -64,9 +64,9 @@ Public Class Form1
 
             ' CompareMethod.Text makes the key case-insensitive; without NewSite=1 the site is
             ' treated as pre-existing.
-            If InStr(what, "NewSite=1", CompareMethod.Text) > 0 Then bNewSite = True
+            If InStr(strFileText, "NewSite=1", CompareMethod.Text) > 0 Then bNewSite = True
 
-            arrLine = what.Split(vbCrLf.ToCharArray)
+            arrLine = strFileText.Split(vbCrLf.ToCharArray)
             For x = 0 To UBound(arrLine)
                 If InStr(arrLine(x), "SiteName=", CompareMethod.Text) > 0 Then
                     ' 9 is the length of "SiteName=", so "SiteName=Default Web Site" gives
@@ -127,14 +127,14 @@ Public Class Form1
 
         '***Get parameters from uninstall.ini
         If File.Exists(My.Application.Info.DirectoryPath & "\uninstall.ini") = True Then
-            Dim what As String = String.Empty
+            Dim strFileText As String = String.Empty
             Using sr As StreamReader = File.OpenText(My.Application.Info.DirectoryPath & "\uninstall.ini")
-                what = sr.ReadToEnd()
+                strFileText = sr.ReadToEnd()
             End Using
 
             Dim arrLine() As String
 
-            arrLine = what.Split(vbCrLf.ToCharArray)
+            arrLine = strFileText.Split(vbCrLf.ToCharArray)
 
             For x = 0 To UBound(arrLine)
                 If InStr(arrLine(x), "ServiceName=", CompareMethod.Text) > 0 Then
@@ -180,7 +180,7 @@ Public Class Form1
 
     End Sub
 
-    Private Sub btnCancel_Click_1(sender As Object, e As EventArgs) Handles btnCancel.Click
+    Private Sub btnCancel_Click(sender As Object, e As EventArgs) Handles btnCancel.Click
         ' Only a finished install sets Text to "Close" with the install panel visible; in
         ' uninstall mode the panel is hidden, so nothing is opened.
         If btnCancel.Text = "Close" And PanelInstall.Visible = True Then
@@ -383,7 +383,7 @@ Public Class Form1
         '***
 
         'Update Installation_Notes Urls
-        Dim what As String = String.Empty  'string to read into
+        Dim strFileText As String = String.Empty  'string to read into
 
         ' intSitePort is 0 only for an existing site whose bindings all use port 80 (or that has
         ' no binding); a new site keeps the entered port, which is 80 when blank or non-numeric.
@@ -395,16 +395,16 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "Installation_Notes.htm")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[LANVOVANURL]", "http://" & strHostName & "/lanvoVan/startup.aspx", 1, -1, CompareMethod.Text)
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/default.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[LANVOVANURL]", "http://" & strHostName & "/lanvoVan/startup.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "Installation_Notes.htm", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -415,15 +415,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "lanvoVan_shortcut.url")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[LANVOVANURL]", "http://" & strHostName & "/lanvoVan/startup.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[LANVOVANURL]", "http://" & strHostName & "/lanvoVan/startup.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "lanvoVan_shortcut.url", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -431,15 +431,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "ixvadorSRS_shortcut.url")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/default.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS_shortcut.url", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -447,15 +447,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "lanvoVan\install.aspx")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "lanvoVan\install.aspx", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -463,15 +463,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "ixvadorSRS\guide.htm")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS\guide.htm", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -479,15 +479,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "ixvadorSRS\web.config")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[BASEURL]", "http://" & strHostName, 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[BASEURL]", "http://" & strHostName, 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS\web.config", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -495,15 +495,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "ixvadorSRS\quick_links.htm")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & "/ixvadorSRS/", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS\quick_links.htm", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
         Else
@@ -521,16 +521,16 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "Installation_Notes.htm")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[LANVOVANURL]", "http://" & strHostName & "/lanvoVan/startup.aspx", 1, -1, CompareMethod.Text)
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[LANVOVANURL]", "http://" & strHostName & "/lanvoVan/startup.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "Installation_Notes.htm", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -541,15 +541,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "lanvoVan_shortcut.url")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[LANVOVANURL]", "http://" & strHostName & "/lanvoVan/startup.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[LANVOVANURL]", "http://" & strHostName & "/lanvoVan/startup.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "lanvoVan_shortcut.url", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -557,15 +557,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "ixvadorSRS_shortcut.url")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS_shortcut.url", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -573,15 +573,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "lanvoVan\install.aspx")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "lanvoVan\install.aspx", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -589,15 +589,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "ixvadorSRS\guide.htm")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS\guide.htm", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -605,15 +605,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "ixvadorSRS\web.config")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[BASEURL]", "http://" & strHostName, 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[BASEURL]", "http://" & strHostName, 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS\web.config", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
@@ -621,15 +621,15 @@ Public Class Form1
 
                 ' use with statement with the StreamReader to ensure closure of the string
                 Using sr As StreamReader = File.OpenText(gInstallPath & "ixvadorSRS\quick_links.htm")
-                    what = sr.ReadToEnd()
+                    strFileText = sr.ReadToEnd()
                 End Using
 
                 'replace old url string with new
-                what = Replace(what, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
+                strFileText = Replace(strFileText, "[VERSASRSURL]", "http://" & strHostName & strAppPath & "/default.aspx", 1, -1, CompareMethod.Text)
 
                 ' use with statement with the StreamWriter to ensure closure of the string
                 Using sw As StreamWriter = New StreamWriter(gInstallPath & "ixvadorSRS\quick_links.htm", False)
-                    sw.Write(what)  ' write the string to file
+                    sw.Write(strFileText)  ' write the string to file
                 End Using
             End If
 
