@@ -814,7 +814,6 @@ Public Class Form1
     End Sub
 
     Private Function GetCommandLineArgs() As String()
-        Dim arrArgs() As String
         Dim strSep As String
         strSep = "/"
 
@@ -822,8 +821,7 @@ Public Class Form1
         ' line arguments separated by spaces. Use the split
         ' function to separate the string into individual
         ' arguments based on the separator string
-        arrArgs = Command.Split(strSep.ToCharArray)
-        Return arrArgs
+        Return Command.Split(strSep.ToCharArray)
 
     End Function
 End Class
