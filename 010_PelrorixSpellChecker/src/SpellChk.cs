@@ -454,10 +454,10 @@ namespace Pelrorix.SpellChecker
                 // suggested twice.
                 for (i = 0; i < predTst4strct.Length; i++)
                 {
-                    mchF = r.Match(predTst4strct[i].ToString());
+                    mchF = r.Match(predTst4strct[i]);
                     if (mchF.Success)
                     {
-                        predStr = predStr + predTst4strct[i].ToString() + ",";
+                        predStr = predStr + predTst4strct[i] + ",";
                     }
                 }
 
@@ -542,7 +542,7 @@ namespace Pelrorix.SpellChecker
                                 // group, then narrowed by getFilteredSuggestions. Since the first
                                 // letter is uppercased in the key, "Word" and "word" land in the
                                 // same group.
-                                string wordPlusSeggestions = strct[i].ToString() + "~" + this.getFilteredSuggestions(strct[i].ToString(), htKeyMap[sKey].ToString());
+                                string wordPlusSeggestions = strct[i] + "~" + this.getFilteredSuggestions(strct[i], htKeyMap[sKey].ToString());
                                 oArrayList.Add(wordPlusSeggestions);
                             }
                         }
