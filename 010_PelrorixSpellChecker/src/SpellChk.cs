@@ -448,16 +448,16 @@ namespace Pelrorix.SpellChecker
                 string predStr = "";
                 System.Text.RegularExpressions.Regex r = new System.Text.RegularExpressions.Regex(patt1, RegexOptions.RightToLeft);
                 char[] delimiters = new char[] { ',' };
-                string[] predTst4strct = pStr.Split(delimiters);
+                string[] candidates = pStr.Split(delimiters);
                 int i;
                 // Candidates keep their order in the group list, and a word listed twice is
                 // suggested twice.
-                for (i = 0; i < predTst4strct.Length; i++)
+                for (i = 0; i < candidates.Length; i++)
                 {
-                    mchF = r.Match(predTst4strct[i]);
+                    mchF = r.Match(candidates[i]);
                     if (mchF.Success)
                     {
-                        predStr = predStr + predTst4strct[i] + ",";
+                        predStr = predStr + candidates[i] + ",";
                     }
                 }
 
@@ -501,39 +501,39 @@ namespace Pelrorix.SpellChecker
             try
             {
                 char[] delimiters = new char[] { ' ' };
-                string[] strct = sampleSentence.Split(delimiters);
+                string[] words = sampleSentence.Split(delimiters);
 
                 int i;
                 string sKey = "";
                 ArrayList oArrayList = new ArrayList(1);
 
-                for (i = 0; i < strct.Length; i++)
+                for (i = 0; i < words.Length; i++)
                 {
                     // Tokens of one or two characters are never checked. Splitting on single
                     // spaces also gives empty tokens for repeated spaces, and this test skips
                     // them.
-                    if (strct[i].Length > 2)
+                    if (words[i].Length > 2)
                     {
                         //first if strip the word of any end puncs:
-                        if (strct[i].EndsWith(".") || strct[i].EndsWith(",") || strct[i].EndsWith(";") || strct[i].EndsWith(":") || strct[i].EndsWith("|") || strct[i].EndsWith("}")
-                            || strct[i].EndsWith(")") || strct[i].EndsWith("]") || strct[i].EndsWith(">") || strct[i].EndsWith("!") || strct[i].EndsWith("*") || strct[i].EndsWith("?"))
+                        if (words[i].EndsWith(".") || words[i].EndsWith(",") || words[i].EndsWith(";") || words[i].EndsWith(":") || words[i].EndsWith("|") || words[i].EndsWith("}")
+                            || words[i].EndsWith(")") || words[i].EndsWith("]") || words[i].EndsWith(">") || words[i].EndsWith("!") || words[i].EndsWith("*") || words[i].EndsWith("?"))
                         {
                             // Only one trailing mark is removed, and trailing marks are removed
                             // before leading ones. "(word)." keeps its ")" and is looked up as
                             // "word)".
-                            strct[i] = strct[i].Substring(0, strct[i].Length - 1);
+                            words[i] = words[i].Substring(0, words[i].Length - 1);
                         }
                         //strip the word of any beginning puncs:
-                        if (strct[i].StartsWith("(") || strct[i].StartsWith("<") || strct[i].StartsWith("$") || strct[i].StartsWith("@") || strct[i].StartsWith("&")
-                            || strct[i].StartsWith("{") || strct[i].StartsWith("[") || strct[i].StartsWith("~") || strct[i].StartsWith("`"))
+                        if (words[i].StartsWith("(") || words[i].StartsWith("<") || words[i].StartsWith("$") || words[i].StartsWith("@") || words[i].StartsWith("&")
+                            || words[i].StartsWith("{") || words[i].StartsWith("[") || words[i].StartsWith("~") || words[i].StartsWith("`"))
                         {
-                            strct[i] = strct[i].Substring(1);
+                            words[i] = words[i].Substring(1);
                         }
 
                         //now check if the word is in the word list:
-                        if (!ht.ContainsKey(strct[i]) && !ht.ContainsKey(strct[i].ToLower()))
+                        if (!ht.ContainsKey(words[i]) && !ht.ContainsKey(words[i].ToLower()))
                         {
-                            sKey = this.getSoundexCode(strct[i]); //get the Soundex Code from the word.
+                            sKey = this.getSoundexCode(words[i]); //get the Soundex Code from the word.
                             // A word with no soundex group in the dictionary is left out of the
                             // result entirely, so it never shows up as a misspelling.
                             if (htKeyMap.ContainsKey(sKey))
@@ -542,8 +542,8 @@ namespace Pelrorix.SpellChecker
                                 // group, then narrowed by getFilteredSuggestions. Since the first
                                 // letter is uppercased in the key, "Word" and "word" land in the
                                 // same group.
-                                string wordPlusSeggestions = strct[i] + "~" + this.getFilteredSuggestions(strct[i], htKeyMap[sKey].ToString());
-                                oArrayList.Add(wordPlusSeggestions);
+                                string wordPlusSuggestions = words[i] + "~" + this.getFilteredSuggestions(words[i], htKeyMap[sKey].ToString());
+                                oArrayList.Add(wordPlusSuggestions);
                             }
                         }
                     }
