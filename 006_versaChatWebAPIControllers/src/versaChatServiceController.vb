@@ -458,22 +458,22 @@ Public Class versaChatServiceController
         strSessionID = CheckForScript(strSessionID)
         strEmailAddress = CheckForScript(strEmailAddress)
 
-        Dim myNewChatRoomID As Guid = New Guid(strSessionID)
+        Dim myChatRoomID As Guid = New Guid(strSessionID)
         Dim nChatRoom As New versaChatLibrary.ChatRoom
         nChatRoom.SqlConnectionString = strSqlConnectionString
-        nChatRoom.SessionID = myNewChatRoomID
+        nChatRoom.SessionID = myChatRoomID
 
         'Retrieve the chat room details to check if it exists and get the creator
         If nChatRoom.GetChatRoomDetails Then
 
             Dim nCusParticipant As New ChatParticipantDetails
             nCusParticipant.SqlConnectionString = strSqlConnectionString
-            nCusParticipant.SessionID = myNewChatRoomID
+            nCusParticipant.SessionID = myChatRoomID
             nCusParticipant.EmailAddress = strEmailAddress
 
             If nCusParticipant.GetChatParticipantDetails Then
 
-                nCusParticipant.ParticipantLeavesConversation(myNewChatRoomID, nCusParticipant.EmailAddress)
+                nCusParticipant.ParticipantLeavesConversation(myChatRoomID, nCusParticipant.EmailAddress)
 
                 If nCusParticipant.IsSystemUser = True Then
                     Dim intMyUserID As Integer = -1
@@ -501,7 +501,7 @@ Public Class versaChatServiceController
                 Dim strOpenMessage As String = "<span class=""chatNotify1"">[" + strTodayDateTime + "] " + nCusParticipant.FirstName + " " + nCusParticipant.LastName + " has left the chat room...<br /><br /></span>"
                 Dim myChatPost As ChatPost
                 myChatPost = New ChatPost(strSqlConnectionString)
-                myChatPost.SaveUserPost(myNewChatRoomID, strEmailAddress, strOpenMessage, False)
+                myChatPost.SaveUserPost(myChatRoomID, strEmailAddress, strOpenMessage, False)
                 '------------------------------------------------------------------------
             End If
 
@@ -534,7 +534,7 @@ Public Class versaChatServiceController
             nCusParticipant = Nothing
 
             'CheckForChatTermination is ONLY called when a participant leaves the chatroom
-            TerminateChatRoom(myNewChatRoomID.ToString)
+            TerminateChatRoom(myChatRoomID.ToString)
 
         End If
 
@@ -883,15 +883,15 @@ Public Class versaChatServiceController
 
         Try
             Dim arrIP() As String = IPString.Split(".")
-            Dim m_ipNumerical As Long = 0
+            Dim lngIPNumber As Long = 0
 
-            m_ipNumerical = IIf(IsNumeric(arrIP(0)), arrIP(0), 0) * 2 ^ 24
-            m_ipNumerical = m_ipNumerical + IIf(IsNumeric(arrIP(1)), arrIP(1), 0) * 2 ^ 16
-            m_ipNumerical = m_ipNumerical + IIf(IsNumeric(arrIP(2)), arrIP(2), 0) * 256
-            m_ipNumerical = m_ipNumerical + IIf(IsNumeric(arrIP(3)), arrIP(3), 0)
+            lngIPNumber = IIf(IsNumeric(arrIP(0)), arrIP(0), 0) * 2 ^ 24
+            lngIPNumber = lngIPNumber + IIf(IsNumeric(arrIP(1)), arrIP(1), 0) * 2 ^ 16
+            lngIPNumber = lngIPNumber + IIf(IsNumeric(arrIP(2)), arrIP(2), 0) * 256
+            lngIPNumber = lngIPNumber + IIf(IsNumeric(arrIP(3)), arrIP(3), 0)
 
             Dim sqlCmd As String = String.Empty
-            sqlCmd = "SELECT CountryName FROM tbl_IP2Country WHERE " + CStr(m_ipNumerical) + " BETWEEN IPFrom AND IPTo"
+            sqlCmd = "SELECT CountryName FROM tbl_IP2Country WHERE " + CStr(lngIPNumber) + " BETWEEN IPFrom AND IPTo"
 
             Dim myDB As New SqlDatabase(strSqlConnectionString)
             Dim myDR As SqlDataReader = myDB.ExecuteReader(CommandType.Text, sqlCmd)
