@@ -591,7 +591,7 @@ Public Class dbinstall
                                         If InStr(configNode.Name, "#", vbTextCompare) = 0 Then
                                             For Each keyAttribute In keyAttributes
                                                 If (String.Compare(keyAttribute.Name, "name") = 0) Then
-                                                    strKeyValue = keyAttribute.InnerXml.ToString()
+                                                    strKeyValue = keyAttribute.InnerXml
                                                 End If
 
                                                 If (String.Compare(keyAttribute.Name, "connectionString") = 0) Then

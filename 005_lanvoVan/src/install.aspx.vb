@@ -167,7 +167,7 @@ Public Class install
                     'Loop thru the node attribute
                     For Each xmlAttribute As XmlAttribute In attlist
                         If String.Compare(xmlAttribute.Name, "key") = 0 Then 'To check xmlnode name
-                            key = xmlAttribute.InnerXml.ToString() 'To get the key information
+                            key = xmlAttribute.InnerXml 'To get the key information
                         End If
                         If String.Compare(xmlAttribute.Name, "value") = 0 Then 'To check xmlnode value
                             value = xmlAttribute 'To fetch xmlnode value information
