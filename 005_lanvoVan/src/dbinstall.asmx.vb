@@ -110,7 +110,7 @@ Public Class dbinstall
 
     <WebMethod(EnableSession:=True)>
     Public Function InstallDatabase(SqlConnectionString As String, SqlServer As String, DatabaseName As String, SqlUsername As String, SqlPassword As String, UseSameAccount As Boolean, DropDatabase As Boolean, SampleData As String, CurrentStep As Integer) As String
-        Dim bolSuccess As Integer = -1
+        Dim intStatus As Integer = -1
         Dim strMessage As String = String.Empty
         Dim strScriptMessage As String = String.Empty
         Dim strSampleData = Split(SampleData, ",")
@@ -138,8 +138,8 @@ Public Class dbinstall
 
                 Dim sqlDbCreate As String = String.Empty
 
-                Dim sqlFile2(10) As String
-                Dim sqlFileExtension(20) As String
+                Dim sqlDataFiles(10) As String
+                Dim sqlExtraDataFiles(20) As String
 
                 Dim sqlDbDataAdditional As String = String.Empty
                 Dim i As Integer = 0
@@ -169,7 +169,7 @@ Public Class dbinstall
                                 sqlDbDataAdditional = xChildNode.InnerText
                             Case Else
                                 If InStr(xChildNode.Name, "sqlextradata", CompareMethod.Text) > 0 Then
-                                    sqlFileExtension(intCurrentValue) = xChildNode.InnerText
+                                    sqlExtraDataFiles(intCurrentValue) = xChildNode.InnerText
                                     intCurrentValue += 1
                                 End If
                         End Select
@@ -179,23 +179,23 @@ Public Class dbinstall
                 If DropDatabase And CurrentStep = 0 Then
                     Logging.WriteToLogFile(strLogFile, Now & " > Delete existing " & strAppName & " database '" & DatabaseName & "'.")
                     If Not (ExecuteSQLScriptFile(SqlConnectionString, SqlServer, DatabaseName, installPath & "\setup\" & sqlDbDrop, strScriptMessage)) Then
-                        bolSuccess = 1
+                        intStatus = 1
                     Else
-                        bolSuccess = -1
+                        intStatus = -1
                     End If
                 Else
-                    bolSuccess = 1
+                    intStatus = 1
                 End If
 
-                If bolSuccess = 1 And CurrentStep = 0 Then
+                If intStatus = 1 And CurrentStep = 0 Then
                     If Not (ExecuteSQLScriptFile(SqlConnectionString, SqlServer, DatabaseName, installPath & "\setup\" & sqlDbCreate, strScriptMessage)) Then
-                        bolSuccess = 1
+                        intStatus = 1
                     Else
-                        bolSuccess = -1
+                        intStatus = -1
                     End If
                 End If
 
-                If bolSuccess = 1 And CurrentStep = 0 Then
+                If intStatus = 1 And CurrentStep = 0 Then
                     Logging.WriteToLogFile(strLogFile, Now & " > Grant permission to " & strAppName & " database '" & DatabaseName & "'.")
                     Try
 
@@ -256,65 +256,65 @@ Public Class dbinstall
                         Else
                             SqlConnectionString = Replace(SqlConnectionString, "database=master", "database=" & DatabaseName, , , CompareMethod.Text)
                         End If
-                        bolSuccess = 1
+                        intStatus = 1
                     Catch ex As Exception
-                        bolSuccess = -1
+                        intStatus = -1
                         strScriptMessage = "Error Granting Permission: " & ex.Message
                         InstallComplete(strScriptMessage)
                     End Try
                 End If
 
-                If bolSuccess = 1 And CurrentStep = 0 Then
+                If intStatus = 1 And CurrentStep = 0 Then
                     If Not (ExecuteSQLScriptFile(SqlConnectionString, SqlServer, DatabaseName, installPath & "\setup\" & sqlDbStruct, strScriptMessage)) Then
-                        bolSuccess = 1
+                        intStatus = 1
                         strMessage = "Generating default database data..."
                     Else
-                        bolSuccess = -1
+                        intStatus = -1
                     End If
                 End If
 
-                If bolSuccess = 1 And (CurrentStep >= 1 And CurrentStep <= 3) Then
-                    sqlFile2 = Split(sqlDbDataAdditional, ";")
+                If intStatus = 1 And (CurrentStep >= 1 And CurrentStep <= 3) Then
+                    sqlDataFiles = Split(sqlDbDataAdditional, ";")
 
-                    For i = 0 To UBound(sqlFile2)
+                    For i = 0 To UBound(sqlDataFiles)
                         If i = CurrentStep - 1 Then
-                            If Not (ExecuteSQLScriptFile(SqlConnectionString, SqlServer, DatabaseName, installPath & "\setup\" & sqlFile2(i), strScriptMessage, SqlUsername, SqlPassword)) Then
-                                bolSuccess = 1
+                            If Not (ExecuteSQLScriptFile(SqlConnectionString, SqlServer, DatabaseName, installPath & "\setup\" & sqlDataFiles(i), strScriptMessage, SqlUsername, SqlPassword)) Then
+                                intStatus = 1
                                 strMessage = "Generating default database data..."
                             Else
-                                bolSuccess = -1
-                                strScriptMessage = "An error occured when executing the data script """ & sqlFile2(i) & """. Please see log file."
+                                intStatus = -1
+                                strScriptMessage = "An error occured when executing the data script """ & sqlDataFiles(i) & """. Please see log file."
                             End If
                             Exit For
                         End If
                     Next
 
-                    If i >= UBound(sqlFile2) Then
+                    If i >= UBound(sqlDataFiles) Then
                         strMessage = "Generating sample data..."
                     End If
                 End If
 
-                If bolSuccess = 1 And CurrentStep = 4 Then
+                If intStatus = 1 And CurrentStep = 4 Then
                     If strSampleData(0).ToUpper() = "YES" Then
                         Logging.WriteToLogFile(strLogFile, Now & " > Include sample data")
 
                         For i = 1 To UBound(strSampleData)
-                            If strSampleData(i).ToUpper() = "YES" And Not (sqlFileExtension(i) = "") Then
-                                Logging.WriteToLogFile(strLogFile, Now & " > Execute " & sqlFileExtension(i))
-                                If IO.File.Exists(installPath & "\setup\" & sqlFileExtension(i)) Then
-                                    If Not (ExecuteSQLScriptFile(SqlConnectionString, SqlServer, DatabaseName, installPath & "\setup\" & sqlFileExtension(i), strScriptMessage, SqlUsername, SqlPassword)) Then
-                                        bolSuccess = 1
+                            If strSampleData(i).ToUpper() = "YES" And Not (sqlExtraDataFiles(i) = "") Then
+                                Logging.WriteToLogFile(strLogFile, Now & " > Execute " & sqlExtraDataFiles(i))
+                                If IO.File.Exists(installPath & "\setup\" & sqlExtraDataFiles(i)) Then
+                                    If Not (ExecuteSQLScriptFile(SqlConnectionString, SqlServer, DatabaseName, installPath & "\setup\" & sqlExtraDataFiles(i), strScriptMessage, SqlUsername, SqlPassword)) Then
+                                        intStatus = 1
                                         strMessage = "Updating host entries..."
                                     End If
 
-                                    If bolSuccess <> 1 Then Exit For
+                                    If intStatus <> 1 Then Exit For
                                 End If
                             End If
                         Next
                     End If
                 End If
 
-                If bolSuccess = 1 And CurrentStep = 5 Then
+                If intStatus = 1 And CurrentStep = 5 Then
                     'Set Application settings
                     Try
                         Dim sqlSetHosts As String = String.Empty
@@ -364,7 +364,7 @@ Public Class dbinstall
                     strMessage = "Updating application connection string..."
                 End If
 
-                If (bolSuccess = 1 And CurrentStep = 6) Then
+                If (intStatus = 1 And CurrentStep = 6) Then
                     If SqlUsername <> "" And SqlPassword <> "" Then
                         SqlConnectionString = "Server=" & SqlServer & "; Database=" & DatabaseName & "; uid=" & SqlUsername & "; pwd=" & SqlPassword & "; Timeout=90;"
                     Else
@@ -392,7 +392,7 @@ Public Class dbinstall
                     If installPath.LastIndexOf("\") <> Len(installPath) - 1 Then installPath = installPath + "\"
 
                     If Not (ModifyConfigFile(installPath, SqlConnectionString, strScriptMessage)) Then
-                        bolSuccess = -2
+                        intStatus = -2
                     End If
 
                     CurrentStep = 7
@@ -400,7 +400,7 @@ Public Class dbinstall
                     InstallComplete(String.Empty)
                 End If
             Catch ex As Exception
-                bolSuccess = -1
+                intStatus = -1
                 strScriptMessage = "Error when trying to install database: " + ex.Source + " " + ex.Message
             End Try
         Else
@@ -408,11 +408,11 @@ Public Class dbinstall
             InstallComplete(strScriptMessage)
         End If
 
-        If CurrentStep < 7 And bolSuccess = 1 Then
+        If CurrentStep < 7 And intStatus = 1 Then
             strScriptMessage = strMessage
         End If
 
-        Return bolSuccess.ToString & "; " & CurrentStep & "; " & EncryptionHelper.Encrypt(SqlConnectionString, "ENCRYPTION_KEY_PLACEHOLDER") & "; " & strScriptMessage
+        Return intStatus.ToString & "; " & CurrentStep & "; " & EncryptionHelper.Encrypt(SqlConnectionString, "ENCRYPTION_KEY_PLACEHOLDER") & "; " & strScriptMessage
     End Function
 
     Public Function ExecuteSQLScriptFile(ByVal SqlConnectionString As String, ByVal SqlServer As String, ByVal DatabaseName As String, ByVal scriptFilename As String, ByRef strSQLMessage As String, Optional ByVal SqlUsername As String = "", Optional ByVal SqlPassword As String = "") As Boolean
@@ -544,11 +544,11 @@ Public Class dbinstall
             Dim strConfigKey As String = String.Empty
             Dim strApplicationName As String = String.Empty
 
-            Dim strSQLKeyName As String = installPath & "lanvoVan\setup\dbinstall.xml"
+            Dim strSetupXmlPath As String = installPath & "lanvoVan\setup\dbinstall.xml"
 
-            If IO.File.Exists(strSQLKeyName) Then
+            If IO.File.Exists(strSetupXmlPath) Then
                 Dim sqlKeyDoc As XmlDocument = New XmlDocument()
-                sqlKeyDoc.Load(strSQLKeyName)
+                sqlKeyDoc.Load(strSetupXmlPath)
 
                 Dim nodeConnection As XmlNodeList = sqlKeyDoc.GetElementsByTagName("ConnectionString")
                 Dim node As XmlNode
