@@ -13,13 +13,13 @@ Public Class MailInService
 
     Public ReadOnly Property AsmName As String
         Get
-            Return Assembly.GetExecutingAssembly().GetName().Name.ToString
+            Return Assembly.GetExecutingAssembly().GetName().Name
         End Get
     End Property
 
     Public ReadOnly Property AsmFQName As String
         Get
-            Return Assembly.GetExecutingAssembly().GetName().FullName.ToString
+            Return Assembly.GetExecutingAssembly().GetName().FullName
         End Get
     End Property
 

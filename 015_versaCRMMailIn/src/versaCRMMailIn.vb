@@ -127,13 +127,13 @@ Public Class versaCRMMailIn
 
     Public ReadOnly Property AsmName() As String
         Get
-            Return Assembly.GetExecutingAssembly().GetName().Name.ToString
+            Return Assembly.GetExecutingAssembly().GetName().Name
         End Get
     End Property
 
     Public ReadOnly Property AsmFQName() As String
         Get
-            Return Assembly.GetExecutingAssembly().GetName().FullName.ToString
+            Return Assembly.GetExecutingAssembly().GetName().FullName
         End Get
     End Property
 
@@ -1858,7 +1858,7 @@ Public Class versaCRMMailIn
                             oFileAttachment.Load(mstreamAtt)
                             'Add this Embedded Attachment to the Database
 
-                            strEmbeddedAttachmentName = strCorrespondenceID.ToString & "_" & intImgNo.ToString
+                            strEmbeddedAttachmentName = strCorrespondenceID & "_" & intImgNo.ToString
 
                             If strExtensionName <> "" Then
                                 WriteToDebugLog(Now() & " >> Embedded Attachment Content Type:" & oFileAttachment.ContentType.ToString)
