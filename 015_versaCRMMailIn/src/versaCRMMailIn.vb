@@ -541,9 +541,9 @@ Public Class versaCRMMailIn
         Dim strFromAddress As String = String.Empty
 
         Dim intMailPort As Integer = 0
-        Dim strFirstTenChars As String = String.Empty
+        Dim strSubjectStart As String = String.Empty
         Dim strSystemMessage As String = String.Empty
-        Dim aSubject As String = String.Empty
+        Dim strAlternativeSubject As String = String.Empty
 
         Dim oMsg As New MailBee.Mime.MailMessage
 
@@ -859,7 +859,7 @@ Public Class versaCRMMailIn
                                 outs.Position = 0
                                 oMsg.Reset()
                                 oMsg.LoadMessage(outs)
-                                aSubject = oMsg.Subject
+                                strAlternativeSubject = oMsg.Subject
                             Catch ex As Exception
                                 WriteToDebugLog(Now() & " >> Error determining alternative subject: " & ex.Source & " - " & ex.Message)
                             End Try
@@ -907,8 +907,8 @@ Public Class versaCRMMailIn
                             Case 1, 2
 
                                 'SelectedTickets Identified Stuff in Subject
-                                If aSubject <> "" Then
-                                    strGetMailSubject = aSubject
+                                If strAlternativeSubject <> "" Then
+                                    strGetMailSubject = strAlternativeSubject
                                     WriteToDebugLog(Now() & " >> Using alternative subject")
                                 Else
                                     strGetMailSubject = objMail.Subject
@@ -928,11 +928,11 @@ Public Class versaCRMMailIn
                         WriteToDebugLog(Now() & " >> Mail Subject: " & strGetMailSubject)
 
                         Dim blnJunkMail As Boolean = False
-                        strFirstTenChars = ""
+                        strSubjectStart = ""
                         Try
                             If strGetMailSubject.Length < 14 Then
                             Else
-                                strFirstTenChars = Trim(Mid(strGetMailSubject, 1, 14))
+                                strSubjectStart = Trim(Mid(strGetMailSubject, 1, 14))
 
                             End If
                         Catch ex As Exception
@@ -940,7 +940,7 @@ Public Class versaCRMMailIn
                             strGetMailSubject = strDefaultInvalidSubject
                         End Try
 
-                        If strFirstTenChars = "Undeliverable:" Then
+                        If strSubjectStart = "Undeliverable:" Then
                             blnJunkMail = True
                             WriteToDebugLog(Now() & " >> This is junk mail and does not need processing!")
                         Else
@@ -1422,7 +1422,7 @@ Public Class versaCRMMailIn
                         'Figure out the attachment filename and save it
                         Dim strFilename As String = String.Empty
                         Dim strTempFilename As String = String.Empty
-                        Dim intFilenameLen As Long = 0
+                        Dim intFileSize As Long = 0
                         Dim strContentType As String = String.Empty
                         Dim intContentLen As Long = 0
 
@@ -1462,10 +1462,10 @@ Public Class versaCRMMailIn
                             Dim strmAtt As New IO.MemoryStream
                             aAttachment.Save(strmAtt)
 
-                            intFilenameLen = strmAtt.Length
+                            intFileSize = strmAtt.Length
 
                             'Then add it to the document attachment no matter of extension
-                            Add_Attachment(strFilename, intFilenameLen, strmAtt.ToArray, strCorrespondenceID, strUpdateGUID, intAttachmentCounter)
+                            Add_Attachment(strFilename, intFileSize, strmAtt.ToArray, strCorrespondenceID, strUpdateGUID, intAttachmentCounter)
 
 
                             strmAtt.Dispose()
@@ -1500,7 +1500,7 @@ Public Class versaCRMMailIn
 
                         Dim strFilename As String = String.Empty
                         Dim strTempFilename As String = String.Empty
-                        Dim intFilenameLen As Long = 0
+                        Dim intFileSize As Long = 0
 
                         Dim intContentLen As Integer = 0
 
@@ -1620,8 +1620,8 @@ Public Class versaCRMMailIn
 
 
                             End If
-                            intFilenameLen = mstream.Length
-                            Add_Attachment(strFilename, intFilenameLen, mstream.ToArray(), strCorrespondenceID, strUpdateGUID, intAttachmentCounter)
+                            intFileSize = mstream.Length
+                            Add_Attachment(strFilename, intFileSize, mstream.ToArray(), strCorrespondenceID, strUpdateGUID, intAttachmentCounter)
                             mstream.Dispose()
 
                             oItemAttachment = Nothing
@@ -1723,9 +1723,9 @@ Public Class versaCRMMailIn
                                 & DBTools.DBDateWriteFormat(Now()) & "' WHERE RecID = 1"
             End Select
             If strSQL <> "" Then
-                Dim managedODatabase As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(strConnect)
-                intReturnValue = managedODatabase.ExecuteNonQuery(CommandType.Text, strSQL)
-                managedODatabase = Nothing
+                Dim objDatabase As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(strConnect)
+                intReturnValue = objDatabase.ExecuteNonQuery(CommandType.Text, strSQL)
+                objDatabase = Nothing
                 WriteToDebugLog(Now() & " >> Date/Time Stamp Updated")
             End If
         Catch ex As Exception
@@ -1897,11 +1897,11 @@ Public Class versaCRMMailIn
             'Rich Text Image Support
             If strBody <> "" Then
                 If strBody.IndexOf("rtfimage:") <> -1 Then
-                    Dim intBoforeIndex As Integer = strBody.IndexOf("rtfimage:")
+                    Dim intRTFImageIndex As Integer = strBody.IndexOf("rtfimage:")
                     Dim intBegin As Integer = 0
                     Dim intEnd As Integer = 0
-                    intBegin = InStrRev(strBody, "<", intBoforeIndex, CompareMethod.Text)
-                    intEnd = InStr(Mid(strBody, intBoforeIndex, 250), ">", CompareMethod.Text) + intBoforeIndex
+                    intBegin = InStrRev(strBody, "<", intRTFImageIndex, CompareMethod.Text)
+                    intEnd = InStr(Mid(strBody, intRTFImageIndex, 250), ">", CompareMethod.Text) + intRTFImageIndex
                     Dim strRTFImage As String = Mid(strBody, intBegin, intEnd - intBegin)
                     strBody = Replace(strBody, strRTFImage, "<hr />", , , CompareMethod.Text)
                 End If
