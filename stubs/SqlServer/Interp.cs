@@ -243,22 +243,22 @@ class NpgsqlDataReaderInfo
         {
             string n = names[i] == "?column?" ? "" : nameCase(names[i]);
             var ty = types[i]; Col c;
-            if (ty == typeof(int)) c = new Col(n, K.Int4);
-            else if (ty == typeof(short)) c = new Col(n, K.Int2);
-            else if (ty == typeof(long)) c = new Col(n, K.Int8);
-            else if (ty == typeof(byte)) c = new Col(n, K.Int1);
-            else if (ty == typeof(bool)) c = new Col(n, K.Bit);
+            if (ty == typeof(int)) c = new Col(n, TdsKind.Int4);
+            else if (ty == typeof(short)) c = new Col(n, TdsKind.Int2);
+            else if (ty == typeof(long)) c = new Col(n, TdsKind.Int8);
+            else if (ty == typeof(byte)) c = new Col(n, TdsKind.Int1);
+            else if (ty == typeof(bool)) c = new Col(n, TdsKind.Bit);
             else if (ty == typeof(decimal))
             {
                 int sc = scales[i] ?? rows.Where(r => r[i] is decimal).Select(r => (decimal.GetBits((decimal)r[i])[3] >> 16) & 0xFF).DefaultIfEmpty(0).Max();
-                c = new Col(n, K.Dec) { Scale = Math.Min(sc, 28) };
+                c = new Col(n, TdsKind.Dec) { Scale = Math.Min(sc, 28) };
             }
-            else if (ty == typeof(double)) c = new Col(n, K.Flt8);
-            else if (ty == typeof(float)) c = new Col(n, K.Flt4);
-            else if (ty == typeof(DateTime) || ty == typeof(DateTimeOffset) || ty == typeof(DateOnly)) c = new Col(n, K.DateTime);
-            else if (ty == typeof(Guid)) c = new Col(n, K.Guid);
-            else if (ty == typeof(byte[])) c = new Col(n, K.VarBin) { Max = rows.Any(r => r[i] is byte[] b && b.Length > 8000) };
-            else c = new Col(n, K.NVar) { Max = rows.Any(r => r[i] != null && Conv.ToStr(r[i]).Length > 4000) };
+            else if (ty == typeof(double)) c = new Col(n, TdsKind.Flt8);
+            else if (ty == typeof(float)) c = new Col(n, TdsKind.Flt4);
+            else if (ty == typeof(DateTime) || ty == typeof(DateTimeOffset) || ty == typeof(DateOnly)) c = new Col(n, TdsKind.DateTime);
+            else if (ty == typeof(Guid)) c = new Col(n, TdsKind.Guid);
+            else if (ty == typeof(byte[])) c = new Col(n, TdsKind.VarBin) { Max = rows.Any(r => r[i] is byte[] b && b.Length > 8000) };
+            else c = new Col(n, TdsKind.NVar) { Max = rows.Any(r => r[i] != null && Conv.ToStr(r[i]).Length > 4000) };
             cols.Add(c);
         }
         return cols;

@@ -153,7 +153,7 @@ class Session
             {
                 if (!ps[i].Output) continue;
                 var c = ps[i].Col; object v = outs.TryGetValue(ps[i].Name, out var o) ? o : ps[i].Value;
-                if (c.Kind == K.NVar && v != null && Conv.ToStr(v).Length > 4000) c.Max = true;
+                if (c.Kind == TdsKind.NVar && v != null && Conv.ToStr(v).Length > 4000) c.Max = true;
                 w.U8(0xAC); w.U16(i); w.BVarChar(ps[i].Name); w.U8(1); w.U32(0); w.U16(0x0009); w.TypeInfo(c);
                 object ov; try { ov = v == null ? null : Types.Coerce(ps[i].SqlType, v); } catch (TsqlError) { ov = null; }
                 w.Value(c, ov);

@@ -7,12 +7,12 @@ using System.Text;
 namespace SqlServerStandIn;
 
 /// <summary>TDS value kinds this server sends back.</summary>
-enum K { Int1, Int2, Int4, Int8, Bit, Dec, Flt8, Flt4, DateTime, Guid, NVar, VarBin }
+enum TdsKind { Int1, Int2, Int4, Int8, Bit, Dec, Flt8, Flt4, DateTime, Guid, NVar, VarBin }
 
 class Col
 {
-    public string Name; public K Kind; public int Scale; public int Prec = 38; public bool Max;
-    public Col(string name, K kind) { Name = name; Kind = kind; }
+    public string Name; public TdsKind Kind; public int Scale; public int Prec = 38; public bool Max;
+    public Col(string name, TdsKind kind) { Name = name; Kind = kind; }
 }
 
 /// <summary>A parameter value read from an RPC request, with the type the client gave it.</summary>
@@ -100,18 +100,18 @@ class TdsWriter
     {
         switch (c.Kind)
         {
-            case K.Int1: U8(0x26); U8(1); break;
-            case K.Int2: U8(0x26); U8(2); break;
-            case K.Int4: U8(0x26); U8(4); break;
-            case K.Int8: U8(0x26); U8(8); break;
-            case K.Bit: U8(0x68); U8(1); break;
-            case K.Dec: U8(0x6A); U8(17); U8(c.Prec); U8(c.Scale); break;
-            case K.Flt8: U8(0x6D); U8(8); break;
-            case K.Flt4: U8(0x6D); U8(4); break;
-            case K.DateTime: U8(0x6F); U8(8); break;
-            case K.Guid: U8(0x24); U8(16); break;
-            case K.NVar: U8(0xE7); U16(c.Max ? 0xFFFF : 8000); Bytes(Collation); break;
-            case K.VarBin: U8(0xA5); U16(c.Max ? 0xFFFF : 8000); break;
+            case TdsKind.Int1: U8(0x26); U8(1); break;
+            case TdsKind.Int2: U8(0x26); U8(2); break;
+            case TdsKind.Int4: U8(0x26); U8(4); break;
+            case TdsKind.Int8: U8(0x26); U8(8); break;
+            case TdsKind.Bit: U8(0x68); U8(1); break;
+            case TdsKind.Dec: U8(0x6A); U8(17); U8(c.Prec); U8(c.Scale); break;
+            case TdsKind.Flt8: U8(0x6D); U8(8); break;
+            case TdsKind.Flt4: U8(0x6D); U8(4); break;
+            case TdsKind.DateTime: U8(0x6F); U8(8); break;
+            case TdsKind.Guid: U8(0x24); U8(16); break;
+            case TdsKind.NVar: U8(0xE7); U16(c.Max ? 0xFFFF : 8000); Bytes(Collation); break;
+            case TdsKind.VarBin: U8(0xA5); U16(c.Max ? 0xFFFF : 8000); break;
         }
     }
 
@@ -134,18 +134,18 @@ class TdsWriter
         bool nul = v == null || v is DBNull;
         switch (c.Kind)
         {
-            case K.Int1: case K.Int2: case K.Int4: case K.Int8:
+            case TdsKind.Int1: case TdsKind.Int2: case TdsKind.Int4: case TdsKind.Int8:
                 {
-                    int n = c.Kind == K.Int1 ? 1 : c.Kind == K.Int2 ? 2 : c.Kind == K.Int4 ? 4 : 8;
+                    int n = c.Kind == TdsKind.Int1 ? 1 : c.Kind == TdsKind.Int2 ? 2 : c.Kind == TdsKind.Int4 ? 4 : 8;
                     if (nul) { U8(0); break; }
                     long l = Convert.ToInt64(v); U8(n);
                     M.Write(BitConverter.GetBytes(l), 0, n); break;
                 }
-            case K.Bit: if (nul) U8(0); else { U8(1); U8(Conv.ToBool(v) ? 1 : 0); } break;
-            case K.Flt8: if (nul) U8(0); else { U8(8); M.Write(BitConverter.GetBytes(Convert.ToDouble(v))); } break;
-            case K.Flt4: if (nul) U8(0); else { U8(4); M.Write(BitConverter.GetBytes(Convert.ToSingle(v))); } break;
-            case K.Guid: if (nul) U8(0); else { var gb = (v is Guid g ? g : Guid.Parse(v.ToString())).ToByteArray(); U8(16); M.Write(gb); } break;
-            case K.DateTime:
+            case TdsKind.Bit: if (nul) U8(0); else { U8(1); U8(Conv.ToBool(v) ? 1 : 0); } break;
+            case TdsKind.Flt8: if (nul) U8(0); else { U8(8); M.Write(BitConverter.GetBytes(Convert.ToDouble(v))); } break;
+            case TdsKind.Flt4: if (nul) U8(0); else { U8(4); M.Write(BitConverter.GetBytes(Convert.ToSingle(v))); } break;
+            case TdsKind.Guid: if (nul) U8(0); else { var gb = (v is Guid g ? g : Guid.Parse(v.ToString())).ToByteArray(); U8(16); M.Write(gb); } break;
+            case TdsKind.DateTime:
                 {
                     if (nul) { U8(0); break; }
                     var d = Conv.ToDate(v); if (d < new DateTime(1753, 1, 1)) d = new DateTime(1753, 1, 1);
@@ -153,7 +153,7 @@ class TdsWriter
                     if (ticks >= 25920000) { days++; ticks = 0; }
                     U8(8); I32(days); U32(ticks); break;
                 }
-            case K.Dec:
+            case TdsKind.Dec:
                 {
                     if (nul) { U8(0); break; }
                     decimal m = Math.Round(Convert.ToDecimal(v), Math.Min(c.Scale, 28));
@@ -163,14 +163,14 @@ class TdsWriter
                     var b = new byte[16]; var mb = mant.ToByteArray(); Array.Copy(mb, b, Math.Min(16, mb.Length));
                     U8(17); U8(m < 0 ? 0 : 1); Bytes(b); break;
                 }
-            case K.NVar:
+            case TdsKind.NVar:
                 {
                     if (nul) { if (c.Max) I64(-1); else U16(0xFFFF); break; }
                     var b = Encoding.Unicode.GetBytes(Conv.ToStr(v));
                     if (c.Max) Plp(b); else { U16(b.Length); Bytes(b); }
                     break;
                 }
-            case K.VarBin:
+            case TdsKind.VarBin:
                 {
                     if (nul) { if (c.Max) I64(-1); else U16(0xFFFF); break; }
                     var b = v as byte[] ?? Encoding.UTF8.GetBytes(v.ToString());
@@ -226,29 +226,29 @@ class TdsReader
         switch (t)
         {
             case 0x26: { int ml = U8(); int l = U8(); p.SqlType = ml == 1 ? "tinyint" : ml == 2 ? "smallint" : ml == 8 ? "bigint" : "int";
-                p.Col = new Col(p.Name, ml == 1 ? K.Int1 : ml == 2 ? K.Int2 : ml == 8 ? K.Int8 : K.Int4);
+                p.Col = new Col(p.Name, ml == 1 ? TdsKind.Int1 : ml == 2 ? TdsKind.Int2 : ml == 8 ? TdsKind.Int8 : TdsKind.Int4);
                 p.Value = l switch { 0 => null, 1 => (object)B[P], 2 => BitConverter.ToInt16(B, P), 4 => BitConverter.ToInt32(B, P), _ => BitConverter.ToInt64(B, P) }; P += l; break; }
-            case 0x68: { U8(); int l = U8(); p.SqlType = "bit"; p.Col = new Col(p.Name, K.Bit); p.Value = l == 0 ? null : B[P] != 0; P += l; break; }
+            case 0x68: { U8(); int l = U8(); p.SqlType = "bit"; p.Col = new Col(p.Name, TdsKind.Bit); p.Value = l == 0 ? null : B[P] != 0; P += l; break; }
             case 0x6A: case 0x6C:
                 {
-                    U8(); int prec = U8(), sc = U8(); int l = U8(); p.SqlType = "decimal"; p.Col = new Col(p.Name, K.Dec) { Scale = sc, Prec = prec };
+                    U8(); int prec = U8(), sc = U8(); int l = U8(); p.SqlType = "decimal"; p.Col = new Col(p.Name, TdsKind.Dec) { Scale = sc, Prec = prec };
                     if (l == 0) break;
                     bool pos = U8() == 1; var mb = Take(l - 1); var mant = new BigInteger(mb.Concat(new byte[] { 0 }).ToArray());
                     p.Value = (decimal)mant / (decimal)Math.Pow(10, sc) * (pos ? 1 : -1);
                     p.Value = decimal.Round((decimal)p.Value, sc); break;
                 }
-            case 0x6D: { U8(); int l = U8(); p.SqlType = l == 4 ? "real" : "float"; p.Col = new Col(p.Name, K.Flt8);
+            case 0x6D: { U8(); int l = U8(); p.SqlType = l == 4 ? "real" : "float"; p.Col = new Col(p.Name, TdsKind.Flt8);
                 p.Value = l == 0 ? null : l == 4 ? (object)(double)BitConverter.ToSingle(B, P) : BitConverter.ToDouble(B, P); P += l; break; }
-            case 0x6E: { U8(); int l = U8(); p.SqlType = "money"; p.Col = new Col(p.Name, K.Dec) { Scale = 4, Prec = 19 };
+            case 0x6E: { U8(); int l = U8(); p.SqlType = "money"; p.Col = new Col(p.Name, TdsKind.Dec) { Scale = 4, Prec = 19 };
                 if (l == 4) p.Value = I32() / 10000m; else if (l == 8) { long hi = I32(); long lo = U32(); p.Value = ((hi << 32) | lo) / 10000m; } break; }
-            case 0x6F: { U8(); int l = U8(); p.SqlType = "datetime"; p.Col = new Col(p.Name, K.DateTime);
+            case 0x6F: { U8(); int l = U8(); p.SqlType = "datetime"; p.Col = new Col(p.Name, TdsKind.DateTime);
                 if (l == 4) { int d = U16(), m = U16(); p.Value = Base1900.AddDays(d).AddMinutes(m); }
                 else if (l == 8) { int d = I32(); uint tk = U32(); p.Value = Base1900.AddDays(d).AddMilliseconds(Math.Round(tk / 0.3)); } break; }
-            case 0x24: { U8(); int l = U8(); p.SqlType = "uniqueidentifier"; p.Col = new Col(p.Name, K.Guid); if (l == 16) p.Value = new Guid(Take(16)); else P += l; break; }
-            case 0x28: { int l = U8(); p.SqlType = "date"; p.Col = new Col(p.Name, K.DateTime); if (l == 3) p.Value = DateTime.MinValue.AddDays(B[P] | B[P + 1] << 8 | B[P + 2] << 16); P += l; break; }
+            case 0x24: { U8(); int l = U8(); p.SqlType = "uniqueidentifier"; p.Col = new Col(p.Name, TdsKind.Guid); if (l == 16) p.Value = new Guid(Take(16)); else P += l; break; }
+            case 0x28: { int l = U8(); p.SqlType = "date"; p.Col = new Col(p.Name, TdsKind.DateTime); if (l == 3) p.Value = DateTime.MinValue.AddDays(B[P] | B[P + 1] << 8 | B[P + 2] << 16); P += l; break; }
             case 0x29: case 0x2A: case 0x2B:
                 {
-                    int sc = U8(); int l = U8(); p.SqlType = t == 0x29 ? "time" : "datetime2"; p.Col = new Col(p.Name, K.DateTime);
+                    int sc = U8(); int l = U8(); p.SqlType = t == 0x29 ? "time" : "datetime2"; p.Col = new Col(p.Name, TdsKind.DateTime);
                     if (l == 0) break;
                     int tl = t == 0x29 ? l : t == 0x2A ? l - 3 : l - 5; long tv = 0;
                     for (int i = tl - 1; i >= 0; i--) tv = (tv << 8) | B[P + i];
@@ -259,29 +259,29 @@ class TdsReader
                 }
             case 0xE7: case 0xEF: case 0xA7: case 0xAF:
                 {
-                    int ml = U16(); P += 5; bool uni = t == 0xE7 || t == 0xEF; p.SqlType = uni ? "nvarchar" : "varchar"; p.Col = new Col(p.Name, K.NVar) { Max = ml == 0xFFFF };
+                    int ml = U16(); P += 5; bool uni = t == 0xE7 || t == 0xEF; p.SqlType = uni ? "nvarchar" : "varchar"; p.Col = new Col(p.Name, TdsKind.NVar) { Max = ml == 0xFFFF };
                     byte[] b; if (ml == 0xFFFF) b = ReadPlp(); else { int l = U16(); b = l == 0xFFFF ? null : Take(l); }
                     p.Value = b == null ? null : uni ? Encoding.Unicode.GetString(b) : Encoding.Latin1.GetString(b); break;
                 }
             case 0xA5: case 0xAD:
                 {
-                    int ml = U16(); p.SqlType = "varbinary"; p.Col = new Col(p.Name, K.VarBin) { Max = ml == 0xFFFF };
+                    int ml = U16(); p.SqlType = "varbinary"; p.Col = new Col(p.Name, TdsKind.VarBin) { Max = ml == 0xFFFF };
                     if (ml == 0xFFFF) p.Value = ReadPlp(); else { int l = U16(); p.Value = l == 0xFFFF ? null : Take(l); } break;
                 }
             case 0x63: case 0x23: case 0x22:
                 {
                     U32(); if (t != 0x22) P += 5;
-                    p.SqlType = t == 0x22 ? "image" : t == 0x63 ? "ntext" : "text"; p.Col = new Col(p.Name, t == 0x22 ? K.VarBin : K.NVar) { Max = true };
+                    p.SqlType = t == 0x22 ? "image" : t == 0x63 ? "ntext" : "text"; p.Col = new Col(p.Name, t == 0x22 ? TdsKind.VarBin : TdsKind.NVar) { Max = true };
                     int l = I32(); if (l == -1) break; var b = Take(l);
                     p.Value = t == 0x22 ? b : t == 0x63 ? Encoding.Unicode.GetString(b) : Encoding.Latin1.GetString(b); break;
                 }
-            case 0xF1: { U8(); p.SqlType = "xml"; p.Col = new Col(p.Name, K.NVar) { Max = true }; var b = ReadPlp(); p.Value = b == null ? null : Encoding.Unicode.GetString(b).TrimStart((char)0xFEFF); break; }
-            case 0x38: p.SqlType = "int"; p.Col = new Col(p.Name, K.Int4); p.Value = I32(); break;
-            case 0x34: p.SqlType = "smallint"; p.Col = new Col(p.Name, K.Int2); p.Value = (short)U16(); break;
-            case 0x30: p.SqlType = "tinyint"; p.Col = new Col(p.Name, K.Int1); p.Value = U8(); break;
-            case 0x32: p.SqlType = "bit"; p.Col = new Col(p.Name, K.Bit); p.Value = U8() != 0; break;
-            case 0x7F: p.SqlType = "bigint"; p.Col = new Col(p.Name, K.Int8); p.Value = I64(); break;
-            case 0x3E: p.SqlType = "float"; p.Col = new Col(p.Name, K.Flt8); p.Value = BitConverter.ToDouble(Take(8)); break;
+            case 0xF1: { U8(); p.SqlType = "xml"; p.Col = new Col(p.Name, TdsKind.NVar) { Max = true }; var b = ReadPlp(); p.Value = b == null ? null : Encoding.Unicode.GetString(b).TrimStart((char)0xFEFF); break; }
+            case 0x38: p.SqlType = "int"; p.Col = new Col(p.Name, TdsKind.Int4); p.Value = I32(); break;
+            case 0x34: p.SqlType = "smallint"; p.Col = new Col(p.Name, TdsKind.Int2); p.Value = (short)U16(); break;
+            case 0x30: p.SqlType = "tinyint"; p.Col = new Col(p.Name, TdsKind.Int1); p.Value = U8(); break;
+            case 0x32: p.SqlType = "bit"; p.Col = new Col(p.Name, TdsKind.Bit); p.Value = U8() != 0; break;
+            case 0x7F: p.SqlType = "bigint"; p.Col = new Col(p.Name, TdsKind.Int8); p.Value = I64(); break;
+            case 0x3E: p.SqlType = "float"; p.Col = new Col(p.Name, TdsKind.Flt8); p.Value = BitConverter.ToDouble(Take(8)); break;
             default: throw new NotSupportedException("parameter type 0x" + t.ToString("X2"));
         }
         return p;
