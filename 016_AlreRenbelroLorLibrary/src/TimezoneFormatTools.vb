@@ -50,8 +50,7 @@ Public Class TimezoneFormatTools
   ''' </summary>
   Public Function PatchDateFormat(pattern As String) As String
     Dim intermediateString As String = System.Text.RegularExpressions.Regex.Replace(pattern, "\bd\b", "dd")
-    Dim patchedString As String = System.Text.RegularExpressions.Regex.Replace(intermediateString, "\bM\b", "MM")
-    Return patchedString
+    Return System.Text.RegularExpressions.Regex.Replace(intermediateString, "\bM\b", "MM")
   End Function
 
   ''' <summary>
@@ -350,7 +349,6 @@ Public Class TimezoneFormatTools
   ''' empty string when the rebuilt text is not a valid date.
   ''' </summary>
   Public Function CorrectFormat(strFormDate As String, Optional ByVal blnTimezoneConvert As Boolean = True) As String
-    Dim FunctionReturn As String = ""
     Dim tmpRes As String = ""
     Dim tmpRes2 As String = ""
     Dim tmpArr(3) As String
@@ -471,8 +469,7 @@ Public Class TimezoneFormatTools
         End If
       End If
     End If
-    FunctionReturn = tmpRes2
-    Return FunctionReturn
+    Return tmpRes2
   End Function
 
 End Class
