@@ -163,7 +163,7 @@ Public Class utils1
     End Function
 
     Function HTMLToPlainText(ByVal _strInString As String) As String
-        Dim strResult As String = _
+        Return _
             System.Text.RegularExpressions.Regex.Replace( _
             System.Text.RegularExpressions.Regex.Replace( _
             System.Text.RegularExpressions.Regex.Replace( _
@@ -178,7 +178,6 @@ Public Class utils1
             "&quot;", """", System.Text.RegularExpressions.RegexOptions.IgnoreCase), _
             "&gt;", ">", System.Text.RegularExpressions.RegexOptions.IgnoreCase), _
             "&lt;", "<", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-        Return strResult
     End Function
 
     Function HTMLToPlainText_Old(ByVal _strInString As String) As String
@@ -800,10 +799,7 @@ Public Class utils1
     End Function
 
     Public Function ReturnMessage() As String
-        Dim strTmp As String
-
-        strTmp = strMessage
-        Return strTmp
+        Return strMessage
     End Function
 
     'Check for valid email
