@@ -261,13 +261,13 @@ Public Class CustomFreeTextDetails
             ' Only the first element with the tag is compared. A missing tag counts as empty
             ' text, so a field added with an empty value logs nothing.
             If oXmlCustomFreeTextOld.GetElementsByTagName("Custom" & iCount.ToString).Count > 0 Then
-                strCustomFreeTextOldValue = CStr(oXmlCustomFreeTextOld.GetElementsByTagName("Custom" & iCount.ToString).Item(0).InnerText)
+                strCustomFreeTextOldValue = oXmlCustomFreeTextOld.GetElementsByTagName("Custom" & iCount.ToString).Item(0).InnerText
             Else
                 strCustomFreeTextOldValue = ""
             End If
 
             If oXmlCustomFreeTextNew.GetElementsByTagName("Custom" & iCount.ToString).Count > 0 Then
-                strCustomFreeTextNewValue = CStr(oXmlCustomFreeTextNew.GetElementsByTagName("Custom" & iCount.ToString).Item(0).InnerText)
+                strCustomFreeTextNewValue = oXmlCustomFreeTextNew.GetElementsByTagName("Custom" & iCount.ToString).Item(0).InnerText
             Else
                 strCustomFreeTextNewValue = ""
             End If
