@@ -68,9 +68,9 @@ Public Class DateFormatTools
                     oCultureInfo = New CultureInfo(oUserDetails.UserRegion)
 
                     If Mid(oCultureInfo.DateTimeFormat.ShortDatePattern, 1, 1).ToUpper = "D" Then
-                        _intRegionID = 2
+                        _intRegionID = Regions.UK
                     ElseIf Mid(oCultureInfo.DateTimeFormat.ShortDatePattern, 1, 1).ToUpper = "M" Then
-                        _intRegionID = 1
+                        _intRegionID = Regions.USA
                     Else
                         ' A first letter other than D or M yields 0 here.
                         _intRegionID = 0
@@ -112,12 +112,12 @@ Public Class DateFormatTools
             oCultureInfo = New CultureInfo(oUserDetails.UserRegion)
 
             If Mid(oCultureInfo.DateTimeFormat.ShortDatePattern, 1, 1).ToUpper = "D" Then
-                _intRegionID = 2
+                _intRegionID = Regions.UK
             ElseIf Mid(oCultureInfo.DateTimeFormat.ShortDatePattern, 1, 1).ToUpper = "M" Then
-                _intRegionID = 1
+                _intRegionID = Regions.USA
             Else
                 ' For a user, an unrecognised first letter falls back to day-first (2).
-                _intRegionID = 2
+                _intRegionID = Regions.UK
             End If
 
             If Mid(oCultureInfo.DateTimeFormat.LongTimePattern, 1, 2) = "HH" Then
@@ -151,9 +151,9 @@ Public Class DateFormatTools
             oCultureInfo = New Globalization.CultureInfo(oContactDetails.Culture)
 
             If Mid(oCultureInfo.DateTimeFormat.ShortDatePattern, 1, 1).ToUpper = "D" Then
-                _intRegionID = 2
+                _intRegionID = Regions.UK
             ElseIf Mid(oCultureInfo.DateTimeFormat.ShortDatePattern, 1, 1).ToUpper = "M" Then
-                _intRegionID = 1
+                _intRegionID = Regions.USA
             Else
                 _intRegionID = 0
             End If
