@@ -81,7 +81,7 @@ Public Class MailUtil
     Public Function ParseMailText(ByVal strMailText As String, ByVal intRegionID As Integer, Optional ByVal blnHTML As Boolean = True) As String
 
         Dim oDateFormatTools As New DateFormatTools(strConnectionString, 1)
-        Dim alib_utils_mod As New utils1
+        Dim oUtils As New utils1
         Dim oGlobalSettings As New GlobalSettings
 
         oGlobalSettings.ConnectionString = strConnectionString
@@ -114,12 +114,12 @@ Public Class MailUtil
         ' Description is treated as markup. It is inserted unencoded in HTML mail and converted by
         ' HTMLToPlainText for plain text. Encoding it here would show its tags as visible text.
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[DETAILS]", alib_utils_mod.HTMLToPlainText(oCallDetails.Description), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[DETAILS]", oUtils.HTMLToPlainText(oCallDetails.Description), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[DETAILS]", oCallDetails.Description, , , CompareMethod.Text)
         End If
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[SOLUTION]", alib_utils_mod.HTMLToPlainText(oCallDetails.Solution), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[SOLUTION]", oUtils.HTMLToPlainText(oCallDetails.Solution), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[SOLUTION]", oCallDetails.Solution, , , CompareMethod.Text)
         End If
@@ -181,7 +181,7 @@ Public Class MailUtil
             strMailText = Replace(strMailText, "[QUEUEEMAIL]", HtmlText(oQueueDetails.PrimaryAddress, blnHTML), , , CompareMethod.Text)
             ' The queue signature is handled as markup, like the description.
             If Not blnHTML Then
-                strMailText = Replace(strMailText, "[QUEUESIGNATURE]", alib_utils_mod.HTMLToPlainText(oQueueDetails.QueueSignature), , , CompareMethod.Text)
+                strMailText = Replace(strMailText, "[QUEUESIGNATURE]", oUtils.HTMLToPlainText(oQueueDetails.QueueSignature), , , CompareMethod.Text)
             Else
                 strMailText = Replace(strMailText, "[QUEUESIGNATURE]", oQueueDetails.QueueSignature, , , CompareMethod.Text)
             End If
@@ -263,7 +263,7 @@ Public Class MailUtil
     Public Function ParseProblemMailText(ByVal strMailText As String, ByVal intRegionID As Integer, Optional ByVal blnHTML As Boolean = True) As String
 
         Dim oDateFormatTools As New DateFormatTools(strConnectionString, 1)
-        Dim alib_utils_mod As New utils1
+        Dim oUtils As New utils1
         Dim oGlobalSettings As New GlobalSettings
 
         oGlobalSettings.ConnectionString = strConnectionString
@@ -288,13 +288,13 @@ Public Class MailUtil
         strMailText = Replace(strMailText, "[PROBLEMSTATUS]", HtmlText(oProblemDetails.ProblemStatus, blnHTML), , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[PROBLEM]", HtmlText(oProblemDetails.Problem, blnHTML), , , CompareMethod.Text)
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[DETAILS]", alib_utils_mod.HTMLToPlainText(oProblemDetails.Description), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[DETAILS]", oUtils.HTMLToPlainText(oProblemDetails.Description), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[DETAILS]", oProblemDetails.Description, , , CompareMethod.Text)
         End If
 
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[SOLUTION]", alib_utils_mod.HTMLToPlainText(oProblemDetails.Solution), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[SOLUTION]", oUtils.HTMLToPlainText(oProblemDetails.Solution), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[SOLUTION]", oProblemDetails.Solution, , , CompareMethod.Text)
         End If
@@ -353,7 +353,7 @@ Public Class MailUtil
         If GetQueueDetails(oProblemDetails.QueueID) Then
             strMailText = Replace(strMailText, "[QUEUEEMAIL]", HtmlText(oQueueDetails.PrimaryAddress, blnHTML), , , CompareMethod.Text)
             If Not blnHTML Then
-                strMailText = Replace(strMailText, "[QUEUESIGNATURE]", alib_utils_mod.HTMLToPlainText(oQueueDetails.QueueSignature), , , CompareMethod.Text)
+                strMailText = Replace(strMailText, "[QUEUESIGNATURE]", oUtils.HTMLToPlainText(oQueueDetails.QueueSignature), , , CompareMethod.Text)
             Else
                 strMailText = Replace(strMailText, "[QUEUESIGNATURE]", oQueueDetails.QueueSignature, , , CompareMethod.Text)
             End If
@@ -428,7 +428,7 @@ Public Class MailUtil
     Public Function ParseChangeRequestMailText(ByVal strMailText As String, ByVal intRegionID As Integer, Optional ByVal blnHTML As Boolean = True) As String
 
         Dim oDateFormatTools As New DateFormatTools(strConnectionString, 1)
-        Dim alib_utils_mod As New utils1
+        Dim oUtils As New utils1
         Dim oGlobalSettings As New GlobalSettings
 
         oGlobalSettings.ConnectionString = strConnectionString
@@ -460,7 +460,7 @@ Public Class MailUtil
         strMailText = Replace(strMailText, "[CHANGEREQUESTAPPROVALSTATUS]", HtmlText(oChangeRequestDetails.ApprovalStatus, blnHTML), , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[CHANGEREQUEST]", HtmlText(oChangeRequestDetails.ChangeRequest, blnHTML), , , CompareMethod.Text)
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[DETAILS]", alib_utils_mod.HTMLToPlainText(oChangeRequestDetails.Description), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[DETAILS]", oUtils.HTMLToPlainText(oChangeRequestDetails.Description), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[DETAILS]", oChangeRequestDetails.Description, , , CompareMethod.Text)
         End If
@@ -558,7 +558,7 @@ Public Class MailUtil
         If GetQueueDetails(oChangeRequestDetails.QueueID) Then
             strMailText = Replace(strMailText, "[QUEUEEMAIL]", HtmlText(oQueueDetails.PrimaryAddress, blnHTML), , , CompareMethod.Text)
             If Not blnHTML Then
-                strMailText = Replace(strMailText, "[QUEUESIGNATURE]", alib_utils_mod.HTMLToPlainText(oQueueDetails.QueueSignature), , , CompareMethod.Text)
+                strMailText = Replace(strMailText, "[QUEUESIGNATURE]", oUtils.HTMLToPlainText(oQueueDetails.QueueSignature), , , CompareMethod.Text)
             Else
                 strMailText = Replace(strMailText, "[QUEUESIGNATURE]", oQueueDetails.QueueSignature, , , CompareMethod.Text)
             End If
@@ -637,7 +637,7 @@ Public Class MailUtil
 
         Dim oDateFormatTools As New DateFormatTools(strConnectionString, 1)
         oDateFormatTools.Region = intRegionID
-        Dim alib_utils_mod As New utils1
+        Dim oUtils As New utils1
         Dim oGlobalSettings As New GlobalSettings
 
         oGlobalSettings.ConnectionString = strConnectionString
@@ -658,17 +658,17 @@ Public Class MailUtil
         strMailText = Replace(strMailText, "[PROBLEMID]", oTaskDetails.RecordID.ToString, , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[ACTIONTITLE]", HtmlText(oTaskDetails.ActionTitle, blnHTML), , , CompareMethod.Text)
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[ACTIONDETAILS]", alib_utils_mod.HTMLToPlainText(oTaskDetails.ActionDescription), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[ACTIONDETAILS]", oUtils.HTMLToPlainText(oTaskDetails.ActionDescription), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[ACTIONDETAILS]", oTaskDetails.ActionDescription, , , CompareMethod.Text)
         End If
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[ACTIONNOTES]", alib_utils_mod.HTMLToPlainText(oTaskDetails.Notes), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[ACTIONNOTES]", oUtils.HTMLToPlainText(oTaskDetails.Notes), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[ACTIONNOTES]", oTaskDetails.Notes, , , CompareMethod.Text)
         End If
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[ACTIONRESOLUTION]", alib_utils_mod.HTMLToPlainText(oTaskDetails.Resolution), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[ACTIONRESOLUTION]", oUtils.HTMLToPlainText(oTaskDetails.Resolution), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[ACTIONRESOLUTION]", oTaskDetails.Resolution, , , CompareMethod.Text)
         End If
@@ -760,17 +760,17 @@ Public Class MailUtil
         strMailText = Replace(strMailText, "[RECORDTYPEID]", oTaskDetails.RecordTypeID.ToString, , , CompareMethod.Text)
         strMailText = Replace(strMailText, "[TASKTITLE]", HtmlText(oTaskDetails.ActionTitle, blnHTML), , , CompareMethod.Text)
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[TASKDETAILS]", alib_utils_mod.HTMLToPlainText(oTaskDetails.ActionDescription), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[TASKDETAILS]", oUtils.HTMLToPlainText(oTaskDetails.ActionDescription), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[TASKDETAILS]", oTaskDetails.ActionDescription, , , CompareMethod.Text)
         End If
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[TASKNOTES]", alib_utils_mod.HTMLToPlainText(oTaskDetails.Notes), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[TASKNOTES]", oUtils.HTMLToPlainText(oTaskDetails.Notes), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[TASKNOTES]", oTaskDetails.Notes, , , CompareMethod.Text)
         End If
         If Not blnHTML Then
-            strMailText = Replace(strMailText, "[TASKRESOLUTION]", alib_utils_mod.HTMLToPlainText(oTaskDetails.Resolution), , , CompareMethod.Text)
+            strMailText = Replace(strMailText, "[TASKRESOLUTION]", oUtils.HTMLToPlainText(oTaskDetails.Resolution), , , CompareMethod.Text)
         Else
             strMailText = Replace(strMailText, "[TASKRESOLUTION]", oTaskDetails.Resolution, , , CompareMethod.Text)
         End If
