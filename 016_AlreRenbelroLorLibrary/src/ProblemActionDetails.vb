@@ -275,12 +275,12 @@ Public Class ProblemActionDetails
            ' SysReplication is replaced by this site's bit alone, not combined with bits already
            ' set on the row.
            strSQL = "UPDATE tbl_ProblemAudit SET IsUnRead = 0, SysReplication = " & intSCReplication.ToString & " WHERE ActionCount = " & intActionCount.ToString
-           Dim acmBase As New SqlDatabase(_strConnectionString)
+           Dim db As New SqlDatabase(_strConnectionString)
 
            Try
                ' Returns True only when at least one row matched the ActionCount. Any exception
                ' during the update is caught and reported as False.
-               If acmBase.ExecuteNonQuery(CommandType.Text, strSQL) > 0 Then
+               If db.ExecuteNonQuery(CommandType.Text, strSQL) > 0 Then
                    bolSuccessful = True
                End If
            Catch excError As Exception
@@ -300,10 +300,10 @@ Public Class ProblemActionDetails
            ' Same site-bit rule as MarkAsRead: site 3 gives 8, and intSiteID above 30 overflows.
            intSCReplication = 2 ^ intSiteID
            strSQL = "UPDATE tbl_ProblemAudit SET SendMail = 1, SysReplication = " & intSCReplication.ToString & " WHERE ActionCount = " & intActionCount.ToString
-           Dim acmBase As New SqlDatabase(_strConnectionString)
+           Dim db As New SqlDatabase(_strConnectionString)
 
            Try
-               If acmBase.ExecuteNonQuery(CommandType.Text, strSQL) > 0 Then
+               If db.ExecuteNonQuery(CommandType.Text, strSQL) > 0 Then
                    bolSuccessful = True
                End If
            Catch excError As Exception
@@ -334,7 +334,7 @@ Public Class ProblemActionDetails
            ' One bit per site, as in MarkAsRead: intSiteID must be 0 to 30.
            intSCReplication = 2 ^ intSiteID
 
-           Dim acmBase As New SqlDatabase(_strConnectionString)
+           Dim db As New SqlDatabase(_strConnectionString)
 
            ' An unparseable or empty PerformedOn falls back to the current local time in the same
            ' yyyyMMdd HH:mm:ss form used for ActionDate.
@@ -375,8 +375,8 @@ Public Class ProblemActionDetails
            ' here must match strLogValue exactly.
            strInsSyncValue = "(" & intActionCount.ToString & ", " & intProblemID.ToString & ", " & intLinkID.ToString & ", " & intSiteID.ToString & ", " & intActionID.ToString & ", '" & Now.ToString("yyyyMMdd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "', " & intHDUserID.ToString & ", N'" & Replace(strActionDesc, "'", "''") & "', N'" & Replace(strMailFrom, "'", "''") & "', N'" & Replace(strMailTo, "'", "''") & "', N'" & Replace(strMailCc, "'", "''") & "', N'" & Replace(strMailBcc, "'", "''") & "', N'" & Replace(strSubject, "'", "''") & "', N'" & Replace(strBodyText, "'", "''") & "', '" & strPerformedOn & "', " & intTotalSecs.ToString & ", " & intResolvedByID.ToString & ", " & intSendMail.ToString & ", " & intIsUnRead.ToString & ", " & intSCReplication.ToString & ", N'" & Replace(strGeoLocation, "'", "''") & "')"
            strSQL = "INSERT INTO tbl_ProblemAudit " & strLogValue & " VALUES " & strInsSyncValue
-           acmBase.ExecuteNonQuery(CommandType.Text, strSQL)
-           acmBase = Nothing
+           db.ExecuteNonQuery(CommandType.Text, strSQL)
+           db = Nothing
            gbSettings = Nothing
 
            _intActionCount = intActionCount
@@ -390,7 +390,7 @@ Public Class ProblemActionDetails
        ''' </summary>
        Public Function CommitAttachments(ByVal strUpdateGUID As String, ByVal intActionCount As Integer, Optional intProblemID As Integer = -1) As Integer
            Dim strSQL As String = String.Empty
-           Dim acmBase As New SqlDatabase(_strConnectionString)
+           Dim db As New SqlDatabase(_strConnectionString)
            Dim intRowsAffected As Integer = 0
 
            strSQL = "UPDATE tbl_ProblemAuditAttach SET ActionCount = " & intActionCount.ToString & " WHERE UpdateGUID=@UpdateGUID"
@@ -400,11 +400,11 @@ Public Class ProblemActionDetails
                strSQL = strSQL & " AND ProblemID = " & intProblemID.ToString
            End If
 
-           Dim cmdUpdate As DbCommand = acmBase.GetSqlStringCommand(strSQL)
+           Dim cmdUpdate As DbCommand = db.GetSqlStringCommand(strSQL)
            ' A Nothing GUID is sent as an empty string.
-           acmBase.AddInParameter(cmdUpdate, "@UpdateGUID", DbType.String, If(strUpdateGUID, String.Empty))
-           intRowsAffected = acmBase.ExecuteNonQuery(cmdUpdate)
-           acmBase = Nothing
+           db.AddInParameter(cmdUpdate, "@UpdateGUID", DbType.String, If(strUpdateGUID, String.Empty))
+           intRowsAffected = db.ExecuteNonQuery(cmdUpdate)
+           db = Nothing
 
            Return intRowsAffected
        End Function
@@ -429,8 +429,8 @@ Public Class ProblemActionDetails
            ' Server raises an error. When it yields none, IsForReview is NULL and becomes 0
            ' below.
            strSQL = "SELECT tbl_ProblemAudit.ProblemID, tbl_ProblemAudit.LinkID, tbl_ProblemAudit.ActionID, tbl_ProblemAudit.ActionDate, tbl_ProblemAudit.PerformedOn, tbl_ProblemAudit.TimeWorked, tbl_ProblemAudit.UserID, tbl_ProblemAudit.Description, tbl_ProblemAudit.Subject, tbl_ProblemAudit.Notes, tbl_ProblemAudit.MailFrom, tbl_ProblemAudit.MailTo, tbl_ProblemAudit.MailCc, tbl_ProblemAudit.MailBcc, tbl_Users.FirstName, tbl_Users.LastName, tbl_SystemActions.ActionName, tbl_ProblemAudit.IsUnRead, tbl_ProblemAudit.Flag, (SELECT tbl_RecordReview.IsForReview FROM tbl_RecordReview WITH (NOLOCK) WHERE tbl_RecordReview.RecordID = tbl_ProblemAudit.ActionCount And tbl_RecordReview.RecordTypeID = 5) As IsForReview FROM tbl_ProblemAudit INNER JOIN tbl_Users On tbl_ProblemAudit.UserID = tbl_Users.UserID INNER JOIN tbl_SystemActions On tbl_ProblemAudit.ActionID = tbl_SystemActions.ActionID WHERE ActionCount = " & intActionCount.ToString
-           Dim acmDatabase As New SqlDatabase(_strConnectionString)
-           Dim srActions As SqlDataReader = acmDatabase.ExecuteReader(CommandType.Text, strSQL)
+           Dim db As New SqlDatabase(_strConnectionString)
+           Dim srActions As SqlDataReader = db.ExecuteReader(CommandType.Text, strSQL)
 
            If srActions.Read Then
                bolSuccessful = True
@@ -602,8 +602,8 @@ Public Class ProblemActionDetails
            ' TOP 1 with ActionDate DESC picks the latest entry. Rows tied on ActionDate come back
            ' in no fixed order.
            strSQL = "SELECT TOP 1 tbl_ProblemAudit.ActionCount, tbl_ProblemAudit.ProblemID, tbl_ProblemAudit.LinkID, tbl_ProblemAudit.ActionID, tbl_ProblemAudit.ActionDate, tbl_ProblemAudit.PerformedOn, tbl_ProblemAudit.Notes, tbl_ProblemAudit.MailFrom, tbl_ProblemAudit.MailTo, tbl_ProblemAudit.MailCc, tbl_ProblemAudit.MailBcc, tbl_ProblemAudit.Subject FROM tbl_ProblemAudit WHERE " & strActionWLL & " AND ProblemID = " & intProblemID.ToString & "ORDER BY ActionDate DESC"
-           Dim acmDatabase As New SqlDatabase(_strConnectionString)
-           sdrActions = acmDatabase.ExecuteReader(CommandType.Text, strSQL)
+           Dim db As New SqlDatabase(_strConnectionString)
+           sdrActions = db.ExecuteReader(CommandType.Text, strSQL)
 
            If sdrActions.Read = True Then
                bolSuccessful = True
