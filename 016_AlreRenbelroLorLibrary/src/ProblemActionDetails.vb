@@ -587,21 +587,21 @@ Public Class ProblemActionDetails
        Public Function Get_LastCorrespondence(ByVal intProblemID As Integer, ByVal intMode As Integer) As Boolean
            Dim bolSuccessful As Boolean = False
            Dim strSQL As String = String.Empty
-           Dim strActionWLL As String = String.Empty
+           Dim strWhere As String = String.Empty
            Dim sdrActions As SqlDataReader
 
            Select Case intMode
                Case 1
-                   strActionWLL = "(ActionID = 132 OR ActionID = 133)"
+                   strWhere = "(ActionID = 132 OR ActionID = 133)"
                Case 2
-                   strActionWLL = "(ActionID IN (128, 139, 134))"
+                   strWhere = "(ActionID IN (128, 139, 134))"
                Case Else
-                   strActionWLL = "(ActionID = 133)"
+                   strWhere = "(ActionID = 133)"
            End Select
 
            ' TOP 1 with ActionDate DESC picks the latest entry. Rows tied on ActionDate come back
            ' in no fixed order.
-           strSQL = "SELECT TOP 1 tbl_ProblemAudit.ActionCount, tbl_ProblemAudit.ProblemID, tbl_ProblemAudit.LinkID, tbl_ProblemAudit.ActionID, tbl_ProblemAudit.ActionDate, tbl_ProblemAudit.PerformedOn, tbl_ProblemAudit.Notes, tbl_ProblemAudit.MailFrom, tbl_ProblemAudit.MailTo, tbl_ProblemAudit.MailCc, tbl_ProblemAudit.MailBcc, tbl_ProblemAudit.Subject FROM tbl_ProblemAudit WHERE " & strActionWLL & " AND ProblemID = " & intProblemID.ToString & "ORDER BY ActionDate DESC"
+           strSQL = "SELECT TOP 1 tbl_ProblemAudit.ActionCount, tbl_ProblemAudit.ProblemID, tbl_ProblemAudit.LinkID, tbl_ProblemAudit.ActionID, tbl_ProblemAudit.ActionDate, tbl_ProblemAudit.PerformedOn, tbl_ProblemAudit.Notes, tbl_ProblemAudit.MailFrom, tbl_ProblemAudit.MailTo, tbl_ProblemAudit.MailCc, tbl_ProblemAudit.MailBcc, tbl_ProblemAudit.Subject FROM tbl_ProblemAudit WHERE " & strWhere & " AND ProblemID = " & intProblemID.ToString & "ORDER BY ActionDate DESC"
            Dim db As New SqlDatabase(_strConnectionString)
            sdrActions = db.ExecuteReader(CommandType.Text, strSQL)
 
