@@ -403,12 +403,12 @@ Public Class VCRMContacts
     ''' </summary>
     Public Function Get_ContactDetails() As Boolean
         Dim sdrVCRMConatcts As SqlDataReader
-        Dim dblSQLServer As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
         Dim cmdVCRMContacts As DbCommand
         Dim blnFound As Boolean
         Dim strSQL As String
 
-        dblSQLServer = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(strConnectionString)
+        db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(strConnectionString)
 
         blnFound = False
 
@@ -421,23 +421,23 @@ Public Class VCRMContacts
         ' sent as 0.
         If strGUIDCompanyID = "" Then
             strSQL = strSQL & "OrganizationNumber = @OrganizationNumber AND ContactID = @ContactID"
-            cmdVCRMContacts = dblSQLServer.GetSqlStringCommand(strSQL)
-            dblSQLServer.AddInParameter(cmdVCRMContacts, "@OrganizationNumber", DbType.Int32, intCompanyNumber)
+            cmdVCRMContacts = db.GetSqlStringCommand(strSQL)
+            db.AddInParameter(cmdVCRMContacts, "@OrganizationNumber", DbType.Int32, intCompanyNumber)
             ' A Nothing contact ID is sent as an empty string. The query then matches only
             ' rows whose ContactID is empty, not every contact of the organisation.
-            dblSQLServer.AddInParameter(cmdVCRMContacts, "@ContactID", DbType.String, If(strGUIDContactID, ""))
+            db.AddInParameter(cmdVCRMContacts, "@ContactID", DbType.String, If(strGUIDContactID, ""))
         Else
             ' Both branches pass their values as parameters, so the key values never become
             ' part of the SQL text.
             strSQL = strSQL & "OrganizationID = @OrganizationID AND ContactID = @ContactID"
-            cmdVCRMContacts = dblSQLServer.GetSqlStringCommand(strSQL)
-            dblSQLServer.AddInParameter(cmdVCRMContacts, "@OrganizationID", DbType.String, strGUIDCompanyID)
-            dblSQLServer.AddInParameter(cmdVCRMContacts, "@ContactID", DbType.String, If(strGUIDContactID, ""))
+            cmdVCRMContacts = db.GetSqlStringCommand(strSQL)
+            db.AddInParameter(cmdVCRMContacts, "@OrganizationID", DbType.String, strGUIDCompanyID)
+            db.AddInParameter(cmdVCRMContacts, "@ContactID", DbType.String, If(strGUIDContactID, ""))
         End If
 
         ' The reader is used through SqlDataReader. The cast throws if the database object
         ' returns any other reader type.
-        sdrVCRMConatcts = DirectCast(dblSQLServer.ExecuteReader(cmdVCRMContacts), SqlDataReader)
+        sdrVCRMConatcts = DirectCast(db.ExecuteReader(cmdVCRMContacts), SqlDataReader)
 
         ' Only the first row is read. If the filter matches several rows, the rest are ignored
         ' in whatever order the view returns them. When no row matches, the detail fields keep
@@ -500,7 +500,7 @@ Public Class VCRMContacts
         ' normal path, after the row has been copied.
         sdrVCRMConatcts.Close()
         sdrVCRMConatcts = Nothing
-        dblSQLServer = Nothing
+        db = Nothing
 
         Return blnFound
     End Function
