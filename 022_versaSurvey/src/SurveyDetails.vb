@@ -366,7 +366,7 @@ Public Class SurveyDetails
         strSQL = "Select * From tbl_VSCTQuestions Where FormID = " & FormID.ToString & " AND ResponseTypeID <> 1 Order By SeqOrder"
         'Build Dataset Columns
         Dim Question As String = ""
-        Dim strQuestionID As Integer = 1
+        Dim intQuestionID As Integer = 1
         Dim strChoices As String()
         Dim strChoiceFormat As String = ""
         Dim blnAdditionalField As Boolean = False
@@ -377,7 +377,7 @@ Public Class SurveyDetails
         Dim intColID As Integer = 0
         While QuestionReader.Read
             Question = QuestionReader("Question")
-            strQuestionID = QuestionReader("QuestionID")
+            intQuestionID = QuestionReader("QuestionID")
             intResponseTypeID = QuestionReader("ResponseTypeID")
 
             ' intColID numbers only the questions returned here, from 1 up, and names both the
@@ -406,32 +406,32 @@ Public Class SurveyDetails
                             ' ResponseIndex 5 (binary 101) marks choices 1 and 3 as picked and
                             ' choice 2 as not. The aliases run CHECKBOX_2_1, CHECKBOX_Picked_2_1
                             ' and so on for column 2.
-                            strSQLFields = strSQLFields & vbCrLf & "'" & strChoices(i) & "'" & "  " & "As [" & strChoiceFormat & "_" & intColID.ToString & "_" & i + 1 & "], " & "(SELECT CASE WHEN POWER(2," & i & ") & ResponseIndex = 0 THEN CAST(0 As Bit) ELSE CAST(1 As Bit) END FROM tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND QuestionID = " & strQuestionID & " And InstanceID = A.InstanceID" & ") As [" & strChoiceFormat & "_Picked_" & intColID.ToString & "_" & i + 1 & "], "
+                            strSQLFields = strSQLFields & vbCrLf & "'" & strChoices(i) & "'" & "  " & "As [" & strChoiceFormat & "_" & intColID.ToString & "_" & i + 1 & "], " & "(SELECT CASE WHEN POWER(2," & i & ") & ResponseIndex = 0 THEN CAST(0 As Bit) ELSE CAST(1 As Bit) END FROM tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND QuestionID = " & intQuestionID & " And InstanceID = A.InstanceID" & ") As [" & strChoiceFormat & "_Picked_" & intColID.ToString & "_" & i + 1 & "], "
                         Next
                         If blnAdditionalField Then
                             ' The Others choice takes the bit just past the listed choices. With 3
                             ' choices it tests POWER(2,3) = 8 and its aliases end in _4.
-                            strSQLFields = strSQLFields & vbCrLf & "'Others'" & "  " & "As [" & strChoiceFormat & "_" & intColID.ToString & "_" & strChoices.Length + 1 & "], " & "(SELECT CASE WHEN POWER(2," & strChoices.Length & ") & ResponseIndex = 0 THEN CAST(0 As Bit) ELSE CAST(1 As Bit) END FROM tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & strQuestionID & " And InstanceID = A.InstanceID" & ") As [" & strChoiceFormat & "_Picked_" & intColID.ToString & "_" & strChoices.Length + 1 & "], "
+                            strSQLFields = strSQLFields & vbCrLf & "'Others'" & "  " & "As [" & strChoiceFormat & "_" & intColID.ToString & "_" & strChoices.Length + 1 & "], " & "(SELECT CASE WHEN POWER(2," & strChoices.Length & ") & ResponseIndex = 0 THEN CAST(0 As Bit) ELSE CAST(1 As Bit) END FROM tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & intQuestionID & " And InstanceID = A.InstanceID" & ") As [" & strChoiceFormat & "_Picked_" & intColID.ToString & "_" & strChoices.Length + 1 & "], "
                         End If
                     Else
-                        strSQLFields = strSQLFields & vbCrLf & "(Select CAST(Response As Nvarchar(1000)) FROM tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & strQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
+                        strSQLFields = strSQLFields & vbCrLf & "(Select CAST(Response As Nvarchar(1000)) FROM tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & intQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
                     End If
                 Case 5
                     ' CAST to Decimal with no precision gives scale 0 in SQL Server, so a stored
                     ' "3.7" comes out as 4.
-                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(CAST(Response As Nvarchar(20)) As Decimal) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & strQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
+                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(CAST(Response As Nvarchar(20)) As Decimal) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & intQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
                 Case 6
-                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(Response As Money) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & strQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
+                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(Response As Money) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & intQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
                 Case 7
                     ' Text that SQL Server cannot read as a DateTime makes the whole report query
                     ' fail when it runs.
-                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(Response As DateTime) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & strQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
+                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(Response As DateTime) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & intQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
                 Case 8
                     ' Only the first character is kept before the Bit cast, so "1" or "0" is
                     ' expected there.
-                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(CAST(Response As varchar(1)) As Bit) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & strQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
+                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(CAST(Response As varchar(1)) As Bit) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & intQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
                 Case Else
-                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(Response As Nvarchar(4000)) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & strQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
+                    strSQLFields = strSQLFields & vbCrLf & "(Select CAST(Response As Nvarchar(4000)) From tbl_VSCTResponses WHERE FormID = " & FormID & " AND ResponseID = A.ResponseID AND ResponseGUID = A.ResponseGUID AND QuestionID = " & intQuestionID & " And InstanceID = A.InstanceID) As [Response" & intColID.ToString & "], "
             End Select
 
         End While
