@@ -160,13 +160,13 @@ Public Class SurveyDetails
         End Set
     End Property
 
-    Private _strResponseGUID As Guid
+    Private _guidResponseGUID As Guid
     Property ResponseGUID() As Guid
         Get
-            Return _strResponseGUID
+            Return _guidResponseGUID
         End Get
         Set(ByVal Value As Guid)
-            _strResponseGUID = Value
+            _guidResponseGUID = Value
         End Set
     End Property
 
@@ -293,10 +293,10 @@ Public Class SurveyDetails
                     " AND QuestionID = " & QuestionID
         ' ResponseGUID takes priority. ResponseID is used only while ResponseGUID is still
         ' Guid.Empty.
-        If _strResponseGUID.Equals(Guid.Empty) Then
+        If _guidResponseGUID.Equals(Guid.Empty) Then
             strSQL = strSQL & " AND ResponseID = " & _intResponseID
         Else
-            strSQL = strSQL & " AND ResponseGUID = '" & _strResponseGUID.ToString & "'"
+            strSQL = strSQL & " AND ResponseGUID = '" & _guidResponseGUID.ToString & "'"
         End If
 
 
@@ -332,7 +332,7 @@ Public Class SurveyDetails
 
         strSQL = "Select Response From tbl_VSCTResponsesGUID WHERE " & _
                     "FormID = " & _intFormID & " AND QuestionID = " & QuestionID & _
-                    " AND ResponseGUID = '" & _strResponseGUID.ToString & "'"
+                    " AND ResponseGUID = '" & _guidResponseGUID.ToString & "'"
 
         If Me.InstanceID > 0 Then
             strSQL = strSQL & " AND InstanceID = " & _intInstanceID
