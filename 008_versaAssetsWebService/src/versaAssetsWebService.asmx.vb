@@ -731,11 +731,9 @@ Public Class VersaAssets
     <WebMethod(Description:="Gets a new assetID from the knowledge database")>
     Public Function Get_NewVersaAsset() As Integer
         'get a new AssetID
-        Dim resultID As Integer
         Dim tools As New SystemTools
         tools.ConnectionString = connectionString
-        resultID = tools.Get_NewVersaAsset
-        Return resultID
+        Return tools.Get_NewVersaAsset
     End Function
 
     ''' <summary>
