@@ -705,9 +705,9 @@ Public Class VersaAssets
     ''' <remarks></remarks>
     <WebMethod(Description:="Gets the AssetID of a vdComputer from its SerialNumber")>
     Public Function GetAssetTypeIDByOSName(ByVal osName As String) As Integer
-        Dim xmlRef As New SystemTools
-        xmlRef.ConnectionString = connectionString
-        Return xmlRef.GetAssetTypeIDByOSName(osName)
+        Dim tools As New SystemTools
+        tools.ConnectionString = connectionString
+        Return tools.GetAssetTypeIDByOSName(osName)
     End Function
 
     ''' <summary>
@@ -718,9 +718,9 @@ Public Class VersaAssets
     ''' <remarks></remarks>
     <WebMethod(Description:="Gets the AssetID of a vdComputer from its SerialNumber")>
     Public Function GetAssetManufacturerIDByName(ByVal manufacturer As String) As Integer
-        Dim xmlRef As New SystemTools
-        xmlRef.ConnectionString = connectionString
-        Return xmlRef.GetAssetManufacturerIDByName(manufacturer)
+        Dim tools As New SystemTools
+        tools.ConnectionString = connectionString
+        Return tools.GetAssetManufacturerIDByName(manufacturer)
     End Function
 
     ''' <summary>
@@ -759,21 +759,21 @@ Public Class VersaAssets
                                         ByVal ComputerName As String) As Boolean
         'this action saves a basic asset information in the case of a hardware, and printer type vdComputer
 
-        Dim tools As New VersaAssetDetails
-        tools.ConnectionString = connectionString
-        tools.AssetID = AssetID
-        tools.GetAssetDetails()
-        tools.AssetDisplayID = AssetDisplayID
-        tools.AssetTypeID = AssetTypeID
-        tools.AssetManufacturerID = AssetManufacturerID
-        tools.SerialNumber = SerialNumber
-        tools.Model = Model
-        tools.LastLoggedOnUser = LastLoggedOnUser
-        tools.ComputerName = ComputerName
-        tools.AssetStatusID = 1
-        tools.Quantity = 1 ' Assetquantity is always 1
-        tools.IsComputer = True
-        Return tools.SetAssetDetails()
+        Dim oVersaAssetDetails As New VersaAssetDetails
+        oVersaAssetDetails.ConnectionString = connectionString
+        oVersaAssetDetails.AssetID = AssetID
+        oVersaAssetDetails.GetAssetDetails()
+        oVersaAssetDetails.AssetDisplayID = AssetDisplayID
+        oVersaAssetDetails.AssetTypeID = AssetTypeID
+        oVersaAssetDetails.AssetManufacturerID = AssetManufacturerID
+        oVersaAssetDetails.SerialNumber = SerialNumber
+        oVersaAssetDetails.Model = Model
+        oVersaAssetDetails.LastLoggedOnUser = LastLoggedOnUser
+        oVersaAssetDetails.ComputerName = ComputerName
+        oVersaAssetDetails.AssetStatusID = 1
+        oVersaAssetDetails.Quantity = 1 ' Assetquantity is always 1
+        oVersaAssetDetails.IsComputer = True
+        Return oVersaAssetDetails.SetAssetDetails()
     End Function
 
     ''' <summary>
@@ -801,20 +801,20 @@ Public Class VersaAssets
         ' the sub is initiated with the AssetDisplayID == PrinterPort
 
         'save the basic vdComputer
-        Dim tools As New VersaAssetDetails
-        tools.ConnectionString = connectionString
-        tools.AssetID = AssetID
-        tools.SerialNumber = IIf(SerialNumber = "", AssetDisplayID, SerialNumber)
-        tools.AssetDisplayID = AssetDisplayID
-        tools.Model = Model
-        tools.Location = Location
-        tools.AssetManufacturerID = AssetManufacturerID
-        tools.AssetTypeID = -16 'NETWORK PRINTER
-        tools.AssetStatusID = 1
-        tools.Quantity = 1 ' Assetquantity is always 1
-        tools.IsComputer = False
-        tools.DateEntered = Date.Now
-        tools.LastUpdated = Date.Now
+        Dim oVersaAssetDetails As New VersaAssetDetails
+        oVersaAssetDetails.ConnectionString = connectionString
+        oVersaAssetDetails.AssetID = AssetID
+        oVersaAssetDetails.SerialNumber = IIf(SerialNumber = "", AssetDisplayID, SerialNumber)
+        oVersaAssetDetails.AssetDisplayID = AssetDisplayID
+        oVersaAssetDetails.Model = Model
+        oVersaAssetDetails.Location = Location
+        oVersaAssetDetails.AssetManufacturerID = AssetManufacturerID
+        oVersaAssetDetails.AssetTypeID = -16 'NETWORK PRINTER
+        oVersaAssetDetails.AssetStatusID = 1
+        oVersaAssetDetails.Quantity = 1 ' Assetquantity is always 1
+        oVersaAssetDetails.IsComputer = False
+        oVersaAssetDetails.DateEntered = Date.Now
+        oVersaAssetDetails.LastUpdated = Date.Now
         'we also need to save the printer details in the SNMP table
         Dim oVSD As New AlreRen.belroLor.Library.VersaAsset_SNMP_Printer_Details
         oVSD.ConnectionString = connectionString
@@ -826,7 +826,7 @@ Public Class VersaAssets
         oVSD.Set_Details()
 
 
-        Return tools.SetAssetDetails()
+        Return oVersaAssetDetails.SetAssetDetails()
     End Function
 
     ''' <summary>
@@ -838,20 +838,20 @@ Public Class VersaAssets
     <WebMethod(Description:="Saves a new software, product-only entry to tbl_versaAssets (AssetTypeID = -33), Returns True if successfull, or False if not")>
     Public Function SaveSoftwareAsset(ByVal AssetID As Integer, ByVal ProductName As String) As Boolean
         'save the basic vdComputer
-        Dim tools As New VersaAssetDetails
-        tools.ConnectionString = connectionString
-        tools.AssetID = AssetID
-        tools.GetAssetDetails()
-        tools.AssetDisplayID = ProductName
-        tools.AssetTypeID = -33
-        tools.IsComputer = False    'SOFTWARE VERSIONS ARE NOT COMPUTERS...
-        tools.AssetStatusID = 1
-        tools.Quantity = 1 ' Assetquantity is always 1
-        tools.DateEntered = Date.Now
-        tools.LastUpdated = Date.Now
+        Dim oVersaAssetDetails As New VersaAssetDetails
+        oVersaAssetDetails.ConnectionString = connectionString
+        oVersaAssetDetails.AssetID = AssetID
+        oVersaAssetDetails.GetAssetDetails()
+        oVersaAssetDetails.AssetDisplayID = ProductName
+        oVersaAssetDetails.AssetTypeID = -33
+        oVersaAssetDetails.IsComputer = False    'SOFTWARE VERSIONS ARE NOT COMPUTERS...
+        oVersaAssetDetails.AssetStatusID = 1
+        oVersaAssetDetails.Quantity = 1 ' Assetquantity is always 1
+        oVersaAssetDetails.DateEntered = Date.Now
+        oVersaAssetDetails.LastUpdated = Date.Now
 
 
-        Return tools.SetAssetDetails()
+        Return oVersaAssetDetails.SetAssetDetails()
 
     End Function
 
