@@ -426,7 +426,7 @@ Public Class ReplicationService
         Using tScope As New TransactionScope
 
             Try
-                Dim soDBStatDB As New SqlDatabase(strConnect)
+                Dim sdb As New SqlDatabase(strConnect)
                 Dim I As Integer
 
                 If IsDBNull(objSourceDBTableDataSet.Tables(0).Rows(0).Item("ActionCount")) = False Then
@@ -442,11 +442,11 @@ Public Class ReplicationService
                 End If
 
                 strSql = "DELETE FROM tbl_CallAuditAttach WHERE ActionCount = " & intActionCount.ToString() & " AND SeqNum = " & intSeqNum.ToString()
-                soDBStatDB.ExecuteNonQuery(CommandType.Text, strSql)
+                sdb.ExecuteNonQuery(CommandType.Text, strSql)
 
                 strSql = "SELECT TOP 1 * FROM tbl_CallAuditAttach"
 
-                objDestDataSet = soDBStatDB.ExecuteDataSet(CommandType.Text, strSql)
+                objDestDataSet = sdb.ExecuteDataSet(CommandType.Text, strSql)
                 objDestDataSet.DataSetName = "tbl_CallAuditAttach"
                 Dim objSourceTable As DataTable = objSourceDBTableDataSet.Tables(0)
                 Dim objDestTable As DataTable = objDestDataSet.Tables(0)
@@ -463,16 +463,16 @@ Public Class ReplicationService
                     objDestTable.Rows.Add(objNewDestRow)
                 Next
 
-                Dim cmdUpdate As DbCommand = soDBStatDB.GetSqlStringCommand("")
-                soDBStatDB.AddInParameter(cmdUpdate, "CallID", DbType.Int32, "CallID", DataRowVersion.Current)
-                soDBStatDB.AddInParameter(cmdUpdate, "ActionCount", DbType.Int32, "ActionCount", DataRowVersion.Current)
-                soDBStatDB.AddInParameter(cmdUpdate, "SeqNum", DbType.Int32, "SeqNum", DataRowVersion.Current)
-                soDBStatDB.AddInParameter(cmdUpdate, "Filename", DbType.String, "Filename", DataRowVersion.Current)
-                soDBStatDB.AddInParameter(cmdUpdate, "FileSize", DbType.Int32, "FileSize", DataRowVersion.Current)
-                soDBStatDB.AddInParameter(cmdUpdate, "FileObject", DbType.Binary, "FileObject", DataRowVersion.Current)
-                soDBStatDB.AddInParameter(cmdUpdate, "UpdateGUID", DbType.Guid, "UpdateGUID", DataRowVersion.Current)
-                soDBStatDB.AddInParameter(cmdUpdate, "SiteID", DbType.Int32, "SiteID", DataRowVersion.Current)
-                soDBStatDB.AddInParameter(cmdUpdate, "SysReplication", DbType.Int32, "SysReplication", DataRowVersion.Current)
+                Dim cmdUpdate As DbCommand = sdb.GetSqlStringCommand("")
+                sdb.AddInParameter(cmdUpdate, "CallID", DbType.Int32, "CallID", DataRowVersion.Current)
+                sdb.AddInParameter(cmdUpdate, "ActionCount", DbType.Int32, "ActionCount", DataRowVersion.Current)
+                sdb.AddInParameter(cmdUpdate, "SeqNum", DbType.Int32, "SeqNum", DataRowVersion.Current)
+                sdb.AddInParameter(cmdUpdate, "Filename", DbType.String, "Filename", DataRowVersion.Current)
+                sdb.AddInParameter(cmdUpdate, "FileSize", DbType.Int32, "FileSize", DataRowVersion.Current)
+                sdb.AddInParameter(cmdUpdate, "FileObject", DbType.Binary, "FileObject", DataRowVersion.Current)
+                sdb.AddInParameter(cmdUpdate, "UpdateGUID", DbType.Guid, "UpdateGUID", DataRowVersion.Current)
+                sdb.AddInParameter(cmdUpdate, "SiteID", DbType.Int32, "SiteID", DataRowVersion.Current)
+                sdb.AddInParameter(cmdUpdate, "SysReplication", DbType.Int32, "SysReplication", DataRowVersion.Current)
 
                 Dim strInsFields, strInsVals As String
 
@@ -481,9 +481,9 @@ Public Class ReplicationService
 
                 cmdUpdate.CommandText = "Insert Into tbl_CallAuditAttach " & strInsFields & " Values " & strInsVals
 
-                I = soDBStatDB.UpdateDataSet(objDestDataSet, objDestTable.TableName, cmdUpdate, Nothing, Nothing, UpdateBehavior.Standard)
+                I = sdb.UpdateDataSet(objDestDataSet, objDestTable.TableName, cmdUpdate, Nothing, Nothing, UpdateBehavior.Standard)
 
-                soDBStatDB = Nothing
+                sdb = Nothing
                 If I > 0 Then
                     bolSuccess = True
                 End If
@@ -507,16 +507,16 @@ Public Class ReplicationService
         Using tScope As New TransactionScope
 
             Try
-                Dim soDBStatDB As New SqlDatabase(strConnect)
+                Dim sdb As New SqlDatabase(strConnect)
 
                 If intAppend = 0 Then
                     strSql = "DELETE FROM [" & Replace(strTableName, "]", "]]") & "]"
-                    intRecsDeleted = soDBStatDB.ExecuteNonQuery(CommandType.Text, strSql)
+                    intRecsDeleted = sdb.ExecuteNonQuery(CommandType.Text, strSql)
                 End If
 
                 strSql = "SELECT TOP 1 * FROM [" & Replace(strTableName, "]", "]]") & "]"
 
-                objDestDataSet = soDBStatDB.ExecuteDataSet(CommandType.Text, strSql)
+                objDestDataSet = sdb.ExecuteDataSet(CommandType.Text, strSql)
                 objDestDataSet.DataSetName = strTableName
                 Dim objSourceTable As DataTable = objSourceDBTableDataSet.Tables(0)
                 Dim objDestTable As DataTable = objDestDataSet.Tables(0)
@@ -534,7 +534,7 @@ Public Class ReplicationService
                 Next
 
                 'Write the copied rows to the destination table.
-                Dim cmdUpdate As DbCommand = soDBStatDB.GetSqlStringCommand("")
+                Dim cmdUpdate As DbCommand = sdb.GetSqlStringCommand("")
                 Dim strInsFields, strInsVals As String
                 Dim intColNum As Integer
                 Dim objDbType As DbType
@@ -551,7 +551,7 @@ Public Class ReplicationService
                         Case Else
                             objDbType = CType([Enum].Parse(GetType(DbType), objDestTable.Columns(intColNum).DataType.Name), DbType)
                     End Select
-                    soDBStatDB.AddInParameter(cmdUpdate, "p" & intColNum.ToString(), objDbType, objDestTable.Columns(intColNum).ColumnName, DataRowVersion.Current)
+                    sdb.AddInParameter(cmdUpdate, "p" & intColNum.ToString(), objDbType, objDestTable.Columns(intColNum).ColumnName, DataRowVersion.Current)
 
                     If intColNum > 0 Then
                         strInsFields = strInsFields & ", "
@@ -563,7 +563,7 @@ Public Class ReplicationService
 
                 cmdUpdate.CommandText = "Insert Into [" & Replace(strTableName, "]", "]]") & "] (" & strInsFields & ") Values (" & strInsVals & ")"
 
-                soDBStatDB.UpdateDataSet(objDestDataSet, objDestTable.TableName, cmdUpdate, Nothing, Nothing, UpdateBehavior.Standard)
+                sdb.UpdateDataSet(objDestDataSet, objDestTable.TableName, cmdUpdate, Nothing, Nothing, UpdateBehavior.Standard)
 
             Catch ex As Exception
                 'Just return success or failure
