@@ -2604,9 +2604,9 @@ Public Class TaskDetails
         ' Both IDs must be non-zero. A negative ID passes this test, but the successor and
         ' predecessor steps below need a value greater than 0.
         If intPredecessorID <> 0 And intSuccessorID <> 0 Then
-            Dim intCount As Integer = 0, intErr As Integer = 0
-            Dim strSQLAudit As String = String.Empty
-            Dim strGroup As String = String.Empty
+            Dim intRegion As Integer = 0, intActionCount As Integer = 0
+            Dim strSubject As String = String.Empty
+            Dim strActionDesc As String = String.Empty
             Dim strPlainText As String = String.Empty
             Dim strHTMLText As String = String.Empty
             Dim strConn As String = strConnectionString
@@ -2614,9 +2614,9 @@ Public Class TaskDetails
 
             oGS.ConnectionString = strConn
             oGS.LoadGlobalSettings()
-            ' intCount holds the Region setting here. It is passed as the third argument of every
+            ' intRegion holds the Region setting here. It is passed as the third argument of every
             ' Parse call in this method.
-            intCount = oGS.Region
+            intRegion = oGS.Region
 
             'Get the associated parent record
             Dim oQueueDetails As New QueueDetails
@@ -2641,41 +2641,41 @@ Public Class TaskDetails
                     oQueueDetails.QueueID = oCallDetails.QueueID
                     oQueueDetails.GetQueueDetails()
 
-                    strGroup = "Task Update to Parent - Workflow Parent Notification"
+                    strActionDesc = "Task Update to Parent - Workflow Parent Notification"
                     strPlainText = ""
                     ' The subject is the queue's AWPNSubject, then the record tag, then the task
                     ' tag, separated by spaces. For RecordID 120 and TaskID 45 that is
                     ' AWPNSubject, CallTagPrefix & 120 & CallTagSuffix, then TaskTagPrefix & 45 &
-                    ' TaskTagSuffix. strSQLAudit carries this subject text from here on.
-                    strSQLAudit = oQueueDetails.AWPNSubject & " " & oGS.CallTagPrefix & oTaskDetails.RecordID.ToString & oGS.CallTagSuffix & " " & oGS.TaskTagPrefix & oTaskDetails.TaskID.ToString & oGS.TaskTagSuffix
+                    ' TaskTagSuffix. strSubject carries this subject text from here on.
+                    strSubject = oQueueDetails.AWPNSubject & " " & oGS.CallTagPrefix & oTaskDetails.RecordID.ToString & oGS.CallTagSuffix & " " & oGS.TaskTagPrefix & oTaskDetails.TaskID.ToString & oGS.TaskTagSuffix
                     strHTMLText = oQueueDetails.AWPNMessage
                     ' Task placeholders are replaced first. Record placeholders are replaced only
                     ' when MailUtil can load the record; otherwise they stay in the text as
                     ' written.
-                    strSQLAudit = oMailUtil.ParseActionMailText(oTaskDetails, strSQLAudit, intCount, 0, True)
-                    strHTMLText = oMailUtil.ParseActionMailText(oTaskDetails, strHTMLText, intCount, 0, True)
+                    strSubject = oMailUtil.ParseActionMailText(oTaskDetails, strSubject, intRegion, 0, True)
+                    strHTMLText = oMailUtil.ParseActionMailText(oTaskDetails, strHTMLText, intRegion, 0, True)
 
                     If oMailUtil.GetCallDetails(oTaskDetails.RecordID) Then
-                        strSQLAudit = oMailUtil.ParseMailText(strSQLAudit, intCount, True)
-                        strHTMLText = oMailUtil.ParseMailText(strHTMLText, intCount, True)
+                        strSubject = oMailUtil.ParseMailText(strSubject, intRegion, True)
+                        strHTMLText = oMailUtil.ParseMailText(strHTMLText, intRegion, True)
                     End If
 
                     ' The parent notification is logged twice. It goes on the task (action 262,
                     ' with the task's SiteID) and then on the parent record's own log (263 for
                     ' calls), which uses this instance's SiteID. Both are written with SendMail 1.
-                    intErr = oAuditDetails.Update_AuditLog( _
+                    intActionCount = oAuditDetails.Update_AuditLog( _
                             oTaskDetails.TaskID, _
                             oTaskDetails.intRecordID, _
                             oTaskDetails.RecordTypeID, _
                             oTaskDetails.SiteID, _
                             262, _
                             1, _
-                            strGroup, _
+                            strActionDesc, _
                             oQueueDetails.PrimaryAddress, _
                             "", _
                             "", _
                             "", _
-                            strSQLAudit, _
+                            strSubject, _
                             strHTMLText, _
                             "", _
                             0, _
@@ -2686,17 +2686,17 @@ Public Class TaskDetails
 
                     ' The parent-side entry takes the RecordID as its first argument and 0 where
                     ' the task entry has RecordID; problems use 264, change requests 265.
-                    intErr = (New ActionDetails() With {.ConnectionString = strConn}).Update_AuditLog(oTaskDetails.RecordID, _
+                    intActionCount = (New ActionDetails() With {.ConnectionString = strConn}).Update_AuditLog(oTaskDetails.RecordID, _
                                                                                                      0, _
                                                                                                      intSiteID, _
                                                                                                      263, _
                                                                                                      1, _
-                                                                                                     strGroup, _
+                                                                                                     strActionDesc, _
                                                                                                      oQueueDetails.PrimaryAddress, _
                                                                                                      "", _
                                                                                                      "", _
                                                                                                      "", _
-                                                                                                     strSQLAudit, _
+                                                                                                     strSubject, _
                                                                                                      strHTMLText, _
                                                                                                      "", _
                                                                                                      0, _
@@ -2715,31 +2715,31 @@ Public Class TaskDetails
                     oQueueDetails.QueueID = oProblemDetails.QueueID
                     oQueueDetails.GetQueueDetails()
 
-                    strGroup = "Task Update to Parent - Workflow Parent Notification"
+                    strActionDesc = "Task Update to Parent - Workflow Parent Notification"
                     strPlainText = ""
-                    strSQLAudit = oQueueDetails.AWPNSubject & " " & oGS.ProblemTagPrefix & oTaskDetails.RecordID.ToString & oGS.ProblemTagSuffix & " " & oGS.TaskTagPrefix & oTaskDetails.TaskID.ToString & oGS.TaskTagSuffix
+                    strSubject = oQueueDetails.AWPNSubject & " " & oGS.ProblemTagPrefix & oTaskDetails.RecordID.ToString & oGS.ProblemTagSuffix & " " & oGS.TaskTagPrefix & oTaskDetails.TaskID.ToString & oGS.TaskTagSuffix
                     strHTMLText = oQueueDetails.AWPNMessage
-                    strSQLAudit = oMailUtil.ParseActionMailText(oTaskDetails, strSQLAudit, intCount, 0, True)
-                    strHTMLText = oMailUtil.ParseActionMailText(oTaskDetails, strHTMLText, intCount, 0, True)
+                    strSubject = oMailUtil.ParseActionMailText(oTaskDetails, strSubject, intRegion, 0, True)
+                    strHTMLText = oMailUtil.ParseActionMailText(oTaskDetails, strHTMLText, intRegion, 0, True)
 
                     If oMailUtil.GetProblemDetails(oTaskDetails.RecordID) Then
-                        strSQLAudit = oMailUtil.ParseProblemMailText(strSQLAudit, intCount, True)
-                        strHTMLText = oMailUtil.ParseProblemMailText(strHTMLText, intCount, True)
+                        strSubject = oMailUtil.ParseProblemMailText(strSubject, intRegion, True)
+                        strHTMLText = oMailUtil.ParseProblemMailText(strHTMLText, intRegion, True)
                     End If
 
-                    intErr = oAuditDetails.Update_AuditLog( _
+                    intActionCount = oAuditDetails.Update_AuditLog( _
                             oTaskDetails.TaskID, _
                             oTaskDetails.intRecordID, _
                             oTaskDetails.RecordTypeID, _
                             oTaskDetails.SiteID, _
                             262, _
                             1, _
-                            strGroup, _
+                            strActionDesc, _
                             oQueueDetails.PrimaryAddress, _
                             "", _
                             "", _
                             "", _
-                            strSQLAudit, _
+                            strSubject, _
                             strHTMLText, _
                             "", _
                             0, _
@@ -2747,17 +2747,17 @@ Public Class TaskDetails
                             1, _
                             1, _
                             strGeoLocation)
-                    intErr = (New ProblemActionDetails() With {.ConnectionString = strConn}).Update_AuditLog(oTaskDetails.RecordID, _
+                    intActionCount = (New ProblemActionDetails() With {.ConnectionString = strConn}).Update_AuditLog(oTaskDetails.RecordID, _
                                                                                                             0, _
                                                                                                             intSiteID, _
                                                                                                             264, _
                                                                                                             1, _
-                                                                                                            strGroup, _
+                                                                                                            strActionDesc, _
                                                                                                             oQueueDetails.PrimaryAddress, _
                                                                                                             "", _
                                                                                                             "", _
                                                                                                             "", _
-                                                                                                            strSQLAudit, _
+                                                                                                            strSubject, _
                                                                                                             strHTMLText, _
                                                                                                             "", _
                                                                                                             0, _
@@ -2776,31 +2776,31 @@ Public Class TaskDetails
                     oQueueDetails.QueueID = oChangeRequestDetails.QueueID
                     oQueueDetails.GetQueueDetails()
 
-                    strGroup = "Task Update to Parent - Workflow Parent Notification"
+                    strActionDesc = "Task Update to Parent - Workflow Parent Notification"
                     strPlainText = ""
-                    strSQLAudit = oQueueDetails.AWPNSubject & " " & oGS.ChangeRequestTagPrefix & oTaskDetails.RecordID.ToString & oGS.ChangeRequestTagSuffix & " " & oGS.TaskTagPrefix & oTaskDetails.TaskID.ToString & oGS.TaskTagSuffix
+                    strSubject = oQueueDetails.AWPNSubject & " " & oGS.ChangeRequestTagPrefix & oTaskDetails.RecordID.ToString & oGS.ChangeRequestTagSuffix & " " & oGS.TaskTagPrefix & oTaskDetails.TaskID.ToString & oGS.TaskTagSuffix
                     strHTMLText = oQueueDetails.AWPNMessage
-                    strSQLAudit = oMailUtil.ParseActionMailText(oTaskDetails, strSQLAudit, intCount, 0, True)
-                    strHTMLText = oMailUtil.ParseActionMailText(oTaskDetails, strHTMLText, intCount, 0, True)
+                    strSubject = oMailUtil.ParseActionMailText(oTaskDetails, strSubject, intRegion, 0, True)
+                    strHTMLText = oMailUtil.ParseActionMailText(oTaskDetails, strHTMLText, intRegion, 0, True)
 
                     If oMailUtil.GetChangeRequestDetails(oTaskDetails.RecordID) Then
-                        strSQLAudit = oMailUtil.ParseChangeRequestMailText(strSQLAudit, intCount, True)
-                        strHTMLText = oMailUtil.ParseChangeRequestMailText(strHTMLText, intCount, True)
+                        strSubject = oMailUtil.ParseChangeRequestMailText(strSubject, intRegion, True)
+                        strHTMLText = oMailUtil.ParseChangeRequestMailText(strHTMLText, intRegion, True)
                     End If
 
-                    intErr = oAuditDetails.Update_AuditLog( _
+                    intActionCount = oAuditDetails.Update_AuditLog( _
                             oTaskDetails.TaskID, _
                             oTaskDetails.intRecordID, _
                             oTaskDetails.RecordTypeID, _
                             oTaskDetails.SiteID, _
                             262, _
                             1, _
-                            strGroup, _
+                            strActionDesc, _
                             oQueueDetails.PrimaryAddress, _
                             "", _
                             "", _
                             "", _
-                            strSQLAudit, _
+                            strSubject, _
                             strHTMLText, _
                             "", _
                             0, _
@@ -2808,17 +2808,17 @@ Public Class TaskDetails
                             1, _
                             1, _
                             strGeoLocation)
-                    intErr = (New ChangeRequestActionDetails() With {.ConnectionString = strConn}).Update_AuditLog(oTaskDetails.RecordID, _
+                    intActionCount = (New ChangeRequestActionDetails() With {.ConnectionString = strConn}).Update_AuditLog(oTaskDetails.RecordID, _
                                                                                                                  0, _
                                                                                                                  intSiteID, _
                                                                                                                  265, _
                                                                                                                  1, _
-                                                                                                                 strGroup, _
+                                                                                                                 strActionDesc, _
                                                                                                                  oQueueDetails.PrimaryAddress, _
                                                                                                                  "", _
                                                                                                                  "", _
                                                                                                                  "", _
-                                                                                                                 strSQLAudit, _
+                                                                                                                 strSubject, _
                                                                                                                  strHTMLText, _
                                                                                                                  "", _
                                                                                                                  0, _
@@ -2867,35 +2867,35 @@ Public Class TaskDetails
                                     ' notification above.
                                     oQueueDetails.QueueID = oCallDetails.QueueID
                                     oQueueDetails.GetQueueDetails()
-                                    strGroup = "Action Notification"
+                                    strActionDesc = "Action Notification"
                                     Dim strSendTo As String = GetAssignedToRecipients(TaskDetails)
 
                                     strPlainText = ""
-                                    strSQLAudit = oQueueDetails.ANSubject & " " & oGS.CallTagPrefix & TaskDetails.RecordID.ToString & oGS.CallTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
+                                    strSubject = oQueueDetails.ANSubject & " " & oGS.CallTagPrefix & TaskDetails.RecordID.ToString & oGS.CallTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
                                     strHTMLText = oQueueDetails.ANMessage
-                                    strSQLAudit = oMailUtil.ParseActionMailText(TaskDetails, strSQLAudit, intCount, 0, True)
-                                    strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intCount, 0, True)
+                                    strSubject = oMailUtil.ParseActionMailText(TaskDetails, strSubject, intRegion, 0, True)
+                                    strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intRegion, 0, True)
                                     If oMailUtil.GetCallDetails(TaskDetails.RecordID) Then
-                                        strSQLAudit = oMailUtil.ParseMailText(strSQLAudit, intCount, True)
-                                        strHTMLText = oMailUtil.ParseMailText(strHTMLText, intCount, True)
+                                        strSubject = oMailUtil.ParseMailText(strSubject, intRegion, True)
+                                        strHTMLText = oMailUtil.ParseMailText(strHTMLText, intRegion, True)
                                     End If
                                     ' Logged as action 74 with SendMail 0, from the queue's
                                     ' PrimaryAddress to the assignee list. The value returned is
                                     ' then passed to MarkForResend as the entry's ActionCount,
                                     ' together with this instance's SiteID.
-                                    intErr = oNextAuditDetails.Update_AuditLog( _
+                                    intActionCount = oNextAuditDetails.Update_AuditLog( _
                                         TaskDetails.TaskID, _
                                         TaskDetails.RecordID, _
                                         TaskDetails.RecordTypeID, _
                                         intSiteID, _
                                         74, _
                                         intHDUserID, _
-                                        strGroup, _
+                                        strActionDesc, _
                                         oQueueDetails.PrimaryAddress, _
                                         strSendTo, _
                                         "", _
                                         "", _
-                                        strSQLAudit, _
+                                        strSubject, _
                                         strHTMLText, _
                                         "", _
                                         0, _
@@ -2903,7 +2903,7 @@ Public Class TaskDetails
                                         0, _
                                         1, _
                                         strGeoLocation)
-                                    oNextAuditDetails.MarkForResend(intErr, intSiteID)
+                                    oNextAuditDetails.MarkForResend(intActionCount, intSiteID)
 
                                     ' SetTaskDetails rewrites every column from the freshly loaded
                                     ' values. It therefore also applies the distribution-group
@@ -2925,19 +2925,19 @@ Public Class TaskDetails
                                     oProblemDetails.GetProblemDetails()
                                     oQueueDetails.QueueID = oProblemDetails.QueueID
                                     oQueueDetails.GetQueueDetails()
-                                    strGroup = "Action Notification"
+                                    strActionDesc = "Action Notification"
                                     Dim strSendTo As String = GetAssignedToRecipients(TaskDetails)
                                     strPlainText = ""
-                                    strSQLAudit = oQueueDetails.ANSubject & " " & oGS.ProblemTagPrefix & TaskDetails.RecordID.ToString & oGS.ProblemTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
+                                    strSubject = oQueueDetails.ANSubject & " " & oGS.ProblemTagPrefix & TaskDetails.RecordID.ToString & oGS.ProblemTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
                                     strHTMLText = oQueueDetails.ANMessage
-                                    strSQLAudit = oMailUtil.ParseActionMailText(TaskDetails, strSQLAudit, intCount, 0, True)
-                                    strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intCount, 0, True)
+                                    strSubject = oMailUtil.ParseActionMailText(TaskDetails, strSubject, intRegion, 0, True)
+                                    strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intRegion, 0, True)
                                     If oMailUtil.GetProblemDetails(TaskDetails.RecordID) Then
-                                        strSQLAudit = oMailUtil.ParseProblemMailText(strSQLAudit, intCount, True)
-                                        strHTMLText = oMailUtil.ParseProblemMailText(strHTMLText, intCount, True)
+                                        strSubject = oMailUtil.ParseProblemMailText(strSubject, intRegion, True)
+                                        strHTMLText = oMailUtil.ParseProblemMailText(strHTMLText, intRegion, True)
                                     End If
-                                    intErr = oNextAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 74, intHDUserID, strGroup, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSQLAudit, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
-                                    oNextAuditDetails.MarkForResend(intErr, intSiteID)
+                                    intActionCount = oNextAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 74, intHDUserID, strActionDesc, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSubject, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
+                                    oNextAuditDetails.MarkForResend(intActionCount, intSiteID)
 
                                     TaskDetails.ActionStatusID = 3
                                     TaskDetails.SetTaskDetails()
@@ -2954,19 +2954,19 @@ Public Class TaskDetails
                                     oChangeRequestDetails.GetChangeRequestDetails()
                                     oQueueDetails.QueueID = oChangeRequestDetails.QueueID
                                     oQueueDetails.GetQueueDetails()
-                                    strGroup = "Action Notification"
+                                    strActionDesc = "Action Notification"
                                     Dim strSendTo As String = GetAssignedToRecipients(TaskDetails)
                                     strPlainText = ""
-                                    strSQLAudit = oQueueDetails.ANSubject & " " & oGS.ChangeRequestTagPrefix & TaskDetails.RecordID.ToString & oGS.ChangeRequestTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
+                                    strSubject = oQueueDetails.ANSubject & " " & oGS.ChangeRequestTagPrefix & TaskDetails.RecordID.ToString & oGS.ChangeRequestTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
                                     strHTMLText = oQueueDetails.ANMessage
-                                    strSQLAudit = oMailUtil.ParseActionMailText(TaskDetails, strSQLAudit, intCount, 0, True)
-                                    strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intCount, 0, True)
+                                    strSubject = oMailUtil.ParseActionMailText(TaskDetails, strSubject, intRegion, 0, True)
+                                    strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intRegion, 0, True)
                                     If oMailUtil.GetChangeRequestDetails(TaskDetails.RecordID) Then
-                                        strSQLAudit = oMailUtil.ParseChangeRequestMailText(strSQLAudit, intCount, True)
-                                        strHTMLText = oMailUtil.ParseChangeRequestMailText(strHTMLText, intCount, True)
+                                        strSubject = oMailUtil.ParseChangeRequestMailText(strSubject, intRegion, True)
+                                        strHTMLText = oMailUtil.ParseChangeRequestMailText(strHTMLText, intRegion, True)
                                     End If
-                                    intErr = oNextAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 74, intHDUserID, strGroup, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSQLAudit, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
-                                    oNextAuditDetails.MarkForResend(intErr, intSiteID)
+                                    intActionCount = oNextAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 74, intHDUserID, strActionDesc, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSubject, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
+                                    oNextAuditDetails.MarkForResend(intActionCount, intSiteID)
 
                                     TaskDetails.ActionStatusID = 3
                                     TaskDetails.SetTaskDetails()
@@ -3006,15 +3006,15 @@ Public Class TaskDetails
                                 oCallDetails.GetCallDetails()
                                 oQueueDetails.QueueID = oCallDetails.QueueID
                                 oQueueDetails.GetQueueDetails()
-                                strGroup = "Action Notification - Workflow Predecessor Rejection"
+                                strActionDesc = "Action Notification - Workflow Predecessor Rejection"
                                 Dim strSendTo As String = GetAssignedToRecipients(TaskDetails)
                                 strPlainText = ""
                                 ' The queue's AWRPNSubject and AWRPNMessage are used here instead
                                 ' of ANSubject and ANMessage.
-                                strSQLAudit = oQueueDetails.AWRPNSubject & " " & oGS.CallTagPrefix & TaskDetails.RecordID.ToString & oGS.CallTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
+                                strSubject = oQueueDetails.AWRPNSubject & " " & oGS.CallTagPrefix & TaskDetails.RecordID.ToString & oGS.CallTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
                                 strHTMLText = oQueueDetails.AWRPNMessage
-                                strSQLAudit = oMailUtil.ParseActionMailText(TaskDetails, strSQLAudit, intCount, 0, True)
-                                strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intCount, 0, True)
+                                strSubject = oMailUtil.ParseActionMailText(TaskDetails, strSubject, intRegion, 0, True)
+                                strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intRegion, 0, True)
                                 ' Only the body goes through this replacement; the subject does
                                 ' not. Matching ignores case, starts at character 1 and replaces
                                 ' every occurrence (count -1). The reason is read from Me, not
@@ -3022,11 +3022,11 @@ Public Class TaskDetails
                                 ' CheckTaskWorkflow must hold it.
                                 strHTMLText = Replace(strHTMLText, "[TASKREASONFORREJECTION]", Me.ReasonForRejection, 1, -1, CompareMethod.Text)
                                 If oMailUtil.GetCallDetails(TaskDetails.RecordID) Then
-                                    strSQLAudit = oMailUtil.ParseMailText(strSQLAudit, intCount, True)
-                                    strHTMLText = oMailUtil.ParseMailText(strHTMLText, intCount, True)
+                                    strSubject = oMailUtil.ParseMailText(strSubject, intRegion, True)
+                                    strHTMLText = oMailUtil.ParseMailText(strHTMLText, intRegion, True)
                                 End If
-                                intErr = oPrevAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 269, intHDUserID, strGroup, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSQLAudit, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
-                                oPrevAuditDetails.MarkForResend(intErr, intSiteID)
+                                intActionCount = oPrevAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 269, intHDUserID, strActionDesc, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSubject, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
+                                oPrevAuditDetails.MarkForResend(intActionCount, intSiteID)
 
                                 TaskDetails.ActionStatusID = 11
                                 TaskDetails.SetTaskDetails()
@@ -3043,20 +3043,20 @@ Public Class TaskDetails
                                 oProblemDetails.GetProblemDetails()
                                 oQueueDetails.QueueID = oProblemDetails.QueueID
                                 oQueueDetails.GetQueueDetails()
-                                strGroup = "Action Notification - Workflow Predecessor Rejection"
+                                strActionDesc = "Action Notification - Workflow Predecessor Rejection"
                                 Dim strSendTo As String = GetAssignedToRecipients(TaskDetails)
                                 strPlainText = ""
-                                strSQLAudit = oQueueDetails.AWRPNSubject & " " & oGS.ProblemTagPrefix & TaskDetails.RecordID.ToString & oGS.ProblemTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
+                                strSubject = oQueueDetails.AWRPNSubject & " " & oGS.ProblemTagPrefix & TaskDetails.RecordID.ToString & oGS.ProblemTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
                                 strHTMLText = oQueueDetails.AWRPNMessage
-                                strSQLAudit = oMailUtil.ParseActionMailText(TaskDetails, strSQLAudit, intCount, 0, True)
-                                strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intCount, 0, True)
+                                strSubject = oMailUtil.ParseActionMailText(TaskDetails, strSubject, intRegion, 0, True)
+                                strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intRegion, 0, True)
                                 strHTMLText = Replace(strHTMLText, "[TASKREASONFORREJECTION]", Me.ReasonForRejection, 1, -1, CompareMethod.Text)
                                 If oMailUtil.GetProblemDetails(TaskDetails.RecordID) Then
-                                    strSQLAudit = oMailUtil.ParseProblemMailText(strSQLAudit, intCount, True)
-                                    strHTMLText = oMailUtil.ParseProblemMailText(strHTMLText, intCount, True)
+                                    strSubject = oMailUtil.ParseProblemMailText(strSubject, intRegion, True)
+                                    strHTMLText = oMailUtil.ParseProblemMailText(strHTMLText, intRegion, True)
                                 End If
-                                intErr = oPrevAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 269, intHDUserID, strGroup, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSQLAudit, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
-                                oPrevAuditDetails.MarkForResend(intErr, intSiteID)
+                                intActionCount = oPrevAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 269, intHDUserID, strActionDesc, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSubject, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
+                                oPrevAuditDetails.MarkForResend(intActionCount, intSiteID)
 
                                 ' After this save, the predecessor's status is 11. That is outside
                                 ' 1, 7 and 10, so its own GenerateAuditLogs does not move the
@@ -3076,20 +3076,20 @@ Public Class TaskDetails
                                 oChangeRequestDetails.GetChangeRequestDetails()
                                 oQueueDetails.QueueID = oChangeRequestDetails.QueueID
                                 oQueueDetails.GetQueueDetails()
-                                strGroup = "Action Notification - Workflow Predecessor Rejection"
+                                strActionDesc = "Action Notification - Workflow Predecessor Rejection"
                                 Dim strSendTo As String = GetAssignedToRecipients(TaskDetails)
                                 strPlainText = ""
-                                strSQLAudit = oQueueDetails.AWRPNSubject & " " & oGS.ChangeRequestTagPrefix & TaskDetails.RecordID.ToString & oGS.ChangeRequestTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
+                                strSubject = oQueueDetails.AWRPNSubject & " " & oGS.ChangeRequestTagPrefix & TaskDetails.RecordID.ToString & oGS.ChangeRequestTagSuffix & " " & oGS.TaskTagPrefix & TaskDetails.TaskID.ToString & oGS.TaskTagSuffix
                                 strHTMLText = oQueueDetails.AWRPNMessage
-                                strSQLAudit = oMailUtil.ParseActionMailText(TaskDetails, strSQLAudit, intCount, 0, True)
-                                strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intCount, 0, True)
+                                strSubject = oMailUtil.ParseActionMailText(TaskDetails, strSubject, intRegion, 0, True)
+                                strHTMLText = oMailUtil.ParseActionMailText(TaskDetails, strHTMLText, intRegion, 0, True)
                                 strHTMLText = Replace(strHTMLText, "[TASKREASONFORREJECTION]", Me.ReasonForRejection, 1, -1, CompareMethod.Text)
                                 If oMailUtil.GetChangeRequestDetails(TaskDetails.RecordID) Then
-                                    strSQLAudit = oMailUtil.ParseChangeRequestMailText(strSQLAudit, intCount, True)
-                                    strHTMLText = oMailUtil.ParseChangeRequestMailText(strHTMLText, intCount, True)
+                                    strSubject = oMailUtil.ParseChangeRequestMailText(strSubject, intRegion, True)
+                                    strHTMLText = oMailUtil.ParseChangeRequestMailText(strHTMLText, intRegion, True)
                                 End If
-                                intErr = oPrevAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 269, intHDUserID, strGroup, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSQLAudit, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
-                                oPrevAuditDetails.MarkForResend(intErr, intSiteID)
+                                intActionCount = oPrevAuditDetails.Update_AuditLog(TaskDetails.TaskID, TaskDetails.RecordID, TaskDetails.RecordTypeID, intSiteID, 269, intHDUserID, strActionDesc, oQueueDetails.PrimaryAddress, strSendTo, "", "", strSubject, strHTMLText, "", 0, 0, 0, 1, strGeoLocation)
+                                oPrevAuditDetails.MarkForResend(intActionCount, intSiteID)
 
                                 TaskDetails.ActionStatusID = 11
                                 TaskDetails.SetTaskDetails()
