@@ -2610,10 +2610,10 @@ Public Class GlobalSettings
     End Function
     ''' <summary>
     ''' For TypeID 5 this builds an OLE DB style string, and for TypeID 6 a Server/Database string;
-    ''' any other TypeID returns "". Despite its prefix, intTypeID is a String, and Select Case
+    ''' any other TypeID returns "". strTypeID is a String, and Select Case
     ''' compares it numerically, so "5" and "5.0" both select case 5.
     ''' </summary>
-    Public Function BuildConnectionString(ByVal intTypeID As String, _
+    Public Function BuildConnectionString(ByVal strTypeID As String, _
             ByVal strServer As String, _
             ByVal strDatabase As String, _
             ByVal strUsername As String, _
@@ -2621,7 +2621,7 @@ Public Class GlobalSettings
 
         ' Returned unchanged when the TypeID is neither 5 nor 6.
         Dim strResult As String = ""
-        Select Case intTypeID
+        Select Case strTypeID
             Case 5 'SQL Connection String
                 'Check if integrated security was specified
                 If strUsername.ToUpper = "SSPI" And strPassword.ToUpper = "SSPI" Then
