@@ -287,7 +287,7 @@ Public Class ScheduleDetails
 
         Dim db As New SqlDatabase(_strConnectionString)
         Dim sdrReader As SqlDataReader
-        Dim cmdCommand As String
+        Dim strSQL As String
         Dim blnFlag As Boolean
         Dim intRecordCounter As Int32
 
@@ -297,9 +297,9 @@ Public Class ScheduleDetails
         ' reach the query text. Columns are read below by name, not position, so their order here
         ' is free. Every name read below must appear in this list, or the reader's indexer throws
         ' IndexOutOfRangeException.
-        cmdCommand = "SELECT ScheduleName, TemplateID, DateEntered, ScheduleStatus, StartDate, EndDate, EndDateStatus, NextDate, Repeat, RepeatStatus, RepeatCount, Frequency, Every, Weekdays, Mon, Tue, Wed, Thu, Fri, Sat, Sun, DayNum, WeekOfMonth, DayOfWeek From tbl_CallSchedules Where ScheduleID = " & _intScheduleID.ToString
+        strSQL = "SELECT ScheduleName, TemplateID, DateEntered, ScheduleStatus, StartDate, EndDate, EndDateStatus, NextDate, Repeat, RepeatStatus, RepeatCount, Frequency, Every, Weekdays, Mon, Tue, Wed, Thu, Fri, Sat, Sun, DayNum, WeekOfMonth, DayOfWeek From tbl_CallSchedules Where ScheduleID = " & _intScheduleID.ToString
 
-        sdrReader = CType(db.ExecuteReader(CommandType.Text, cmdCommand), SqlDataReader)
+        sdrReader = CType(db.ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
 
         intRecordCounter = 0
 

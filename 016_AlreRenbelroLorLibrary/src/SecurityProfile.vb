@@ -217,10 +217,10 @@ Public Class SecurityProfile
     Public Function Get_Profile() As Boolean
 
         Dim intRecordCount As Int32 = 0
-        Dim cmdCommand As String = String.Empty
+        Dim strSQL As String = String.Empty
         Dim db As New SqlDatabase(strConnectionString)
 
-        cmdCommand = "SELECT tbl_SecurityProfiles.ProfileName, " _
+        strSQL = "SELECT tbl_SecurityProfiles.ProfileName, " _
                 & "tbl_SecurityProfiles.ProfileDesc, " _
                 & "tbl_SecurityProfiles.ManageKnowledgeBase, " _
                 & "tbl_SecurityProfiles.ManageHotNews, " _
@@ -232,7 +232,7 @@ Public Class SecurityProfile
                 & "FROM tbl_SecurityProfiles " _
                 & "WHERE SecProfileID = " & _intSecProfileID.ToString
 
-        Dim dr As SqlDataReader = CType(db.ExecuteReader(CommandType.Text, cmdCommand), SqlDataReader)
+        Dim dr As SqlDataReader = CType(db.ExecuteReader(CommandType.Text, strSQL), SqlDataReader)
 
         intRecordCount = 0
 
