@@ -22,7 +22,7 @@ Public Class FormSecurity
         strTime = Format(Now(), "HHmmss")
         strTime = Replace(strTime, ":", "")
 
-        Dim objSourse As New FormSecurity
+        Dim objFormSecurity As New FormSecurity
 
         strRetVal = ""
 
@@ -33,14 +33,14 @@ Public Class FormSecurity
 
         strRetVal = "VFCT" & strTime & strIDs & strDate
 
-        strRetVal = strRetVal & objSourse.CalcCheckSum(strRetVal).ToString("0000")
+        strRetVal = strRetVal & objFormSecurity.CalcCheckSum(strRetVal).ToString("0000")
 
         Dim strConverted As String
         Dim intCurrPos As Integer
         Dim intCount As Integer
 
 
-        strConverted = objSourse.SimpleEncryptDecrypt(strRetVal, intEncryptKey, 1)
+        strConverted = objFormSecurity.SimpleEncryptDecrypt(strRetVal, intEncryptKey, 1)
 
         strRetVal = ""
         intCurrPos = 1

@@ -21,7 +21,7 @@ Public Class SurveyFormSecurity
         strTime = Format(Now(), "HHmmss")
         strTime = Replace(strTime, ":", "")
 
-        Dim objSourse As New SurveyFormSecurity
+        Dim objSurveyFormSecurity As New SurveyFormSecurity
 
         strRetVal = ""
 
@@ -33,9 +33,9 @@ Public Class SurveyFormSecurity
 
         strRetVal = "VSCT" & strTime & strIDs & strDate
 
-        strRetVal = strRetVal & objSourse.CalcCheckSum(strRetVal).ToString("0000")
+        strRetVal = strRetVal & objSurveyFormSecurity.CalcCheckSum(strRetVal).ToString("0000")
 
-        strRetVal = objSourse.SimpleEncryptDecrypt(strRetVal, intEncryptKey, 1)
+        strRetVal = objSurveyFormSecurity.SimpleEncryptDecrypt(strRetVal, intEncryptKey, 1)
 
         Return strRetVal
 
