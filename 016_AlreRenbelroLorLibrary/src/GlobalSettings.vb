@@ -1749,7 +1749,7 @@ Public Class GlobalSettings
     Public Function LoadSysLabels() As Boolean
         ' True means every row was read. False means an exception was caught and the table holds
         ' only what was added before it.
-        Dim blnError As Boolean = True
+        Dim blnSuccess As Boolean = True
         Dim strSQL As String = ""
         Dim dtrSysLabels As SqlClient.SqlDataReader = Nothing
         ' The table is cleared before the query runs. After a failure it is therefore empty or
@@ -1774,15 +1774,15 @@ Public Class GlobalSettings
             dtrSysLabels.Close()
             dtrSysLabels = Nothing
         Catch ex As Exception
-            blnError = False
+            blnSuccess = False
             If dtrSysLabels IsNot Nothing Then dtrSysLabels.Close()
         End Try
-        Return blnError
+        Return blnSuccess
     End Function
     Public Function LoadSysTags() As Boolean
         ' True means every row was read. False means an exception was caught and the table holds
         ' only what was added before it.
-        Dim blnError As Boolean = True
+        Dim blnSuccess As Boolean = True
         Dim strSQL As String = ""
         Dim dtrSysTags As SqlClient.SqlDataReader = Nothing
         Me.hshSysTags.Clear()
@@ -1804,13 +1804,13 @@ Public Class GlobalSettings
             dtrSysTags.Close()
             dtrSysTags = Nothing
         Catch ex As Exception
-            blnError = False
+            blnSuccess = False
             If dtrSysTags IsNot Nothing Then dtrSysTags.Close()
         End Try
-        Return blnError
+        Return blnSuccess
     End Function
     Public Function LoadSysCallStatus() As Boolean
-        Dim blnError As Boolean = True
+        Dim blnSuccess As Boolean = True
         Dim strSQL As String = String.Empty
         Dim dtrSysCallStatus As SqlClient.SqlDataReader = Nothing
         ' Cleared before the query, so after a failure the table is empty or partial, and callers
@@ -1833,13 +1833,13 @@ Public Class GlobalSettings
             dtrSysCallStatus.Close()
             dtrSysCallStatus = Nothing
         Catch ex As Exception
-            blnError = False
+            blnSuccess = False
             If dtrSysCallStatus IsNot Nothing Then dtrSysCallStatus.Close()
         End Try
-        Return blnError
+        Return blnSuccess
     End Function
     Public Function LoadSysProblemStatus() As Boolean
-        Dim blnError As Boolean = True
+        Dim blnSuccess As Boolean = True
         Dim strSQL As String = String.Empty
         Dim dtrSysProblemStatus As SqlClient.SqlDataReader = Nothing
         ' Cleared before the query, so after a failure the table is empty or partial, and callers
@@ -1860,13 +1860,13 @@ Public Class GlobalSettings
             dtrSysProblemStatus.Close()
             dtrSysProblemStatus = Nothing
         Catch ex As Exception
-            blnError = False
+            blnSuccess = False
             If dtrSysProblemStatus IsNot Nothing Then dtrSysProblemStatus.Close()
         End Try
-        Return blnError
+        Return blnSuccess
     End Function
     Public Function LoadSysChangeRequestStatus() As Boolean
-        Dim blnError As Boolean = True
+        Dim blnSuccess As Boolean = True
         Dim strSQL As String = String.Empty
         Dim dtrSysChangeRequestStatus As SqlClient.SqlDataReader = Nothing
         ' Cleared before the query, so after a failure the table is empty or partial, and callers
@@ -1887,13 +1887,13 @@ Public Class GlobalSettings
             dtrSysChangeRequestStatus.Close()
             dtrSysChangeRequestStatus = Nothing
         Catch ex As Exception
-            blnError = False
+            blnSuccess = False
             If dtrSysChangeRequestStatus IsNot Nothing Then dtrSysChangeRequestStatus.Close()
         End Try
-        Return blnError
+        Return blnSuccess
     End Function
     Public Function LoadSysSettings() As Boolean
-        Dim blnError As Boolean = True
+        Dim blnSuccess As Boolean = True
 
         Dim dtsSettings As New DataSet
         Dim strSQL As String = ""
@@ -1967,12 +1967,12 @@ Public Class GlobalSettings
                 End If
             Next
         Catch ex As Exception
-            blnError = False
+            blnSuccess = False
         End Try
         ' Runs after a failure too, because the Catch does not rethrow.
         dtsSettings.Dispose()
         dtsSettings = Nothing
-        Return blnError
+        Return blnSuccess
     End Function
     Private Function SetPropertyValue(ByVal strName As String, _
             ByVal intTypeID As Integer, _
