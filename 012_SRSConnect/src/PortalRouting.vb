@@ -287,16 +287,16 @@ Public Class PortalRouting
     ''' conditions with 3 matches gives True, 3 with 2 gives False, and 0 with 0 gives False, so a
     ''' rule with no conditions never applies.
     ''' </summary>
-    Public Function RoutingRuleConditionStatus(ByVal intNumberOfConditions As Integer, ByVal intCheckRule As Integer) As Boolean
+    Public Function RoutingRuleConditionStatus(ByVal intNumberOfConditions As Integer, ByVal intNumberOfMetConditions As Integer) As Boolean
         Dim exists As Boolean = False
         ' ***********************************************************************************************************************
         ' Routine:  RoutingRuleConditionStatus
         ' Inputs :  intNumberOfConditions, number of conditions
-        '           intCheckRule, number of conditions matched
+        '           intNumberOfMetConditions, number of conditions matched
         ' Output :  Boolean (all conditions met/not met)
         ' Purpose:  This routine is used to check whether all of a rule's conditions have been met
         ' ***********************************************************************************************************************
-        If intNumberOfConditions = intCheckRule And intNumberOfConditions > 0 Then exists = True
+        If intNumberOfConditions = intNumberOfMetConditions And intNumberOfConditions > 0 Then exists = True
         Return exists
     End Function
 
