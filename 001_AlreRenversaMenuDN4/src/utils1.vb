@@ -146,7 +146,8 @@ Public Class utils1
     ''' <summary>
     ''' Adds a key character to each source character within the 88-code range 39 to 126,
     ''' cycling through strKey. Example: source A (65-39=26) with key B (66-39=27) gives 53, and
-    ''' 53 plus 39 is 92, the backslash. An empty source or key returns an empty string.
+    ''' 53 plus 39 is 92, the backslash. A character below 39, such as a space, is kept as it is
+    ''' (the key still moves on). An empty source or key returns an empty string.
     ''' </summary>
     Public Function EncryptString(ByVal strSourceString As String) As String
 
@@ -208,6 +209,11 @@ Public Class utils1
                     lKeyValue = lKeyValue - 88
                 End If
                 lKeyValue = lKeyValue + 39
+
+                ' A character below 39 lies outside the range and is kept as it is
+                If Asc(Mid$(strSourceString, lLoop, 1)) < 39 Then
+                    lKeyValue = Asc(Mid$(strSourceString, lLoop, 1))
+                End If
 
                 ' Build encrypted string
                 strReturnString = strReturnString & Chr(lKeyValue)
@@ -277,6 +283,11 @@ Public Class utils1
                     lKeyValue = lKeyValue + 88
                 End If
                 lKeyValue = lKeyValue + 39
+
+                ' A character below 39 was kept as it is by EncryptString
+                If Asc(Mid$(strSourceString, lLoop, 1)) < 39 Then
+                    lKeyValue = Asc(Mid$(strSourceString, lLoop, 1))
+                End If
 
                 ' Build decrypted string
                 strReturnString = strReturnString & Chr(lKeyValue)

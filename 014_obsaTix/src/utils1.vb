@@ -282,6 +282,10 @@ Public Class utils1
 
                 intEncStringPosValue = intEncStringPosValue + 39
 
+                If intSourceStringPosValue < 0 Then
+                    intEncStringPosValue = intSourceStringPosValue + 39
+                End If
+
                 strEncString = strEncString & Chr(intEncStringPosValue)
 
             Next
@@ -331,6 +335,10 @@ Public Class utils1
                 End If
 
                 intDecStringPosValue = intDecStringPosValue + 39
+
+                If intSourceStringPosValue < 0 Then
+                    intDecStringPosValue = intSourceStringPosValue + 39
+                End If
 
                 strDecString = strDecString & Chr(intDecStringPosValue)
 

@@ -49,4 +49,10 @@ Public Class VersaMenuTests
         Assert.Equal(1, html.Split(New String() {"id=""m_Item1"""}, StringSplitOptions.None).Length - 1)
     End Sub
 
+    <Fact>
+    Public Sub DecryptString_GivesBackTextWithASpace()
+        Dim u As New utils1()
+        Assert.Equal("Jane Smith", u.DecryptString(u.EncryptString("Jane Smith")))
+    End Sub
+
 End Class
