@@ -183,9 +183,9 @@ Public Class SystemConfig
 
         'Save versaSRSServiceMonitor.exe.config
         Try
-            ' The second file is looked up in the current working directory, which need not be the
-            ' executable's folder. Any exception from it is swallowed so the dialog still closes.
-            Me.SaveConfiguration(System.Environment.CurrentDirectory & "\versaSRSServiceMonitor.exe.config")
+            ' The second file is looked up in the executable's folder, whatever the working
+            ' directory. Any exception from it is swallowed so the dialog still closes.
+            Me.SaveConfiguration(Windows.Forms.Application.StartupPath & "\versaSRSServiceMonitor.exe.config")
         Catch
 
         End Try

@@ -26,10 +26,8 @@ Partial Public Class SystemMonitor
             colAppPool = sm.ApplicationPools
 
             Dim xmlSystemList As New XmlDocument
-            ' Environment.CurrentDirectory is the process working directory, which need not be the
-            ' folder of the executable, so system.xml is looked up wherever the monitor was
-            ' launched from.
-            xmlSystemList.Load(Environment.CurrentDirectory & "\system.xml")
+            ' system.xml ships beside the executable, whatever the working directory.
+            xmlSystemList.Load(Application.StartupPath & "\system.xml")
             Dim nodesappPool As XmlNodeList = xmlSystemList.GetElementsByTagName("appPool")
 
             ' === Get List of Services from System.xml

@@ -92,7 +92,8 @@ Public Module TestEnvironment
         config.Descendants("add").Single(Function(a) CStr(a.Attribute("key")) = "RefreshRate").SetAttributeValue("value", "3600")
         config.Save(Path.Combine(AppDir, "priroRel.exe.config"))
         config.Save(Path.Combine(AppDir, "versaSRSServiceMonitor.exe.config"))
-        Environment.CurrentDirectory = AppDir
+        ' Started from another folder, as from a shortcut: the files beside the program are still its own.
+        Environment.CurrentDirectory = Root
 
         _app = AppDriver.Start(AppDir)
         Return _app
