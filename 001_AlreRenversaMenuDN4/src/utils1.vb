@@ -146,8 +146,9 @@ Public Class utils1
     ''' <summary>
     ''' Adds a key character to each source character within the 88-code range 39 to 126,
     ''' cycling through strKey. Example: source A (65-39=26) with key B (66-39=27) gives 53, and
-    ''' 53 plus 39 is 92, the backslash. A character below 39, such as a space, is kept as it is
-    ''' (the key still moves on). An empty source or key returns an empty string.
+    ''' 53 plus 39 is 92, the backslash. A character outside the range, such as a space or an
+    ''' accented letter, is kept as it is (the key still moves on). An empty source or key returns
+    ''' an empty string.
     ''' </summary>
     Public Function EncryptString(ByVal strSourceString As String) As String
 
@@ -210,8 +211,8 @@ Public Class utils1
                 End If
                 lKeyValue = lKeyValue + 39
 
-                ' A character below 39 lies outside the range and is kept as it is
-                If Asc(Mid$(strSourceString, lLoop, 1)) < 39 Then
+                ' A character below 39 or above 126 lies outside the range and is kept as it is
+                If Asc(Mid$(strSourceString, lLoop, 1)) < 39 Or Asc(Mid$(strSourceString, lLoop, 1)) > 126 Then
                     lKeyValue = Asc(Mid$(strSourceString, lLoop, 1))
                 End If
 
@@ -284,8 +285,8 @@ Public Class utils1
                 End If
                 lKeyValue = lKeyValue + 39
 
-                ' A character below 39 was kept as it is by EncryptString
-                If Asc(Mid$(strSourceString, lLoop, 1)) < 39 Then
+                ' A character below 39 or above 126 was kept as it is by EncryptString
+                If Asc(Mid$(strSourceString, lLoop, 1)) < 39 Or Asc(Mid$(strSourceString, lLoop, 1)) > 126 Then
                     lKeyValue = Asc(Mid$(strSourceString, lLoop, 1))
                 End If
 

@@ -282,7 +282,7 @@ Public Class utils1
 
                 intEncStringPosValue = intEncStringPosValue + 39
 
-                If intSourceStringPosValue < 0 Then
+                If intSourceStringPosValue < 0 Or intSourceStringPosValue > 87 Then
                     intEncStringPosValue = intSourceStringPosValue + 39
                 End If
 
@@ -336,7 +336,7 @@ Public Class utils1
 
                 intDecStringPosValue = intDecStringPosValue + 39
 
-                If intSourceStringPosValue < 0 Then
+                If intSourceStringPosValue < 0 Or intSourceStringPosValue > 87 Then
                     intDecStringPosValue = intSourceStringPosValue + 39
                 End If
 

@@ -50,9 +50,9 @@ Public Class VersaMenuTests
     End Sub
 
     <Fact>
-    Public Sub DecryptString_GivesBackTextWithASpace()
+    Public Sub DecryptString_GivesBackTextWithASpaceOrAnAccent()
         Dim u As New utils1()
-        Assert.Equal("Jane Smith", u.DecryptString(u.EncryptString("Jane Smith")))
+        Assert.Equal("José Smith", u.DecryptString(u.EncryptString("José Smith")))
     End Sub
 
 End Class
