@@ -169,6 +169,27 @@ Public Class ObnoTiaTests
     End Sub
 
     <Fact>
+    Public Sub WatcherNotificationWithNoAddressDoesNotStopTheOnesAfterIt()
+        Dim callID As Integer = NewCall("user1@example.local")
+        Dim subject As String = "Watcher note " & Guid.NewGuid().ToString("N")
+        ' the first with a NULL MailTo, the second beside it addressed as usual
+        For Each mailTo In {Nothing, "user1@example.local"}
+            Execute("INSERT INTO tbl_WatcherNotificationsLog (RecordID, RecordTypeID, ActionID, ActionCount, ActionDate, Subject, Body, MailFrom, MailTo, SendMail) VALUES (@p0, 1, 19, 0, @p1, @p2, '<p>Update</p>', 'helpdesk@example.local', @p3, 1)", callID, Now, subject & If(mailTo Is Nothing, " no address", " addressed"), mailTo)
+        Next
+        Dim errorEmail = CStr(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'erroremail'"))
+        SetSetting("ErrorEmail", "user1@example.local")
+        Try
+            RunOneTick()
+        Finally
+            SetSetting("ErrorEmail", errorEmail)
+        End Try
+
+        Assert.StartsWith("No To: Address Specified - ", FindMail("user1", subject & " no address").Subject)
+        Assert.NotNull(FindMail("user1", subject & " addressed"))
+        Assert.Equal(0, CInt(Scalar("SELECT COUNT(*) FROM tbl_WatcherNotificationsLog WHERE RecordID = @p0 AND SendMail = 1", callID)))
+    End Sub
+
+    <Fact>
     Public Sub CallNearItsDueDateIsEscalatedOnceAndItsPriorityRaised()
         ' in a copy of queue 1, so that no other call is escalated
         CopyQueue(90, "QueueName", "Alert tests", "SecondaryAddress", "user1@example.local", "DDAlert", 1)
