@@ -190,7 +190,7 @@ Partial Public Class obnoTia
                     oCallDetails.GetCallDetails()
                     oQueueDetails = New QueueDetails
                     oQueueDetails.ConnectionString = strConnect
-                    oQueueDetails.QueueID = oCallDetails.CallID
+                    oQueueDetails.QueueID = oCallDetails.QueueID
                     oQueueDetails.GetQueueDetails()
 
                 Case 2
@@ -208,7 +208,7 @@ Partial Public Class obnoTia
 
                             oQueueDetails = New QueueDetails
                             oQueueDetails.ConnectionString = strConnect
-                            oQueueDetails.QueueID = oCallDetails.CallID
+                            oQueueDetails.QueueID = oCallDetails.QueueID
                             oQueueDetails.GetQueueDetails()
                         Case 4
                             oProblemDetails = New ProblemDetails
@@ -238,7 +238,7 @@ Partial Public Class obnoTia
 
                             oQueueDetails = New QueueDetails
                             oQueueDetails.ConnectionString = strConnect
-                            oQueueDetails.QueueID = oCallDetails.CallID
+                            oQueueDetails.QueueID = oCallDetails.QueueID
                             oQueueDetails.GetQueueDetails()
                     End Select
 
@@ -271,7 +271,7 @@ Partial Public Class obnoTia
 
                     oQueueDetails = New QueueDetails
                     oQueueDetails.ConnectionString = strConnect
-                    oQueueDetails.QueueID = oCallDetails.CallID
+                    oQueueDetails.QueueID = oCallDetails.QueueID
                     oQueueDetails.GetQueueDetails()
             End Select
 

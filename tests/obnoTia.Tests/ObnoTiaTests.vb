@@ -190,6 +190,21 @@ Public Class ObnoTiaTests
     End Sub
 
     <Fact>
+    Public Sub WatcherNotificationGoesOutByItsCallsQueueSettings()
+        ' the call's queue has its own SMTP settings, pointing at a closed port: sending fails and is counted for a retry
+        CopyQueue(91, "QueueName", "Broken SMTP", "SMTPStatus", True, "SMTPProtocol", 1, "SMTPServers", "127.0.0.1", "SMTPAccount", "nobody", "SMTPPort", 1)
+        Dim callID As Integer = NewCall("user1@example.local", queueID:=91)
+        Execute("INSERT INTO tbl_WatcherNotificationsLog (RecordID, RecordTypeID, ActionID, ActionCount, ActionDate, Subject, Body, MailFrom, MailTo, SendMail) VALUES (@p0, 1, 19, 0, @p1, 'Queue settings', '<p>Update</p>', 'helpdesk@example.local', 'user1@example.local', 1)", callID, Now)
+        Dim notificationID = CInt(Scalar("SELECT NotificationID FROM tbl_WatcherNotificationsLog WHERE RecordID = @p0", callID))
+        Try
+            RunOneTick()
+            Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_SMTPRetries WHERE RecordID = @p0 AND RecordTypeID = 20", notificationID)))
+        Finally
+            Execute("DELETE FROM tbl_SMTPRetries WHERE RecordID = @p0 AND RecordTypeID = 20", notificationID)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CallNearItsDueDateIsEscalatedOnceAndItsPriorityRaised()
         ' in a copy of queue 1, so that no other call is escalated
         CopyQueue(90, "QueueName", "Alert tests", "SecondaryAddress", "user1@example.local", "DDAlert", 1)
