@@ -226,10 +226,10 @@ Public Class Logon1
                         If strRURL <> "" Then
                             ' The forms cookie is never persistent here. Without ReqURL,
                             ' RedirectFromLoginPage picks the target from the forms settings.
-                            System.Web.Security.FormsAuthentication.SetAuthCookie(txtUsername.Text, False)
+                            System.Web.Security.FormsAuthentication.SetAuthCookie(strLogonUsername, False)
                             Response.Redirect(strRURL)
                         Else
-                            System.Web.Security.FormsAuthentication.RedirectFromLoginPage(txtUsername.Text, False)
+                            System.Web.Security.FormsAuthentication.RedirectFromLoginPage(strLogonUsername, False)
                         End If
                     Else
                         'VERIFICATION GOT CANCELED

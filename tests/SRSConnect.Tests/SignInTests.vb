@@ -67,6 +67,28 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub RememberMeSignInIssuesTheFormsSignInForTheUser()
+        Dim first As New Portal()
+        first.SignIn(remember:=True)
+        Dim second As New Portal()
+        second.Cookies.Add(New Uri(Portal.BaseUrl), New Cookie("versaPortal", first.Cookies.GetCookies(New Uri(Portal.BaseUrl))("versaPortal").Value, "/"))
+        second.Open("Logon1.aspx")
+        Dim forms = second.Cookies.GetCookies(New Uri(Portal.BaseUrl))(".SRSConnect")
+        ' standard mode signs in the name that the forms sign-in carries
+        Dim mode = Portal.Scalar("SELECT Value1 FROM tbl_PortalSettings WHERE Name = 'clientvalidationmode'")
+        Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = '0' WHERE Name = 'clientvalidationmode'")
+        Try
+            Dim third As New Portal()
+            third.Cookies.Add(New Uri(Portal.BaseUrl), New Cookie(".SRSConnect", forms.Value, "/"))
+            third.Open("portalmain.aspx")
+            Assert.Contains("User One", third.Page)
+        Finally
+            ' the settings are read again when the next session starts
+            Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = @p0 WHERE Name = 'clientvalidationmode'", mode)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PasswordReminderIsMailed()
         Dim browser As New Portal()
         browser.Open("portalmain.aspx?pagemode=-100")
