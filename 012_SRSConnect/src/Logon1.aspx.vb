@@ -175,7 +175,7 @@ Public Class Logon1
                 If strEmail <> "" Then
                     If oPortalGlobalSettings.ClientAliasEmailQuery <> "" Then
                         'GET EMAILS
-                        strAliasEmail = oClientSecurityTools.GetAliasEmail(strLogonUsername, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientAliasEmailQuery)
+                        strAliasEmail = oClientSecurityTools.GetAliasEmail(strUsername, oPortalGlobalSettings.ClientValidationConnectionString, oPortalGlobalSettings.ClientAliasEmailQuery)
                     End If
 
                     oClientSecurityTools.SetUserSession(strCompanyID, strContactID, intSystemUserID, strUsername, _

@@ -89,6 +89,30 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub StandardModeSignInTakesTheAliasAddress()
+        Dim first As New Portal()
+        first.SignIn()
+        Dim forms = first.Cookies.GetCookies(New Uri(Portal.BaseUrl))(".SRSConnect")
+        ' an approval sent to the contact's alias address, which the alias query gives in standard mode
+        Dim aliasEmail = "alias-" & Guid.NewGuid().ToString("N").Substring(0, 6) & "@example.local"
+        Dim seeded = Portal.Scalar("SELECT MIN(ChangeRequestID) FROM tbl_ChangeRequests WHERE Subject = 'Upgrade the office printers'")
+        Dim settings = {Portal.Keep("tbl_PortalSettings", "Name = @p0", "clientvalidationmode"), Portal.Keep("tbl_PortalSettings", "Name = @p0", "clientaliasemailquery")}
+        Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = '0' WHERE Name = 'clientvalidationmode'")
+        Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = @p0 WHERE Name = 'clientaliasemailquery'", "SELECT N'" & aliasEmail & "' AS AliasEmail WHERE N'[USERNAME]' = N'" & Portal.User & "'")
+        Dim logID = Portal.Scalar("INSERT INTO tbl_ChangeRequestApprovalLog (ApprovalStatusID, ChangeRequestID, Email, DateEntered, LastUpdated) OUTPUT INSERTED.ApprovalLogID VALUES (2, @p0, @p1, GETDATE(), GETDATE())", seeded, aliasEmail)
+        Try
+            Dim second As New Portal()
+            second.Cookies.Add(New Uri(Portal.BaseUrl), New Cookie(".SRSConnect", forms.Value, "/"))
+            second.Open("portalmain.aspx")
+            second.Open("portalmain.aspx?pagemode=5")
+            Assert.Contains("approvallogid=" & logID.ToString() & "'", second.Page)
+        Finally
+            Portal.Scalar("DELETE FROM tbl_ChangeRequestApprovalLog WHERE ApprovalLogID = @p0", logID)
+            Array.ForEach(settings, Sub(setting) setting())
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub PasswordReminderIsMailed()
         Dim browser As New Portal()
         browser.Open("portalmain.aspx?pagemode=-100")
