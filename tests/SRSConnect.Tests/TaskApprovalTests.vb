@@ -54,4 +54,28 @@ Public Class TaskApprovalTests
             Portal.Scalar("UPDATE tbl_ChangeRequestApprovalLog SET ApprovalStatusID = 2 WHERE ApprovalLogID = @p0", logID)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub MyApprovalsPagesForwardAndBack()
+        ' three pages of approvals awaiting the contact
+        Dim seeded = Portal.Scalar("SELECT MIN(ChangeRequestID) FROM tbl_ChangeRequests WHERE Subject = 'Upgrade the office printers'")
+        Dim email = Portal.Scalar("SELECT MIN(Email) FROM tbl_ChangeRequestApprovalLog WHERE ChangeRequestID = @p0", seeded)
+        Dim pageSize = CInt(Portal.Scalar("SELECT Value1 FROM tbl_PortalSettings WHERE Name = 'pagesize'"))
+        Dim marker = "Pager " & Guid.NewGuid().ToString("N").Substring(0, 6)
+        For i = 1 To pageSize * 2 + 1
+            Portal.Scalar("INSERT INTO tbl_ChangeRequestApprovalLog (ApprovalStatusID, ChangeRequestID, Email, DateEntered, LastUpdated, FirstName) VALUES (2, @p0, @p1, GETDATE(), GETDATE(), @p2)", seeded, email, marker)
+        Next
+        Try
+            Dim browser As New Portal()
+            browser.SignIn()
+            browser.Open("portalmain.aspx?pagemode=5")
+            browser.Post(New Dictionary(Of String, String), "MyApprovals1$btnForward")
+            browser.Post(New Dictionary(Of String, String), "MyApprovals1$btnForward")
+            Assert.Contains("MyApprovals1_lblPageNum"">3<", browser.Page)
+            browser.Post(New Dictionary(Of String, String), "MyApprovals1$btnBack")
+            Assert.Contains("MyApprovals1_lblPageNum"">2<", browser.Page)
+        Finally
+            Portal.Scalar("DELETE FROM tbl_ChangeRequestApprovalLog WHERE FirstName = @p0", marker)
+        End Try
+    End Sub
 End Class
