@@ -75,7 +75,7 @@ Public Class SignInTests
         second.Open("Logon1.aspx")
         Dim forms = second.Cookies.GetCookies(New Uri(Portal.BaseUrl))(".SRSConnect")
         ' standard mode signs in the name that the forms sign-in carries
-        Dim mode = Portal.Scalar("SELECT Value1 FROM tbl_PortalSettings WHERE Name = 'clientvalidationmode'")
+        Dim mode = Portal.Keep("tbl_PortalSettings", "Name = @p0", "clientvalidationmode")
         Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = '0' WHERE Name = 'clientvalidationmode'")
         Try
             Dim third As New Portal()
@@ -84,7 +84,7 @@ Public Class SignInTests
             Assert.Contains("User One", third.Page)
         Finally
             ' the settings are read again when the next session starts
-            Portal.Scalar("UPDATE tbl_PortalSettings SET Value1 = @p0 WHERE Name = 'clientvalidationmode'", mode)
+            mode()
         End Try
     End Sub
 
