@@ -222,6 +222,24 @@ Public Class LibraryTests
         End Try
     End Sub
 
+    ' changed estimated and actual time and cost of an existing change request are saved, not only logged
+    <Fact>
+    Public Sub ChangeRequestTimeAndCostChangesAreSaved()
+        Const changeRequestID As Integer = 987144
+        Try
+            Dim request As New ChangeRequestDetails With {.ConnectionString = ConnectionString, .ChangeRequestID = changeRequestID, .SiteID = 1, .ChangeRequest = "New switch"}
+            Assert.True(request.SetChangeRequestDetails())
+            request.EstimatedTime = 90 : request.ActualTime = 120 : request.EstimatedCost = 250.5D : request.ActualCost = 310.25D
+            Assert.True(request.SetChangeRequestDetails())
+            Dim loaded As New ChangeRequestDetails With {.ConnectionString = ConnectionString, .ChangeRequestID = changeRequestID}
+            Assert.True(loaded.GetChangeRequestDetails())
+            Assert.Equal({90, 120}, {loaded.EstimatedTime, loaded.ActualTime})
+            Assert.Equal({250.5D, 310.25D}, {loaded.EstimatedCost, loaded.ActualCost})
+        Finally
+            Scalar("DELETE FROM tbl_ChangeRequestEscalations WHERE ChangeRequestID = @p0; DELETE FROM tbl_ChangeRequests WHERE ChangeRequestID = @p0", changeRequestID)
+        End Try
+    End Sub
+
     ' a user loaded and saved again keeps the user code stored for them
     <Fact>
     Public Sub UserSaveKeepsUserCode()
