@@ -956,7 +956,7 @@ Public Class SRSContacts
             ' are numbered from the contents of tbl_Contacts.
             If IsManagedContacts = False Then
                 If objGlobalSettings.UseMasterCounters Then
-                    strSQLString = "UPDATE tbl_Counters SET UnmanagedContacts = (SELECT UnmanagedContacts From tbl_CountersMasterSite Where RecID=1) - 1 OUTPUT INSERTED.UnmanagedContacts Where RecID=1"
+                    strSQLString = "UPDATE tbl_CountersMasterSite SET UnmanagedContacts = UnmanagedContacts - 1 OUTPUT INSERTED.UnmanagedContacts Where RecID=1"
                 Else
                     strSQLString = "UPDATE tbl_Counters SET UnmanagedContacts = UnmanagedContacts - 1 OUTPUT INSERTED.UnmanagedContacts Where RecID=1"
                 End If
@@ -967,8 +967,8 @@ Public Class SRSContacts
                 ' The new number is stored in the ID field before the insert is built, so the ID
                 ' property and the return value both carry the number of the row just written.
                 intID = intCount
-                ' The decremented counter is written to tbl_Counters whichever table it was read
-                ' from, in one statement with the read. Each unmanaged insert takes the stored value
+                ' The decremented counter is written back to the table it was read from, in one
+                ' statement with the read. Each unmanaged insert takes the stored value
                 ' minus one, so successive unmanaged
                 ' contacts get descending record numbers; if the counter row is missing, intCount
                 ' stays 0 and the new contact is numbered 0.

@@ -288,4 +288,23 @@ Public Class LibraryTests
             Scalar("DELETE FROM tbl_ClientAccess WHERE RecNum = @p0; UPDATE tbl_Counters SET UnmanagedContacts = @p1 WHERE RecID = 1", id, counter)
         End Try
     End Sub
+
+    ' under master counters two new unmanaged contacts take two numbers from the master counter
+    <Fact>
+    Public Sub MasterCounterContactsGetOwnNumbers()
+        Dim counters As Object() = {Scalar("SELECT UnmanagedContacts FROM tbl_CountersMasterSite WHERE RecID = 1"), Scalar("SELECT UnmanagedContacts FROM tbl_Counters WHERE RecID = 1"),
+                                    Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = 'usemastercounters'")}
+        Dim settings As New GlobalSettings With {.ConnectionString = ConnectionString}
+        Scalar("UPDATE tbl_ApplicationSettings SET Value1 = N'1' WHERE LOWER(Name) = 'usemastercounters'")
+        Try
+            Dim first As New SRSContacts With {.ConnectionString = ConnectionString, .FirstName = "Master counter test"}
+            Dim second As New SRSContacts With {.ConnectionString = ConnectionString, .FirstName = "Master counter test"}
+            Assert.Equal(CInt(counters(0)) - 1, first.Set_ContactDetails())
+            Assert.Equal(CInt(counters(0)) - 2, second.Set_ContactDetails())
+        Finally
+            Scalar("DELETE FROM tbl_Contacts WHERE FirstName = N'Master counter test'; UPDATE tbl_CountersMasterSite SET UnmanagedContacts = @p0 WHERE RecID = 1; " &
+                   "UPDATE tbl_Counters SET UnmanagedContacts = @p1 WHERE RecID = 1; UPDATE tbl_ApplicationSettings SET Value1 = @p2 WHERE LOWER(Name) = 'usemastercounters'", counters)
+            settings.LoadGlobalSettings()
+        End Try
+    End Sub
 End Class
