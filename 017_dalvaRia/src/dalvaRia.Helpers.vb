@@ -341,7 +341,7 @@ Partial Public Class dalvaRia
         Dim strAllAttachmentsSQL As String = String.Empty
 
         Dim db As SqlDatabase = New SqlDatabase(strConnect)
-        strAllAttachmentsSQL = "SELECT SeqNum FROM tbl_CallAuditAttach WHERE ActionCount = " & intSourceActionCount.ToString & " ORDER BY SeqNum DESC"
+        strAllAttachmentsSQL = "SELECT SeqNum FROM tbl_CallAuditAttach WHERE CallID = " & _intSourceCallID.ToString & " AND ActionCount = " & intSourceActionCount.ToString & " ORDER BY SeqNum DESC"
 
         ' Need to see and handle the situation where the same file name
         ' is added to the database multiple times because the user (me)

@@ -285,6 +285,22 @@ Public Class DalvaRiaTests
     End Sub
 
     <Fact>
+    Public Sub CopyingATasksAttachmentsTakesOnlyItsOwnCallsFiles()
+        ' another call holds a file under the same action count (as one copied in under the temporary-attachment counter)
+        Dim tools As New SystemTools With {.ConnectionString = ConnectionString}
+        Dim callID As Integer = tools.Get_NewCall(False), otherCallID As Integer = tools.Get_NewCall(False)
+        RemoveRecordAfter(callID)
+        RemoveRecordAfter(otherCallID)
+        Dim actionCount As Integer = tools.Get_NewActionCount(False), targetActionCount As Integer = tools.Get_NewActionCount(False)
+        Execute("INSERT INTO tbl_CallAuditAttach (CallID, ActionCount, SeqNum, FileName, FileSize, FileObject, SiteID) VALUES (@p0, @p2, 1, 'a.txt', 1, 0x41, 1), (@p1, @p2, 1, 'b.txt', 1, 0x42, 1)", callID, otherCallID, actionCount)
+
+        Assert.Equal(1, Service.Value.CopyActionAttachments(callID, actionCount, targetActionCount, Guid.NewGuid().ToString()))
+
+        Assert.Equal("a.txt", CStr(Scalar("SELECT FileName FROM tbl_CallAuditAttach WHERE CallID = @p0 AND ActionCount = @p1", callID, targetActionCount)))
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE CallID = @p0 AND ActionCount = @p1", callID, targetActionCount)))
+    End Sub
+
+    <Fact>
     Public Sub UndeliverableReportWithoutCallTagIsDeletedUnlogged()
         Dim subject As String = "Undeliverable: Newsletter " & Guid.NewGuid().ToString("N")
         MailToHelpdesk(subject, "Delivery has failed to these recipients.")
