@@ -492,7 +492,7 @@ Public Class ReplicationService
                 bolSuccess = False
             End Try
 
-            tScope.Complete()
+            If bolSuccess Then tScope.Complete()
         End Using
 
         Return bolSuccess

@@ -82,7 +82,7 @@ Public Class ReplicationServiceTests
     End Sub
 
     ' The attachment's row as the sending site holds it: tbl_CallAuditAttach's columns in their order.
-    Private Function AttachmentDataSet(blob As Byte()) As XElement()
+    Private Function AttachmentDataSet(blob As Byte(), Optional withSysReplication As Boolean = True) As XElement()
         Dim table As New DataTable("tbl_CallAuditAttach")
         ' the sending site's table has the same columns in the same order as this one's
         For Each c In {"SeqNum", "FileName", "FileSize", "SiteID", "ActionCount", "CallID"}
@@ -92,6 +92,7 @@ Public Class ReplicationServiceTests
         table.Columns.Add("FileObject", GetType(Byte()))
         table.Columns.Add("SysReplication", GetType(Integer))
         table.Rows.Add(2, "blob.bin", blob.Length, 1, key, key, Guid.NewGuid(), blob, 0)
+        If Not withSysReplication Then table.Columns.Remove("SysReplication")
         Dim ds As New DataSet()
         ds.Tables.Add(table)
         Dim diffgram As New StringWriter()
@@ -106,6 +107,8 @@ Public Class ReplicationServiceTests
         Dim second = New Byte() {1, 2, 3}
         Assert.Equal(-1, CInt(svc.Call("Set_AuditLogAttachmentAndBLOB", "objSourceDBTableDataSet", AttachmentDataSet(second))))
         Assert.Equal(1, Value("SELECT COUNT(*) FROM tbl_CallAuditAttach WHERE SeqNum = 2 AND ActionCount = @p0", key))
+        ' a sending site whose table lacks a column: the copy fails after the delete, and the attachment stays
+        Assert.Equal(0, CInt(svc.Call("Set_AuditLogAttachmentAndBLOB", "objSourceDBTableDataSet", AttachmentDataSet(first, False))))
 
         Dim result = svc.Call("Get_Attachment", "intActionCount", key, "intSeqNum", 2)
         Assert.Equal("blob.bin", result.Descendants("FileName").Single().Value)
