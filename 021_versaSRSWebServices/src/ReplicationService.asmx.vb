@@ -570,7 +570,7 @@ Public Class ReplicationService
                 intRecsDeleted = -99
             End Try
 
-            tScope.Complete()
+            If intRecsDeleted <> -99 Then tScope.Complete()
         End Using
 
         Return intRecsDeleted

@@ -141,6 +141,12 @@ Public Class ReplicationServiceTests
             Assert.Equal(0, CInt(svc.Call("Manage_DBRecords", "strTableName", table, "intAppend", 1, "objSourceDBTableDataSet", data)))
             Assert.Equal(4, Value("SELECT COUNT(*) FROM " & table))
             Assert.Equal(-99, CInt(svc.Call("Manage_DBRecords", "strTableName", table & "x", "intAppend", 1, "objSourceDBTableDataSet", data)))
+            ' rows that don't match the table fail after the delete, and the table keeps its rows
+            rows.Columns.Remove("Name")
+            diffgram = New StringWriter()
+            ds.WriteXml(diffgram, XmlWriteMode.DiffGram)
+            Assert.Equal(-99, CInt(svc.Call("Manage_DBRecords", "strTableName", table, "intAppend", 0, "objSourceDBTableDataSet", {XElement.Parse(ds.GetXmlSchema()), XElement.Parse(diffgram.ToString())})))
+            Assert.Equal(4, Value("SELECT COUNT(*) FROM " & table))
         Finally
             Soap.Query("DROP TABLE " & table)
         End Try
