@@ -219,7 +219,7 @@ Partial Public Class SystemMonitor
             strCurrentServiceName = strCustomServiceName
             ' StartService runs only after strCurrentServiceName has been switched to the custom
             ' service name, and before the new instance is launched.
-            StartService(True, False)
+            StartService(strCurrentServiceName, True, False)
             ' The path is built from the executable's folder, not the current working directory,
             ' so starting the app with a different working directory does not change which
             ' priroRel.exe is launched.

@@ -115,18 +115,18 @@ endofAppool:
     End Sub
 
     ''' <summary>
-    ''' Finds the service named in strCurrentServiceName, ignoring case. When no installed service
+    ''' Finds the service named in strServiceName, ignoring case. When no installed service
     ''' matches, blnSuccess keeps the value passed in (False by default) and no notification is
     ''' shown.
     ''' </summary>
-    Public Sub StartService(Optional ByVal UseThread As Boolean = True, Optional ByRef blnSuccess As Boolean = False)
+    Public Sub StartService(ByVal strServiceName As String, Optional ByVal UseThread As Boolean = True, Optional ByRef blnSuccess As Boolean = False)
         ' Get list of services
         Dim arServices() = ServiceProcess.ServiceController.GetServices
 
         Try
             For Each srv As ServiceProcess.ServiceController In arServices
-                If String.Compare(srv.ServiceName, strCurrentServiceName, True) = 0 Then
-                    ShowNotifyInfo("priroRel - Start Windows Services", "Starting " & strCurrentServiceName, ToolTipIcon.Info)
+                If String.Compare(srv.ServiceName, strServiceName, True) = 0 Then
+                    ShowNotifyInfo("priroRel - Start Windows Services", "Starting " & strServiceName, ToolTipIcon.Info)
                     Try
                         srv.Start()
 
@@ -166,13 +166,13 @@ endofAppool:
     ''' Same lookup as StartService, but it waits up to 30 seconds for Stopped and always raises
     ''' eventActionComplete. A failed stop only shows a balloon and reports no result flag.
     ''' </summary>
-    Public Sub StopService()
+    Public Sub StopService(ByVal strServiceName As String)
 
         ' Get list of services
         Dim arServices() = ServiceProcess.ServiceController.GetServices
         Try
             For Each srv As ServiceProcess.ServiceController In arServices
-                If String.Compare(srv.ServiceName, strCurrentServiceName, True) = 0 Then
+                If String.Compare(srv.ServiceName, strServiceName, True) = 0 Then
                     Try
                         srv.Stop()
                         srv.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped, TimeSpan.FromSeconds(30))
@@ -242,79 +242,80 @@ endofAppool:
         ' The button stays disabled here. This handler never enables it again.
         sender.Enabled = False
 
-        ' The worker thread reads strCurrentServiceName when it runs, so each branch sets it
-        ' before starting the thread. The button text picks the action: exactly "Start" starts the
-        ' service and any other text stops it.
+        ' Each branch sets strCurrentServiceName for ActionComplete and hands that name to the
+        ' worker thread as it starts, so a later click cannot change the service the thread acts
+        ' on. The button text picks the action: exactly "Start" starts the service and any other
+        ' text stops it.
         Select Case sender.name
             Case "btnDalvaRia"
                 strCurrentServiceName = strDalvaRiaServiceName
                 If sender.text = "Start" Then
-                    objThread = New Thread(Sub() StartService())
-                    objThread.Start()
+                    objThread = New Thread(Sub(strName) StartService(strName))
+                    objThread.Start(strCurrentServiceName)
                 Else
                     objThread = New Thread(AddressOf StopService)
-                    objThread.Start()
+                    objThread.Start(strCurrentServiceName)
                 End If
                 pboxStatus1.Image = My.Resources.loading
             Case "btnObnoTia"
                 strCurrentServiceName = strObnoTiaServiceName
                 If sender.text = "Start" Then
-                    objThread = New Thread(Sub() StartService())
-                    objThread.Start()
+                    objThread = New Thread(Sub(strName) StartService(strName))
+                    objThread.Start(strCurrentServiceName)
                 Else
                     objThread = New Thread(AddressOf StopService)
-                    objThread.Start()
+                    objThread.Start(strCurrentServiceName)
                 End If
                 pboxStatus2.Image = My.Resources.loading
             Case "btnCaldaLor"
                 strCurrentServiceName = strCaldaLorServiceName
                 If sender.text = "Start" Then
-                    objThread = New Thread(Sub() StartService())
-                    objThread.Start()
+                    objThread = New Thread(Sub(strName) StartService(strName))
+                    objThread.Start(strCurrentServiceName)
                 Else
                     objThread = New Thread(AddressOf StopService)
-                    objThread.Start()
+                    objThread.Start(strCurrentServiceName)
                 End If
                 pboxStatus3.Image = My.Resources.loading
 
             Case "btnIxvadorCRMMailIn"
                 strCurrentServiceName = strVersaCRMMailInServiceName
                 If sender.text = "Start" Then
-                    objThread = New Thread(Sub() StartService())
-                    objThread.Start()
+                    objThread = New Thread(Sub(strName) StartService(strName))
+                    objThread.Start(strCurrentServiceName)
                 Else
                     objThread = New Thread(AddressOf StopService)
-                    objThread.Start()
+                    objThread.Start(strCurrentServiceName)
                 End If
                 pboxStatus5.Image = My.Resources.loading
             Case "btnIxvadorCRMMailOut"
                 strCurrentServiceName = strVersaCRMMailOutServiceName
                 If sender.text = "Start" Then
-                    objThread = New Thread(Sub() StartService())
-                    objThread.Start()
+                    objThread = New Thread(Sub(strName) StartService(strName))
+                    objThread.Start(strCurrentServiceName)
                 Else
                     objThread = New Thread(AddressOf StopService)
-                    objThread.Start()
+                    objThread.Start(strCurrentServiceName)
                 End If
                 pboxStatus6.Image = My.Resources.loading
             Case "btnIxvadorAssetsAgent"
                 strCurrentServiceName = strVersaAssetsAgentServiceName
                 If sender.text = "Start" Then
-                    objThread = New Thread(Sub() StartService())
-                    objThread.Start()
+                    objThread = New Thread(Sub(strName) StartService(strName))
+                    objThread.Start(strCurrentServiceName)
                 Else
                     objThread = New Thread(AddressOf StopService)
-                    objThread.Start()
+                    objThread.Start(strCurrentServiceName)
                 End If
                 pboxStatus7.Image = My.Resources.loading
             Case "btnIxvador3CXServer"
                 strCurrentServiceName = strVersa3CXServerServiceName
                 If sender.text = "Start" Then
-                    objThread = New Thread(Sub() StartService())
-                    objThread.Start()
+                    objThread = New Thread(Sub(strName) StartService(strName))
+                    objThread.Start(strCurrentServiceName)
                 Else
                     objThread = New Thread(AddressOf StopService)
-                    objThread.Start()
+                    objThread.Start(strCurrentServiceName)
                 End If
                 pboxStatus8.Image = My.Resources.loading
         End Select
