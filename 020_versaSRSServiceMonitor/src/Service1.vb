@@ -11,6 +11,20 @@ Public Class Service1
         'This call is required by the Component Designer.
         InitializeComponent()
 
+        Dim appsettings As New AppSettingsReader
+        Dim customservicename As String = String.Empty
+        Try
+            ' A missing key throws, so the default service name is kept.
+            customservicename = CType(appsettings.GetValue("CustomServiceName", GetType(String)), String)
+            ' Set here, before Run: ServiceBase refuses a new name once the service has started. This
+            ' also changes the name matched when a critical error stops the service.
+            If customservicename.Trim <> "" Then Me.ServiceName = customservicename
+        Catch ex As Exception
+            'do nothing, keep default name
+        End Try
+
+        appsettings = Nothing
+
     End Sub
 
     'UserService overrides dispose to clean up the component list.
@@ -70,24 +84,12 @@ Public Class Service1
     ''' <param name="args"></param>
     ''' <remarks></remarks>
     Protected Overrides Sub OnStart(ByVal args() As String)
-        Dim appsettings As New AppSettingsReader
         Dim TimerInterval As Integer = 0
-        Dim customservicename As String = String.Empty
         ' The interval returned here replaces the designer's 5000 ms.
         TimerInterval = oMonitorServices.Initialise
-        Try
-            ' A missing key throws, so the default service name is kept.
-            customservicename = CType(appsettings.GetValue("CustomServiceName", GetType(String)), String)
-            ' This also changes the name matched when a critical error stops the service.
-            If customservicename.Trim <> "" Then Me.ServiceName = customservicename
-        Catch ex As Exception
-            'do nothing, keep default name
-        End Try
         ' The interval for System.Timers.Timer must be greater than zero.
         Timer1.Interval = TimerInterval
         Timer1.Enabled = True
-
-        appsettings = Nothing
 
     End Sub
 

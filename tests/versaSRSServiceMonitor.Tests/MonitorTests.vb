@@ -156,4 +156,13 @@ Public Class MonitorTests
         Assert.Contains("DateTime Stamp for caldaLor", oMail.HtmlBody)
     End Sub
 
+    <Fact>
+    Public Sub ConfiguredServiceNameIsSetBeforeTheServiceRuns()
+        ' ServiceBase.Run (and mono-service -n:) takes the service by the name it has once built;
+        ' App.config's CustomServiceName is versaSRSServiceMonitor, the designer's VersaSRSServiceMonitor
+        Using oService As New Global.versaSRSServiceMonitor.Service1
+            Assert.Equal("versaSRSServiceMonitor", oService.ServiceName)
+        End Using
+    End Sub
+
 End Class
