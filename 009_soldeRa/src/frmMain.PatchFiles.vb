@@ -454,7 +454,8 @@ Partial Public Class frmMain
                         Throw New IOException("File path is outside the application directory: " & strFileName)
                     End If
                     If File.Exists(patch.ApplicationDirectory & "\" & (strFileName)) Then
-                        File.Copy(patch.ApplicationDirectory & "\" & (strFileName), patch.BackupDirectory & "\" & Path.GetFileName(FullFileNames(i)), True)
+                        Directory.CreateDirectory(Path.GetDirectoryName(patch.BackupDirectory & "\" & FullFileNames(i)))
+                        File.Copy(patch.ApplicationDirectory & "\" & (strFileName), patch.BackupDirectory & "\" & FullFileNames(i), True)
                     End If
                 Catch ex As Exception
                     UpdateVersionHistory("Error with backing up 'updating' files. " & ex.Message, 0)
@@ -475,7 +476,8 @@ Partial Public Class frmMain
                         Throw New IOException("File path is outside the application directory: " & strFileName)
                     End If
                     If File.Exists(patch.ApplicationDirectory & "\" & (strFileName)) Then
-                        File.Copy(patch.ApplicationDirectory & "\" & (strFileName), patch.BackupDirectory & "\" & Path.GetFileName(FullFileNamesDeleted(i)), True)
+                        Directory.CreateDirectory(Path.GetDirectoryName(patch.BackupDirectory & "\" & FullFileNamesDeleted(i)))
+                        File.Copy(patch.ApplicationDirectory & "\" & (strFileName), patch.BackupDirectory & "\" & FullFileNamesDeleted(i), True)
                     End If
                 Catch ex As Exception
                     UpdateVersionHistory("Error with backing up 'deleting' files. " & ex.Message, 0)

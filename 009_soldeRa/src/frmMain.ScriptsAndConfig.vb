@@ -756,9 +756,8 @@ ExitFunction:
     End Sub
 
     ''' <summary>
-    ''' The backup folder is flat: each entry is restored from the backup file with the same file
-    ''' name, so two entries with one file name share one backup. Any copy error is logged as a
-    ''' missing file, and the loop goes on.
+    ''' Each entry is restored from its copy at the same relative path under the backup folder.
+    ''' Any copy error is logged as a missing file, and the loop goes on.
     ''' </summary>
     Private Sub RollBackFiles()
         'Give visual feedback to the user
@@ -775,7 +774,7 @@ ExitFunction:
             Logging.WriteToLogFile(logFile, patch.ApplicationDirectory & "\" & strFile)
 
             Try
-                File.Copy(patch.BackupDirectory & "\" & Path.GetFileName(FullFileNames.Item(I)), patch.ApplicationDirectory & "\" & strFile, True)
+                File.Copy(patch.BackupDirectory & "\" & FullFileNames.Item(I), patch.ApplicationDirectory & "\" & strFile, True)
 
             Catch ex As Exception
                 Logging.WriteToLogFile(logFile, "Missing file """ & patch.ApplicationDirectory & "\" & strFile & """")
