@@ -303,11 +303,16 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Runs on a worker thread. intApplyMode values: 0 means cancelled or failed, 1 means check, 2
+    ''' Started on a worker thread, it runs on the form's thread, as it reads and sets the form's
+    ''' controls throughout. intApplyMode values: 0 means cancelled or failed, 1 means check, 2
     ''' means apply, 3 means up to date, 4 means a hotfix is ready, 6 means the latest version is
     ''' reached, and -1 means the hotfix could not be read.
     ''' </summary>
     Public Sub CheckForUpdates()
+        If InvokeRequired Then
+            Invoke(New Action(AddressOf CheckForUpdates))
+            Return
+        End If
         strWarningMessage = ""
         txtStatus.BringToFront()
         txtStatus.Visible = True

@@ -119,8 +119,8 @@ Partial Public Class frmMain
 
     'on thread completion
     Private Sub OnThreadComplete()
-        ' Invoke is synchronous, so the worker waits here until ThreadComplete has run on the UI
-        ' thread.
+        ' Raised from CheckForUpdates, which runs on the UI thread, so Invoke runs ThreadComplete
+        ' at once.
         Me.Invoke(New ThreadCompleteDelegate(AddressOf ThreadComplete))
     End Sub
 

@@ -113,6 +113,21 @@ Public Class AppDriver
         Wait(Function() Application.OpenForms.Count > windows, "the window the double click opens")
     End Sub
 
+    Private _textChangedOffItsThread As Boolean
+
+    ''' <summary>From now on notes whether the control's text is changed from a thread other than
+    ''' its own (see TextChangedOffItsThread).</summary>
+    Public Sub WatchTextThread(name As String)
+        Dim c = Find(name)
+        AddHandler c.TextChanged, Sub() If c.InvokeRequired Then _textChangedOffItsThread = True
+    End Sub
+
+    Public ReadOnly Property TextChangedOffItsThread As Boolean
+        Get
+            Return _textChangedOffItsThread
+        End Get
+    End Property
+
     Public Function Text(name As String) As String
         Return OnUi(name, Function(c) c.Text)
     End Function

@@ -57,7 +57,10 @@ Public Class SoldeRaTests
 
     <Fact>
     Public Sub Job4_ChecksForUpdatesAndShowsReleaseNotes()
+        app.WatchTextThread("txtStatus")
         CheckForUpdates()
+        ' The check writes its progress into the status box on the form's own thread.
+        Assert.False(app.TextChangedOffItsThread)
 
         Assert.Equal(2, app.RowCount("gvUpdateList"))
         Assert.Equal("1.0.1", app.Cell("gvUpdateList", 0, 4))
