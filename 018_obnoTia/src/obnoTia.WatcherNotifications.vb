@@ -294,6 +294,12 @@ Partial Public Class obnoTia
             Else
                 oExchangeService = Nothing
                 oEWSEmailMsg = Nothing
+                ' If every attempt below fails the row is sent on the SMTP message, so it is
+                ' emptied here as well.
+                oEmail.Reset()
+                oEmail.Recipients.Clear()
+                oEmail.BodyParts.Clear()
+                oEmail.Attachments.Clear()
 
                 ' This makes intNumSMTPRetries + 1 attempts and sleeps 3 seconds after every
                 ' failure, the last one included. With 2 retries that is up to 3 attempts and 9

@@ -409,4 +409,28 @@ Public Class ObnoTiaTests
         Assert.Equal("report.txt", mail.Attachments.OfType(Of MimeKit.MimePart)().Single().FileName)
     End Sub
 
+    ' A queue whose own SMTP settings point at a closed port, so the mail built for it is never sent, and
+    ' one whose EWS server is no address, so EWS cannot be set up and the mail falls back to SMTP.
+    Private Sub CopyBrokenQueues()
+        CopyQueue(91, "QueueName", "Broken SMTP", "SMTPStatus", True, "SMTPProtocol", 1, "SMTPServers", "127.0.0.1", "SMTPAccount", "nobody", "SMTPPort", 1)
+        CopyQueue(94, "QueueName", "Broken EWS", "SMTPStatus", True, "SMTPProtocol", 2, "SMTPServers", "127.0.0.1")
+    End Sub
+
+    <Fact>
+    Public Sub WatcherNotificationFallingBackToSMTPGoesOnlyToItsAddress()
+        CopyBrokenQueues()
+        Dim id As String = Guid.NewGuid().ToString("N")
+        For Each row In {({NewCall("crm@example.local", queueID:=91), "crm"}), ({NewCall("user1@example.local", queueID:=94), "user1"})}
+            Execute("INSERT INTO tbl_WatcherNotificationsLog (RecordID, RecordTypeID, ActionID, ActionCount, ActionDate, Subject, Body, MailFrom, MailTo, SendMail) VALUES (@p0, 1, 19, 0, @p1, @p2, '<p>Update</p>', 'helpdesk@example.local', @p3, 1)", row(0), Now, "Watcher " & id, row(1) & "@example.local")
+        Next
+        Try
+            RunOneTick()
+        Finally
+            Execute("DELETE FROM tbl_SMTPRetries WHERE RecordTypeID = 20 AND RecordID IN (SELECT NotificationID FROM tbl_WatcherNotificationsLog WHERE Subject = @p0)", "Watcher " & id)
+        End Try
+
+        Assert.NotNull(FindMail("user1", id))
+        Assert.Null(FindMail("crm", id, 2))
+    End Sub
+
 End Class
