@@ -148,6 +148,12 @@ Partial Public Class obnoTia
                 'Initialise EWS message object
                 objExchangeService = Nothing
                 objMessageEWS = Nothing
+                ' If every attempt below fails the row is sent on the SMTP message, so it is
+                ' emptied here as well.
+                objMessage.Reset()
+                objMessage.Recipients.Clear()
+                objMessage.BodyParts.Clear()
+                objMessage.Attachments.Clear()
                 Dim intEWSCount2 As Integer = 0
 
                 ' Tries the EWS set-up up to intNumSMTPRetries + 1 times, pausing 3 seconds after

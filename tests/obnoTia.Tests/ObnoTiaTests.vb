@@ -433,4 +433,22 @@ Public Class ObnoTiaTests
         Assert.Null(FindMail("crm", id, 2))
     End Sub
 
+    <Fact>
+    Public Sub ChangeRequestMailFallingBackToSMTPGoesOnlyToItsRequestor()
+        CopyBrokenQueues()
+        Dim id As String = Guid.NewGuid().ToString("N")
+        For Each row In {({91, "crm"}), ({94, "user1"})}
+            Dim rfcID As Integer = New SystemTools With {.ConnectionString = ConnectionString}.Get_NewCall(False)
+            records.Add(rfcID)
+            Execute("INSERT INTO tbl_ChangeRequests (ChangeRequestID, SiteID, QueueID, Subject, ChangeRequestStatusID, Email) VALUES (@p0, 1, @p1, 'Mail-out test RFC', 1, @p2)", rfcID, row(0), row(1) & "@example.local")
+            Dim audit As New ChangeRequestActionDetails With {.ConnectionString = ConnectionString}
+            audit.Update_AuditLog(rfcID, 0, 1, 237, 1, "rfc update", "", "", "", "", "RFC update " & id, "<p>Update</p>", "", 0, 0, 1, 0)
+        Next
+
+        RunOneTick()
+
+        Assert.NotNull(FindMail("user1", id))
+        Assert.Null(FindMail("crm", id, 2))
+    End Sub
+
 End Class
