@@ -132,6 +132,8 @@ Partial Public Class obnoTia
 
             Else
 
+                ' An EWS message left by an earlier row would otherwise take this row's mail.
+                objEWSEmail = Nothing
                 '//Wipe data from SMTPEmail
                 objSMTPEmail.Reset()
                 ' One SMTP message object serves every row, so the recipients, body parts and

@@ -451,4 +451,19 @@ Public Class ObnoTiaTests
         Assert.Null(FindMail("crm", id, 2))
     End Sub
 
+    <Fact>
+    Public Sub CallUpdateByQueueSMTPAfterOneThroughEWSGoesOnlyToItsRequestor()
+        CopyQueue(92, "QueueName", "EWS queue", "SMTPStatus", True, "SMTPProtocol", 2, "SMTPServers", "http://127.0.0.1/EWS/Exchange.asmx")
+        CopyQueue(93, "QueueName", "Own SMTP", "SMTPStatus", True, "SMTPProtocol", 1)
+        Dim id As String = Guid.NewGuid().ToString("N")
+        QueueAudit(NewCall("crm@example.local", queueID:=92), 21, "", "First " & id, "<p>First</p>")
+        QueueAudit(NewCall("user1@example.local", queueID:=93), 21, "", "Second " & id, "<p>Second</p>")
+
+        RunOneTick()
+
+        Assert.NotNull(FindMail("user1", "Second " & id))
+        Assert.NotNull(FindMail("crm", "First " & id))
+        Assert.Null(FindMail("crm", "Second " & id, 2))
+    End Sub
+
 End Class
