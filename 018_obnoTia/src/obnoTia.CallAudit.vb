@@ -115,6 +115,12 @@ Partial Public Class obnoTia
 
                 objEWSService = Nothing
                 objEWSEmail = Nothing
+                ' If every attempt below fails the row is sent on the SMTP message, so it is
+                ' emptied here as well.
+                objSMTPEmail.Reset()
+                objSMTPEmail.Recipients.Clear()
+                objSMTPEmail.BodyParts.Clear()
+                objSMTPEmail.Attachments.Clear()
 
 
                 Dim intExpTry As Integer = 0

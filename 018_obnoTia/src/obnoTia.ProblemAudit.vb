@@ -159,6 +159,12 @@ Partial Public Class obnoTia
                 ' EWS message is set here.
                 oEWSService = Nothing
                 oEWSEmailMessage = Nothing
+                ' If every attempt below fails the row is sent on the SMTP message, so it is
+                ' emptied here as well.
+                oEmailMessage.Reset()
+                oEmailMessage.Recipients.Clear()
+                oEmailMessage.BodyParts.Clear()
+                oEmailMessage.Attachments.Clear()
                 Dim intCount As Integer = 0
                 ' The loop runs from 0 to intNumSMTPRetries inclusive, with a 3 s pause after each
                 ' failed attempt. With intNumSMTPRetries = 2 there are at most 3 attempts and up

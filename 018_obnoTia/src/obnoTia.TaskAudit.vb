@@ -174,6 +174,12 @@ Partial Public Class obnoTia
                 ' intMailOutProtocol. If every EWS initialisation attempt fails, this stays
                 ' Nothing and the SMTP branches run.
                 objEWSMessage = Nothing
+                ' If every attempt below fails the row is sent on the SMTP message, so it is
+                ' emptied here as well.
+                objMessage1.Reset()
+                objMessage1.Recipients.Clear()
+                objMessage1.BodyParts.Clear()
+                objMessage1.Attachments.Clear()
                 Dim intCount1 As Integer = 0
 
                 ' This allows up to intNumSMTPRetries + 1 attempts and sleeps 3 s after each
