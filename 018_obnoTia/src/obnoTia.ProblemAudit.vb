@@ -149,6 +149,8 @@ Partial Public Class obnoTia
             If intMailOutProtocol = 1 Then
                 ' Reset alone is not relied on. Recipients, body parts and attachments are also
                 ' cleared explicitly before the message is reused.
+                ' An EWS message left by an earlier row would otherwise take this row's mail.
+                oEWSEmailMessage = Nothing
                 oEmailMessage.Reset()
                 oEmailMessage.Recipients.Clear()
                 oEmailMessage.BodyParts.Clear()

@@ -163,6 +163,8 @@ Partial Public Class obnoTia
             If intMailOutProtocol = 1 Then
                 ' The SMTP message object is shared by all rows, so recipients, body parts and
                 ' attachments from the previous row must be cleared first.
+                ' An EWS message left by an earlier row would otherwise take this row's mail.
+                objEWSMessage = Nothing
                 objMessage1.Reset()
                 objMessage1.Recipients.Clear()
                 objMessage1.BodyParts.Clear()

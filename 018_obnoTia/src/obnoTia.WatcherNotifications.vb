@@ -287,6 +287,8 @@ Partial Public Class obnoTia
             If intMailOutProtocol = 1 Then
                 ' The SMTP message object is shared across rows, so it is emptied before each
                 ' notification is built.
+                ' An EWS message left by an earlier row would otherwise take this row's mail.
+                oEWSEmailMsg = Nothing
                 oEmail.Reset()
                 oEmail.Recipients.Clear()
                 oEmail.BodyParts.Clear()
