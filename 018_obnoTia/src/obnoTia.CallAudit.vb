@@ -98,10 +98,12 @@ Partial Public Class obnoTia
 
             oQueueDetails.QueueID = intQueueID
             oQueueDetails.GetQueueDetails()
-            ' The queue's protocol overrides the global intMailOutProtocol only when the queue's
-            ' SMTPStatus is True.
+            ' The queue's protocol overrides the global setting only when the queue's
+            ' SMTPStatus is True; otherwise the global one applies, with 0 treated as 1.
             If oQueueDetails.SMTPStatus = True Then
                 intCurrentProtocol = oQueueDetails.SMTPProtocol
+            Else
+                intCurrentProtocol = If(oGlobalSettings.MailOutProtocol = 0, 1, oGlobalSettings.MailOutProtocol)
             End If
 
             intActionID = objDataSet.Tables("AuditLog").Rows(i)("ActionID")

@@ -466,4 +466,25 @@ Public Class ObnoTiaTests
         Assert.Null(FindMail("crm", "Second " & id, 2))
     End Sub
 
+    <Fact>
+    Public Sub CallUpdateAfterOneByQueueSMTPGoesByTheGlobalProtocol()
+        ' EWS is the global protocol, its server the EWS address; the first call's queue sends by its own SMTP settings
+        CopyQueue(93, "QueueName", "Own SMTP", "SMTPStatus", True, "SMTPProtocol", 1)
+        Dim id As String = Guid.NewGuid().ToString("N")
+        QueueAudit(NewCall("crm@example.local", queueID:=93), 26, "crm@example.local", "First " & id, "<p>First</p>")
+        QueueAudit(NewCall("user1@example.local"), 21, "", "Second " & id, "<p>Second</p>")
+        Dim settings = {"MailOutProtocol", "SMTPServer"}.Select(Function(n) CStr(Scalar("SELECT Value1 FROM tbl_ApplicationSettings WHERE LOWER(Name) = LOWER(@p0)", n))).ToArray()
+        SetSetting("MailOutProtocol", "2")
+        SetSetting("SMTPServer", "http://127.0.0.1/EWS/Exchange.asmx")
+        Try
+            RunOneTick()
+        Finally
+            SetSetting("MailOutProtocol", settings(0))
+            SetSetting("SMTPServer", settings(1))
+        End Try
+
+        Assert.NotNull(FindMail("crm", "First " & id))
+        Assert.NotNull(FindMail("user1", "Second " & id))
+    End Sub
+
 End Class
