@@ -316,7 +316,7 @@ Partial Public Class obnoTia
                         Else
                             objSMTPEmail.Subject = strSubject
                             objSMTPEmail.BodyParts.Add(strBody, Quiksoft.EasyMail.SMTP.BodyPartFormat.HTML)
-                            blnSendMessage = oMailOutUtils.SendEmailObject(objSMTPEmail, strSMTPServers, intSMTPTimeout, intSMTPPort, intSMTPAuthenticationMode, strSMTPAccount, strSMTPPassword, intSMTPSSLTLS, blnSMTPStartTLS, blnSMTPLog, strSMTPLogFileName, strSMTPDateHeaderFormat, strSMTPDateHeaderTimeZone, intNumSMTPRetries, True, Nothing)
+                            blnSendMessage = oMailOutUtils.SendEmailObject(objSMTPEmail, strSMTPServers, intSMTPTimeout, intSMTPPort, intSMTPAuthenticationMode, strSMTPAccount, strSMTPPassword, intSMTPSSLTLS, blnSMTPStartTLS, blnSMTPLog, strSMTPLogFileName, strSMTPDateHeaderFormat, strSMTPDateHeaderTimeZone, intNumSMTPRetries, True, oQueueDetails)
                         End If
                         If (blnSendMessage = False) Then
                             ' Same per-entry retry rule as the resolve-and-close send above.

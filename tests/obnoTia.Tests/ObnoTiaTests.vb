@@ -487,4 +487,18 @@ Public Class ObnoTiaTests
         Assert.NotNull(FindMail("user1", "Second " & id))
     End Sub
 
+    <Fact>
+    Public Sub CallUpdateGoesByItsQueuesOwnSMTPSettings()
+        ' the queue's own SMTP settings point at a closed port, so the update is not sent but logged as undeliverable
+        CopyQueue(91, "QueueName", "Broken SMTP", "SMTPStatus", True, "SMTPProtocol", 1, "SMTPServers", "127.0.0.1", "SMTPAccount", "nobody", "SMTPPort", 1)
+        Dim callID As Integer = NewCall("user1@example.local", queueID:=91)
+        Dim subject As String = "Queue SMTP " & Guid.NewGuid().ToString("N")
+        QueueAudit(callID, 21, "", subject, "<p>Update</p>")
+
+        RunOneTick()
+
+        Assert.Equal(1, CInt(Scalar("SELECT COUNT(*) FROM tbl_CallAudit WHERE CallID = @p0 AND ActionID = 19 AND Description = 'Mail Delivery Error'", callID)))
+        Assert.Null(FindMail("user1", subject, 2))
+    End Sub
+
 End Class
