@@ -1018,7 +1018,9 @@ Public Class sendemail
         intActionID = 76
         strMailHistory = "Task Email update"
 
-        intSysUpdateID = oTaskActionDetails.Update_AuditLog(intRecordID, oTaskActionDetails.RecordID, oTaskActionDetails.RecordTypeID, intSiteID, intActionID, 1, strMailHistory, "", MailTo, MailCc, MailBcc, MailSubject, MailBody, "", 0, 0, blnEmailUpdate, 1, strGeoLocation)
+        oTaskDetails.TaskID = intRecordID
+        oTaskDetails.GetTaskDetails()
+        intSysUpdateID = oTaskActionDetails.Update_AuditLog(intRecordID, oTaskDetails.RecordID, oTaskDetails.RecordTypeID, intSiteID, intActionID, 1, strMailHistory, "", MailTo, MailCc, MailBcc, MailSubject, MailBody, "", 0, 0, blnEmailUpdate, 1, strGeoLocation)
         '/// Update attachment link.
         oTaskActionDetails.CommitAttachments(strUpdateGUID, intSysUpdateID, -1)
         oTaskActionDetails = Nothing

@@ -116,6 +116,9 @@ Public Class RequestTests
         browser.Open("sendemail.aspx?recordid=" & taskID & "&recordtypeid=2")
         browser.Post(New Dictionary(Of String, String) From {{"txtHTMLDocument", note}})
         Assert.Equal(taskID, CInt(Portal.Scalar("SELECT TaskID FROM tbl_ActionAudit WHERE ActionID = 76 AND Notes = @p0", note)))
+        For Each column In {"RecordID", "RecordTypeID"}
+            Assert.Equal(Portal.Scalar("SELECT " & column & " FROM tbl_Actions WHERE TaskID = @p0", taskID), Portal.Scalar("SELECT " & column & " FROM tbl_ActionAudit WHERE ActionID = 76 AND Notes = @p0", note))
+        Next
     End Sub
 
     <Fact>
