@@ -186,7 +186,7 @@ Partial Public Class obnoTia
                                 End If
                             Else
                                 If Not IsNothing(objEWSEmail) Then
-                                    objEWSEmail.Attachments.AddFileAttachment(strAttachmentName, objMSAttachment)
+                                    objEWSEmail.Attachments.AddFileAttachment(strAttachmentPath, objMSAttachment)
                                 Else
                                     objSMTPEmail.Attachments.Add(objMSAttachment, strAttachmentPath)
                                 End If

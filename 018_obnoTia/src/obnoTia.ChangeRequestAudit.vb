@@ -207,7 +207,7 @@ Partial Public Class obnoTia
                             Else
                                 If Not IsNothing(objMessageEWS) Then
                                     'Add as stream attachment
-                                    objMessageEWS.Attachments.AddFileAttachment(strAttachmentPath, objStream)
+                                    objMessageEWS.Attachments.AddFileAttachment(strAttachmentFilename, objStream)
                                 Else
                                     objMessage.Attachments.Add(objStream, strAttachmentFilename)
                                 End If

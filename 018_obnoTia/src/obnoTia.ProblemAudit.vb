@@ -211,8 +211,8 @@ Partial Public Class obnoTia
                             Call GetAttachmentFromDB(folderName, intAuditLogID, 4, intSeqNum, data_stream, filepath, attach)
 
                             ' GetAttachmentFromDB returns either a file on disk (filepath plus
-                            ' display name) or a stream. In the stream case SMTP takes filepath as
-                            ' the name and EWS takes attach.
+                            ' display name) or a stream. In the stream case SMTP and EWS take
+                            ' filepath as the name.
                             If filepath <> "" And attach <> "" Then
 
                                 If oEWSEmailMessage Is Nothing Then
@@ -230,7 +230,7 @@ Partial Public Class obnoTia
                                     oEmailMessage.Attachments.Add(data_stream, filepath)
                                 Else
                                     'EWS
-                                    oEWSEmailMessage.Attachments.AddFileAttachment(attach, data_stream)
+                                    oEWSEmailMessage.Attachments.AddFileAttachment(filepath, data_stream)
                                 End If
 
 

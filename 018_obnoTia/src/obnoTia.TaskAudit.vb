@@ -230,7 +230,7 @@ Partial Public Class obnoTia
                                 End If
                             Else
                                 If Not IsNothing(objEWSMessage) Then
-                                    objEWSMessage.Attachments.AddFileAttachment(strOutputAttachFilename, msOutput)
+                                    objEWSMessage.Attachments.AddFileAttachment(strAttachFilename, msOutput)
                                 Else
                                     objMessage1.Attachments.Add(msOutput, strAttachFilename)
                                 End If
